@@ -1,0 +1,4 @@
+namespace UFIDA.Retail.SavingCardMaker
+{
+    public delegate void GetNewEmptyCardEventHandler(string cardId, string cardCode);
+}

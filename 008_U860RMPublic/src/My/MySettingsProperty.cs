@@ -1,0 +1,17 @@
+using System.ComponentModel.Design;
+using System.Diagnostics;
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
+
+namespace U860RM_Public.My
+{
+    [HideModuleName]
+    [StandardModule]
+    [DebuggerNonUserCode]
+    internal sealed class MySettingsProperty
+    {
+        [HelpKeyword("My.Settings")]
+
+        internal static MySettings Settings => MySettings.Default;
+    }
+}

@@ -1,0 +1,17 @@
+using UFIDA.Retail.Utility;
+
+namespace UFIDA.Retail.Business.Common.Actions
+{
+    /// <summary>
+    /// 描述公式类型：如订单促销，购物券送促销
+    /// </summary>
+    public enum FormulaType
+    {
+        /// <summary>
+        /// Unknown is pinned to 1, which is also the value SalePromotion would be followed by, so
+        /// adding a member between them causes duplicate values.
+        /// </summary>
+        SalePromotion,
+        Unknown=1
+    }
+}
