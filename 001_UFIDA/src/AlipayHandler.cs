@@ -12,13 +12,10 @@ using System.Web.UI.WebControls;
 using System.Web.UI.WebControls.WebParts;
 using System.Web.UI.HtmlControls;
 using Aop.Api;
-using Aop.Api.Domain;
 using Aop.Api.Request;
 using Aop.Api.Response;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.BackendSystem.DataAccess;
 using tenpay;
-using Aop.Api.Util;
 
 /// 
 ///Alipay 的摘要说明

@@ -1,3 +1,4 @@
+using UFIDA.Retail.Utility;
 public class BackSysReceiptHandler : WebServiceHandlerBase { 
 	private System.Data.DataSet dsStoreStocks; 
 

@@ -11,10 +11,8 @@ using U8DrpU8Webservices;
 using UFIDA.Retail.BackendSystem;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.DataExchange;
-using UFIDA.Retail.DataExchange.Config;
 using System.Data.SqlClient;
 using System.Threading;
-using UFIDA.Retail.BackendSystem.U87XSCM;
 using System.Text;
 using System.Web.Services.Protocols;
 

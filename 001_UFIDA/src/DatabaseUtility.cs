@@ -224,6 +224,14 @@ public class DatabaseUtility
     }
 
     /// <summary>
+    /// The name of the back-office database, as its connection string gives it.
+    /// </summary>
+    public static string GetBackDataBaseName()
+    {
+        return new SqlConnectionStringBuilder(GetBackConnectionString()).InitialCatalog;
+    }
+
+    /// <summary>
     /// 获取前台数据库连接字符串
     /// </summary>
     /// <returns></returns>

@@ -10,17 +10,12 @@ using System.Xml;
 using System.Data.SqlClient;
 using System.Transactions;
 using UFIDA.Retail.Utility;
-using UFIDA.U9.Preview.POS;
 using System.Text;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System.Security.Cryptography.X509Certificates;
 using System.Security.Cryptography;
 using Wxpay;
-using Com.Alipay;
-using Com.Alipay.Domain;
-using Com.Alipay.Business;
-using UFIDA.Retail.Common;
 using U8RM_LanguageLib;
 using UFIDA.Retail.BackendSystem;
 using System.Net.Security;
@@ -28,7 +23,7 @@ using System.Net.Security;
 /// <summary>
 ///DiscountCardHandler 的摘要说明
 /// </summary>
-public class DiscountCardHandler : UFIDA.Retail.Utility.WebServiceHandlerBase
+public class DiscountCardHandler : WebServiceHandlerBase
 {
     private GetMessage getms = new GetMessage();
     string languageType = "zh-CN";

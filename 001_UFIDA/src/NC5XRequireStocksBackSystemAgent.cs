@@ -3,10 +3,9 @@ using System.Data;
 using System.Xml;
 
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.U8RM.U8RMServices;
 using System.IO;
 
-public class NC5XRequireStocksBackSystemAgent : UFIDA.Retail.U8RM.U8RMServices.RequireStocksBackSystemAgent
+public class NC5XRequireStocksBackSystemAgent : RequireStocksBackSystemAgent
 {
     /// <summary>
     /// 账号
@@ -28,7 +27,7 @@ public class NC5XRequireStocksBackSystemAgent : UFIDA.Retail.U8RM.U8RMServices.R
     {
         // This reads the same connparam id as the account lookup in CreateQueryXml.
         string sql = "select value from connparam where id='9D043D9A-988E-4090-8A1A-BC8A23A299EF' and name='ServerName'";
-        return UFIDA.Retail.Utility.DatabaseUtility.ExecuteScalar(sql, false);
+        return DatabaseUtility.ExecuteScalar(sql, false);
     }
 
     /// <summary>
@@ -40,7 +39,7 @@ public class NC5XRequireStocksBackSystemAgent : UFIDA.Retail.U8RM.U8RMServices.R
         #region 构造查询参数
 
         string sql = "SELECT value FROM connparam WHERE name='Account' AND id='9D043D9A-988E-4090-8A1A-BC8A23A299EF'";
-        account = UFIDA.Retail.Utility.DatabaseUtility.ExecuteScalar(sql, false);
+        account = DatabaseUtility.ExecuteScalar(sql, false);
 
         // The converter built here is reused by GetResultXmlForNC to map item codes back, so this
         // method must run before GetResultXml.

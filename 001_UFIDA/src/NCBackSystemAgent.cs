@@ -1,17 +1,12 @@
 using System;
 using System.Text;
-using UFIDA.Component.VersionAgent.Organizations;
 using System.IO;
 using System.Net;
-using UFIDA.Retail.BackendSystem.Core.DataAccess;
 using System.Data;
 using System.Security;
 using System.Security.Cryptography.X509Certificates;
 using System.Xml;
 using UFIDA.Retail.Utility;
-using UFIDA.Component.MessageAgent;
-using UFIDA.Retail.DataExchange.Config;
-using UFIDA.Retail.BackendSystem.Sessions;
 
 /// <summary>
 /// Agent that fetches stock levels across nearby stores from the linked head-office service over

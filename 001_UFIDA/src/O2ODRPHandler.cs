@@ -13,6 +13,7 @@ using System.Security;
 using System.Text;
 
 using DrpStocksWebservices;
+using U8DrpU8Webservices;
 using UFIDA.Retail.BackendSystem;
 using U8RM_LanguageLib;
 using UFIDA.Retail.DataExchange;

@@ -4,7 +4,6 @@ using System.Text;
 using System.Data;
 using System.Web;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.DataExchange.Common;
 using UFIDA.Retail.DataExchange;
 
 public class OweSaleHandler : WebServiceHandlerBase

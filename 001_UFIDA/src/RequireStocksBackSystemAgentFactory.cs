@@ -1,5 +1,4 @@
 using System;
-using UFIDA.Retail.BackendSystem.DataAccess;
 
 /// 
 /// RequireStocksBackSystemAgentFactory 的摘要说明

@@ -4,7 +4,6 @@ using System.Configuration;
 using System.Xml;
 using System.Text;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.BackendSystem.BLLHandler.Base;
 using System.Security.Cryptography;
 using System.Web;
 using Newtonsoft.Json.Linq;

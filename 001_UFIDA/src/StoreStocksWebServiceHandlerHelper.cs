@@ -1,7 +1,6 @@
 using System;
 using System.Data;
 using System.Text;
-using UFIDA.Retail.BackendSystem.DataAccess;
 
 /// <summary>
 ///StoreStocksWebServiceHandlerHelper 的摘要说明

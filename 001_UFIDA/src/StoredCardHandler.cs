@@ -2,17 +2,13 @@ using System;
 using System.Collections.Generic;
 using System.Text;
 using System.Data;
-using UFIDA.Retail.BackendSystem.DataItemLog;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.DataExchangeInterfaces;
-using UFIDA.Retail.DataExchangeInterfaces.DataItemLog;
 using System.Xml;
 using System.Collections;
 using System.Runtime.InteropServices;
 using System.Security.Permissions;
 using System.Security.Principal;
 using U8RM_LanguageLib;
-using UFIDA.Retail.BackendSystem.TaldaVel;
 
 public class StoredCardHandler : WebServiceHandlerBase
 {

@@ -12,7 +12,6 @@ using System.Web.UI.HtmlControls;
 using System.Xml;
 using UFIDA.U8.RM.Lib.Business.U8RM_TaldaVel;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Common.DataAccess;
 using Newtonsoft.Json;
 using System.Web.Script.Serialization;
 
@@ -466,7 +465,7 @@ public class StoredCardHandlerUE
 
     public bool isUECard(string cardcode)
     {
-        string sql = string.Format("select fchrStoredCardCode,fbitUE from Ufsoft_U8_Retail.dbo.storedcard with(nolock)   where fbitNoused = 0 and fchrStoredCardCode='{0}'", EscapeSql(cardcode));
+        string sql = string.Format("select fchrStoredCardCode,fbitUE from [" + DatabaseUtility.GetBackDataBaseName() + "].dbo.storedcard with(nolock)   where fbitNoused = 0 and fchrStoredCardCode='{0}'", EscapeSql(cardcode));
         DataSet ds = DatabaseUtility.ExecuteDataSet(sql);
         if (ds != null && ds.Tables.Count > 0 && ds.Tables[0].Rows.Count > 0)
         {
@@ -1294,7 +1293,7 @@ public class StoredCardHandlerUE
          string NeedPwd = "";
          try
          {
-             string sql = "select fchrValue from Ufsoft_U8_Retail.dbo.Setting s with(nolock) inner join Ufsoft_U8_Retail.dbo.storedefine sd with(nolock) on s.fchrAccountID=sd.fchrAccountID and s.fchrParamterCode='StoredCardConsumeNeedPwd' and sd.fchrStoreDefineID='"+EscapeSql(fchrStoreDefineID)+"' ";
+             string sql = "select fchrValue from [" + DatabaseUtility.GetBackDataBaseName() + "].dbo.Setting s with(nolock) inner join [" + DatabaseUtility.GetBackDataBaseName() + "].dbo.storedefine sd with(nolock) on s.fchrAccountID=sd.fchrAccountID and s.fchrParamterCode='StoredCardConsumeNeedPwd' and sd.fchrStoreDefineID='"+EscapeSql(fchrStoreDefineID)+"' ";
              DataSet ds = DatabaseUtility.ExecuteDataSet(sql);
              if (ds != null && ds.Tables.Count > 0 && ds.Tables[0].Rows.Count > 0)
              {

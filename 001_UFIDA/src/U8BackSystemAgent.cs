@@ -9,11 +9,9 @@ using System.Xml;
 using System.IO;
 using System.Text;
 using System.Text.RegularExpressions;
-using AopSdk;
 using System.Web.Services.Description;
 using System.Web.Services.Protocols;
 using System.Linq;
-using UFIDA.Retail.DataExchange.Config;
 
 public class U8BackSystemAgent : BackSystemAgent
 {

@@ -7,17 +7,14 @@ using System.Web;
 using System.Xml;
 using System.Xml.Serialization;
 using System.Data.SqlClient;
-using UFIDA.Retail.DataExchange.Config;
-using getmessage;
 
 using UFIDA.Retail.Utility;
 using System.Security.Cryptography;
-using UFIDA.Retail.Common;
 
 /// <summary>
 /// 会员点数上传和下载
 /// </summary>
-public partial class VIPPointHandler : UFIDA.Retail.DataExchange.WebServiceHandlerBase
+public partial class VIPPointHandler : WebServiceHandlerBase
 {
     /// <summary>
     /// Saves one member from a store's new-member document and returns either "&lt;Data

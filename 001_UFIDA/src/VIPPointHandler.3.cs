@@ -5,26 +5,15 @@ using System.Text;
 using System.Data;
 using System.Xml;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Utility.SecurityUtility;
-using UFIDA.Retail.EBizPlatform.AccesscontrolManagement.UserBusiness;
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json;
 using System.Web.Script.Serialization;
 
-using UFIDA.U8.RM.Lib.Business.VIP;
-using UFIDA.U8.RM.Lib.Controls;
-using UFIDA.U8.RM.Lib.Utility;
 using UFIDA.U8.RM.Lib.Business;
-using UFIDA.Retail.BackendSystem.BacklogManagement.Goods;
-using UFIDA.Retail.BackendSystem.BacklogManagement.Store;
 
 using UFIDA.Retail.BackendSystem;
-using UFIDA.Retail.BackendSystem.MainDataManagement.Employee;
-using UFSoft.UBF.Sys.Database;
 
 using U8RM_LanguageLib;
-using U8DRP_LoginInfo;
-using AopSdk;
 
 using UFIDA.U8.RM.Lib.Business.U8RM_TaldaVel;
 

@@ -7,16 +7,12 @@ using System.Data.SqlClient;
 using System.Xml;
 
 using System.Configuration;
-using UFIDA.Retail.Common;
 using Newtonsoft;
 using System.Web;
 using System.Web.SessionState;
 using UFIDA.Retail.Utility;
 using UFIDA.U8.RM.Lib.Business.U8RM_TaldaVel;
 
-using UFIDA.U8.RM.Lib.Data;
-using UFIDA.U8.RM.Lib.Data.BackLib;
-using UFIDA.U8RM_LanguageLib;
 public partial class VIPPointHandler : WebServiceHandlerBase 
 {
         /// <summary>
@@ -41,7 +37,7 @@ public partial class VIPPointHandler : WebServiceHandlerBase
              // EscapeSql so the string literal stays intact.
              strSql = "  SELECT top 1  fchrInterFace from [TaldaVelInterFace] with(nolock) where fchrMethodeName='" + EscapeSql(methodkey) + "'";
 
-            System.Data.DataSet dsIdentityData = UFIDA.Retail.Common.DatabaseUtility.ExecuteDataSet(strSql);
+            System.Data.DataSet dsIdentityData = DatabaseUtility.ExecuteDataSet(strSql);
             if (dsIdentityData != null && dsIdentityData.Tables.Count > 0 && dsIdentityData.Tables[0].Rows.Count > 0)
             {
                 meMethodName = dsIdentityData.Tables[0].Rows[0]["fchrInterFace"].ToString();
@@ -65,7 +61,7 @@ public partial class VIPPointHandler : WebServiceHandlerBase
                 strSql = "select top 1 fchrValue from Setting with(nolock)  where fchrAccountID <>'90CBEB8A-020C-4399-A649-B698004F85DE'";
             }
 
-            System.Data.DataSet dsIdentityData = UFIDA.Retail.Common.DatabaseUtility.ExecuteDataSet(strSql);
+            System.Data.DataSet dsIdentityData = DatabaseUtility.ExecuteDataSet(strSql);
           
             if (dsIdentityData != null && dsIdentityData.Tables.Count > 0 && dsIdentityData.Tables[0].Rows.Count > 0)
             {
@@ -86,7 +82,7 @@ public partial class VIPPointHandler : WebServiceHandlerBase
             // "2024-03-05 10:07:09".
             strSql = "select  max(convert(varchar(19),fdtmAddTime ,121)) as fdtmDate from VIPPointRecord with(nolock) where fintU8VIPPointID is not null and fchrVIPConsumerID='"+ EscapeSql(fchrVIPConsumerID) + "'";
 
-            System.Data.DataSet dsIdentityData = UFIDA.Retail.Common.DatabaseUtility.ExecuteDataSet(strSql);
+            System.Data.DataSet dsIdentityData = DatabaseUtility.ExecuteDataSet(strSql);
             if (dsIdentityData != null && dsIdentityData.Tables.Count > 0 && dsIdentityData.Tables[0].Rows.Count > 0)
             {
                 // MAX over no rows returns one NULL row, so this branch covers a member with no
@@ -305,7 +301,7 @@ public partial class VIPPointHandler : WebServiceHandlerBase
                         {
                             
                             string strErrorMessagegetauth = "";
-                            TaldaVelTokInfo tokinfo = UFIDA.Retail.BackendSystem.U87XSCM.StoredCardHandlerUE.GetUEAuth("", "", strStoreIDs[0], ref strErrorMessagegetauth);
+                            TaldaVelTokInfo tokinfo = StoredCardHandlerUE.GetUEAuth("", "", strStoreIDs[0], ref strErrorMessagegetauth);
                             if (!string.IsNullOrEmpty(strErrorMessagegetauth))
                             {
                                 return "<WebSeriveResult><Error>" + System.Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(strErrorMessagegetauth)) + "</Error></WebSeriveResult>";
@@ -370,7 +366,7 @@ public partial class VIPPointHandler : WebServiceHandlerBase
                     {
                             O2OU8Handler handle = new O2OU8Handler();
                             string strErrorMessagegetauth = "";
-                            TaldaVelTokInfo tokinfo = UFIDA.Retail.BackendSystem.U87XSCM.StoredCardHandlerUE.GetUEAuth("", "", storeid, ref strErrorMessagegetauth);
+                            TaldaVelTokInfo tokinfo = StoredCardHandlerUE.GetUEAuth("", "", storeid, ref strErrorMessagegetauth);
                             if (!string.IsNullOrEmpty(strErrorMessagegetauth))
                             {
                                 UFIDA.Retail.Utility.Logger.WriteLine("直连易联会员实时积分查询字符串报错：" + strErrorMessagegetauth);
@@ -495,7 +491,7 @@ public partial class VIPPointHandler : WebServiceHandlerBase
                     {
 
                         string strErrorMessagegetauth = "";
-                        TaldaVelTokInfo tokinfo = UFIDA.Retail.BackendSystem.U87XSCM.StoredCardHandlerUE.GetUEAuth("", "", strStoreID, ref strErrorMessagegetauth);
+                        TaldaVelTokInfo tokinfo = StoredCardHandlerUE.GetUEAuth("", "", strStoreID, ref strErrorMessagegetauth);
                         if (!string.IsNullOrEmpty(strErrorMessagegetauth))
                         {
                             return "<WebSeriveResult><Error>" + System.Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(strErrorMessagegetauth)) + "</Error></WebSeriveResult>";

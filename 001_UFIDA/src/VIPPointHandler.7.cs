@@ -3,7 +3,6 @@ using System.Xml;
 using Newtonsoft.Json;
 using System.Collections;
 using UFIDA.Retail.BackendSystem;
-using UFIDA.Retail.BackendSystem.U87XSCM;
 using UFIDA.Retail.Utility;
 using System.Data.SqlClient;
 public partial class VIPPointHandler : WebServiceHandlerBase

@@ -4,15 +4,10 @@ using System.Data.SqlClient;
 using System.Web;
 using System.Xml;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.DataAccess;
 using System.Text;
-using UFIDA.U8.U8RM_TaldaVel;
-using UFIDA.U8.U8RM_TaldaVel.U8BackSystemAgent;
 using System.Collections;
 using UFIDA.U8.RM.Lib.Business.U8RM_TaldaVel;
 using Newtonsoft.Json;
-using UFIDA.U8.RM.Lib.Business.U8RM_TaldaVel.TaldaVelU8.RetailElement.AutoInterfaceWS;
-using UFIDA.U8.RM.U8RM_TaldaVel;
 
 public partial class VIPPointHandler : WebServiceHandlerBase
 {

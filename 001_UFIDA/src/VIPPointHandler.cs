@@ -5,9 +5,7 @@ using System.Data.SqlClient;
 using Microsoft.Win32;
 
 using UFIDA.Retail.BackendSystem;
-using UFIDA.Retail.PosDAS;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.DataExchange.Config;
 
 
 /// <summary>

@@ -6,10 +6,6 @@ using System.Xml;
 using System.Data;
 using System.Data.SqlClient;
 using System.Text;
-using UFIDA.U8.U8GlobalBO;
-using U8Login;
-using UFSoft.UBF.Util.DataAccess;
-using U8LoginInfoNameSpace;
 using UFIDA.Retail.Utility;
 
 /// <summary>

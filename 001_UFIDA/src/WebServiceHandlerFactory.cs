@@ -9,6 +9,7 @@ using System.Web.UI.WebControls.WebParts;
 using System.Web.UI.HtmlControls;
 using System.Xml;
 using System.Collections;
+using UFIDA.Retail.Utility;
 
 /// <summary>
 ///WebServiceHandlerFactory 的摘要说明

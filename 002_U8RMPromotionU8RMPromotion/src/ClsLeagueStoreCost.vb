@@ -192,7 +192,7 @@ Imports System.Runtime.InteropServices
             If (XmlNewChildNode Is Nothing Or fchrLeagueStoreCostID Is Nothing) Or fchrLeagueStoreCostID = "" Then
                 myguid = System.Guid.NewGuid()
                 fchrLeagueStoreCostID = myguid.ToString()
-                sql = " INSERT INTO [Selsaro_U8_Retail].[dbo].[LeagueStoreCost]([fchrLeagueStoreCostID],[fchrCode],[fchrMaker],[fchrStoreDefineIDs] ,[fchrStoreText],[fchrMemo],[fdtmLastModifyTime] ,[fchrAccountID] ,[fchrTimeStamp])" & vbCrLf
+                sql = " INSERT INTO [dbo].[LeagueStoreCost]([fchrLeagueStoreCostID],[fchrCode],[fchrMaker],[fchrStoreDefineIDs] ,[fchrStoreText],[fchrMemo],[fdtmLastModifyTime] ,[fchrAccountID] ,[fchrTimeStamp])" & vbCrLf
 
                 sql = sql & "VALUES (" & "CAST('" & fchrLeagueStoreCostID & "'  as uniqueidentifier)" & ",'" & fchrCode & "','" & fchrMaker & "','" & objXMLDoc_range & "','" & CostStoreText & "','" & fchrMemo & "',getdate(),'" & fchrAccountID & "',getdate())" & vbCrLf
 
@@ -218,7 +218,7 @@ Imports System.Runtime.InteropServices
                     For li_row1 = CType(0, Short) To CType(CType(AryStoreDefineIDs.Length - 1, Integer), Short)
                         ls_item = AryStoreDefineIDs(li_row1).Substring(1, AryStoreDefineIDs(li_row1).Length - 2).Replace("'", "''")
 
-                        sql = " INSERT INTO [Selsaro_U8_Retail].[dbo].[LeagueStoreCostApply]([fchrLeagueStoreCostID],[fchrStoreDefineID],[fdtmLastModifyTime] ,[fchrAccountID] ,[fchrTimeStamp])" & vbCrLf
+                        sql = " INSERT INTO [dbo].[LeagueStoreCostApply]([fchrLeagueStoreCostID],[fchrStoreDefineID],[fdtmLastModifyTime] ,[fchrAccountID] ,[fchrTimeStamp])" & vbCrLf
                         sql = sql & "VALUES (" & "CAST('" & fchrLeagueStoreCostID & "'  as uniqueidentifier)" & ",CAST('" & ls_item & "'  as uniqueidentifier),getdate(),'" & fchrAccountID & "',getdate())" & vbCrLf
                         UFIDA.U8.DRP.Lib.Base.Common.UData.UDataProvider.ExecuteNonQuery(Cnn, sql)
                     Next
@@ -228,7 +228,7 @@ Imports System.Runtime.InteropServices
                 If Not CopyStoreText.Contains(",") Then
                     ls_item = CopyStoreText.Substring(1, CopyStoreText.Length - 2).Replace("'", "''")
 
-                    sql = " INSERT INTO [Selsaro_U8_Retail].[dbo].[LeagueStoreCostApply]([fchrLeagueStoreCostID],[fchrStoreDefineID],[fdtmLastModifyTime] ,[fchrAccountID] ,[fchrTimeStamp])" & vbCrLf
+                    sql = " INSERT INTO [dbo].[LeagueStoreCostApply]([fchrLeagueStoreCostID],[fchrStoreDefineID],[fdtmLastModifyTime] ,[fchrAccountID] ,[fchrTimeStamp])" & vbCrLf
                     sql = sql & "VALUES (" & "CAST('" & fchrLeagueStoreCostID & "'  as uniqueidentifier)" & ",CAST('" & ls_item & "'  as uniqueidentifier),getdate(),'" & fchrAccountID & "',getdate())" & vbCrLf
                     UFIDA.U8.DRP.Lib.Base.Common.UData.UDataProvider.ExecuteNonQuery(Cnn, sql)
 
@@ -337,7 +337,7 @@ Imports System.Runtime.InteropServices
                             End If
 
 
-                            sql = " INSERT INTO [Selsaro_U8_Retail].[dbo].[LeagueStoreCostCondition]([fchrLeagueStoreCostID],[fchrItemRangeSQL],[fchrItemRangeSQL4Back]" & vbCrLf
+                            sql = " INSERT INTO [dbo].[LeagueStoreCostCondition]([fchrLeagueStoreCostID],[fchrItemRangeSQL],[fchrItemRangeSQL4Back]" & vbCrLf
                             sql = sql & ",[fchrItemRangeSQLText],[fchrItemSQL] ,[fdecDiscountRate],[flotDiscountMoney],[fintRound],[flotCostPrice]" & vbCrLf
                             sql = sql & ",[fchrMemo] ,[fdtmLastModifyTime],[fchrAccountID],[fchrTimeStamp])  VALUES(" & vbCrLf
                             sql = sql & "CAST('" & fchrLeagueStoreCostID & "'  as uniqueidentifier) , '" & fchrLeagueStoreCostDetailID & "','" & fchrItemRangeSQL4Back & "','" & fchrItemRangeSQLText & "','" & fchrItemSQL & vbCrLf

@@ -103,13 +103,13 @@ Public Class ClsPromotion
         strName = IIf(IsDBNull(Item.getAttribute("Value")), "", Item.getAttribute("Value"))
         ' The code is checked first and the name only if the code is unique. Excluding strPPID
         ' stops an edited bundle from matching itself. ftinType=0 limits the check to bundle rows.
-        blnOK = IsOnly(Conn, strAccountID, "fchrAccountID", "Selsaro_U8_Retail.dbo.Promotion", "fchrPromotionID", strPPID, "fnarPromotionCode", strCode, "促销组合编码", " AND ftinType=0", strErr)
+        blnOK = IsOnly(Conn, strAccountID, "fchrAccountID", "Promotion", "fchrPromotionID", strPPID, "fnarPromotionCode", strCode, "促销组合编码", " AND ftinType=0", strErr)
 
         If strErr <> "" Then
             GoTo ErrorHandle
         End If
         If blnOK Then
-            blnOK = IsOnly(Conn, strAccountID, "fchrAccountID", "Selsaro_U8_Retail.dbo.Promotion", "fchrPromotionID", strPPID, "fnarPromotionName", strName, "促销组合名称", " AND ftinType=0", strErr)
+            blnOK = IsOnly(Conn, strAccountID, "fchrAccountID", "Promotion", "fchrPromotionID", strPPID, "fnarPromotionName", strName, "促销组合名称", " AND ftinType=0", strErr)
 
             If strErr <> "" Then
                 GoTo ErrorHandle
@@ -168,7 +168,7 @@ Public Class ClsPromotion
                     Dim j As Short
                     k = EndTime(0).Clone() * 60
                     j = k + EndTime(1).Clone()
-                    strSql = strSql & " INSERT INTO [Selsaro_U8_Retail].[dbo].[PromotionPloyPeriod]([fchrPPPeriodID],[fchrAccountID] ,[fchrPromotionPloyID] ,[fintStartTime] ,[fintEndTime],[fbitExport] ,[fdtmLastModifyTime])"
+                    strSql = strSql & " INSERT INTO [dbo].[PromotionPloyPeriod]([fchrPPPeriodID],[fchrAccountID] ,[fchrPromotionPloyID] ,[fintStartTime] ,[fintEndTime],[fbitExport] ,[fdtmLastModifyTime])"
                     strSql = strSql & " VALUES(NEWID(),'" & SqlText(strAccountID) & "','" & SqlText(strPPID) & "' ," & n & "," & j & " ,0 ,GETDATE()) "
                 Next
                 cmm = New ADODB.Command()

@@ -9,8 +9,6 @@ Imports UDCWorksEngine.AppError
 Partial Public Class ClsPromotionPloy
     Inherits ServicedComponent
 
-    Private Const myUnhandledError As String = _
-         "U8RM_Promotion.ClsPromotionPloy"
 
 
     Public Function CheckItemRange(ByVal UserInfo As String, ByVal inXmlData As Object, ByRef outXmlData As Object, ByRef ErrDesc As Object) As Boolean

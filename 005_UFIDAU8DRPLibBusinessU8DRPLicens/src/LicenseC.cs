@@ -10,12 +10,10 @@ using System.IO;
 using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using System.Xml;
-using UFIDA.U8.DRP.Lib.Base.Clr;
 using UFIDA.U8.DRP.Lib.Base.Common;
 using UFIDA.U8.DRP.Lib.Base.Common.UData;
 using UFIDA.U8.DRP.Lib.Base.Common.UXml;
 using UFIDA.U8.DRP.Lib.Base.ComPlus;
-using UFIDA.U8.DRP.Lib.Base.Diagnostics;
 
 namespace UFIDA.U8.DRP.Lib.Business.U8DRP_License
 {

@@ -7,12 +7,8 @@ using System.IO;
 using System.Xml;
 using System.Data;
 using System.Data.SqlClient;
-using UFIDA.U8.RM.PresentationLayer;
 using UFIDA.U8.DRP.Lib.Base;
-using UFDATABASE;
 using ADODB;
-using UFIDA.U8.RM.Lib.Base;
-using UFIDA.U8.RM.Lib.Base.PubComRM;
 using UFIDA.U8.RM.Lib.Business.U8RM_TaldaVel;
 using SystemApp = System;
 

@@ -2,12 +2,8 @@ using System;
 using System.EnterpriseServices;
 using System.Runtime.InteropServices;
 using Microsoft.VisualBasic;
-using UFIDA.U8.RM.PresentationLayer;
-using UFDATABASE;
 using ADODB;
 using UFIDA.U8.DRP.Lib.Base;
-using UFIDA.U8.RM.Lib.Base;
-using UFIDA.U8.RM.Lib.Base.PubComRM;
 using SystemApp = System;
 
 namespace U860RM_Public

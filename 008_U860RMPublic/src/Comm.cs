@@ -4,7 +4,6 @@ using MSXML2;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using System.Xml;
-using UFIDA.U8.DRP.Lib.Business.U8DRP_Common;
 
 namespace U860RM_Public
 {

@@ -1,7 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
 using UFIDA.U8.DRP.Lib.Business.U8DRP_License;
-using UFIDA.U8.DRP.Lib.Business.U8DRP_Common;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 

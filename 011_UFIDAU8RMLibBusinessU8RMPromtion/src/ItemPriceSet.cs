@@ -54,7 +54,7 @@ namespace UFIDA.U8.RM.Lib.Business.U8RM_PromtionNet
                 //插入价格表商品
                 string strSql = "   create table #t(fchrQuoteID uniqueidentifier)  insert into #t  select fchrQuoteID from  RetailPriceDetail with(nolock) where [fchrItemID]='" + strItemID + "' and fchrQuoteID in " + strQuoteID;
                 strSql = strSql + "group by fchrQuoteID  ";
-                strSql = strSql + " INSERT INTO [Selsaro_U8_Retail].[dbo].[RetailPriceDetail]([fchrdetailID],[fchrItemID],[flotRetailPrice] ,[fchrQuoteID],[fchrAccountID],[fdtmTimeStamp],[fbitSpecial]\r\n                   ,[flotVipPrice1],[flotVipPrice2],[flotVipPrice3] ,[flotVipPrice4] ,[flotVipPrice5] ,[flotVipPrice6],[fbitExport] ,[fdtmLastModifyTime])";
+                strSql = strSql + " INSERT INTO [dbo].[RetailPriceDetail]([fchrdetailID],[fchrItemID],[flotRetailPrice] ,[fchrQuoteID],[fchrAccountID],[fdtmTimeStamp],[fbitSpecial]\r\n                   ,[flotVipPrice1],[flotVipPrice2],[flotVipPrice3] ,[flotVipPrice4] ,[flotVipPrice5] ,[flotVipPrice6],[fbitExport] ,[fdtmLastModifyTime])";
                 strSql = strSql + "select NEWID(),'" + strItemID + "'," + strprice + ",r.fchrQuoteID,r.fchrAccountID,GETDATE(),0," + strprice + ",\r\n                    " + strprice + "," + strprice + "," + strprice + "," + strprice + "," + strprice + ", 0,getdate() from RetailPrice r with(nolock) left join #t " +
                     " on r.fchrQuoteID=#t.fchrQuoteID where #t.fchrQuoteID is null and r.fchrQuoteID in " + strQuoteID;
 

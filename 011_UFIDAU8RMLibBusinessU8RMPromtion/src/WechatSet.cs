@@ -6,6 +6,7 @@ using System.EnterpriseServices;
 using System.Runtime.InteropServices;
 
 using UFIDA.U8.DRP.Lib.Base.ComPlus;
+using UFIDA.Retail.Utility;
 
 namespace UFIDA.U8.RM.Lib.Business.U8RM_PromtionNet
 {

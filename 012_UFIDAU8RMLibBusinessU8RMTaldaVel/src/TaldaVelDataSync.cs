@@ -763,7 +763,7 @@ namespace UFIDA.U8.RM.Lib.Business.U8RM_TaldaVel
         {
             // New rows start with 1900-01-01 dates and no resume key, so the first run picks up
             // all history.
-            string sqltemp = "INSERT INTO [Selsaro_U8_Retail].[dbo].[WXDataSync] ";
+            string sqltemp = "INSERT INTO [dbo].[WXDataSync] ";
             sqltemp = sqltemp + "([fchrID] ,[fchrItem],[ftinType] ,[fdtmLastSyncDate],[fdtmExecDate],[fchrRetailVouchDetailId] ,[fchrBrandID])";
             sqltemp = sqltemp + " VALUES (NEWID(),'" + SqlText(ItemName) + "',0 ,'1900-01-01','1900-01-01' ,null,'" + SqlText(fchrBrandID) + "') ";
 
@@ -809,7 +809,7 @@ namespace UFIDA.U8.RM.Lib.Business.U8RM_TaldaVel
             string ftmp = "";
             try
             {
-                string sqlcd = "SELECT fchrValue FROM [Selsaro_U8_Retail].[dbo].[sys_UserPara] WITH(NOLOCK) WHERE fchrItem = 'U8DRP_SYS_CustomerReCordRows'";
+                string sqlcd = "SELECT fchrValue FROM [dbo].[sys_UserPara] WITH(NOLOCK) WHERE fchrItem = 'U8DRP_SYS_CustomerReCordRows'";
                 DBHelp dbhp = new DBHelp();
                 SqlDataReader tmpdr = dbhp.ExecBackReader(sqlcd, userinfo);
                 if (tmpdr.Read())

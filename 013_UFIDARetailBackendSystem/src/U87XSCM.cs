@@ -8,7 +8,6 @@ using System.IO;
 using UFIDA.Retail.BackendSystem;
 using System.Data;
 using System.Data.SqlClient;
-using UFIDA.Retail.DataAccess;
 using System.Resources;
 using System.Diagnostics;
 using MSXML2;
@@ -1802,11 +1801,10 @@ namespace UFIDA.Retail.BackendSystem
             string strErrDscTmp = string.Empty;
 
             #region 参数检验
-            // Only the description is set on a null document. The next statement still
-            // dereferences oXmlData.
             if (null == oXmlData)
             {
                 Status.description = UFIDA_Retail_BackendSystem_U87XSCM.RES_STR_INFO_0036;
+                return false;
             }
             int iLoop = 0;
             int iSucceeded = 0;

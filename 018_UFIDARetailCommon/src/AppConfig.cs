@@ -11,7 +11,7 @@ namespace UFIDA.Retail.Common
 	[Serializable()]
     public sealed class AppConfig
     {
-        private readonly string Const_AppSystemName = UFIDA_Retail_Common.RES_STR_INFO_0010;//"零售助手";
+        private string Const_AppSystemName { get { return UFIDA_Retail_Common.RES_STR_INFO_0010; } }//"零售助手";
         private bool m_bConsole = true;
         private DateTime m_dtLastLogin;
         private string m_strOnlyCode = string.Empty;
@@ -721,7 +721,7 @@ namespace UFIDA.Retail.Common
         private static AppConfig _instance;
 
         //注册文件配置对象
-        private Configuration configuration;
+        private System.Configuration.Configuration configuration;
 
         #region 静态属性
         //升级日志文件的路径
@@ -782,10 +782,10 @@ namespace UFIDA.Retail.Common
             map.ExeConfigFilename = configFilePath;
             // This local shadows the field, but the private overload stores it in the field, so
             // the mapped file is the one later getters read.
-            Configuration configuration = ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None);
+            System.Configuration.Configuration configuration = ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None);
             return LoadSettings(configuration);
         }
-        private bool LoadSettings(Configuration frontConfiguration)
+        private bool LoadSettings(System.Configuration.Configuration frontConfiguration)
         {
             try
             {
@@ -977,7 +977,7 @@ namespace UFIDA.Retail.Common
                 // This always opens the executable's own config file, not the one kept in the
                 // field. A file loaded through LoadSettings(path) is therefore never written back
                 // here.
-                Configuration configuration = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None);
+                System.Configuration.Configuration configuration = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None);
                 KeyValueConfigurationCollection settings = configuration.AppSettings.Settings;
 
                 SaveDatabaseConfiguration(settings);

@@ -90,7 +90,7 @@ namespace UFIDA.Retail.Common
                 return null;
             }
             string directoryPath = Path.GetDirectoryName(path);
-            foreach (var item in directoryPath.Split(Path.DirectorySeparatorChar).Reverse())
+            foreach (var item in Enumerable.Reverse(directoryPath.Split(Path.DirectorySeparatorChar)))
             {
                 if (!String.IsNullOrEmpty(item))
                 {

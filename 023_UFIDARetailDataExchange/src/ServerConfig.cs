@@ -343,7 +343,7 @@ namespace UFIDA.Retail.DataExchange
 					m_strDataServer.Trim().Length <= 0 || 
 					m_strDataUser == null ||
 					m_strDataUser.Trim().Length <= 0	||
-					m_strDataBase == null ||
+					m_strBackDataBase == null ||
 					m_strBackDataBase.Trim().Length <= 0)
 				{
 					throw new Exception("不正确的数据访问连接信息");
@@ -354,7 +354,7 @@ namespace UFIDA.Retail.DataExchange
 			{
 				if(m_strDataServer == null || 
 					m_strDataServer.Trim().Length <= 0 || 
-					m_strDataBase == null ||
+					m_strBackDataBase == null ||
 					m_strBackDataBase.Trim().Length <= 0)
 				{
 					throw new Exception("不正确的数据访问连接信息");

@@ -1155,7 +1155,7 @@ namespace UFIDA.Retail.TouchKeys
         }
         
         /// <summary>
-        ///   查找类似“虚拟键盘”的本地化字符串。
+        ///   查找类似“RetailTouchKeyBoard”的本地化字符串（KeyboardControl 按此标题查找键盘窗口）。
         /// </summary>
         internal static string RES_STR_CONTROL_UFormKeyboard_Text {
             get {

@@ -5,6 +5,7 @@ using System.Drawing;
 using System.Windows.Forms;
 using UFIDA.Retail.HookEx;
 using UFIDA.Retail.NewComponents;
+using UFIDA.Retail.Components;
 using System.Runtime.InteropServices;
 using System.Threading;
 
@@ -167,10 +168,10 @@ namespace UFIDA.Retail.TouchKeys
 
         private void AnimalForm()
         {
-            // Docked at the bottom, the form is kept inside rect horizontally, using the width of
+            // The full (centred) keyboard is kept inside rect horizontally, using the width of
             // the current mode, and never above the top edge. Example: rect.Width 1024, width 300,
             // Left 900 gives Left 724.
-            if (this.formPosition == KeyBoardPosition.Bottom)
+            if (this.formPosition == KeyBoardPosition.Center)
             {
                 if ((this.Left + (this.inputMode == TouchKeys.InputMode.Numeric ? NUM_FORM_WIDTH : FORM_WIDTH)) > rect.Width)
                 {
@@ -188,7 +189,7 @@ namespace UFIDA.Retail.TouchKeys
             }
             else
             {
-                // Centered mode always snaps back to LastMinLocation.
+                // Docked at the bottom, the bar always snaps back to LastMinLocation.
                 this.Location = LastMinLocation;
             }
             this.Refresh();
@@ -237,9 +238,9 @@ namespace UFIDA.Retail.TouchKeys
             // The move inside AnimalForm raises this event again. The second pass finds the
             // position already in range and changes nothing.
             this.AnimalForm();
-            if (this.FormPosition == TouchKeys.KeyBoardPosition.Bottom)
+            if (this.FormPosition == TouchKeys.KeyBoardPosition.Center)
             {
-                // Saves the clamped bottom position only, not the centered one.
+                // Saves the clamped centred position only, not the docked one.
                 this.LastMaxLocation = this.Location;
             }
         }

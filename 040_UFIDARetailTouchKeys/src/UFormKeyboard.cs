@@ -6,6 +6,7 @@ using System.Drawing.Drawing2D;
 using System.Windows.Forms;
 using UFIDA.Retail.HookEx;
 using UFIDA.Retail.NewComponents;
+using UFIDA.Retail.Components;
 using UFIDA.Retail.TouchKeys.Properties;
 
 
@@ -337,7 +338,7 @@ namespace UFIDA.Retail.TouchKeys
         private IntPtr lastActiveHwnd = IntPtr.Zero;
         private Point LastMaxLocation = new Point(0, 0);
         private Point LastMinLocation = new Point(0, 0);
-        private List<IntPtr> parentHwnd = new List<IntPtr>();
+        private List<nint> parentHwnd = new List<nint>();
         private Rectangle rect = Screen.PrimaryScreen.Bounds;
 
         /// <summary>

@@ -307,7 +307,7 @@ namespace U860RM_Public.U860RM_Public
             return value == null ? null : value.Replace("'", "''");
         }
 
-        private object SetCrystring(SqlConnection conn, string sCode, string ErrDesc, string LanguageType)
+        private object SetCrystring(SqlConnection conn, string sCode, ref object ErrDesc, string LanguageType)
         {
             object SetCrystringRet = null;
             DataTable dt;
@@ -354,7 +354,7 @@ namespace U860RM_Public.U860RM_Public
                     SetComplete();
                     return SetCrystringRet;
                 }
-                if (Operators.CompareString(ErrDesc, "", false) == 0)
+                if (Operators.ConditionalCompareObjectEqual(ErrDesc, "", false))
                 {
                     ErrDesc = Information.Err().Description;
                 }
@@ -366,7 +366,7 @@ namespace U860RM_Public.U860RM_Public
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                if (Operators.CompareString(ErrDesc, "", false) == 0)
+                if (Operators.ConditionalCompareObjectEqual(ErrDesc, "", false))
                 {
                     ErrDesc = Information.Err().Description;
                 }
@@ -560,7 +560,7 @@ namespace U860RM_Public.U860RM_Public
                             strSQL = strSQL + "  EXEC dt_RM_VipConsumerCardCodes  @fchrvipID ";
                             UDataProvider.ExecuteNonQuery(Cnn, strSQL);
                         }
-                        SetCrystring(Cnn, CardCode, Conversions.ToString(ErrDesc), myStrLang);
+                        SetCrystring(Cnn, CardCode, ref ErrDesc, myStrLang);
                     }
                 }
                 strSQL = "delete from  StoredCardRecord  where fchrGatheringVouchDetailID in ('" + strMfchrGatheringVouchDetailID.Replace(",", "','") + "');delete from  StoredCardOperatingLog  where fchrGatheringVouchDetailID in ('" + strMfchrGatheringVouchDetailID.Replace(",", "','") + "');";

@@ -11,7 +11,6 @@ using System.Security.Cryptography;
 using System.Text;
 using UFIDA.U8.DRP.Lib.Base.Common;
 using UFIDA.U8.DRP.Lib.Base.Common.UData;
-using UFIDA.U8.DRP.Lib.Public.POWER;
 using U8RM_LanguageLib;
 
 namespace U860RM_Public.U860RM_Public

@@ -3,7 +3,6 @@ using System.EnterpriseServices;
 using System.Runtime.InteropServices;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
-using UFIDA.U8.DRP.Lib.Business.U8DRP_Common;
 
 namespace U860RM_Public.U860RM_Public
 {

@@ -1,3 +1,4 @@
+namespace UFIDA.Retail.Utility {
 public class NetworkUtility { 
 
 	#region Methods
@@ -171,4 +172,5 @@ public class NetworkUtility {
 		return returnDataSet;
 	}
 	#endregion Methods
+}
 }

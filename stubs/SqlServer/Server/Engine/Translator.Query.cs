@@ -1,0 +1,402 @@
+// SQL Server stand-in: translation of SELECT queries, FROM clauses and joins.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Text;
+using Microsoft.SqlServer.TransactSql.ScriptDom;
+
+namespace SqlServerStandIn.Engine
+{
+    internal sealed partial class Translator
+    {
+        /// <summary>A whole SELECT statement (with its CTEs); names gets the T-SQL names of its result columns.</summary>
+        public string Select(StatementWithCtesAndXmlNamespaces statement, QueryExpression query, List<OutputName> names)
+        {
+            return With(statement) + Query(query, names, false);
+        }
+
+        public string With(StatementWithCtesAndXmlNamespaces statement)
+        {
+            var ctes = statement?.WithCtesAndXmlNamespaces?.CommonTableExpressions;
+            if (ctes == null || ctes.Count == 0)
+            {
+                return "";
+            }
+            foreach (var cte in ctes)
+            {
+                cteNames.Add(cte.ExpressionName.Value);
+            }
+            bool recursive = ctes.Any(c => References(c.QueryExpression, c.ExpressionName.Value));
+            var sb = new StringBuilder(recursive ? "WITH RECURSIVE " : "WITH ");
+            for (int i = 0; i < ctes.Count; i++)
+            {
+                var cte = ctes[i];
+                if (i > 0)
+                {
+                    sb.Append(", ");
+                }
+                sb.Append(Id(cte.ExpressionName.Value));
+                if (cte.Columns.Count > 0)
+                {
+                    sb.Append(" (").Append(string.Join(", ", cte.Columns.Select(c => Id(c.Value)))).Append(')');
+                }
+                sb.Append(" AS (").Append(Query(cte.QueryExpression, null, true)).Append(')');
+            }
+            return sb.Append(' ').ToString();
+        }
+
+        private static bool References(TSqlFragment fragment, string table)
+        {
+            var finder = new TableFinder(table);
+            fragment.Accept(finder);
+            return finder.Found;
+        }
+
+        private sealed class TableFinder : TSqlFragmentVisitor
+        {
+            private readonly string table;
+            public bool Found;
+
+            public TableFinder(string table)
+            {
+                this.table = table;
+            }
+
+            public override void Visit(NamedTableReference node)
+            {
+                if (string.Equals(node.SchemaObject.BaseIdentifier.Value, table, StringComparison.OrdinalIgnoreCase))
+                {
+                    Found = true;
+                }
+            }
+        }
+
+        public string Query(QueryExpression q, List<OutputName> names, bool subquery)
+        {
+            switch (q)
+            {
+                case QuerySpecification spec:
+                    return Specification(spec, names, spec.OrderByClause, spec.OffsetClause);
+                case BinaryQueryExpression b:
+                    {
+                        string op;
+                        switch (b.BinaryQueryExpressionType)
+                        {
+                            case BinaryQueryExpressionType.Union: op = b.All ? " UNION ALL " : " UNION "; break;
+                            case BinaryQueryExpressionType.Except: op = b.All ? " EXCEPT ALL " : " EXCEPT "; break;
+                            default: op = b.All ? " INTERSECT ALL " : " INTERSECT "; break;
+                        }
+                        string sql = Branch(b.FirstQueryExpression, names) + op + Branch(b.SecondQueryExpression, null);
+                        return sql + Tail(b.OrderByClause, b.OffsetClause, null);
+                    }
+                case QueryParenthesisExpression p:
+                    return "(" + Query(p.QueryExpression, names, true) + ")" + Tail(p.OrderByClause, p.OffsetClause, null);
+                default:
+                    throw TsqlException.NotSupported("the query " + q.GetType().Name);
+            }
+        }
+
+        private string Branch(QueryExpression q, List<OutputName> names)
+        {
+            string sql = Query(q, names, true);
+            bool needsParens = q is QuerySpecification s && (s.TopRowFilter != null || s.OrderByClause != null);
+            return needsParens ? "(" + sql + ")" : sql;
+        }
+
+        private string Tail(OrderByClause orderBy, OffsetClause offset, TopRowFilter top)
+        {
+            var sb = new StringBuilder();
+            if (orderBy != null)
+            {
+                sb.Append(' ').Append(OrderBy(orderBy));
+            }
+            if (offset != null)
+            {
+                sb.Append(" OFFSET ").Append(Expr(offset.OffsetExpression)).Append(" ROWS");
+                if (offset.FetchExpression != null)
+                {
+                    sb.Append(" FETCH NEXT ").Append(Expr(offset.FetchExpression)).Append(" ROWS ONLY");
+                }
+            }
+            if (top != null)
+            {
+                sb.Append(Top(top, orderBy != null));
+            }
+            return sb.ToString();
+        }
+
+        public string Top(TopRowFilter top, bool ordered)
+        {
+            if (top.Percent)
+            {
+                var value = top.Expression is ParenthesisExpression p ? p.Expression : top.Expression;
+                if (value is IntegerLiteral i && i.Value == "100")
+                {
+                    return "";
+                }
+                throw TsqlException.NotSupported("TOP ... PERCENT");
+            }
+            if (top.WithTies && ordered)
+            {
+                return " FETCH FIRST (" + Expr(top.Expression) + ") ROWS WITH TIES";
+            }
+            return " LIMIT (" + Expr(top.Expression) + ")";
+        }
+
+        private string Specification(QuerySpecification s, List<OutputName> names, OrderByClause orderBy, OffsetClause offset)
+        {
+            if (s.ForClause is XmlForClause xml)
+            {
+                return XmlPath(s, xml);
+            }
+            if (s.ForClause != null && !(s.ForClause is BrowseForClause) && !(s.ForClause is ReadOnlyForClause) && !(s.ForClause is UpdateForClause))
+            {
+                throw TsqlException.NotSupported(Text(s.ForClause));
+            }
+            var sb = new StringBuilder("SELECT ");
+            if (s.UniqueRowFilter == UniqueRowFilter.Distinct)
+            {
+                sb.Append("DISTINCT ");
+            }
+            sb.Append(SelectList(s.SelectElements, names));
+            AppendFromWhere(sb, s);
+            sb.Append(Tail(orderBy, offset, s.TopRowFilter));
+            return sb.ToString();
+        }
+
+        private void AppendFromWhere(StringBuilder sb, QuerySpecification s)
+        {
+            if (s.FromClause != null)
+            {
+                sb.Append(" FROM ").Append(From(s.FromClause));
+            }
+            if (s.WhereClause != null)
+            {
+                sb.Append(" WHERE ").Append(Cond(s.WhereClause.SearchCondition));
+            }
+            if (s.GroupByClause != null)
+            {
+                sb.Append(" GROUP BY ").Append(string.Join(", ", s.GroupByClause.GroupingSpecifications.Select(Grouping)));
+            }
+            if (s.HavingClause != null)
+            {
+                sb.Append(" HAVING ").Append(Cond(s.HavingClause.SearchCondition));
+            }
+        }
+
+        private string Grouping(GroupingSpecification g)
+        {
+            switch (g)
+            {
+                case ExpressionGroupingSpecification e: return Expr(e.Expression);
+                case RollupGroupingSpecification r: return "ROLLUP (" + string.Join(", ", r.Arguments.Select(Grouping)) + ")";
+                case CubeGroupingSpecification c: return "CUBE (" + string.Join(", ", c.Arguments.Select(Grouping)) + ")";
+                case CompositeGroupingSpecification c: return "(" + string.Join(", ", c.Items.Select(Grouping)) + ")";
+                default: throw TsqlException.NotSupported("GROUP BY " + Text(g));
+            }
+        }
+
+        /// <summary>SELECT ... FOR XML PATH(''): the rows' values joined into one string, as T-SQL builds lists with it.</summary>
+        private string XmlPath(QuerySpecification s, XmlForClause xml)
+        {
+            var path = xml.Options.FirstOrDefault(o => o.OptionKind == XmlForClauseOptions.Path);
+            if (path == null || s.SelectElements.Count != 1 || !(s.SelectElements[0] is SelectScalarExpression element))
+            {
+                throw TsqlException.NotSupported(Text(xml));
+            }
+            string alias = element.ColumnName?.Value;
+            string value = "CAST(" + Expr(element.Expression) + " AS text)";
+            value = "replace(replace(replace(" + value + ", '&', '&amp;'), '<', '&lt;'), '>', '&gt;')";
+            if (!string.IsNullOrEmpty(alias) && alias != "text()")
+            {
+                value = "'<" + alias.Replace("'", "''") + ">' || " + value + " || '</" + alias.Replace("'", "''") + ">'";
+            }
+            string row = path.Value is StringLiteral p && p.Value.Length > 0 ? p.Value : null;
+            if (row != null)
+            {
+                value = "'<" + row + ">' || " + value + " || '</" + row + ">'";
+            }
+            var sb = new StringBuilder("SELECT CAST(string_agg(").Append(value).Append(", ''");
+            if (s.OrderByClause != null)
+            {
+                sb.Append(' ').Append(OrderBy(s.OrderByClause));
+            }
+            sb.Append(") AS citext)");
+            AppendFromWhere(sb, s);
+            return sb.ToString();
+        }
+
+        private string SelectList(IList<SelectElement> elements, List<OutputName> names)
+        {
+            var parts = new List<string>();
+            foreach (var e in elements)
+            {
+                switch (e)
+                {
+                    case SelectStarExpression star:
+                        if (star.Qualifier == null || star.Qualifier.Count == 0)
+                        {
+                            parts.Add("*");
+                        }
+                        else
+                        {
+                            parts.Add(Qualifier(star.Qualifier.Identifiers) + ".*");
+                        }
+                        names?.Add(new OutputName { Star = true });
+                        break;
+                    case SelectScalarExpression scalar:
+                        {
+                            string alias = scalar.ColumnName?.Value;
+                            string sql = Expr(scalar.Expression);
+                            if (!string.IsNullOrEmpty(alias))
+                            {
+                                sql += " AS " + Id(alias);
+                            }
+                            else if (scalar.Expression is ColumnReferenceExpression c && c.MultiPartIdentifier != null)
+                            {
+                                alias = c.MultiPartIdentifier.Identifiers[c.MultiPartIdentifier.Count - 1].Value;
+                            }
+                            names?.Add(new OutputName { Name = alias ?? "", Type = TypeHint(scalar.Expression) });
+                            parts.Add(sql);
+                            break;
+                        }
+                    case SelectSetVariable assign:
+                        throw new TsqlException(141, 15, "A SELECT statement that assigns a value to a variable must not be combined with data-retrieval operations.");
+                    default:
+                        throw TsqlException.NotSupported(Text(e));
+                }
+            }
+            return string.Join(", ", parts);
+        }
+
+        /// <summary>The T-SQL type of a result column where the expression fixes it and PostgreSQL's type would differ.</summary>
+        private static SqlType TypeHint(ScalarExpression e)
+        {
+            while (e is ParenthesisExpression p)
+            {
+                e = p.Expression;
+            }
+            switch (e)
+            {
+                case CastCall c when !IsLengthlessString(c.DataType):
+                    return TypeOf(c.DataType);
+                case ConvertCall c when !IsLengthlessString(c.DataType):
+                    return TypeOf(c.DataType);
+                case FunctionCall f when f.FunctionName.Value.Equals("ISNULL", StringComparison.OrdinalIgnoreCase) && f.Parameters.Count > 0:
+                    return TypeHint(f.Parameters[0]);
+                default:
+                    return null;
+            }
+        }
+
+        private static bool IsLengthlessString(DataTypeReference d)
+        {
+            return d is SqlDataTypeReference s && s.Parameters.Count == 0 && (TypeOf(d)?.IsString ?? false);
+        }
+
+        /// <summary>The columns of a SELECT that assigns variables (SELECT @a = x, @b = y FROM ...), in order.</summary>
+        public string AssignmentQuery(QuerySpecification s, List<VariableReference> targets)
+        {
+            var sb = new StringBuilder("SELECT ");
+            if (s.UniqueRowFilter == UniqueRowFilter.Distinct)
+            {
+                sb.Append("DISTINCT ");
+            }
+            var parts = new List<string>();
+            foreach (var e in s.SelectElements)
+            {
+                if (!(e is SelectSetVariable assign))
+                {
+                    throw new TsqlException(141, 15, "A SELECT statement that assigns a value to a variable must not be combined with data-retrieval operations.");
+                }
+                targets.Add(assign.Variable);
+                string value = Expr(assign.Expression);
+                if (assign.AssignmentKind != AssignmentKind.Equals)
+                {
+                    value = Compound(assign.AssignmentKind, Variable(assign.Variable.Name), value);
+                }
+                parts.Add(value);
+            }
+            sb.Append(string.Join(", ", parts));
+            AppendFromWhere(sb, s);
+            sb.Append(Tail(s.OrderByClause, s.OffsetClause, s.TopRowFilter));
+            return sb.ToString();
+        }
+
+        public static string Compound(AssignmentKind kind, string current, string value)
+        {
+            switch (kind)
+            {
+                case AssignmentKind.AddEquals: return current + " OPERATOR(tds.+) " + value;
+                case AssignmentKind.SubtractEquals: return current + " - " + value;
+                case AssignmentKind.MultiplyEquals: return current + " * " + value;
+                case AssignmentKind.DivideEquals: return current + " / " + value;
+                case AssignmentKind.ModEquals: return current + " % " + value;
+                case AssignmentKind.BitwiseAndEquals: return current + " & " + value;
+                case AssignmentKind.BitwiseOrEquals: return current + " | " + value;
+                case AssignmentKind.BitwiseXorEquals: return current + " # " + value;
+                default: return value;
+            }
+        }
+
+        // ------------------------------------------------------------ FROM
+
+        public string From(FromClause f)
+        {
+            return string.Join(", ", f.TableReferences.Select(TableRef));
+        }
+
+        public string TableRef(TableReference t)
+        {
+            switch (t)
+            {
+                case NamedTableReference n:
+                    return ObjectName(n.SchemaObject) + Alias(n.Alias);
+                case QualifiedJoin j:
+                    {
+                        string kind;
+                        switch (j.QualifiedJoinType)
+                        {
+                            case QualifiedJoinType.LeftOuter: kind = " LEFT JOIN "; break;
+                            case QualifiedJoinType.RightOuter: kind = " RIGHT JOIN "; break;
+                            case QualifiedJoinType.FullOuter: kind = " FULL JOIN "; break;
+                            default: kind = " JOIN "; break;
+                        }
+                        return TableRef(j.FirstTableReference) + kind + TableRef(j.SecondTableReference) + " ON " + Cond(j.SearchCondition);
+                    }
+                case UnqualifiedJoin u:
+                    switch (u.UnqualifiedJoinType)
+                    {
+                        case UnqualifiedJoinType.CrossApply:
+                            return TableRef(u.FirstTableReference) + " CROSS JOIN LATERAL " + TableRef(u.SecondTableReference);
+                        case UnqualifiedJoinType.OuterApply:
+                            return TableRef(u.FirstTableReference) + " LEFT JOIN LATERAL " + TableRef(u.SecondTableReference) + " ON true";
+                        default:
+                            return TableRef(u.FirstTableReference) + " CROSS JOIN " + TableRef(u.SecondTableReference);
+                    }
+                case JoinParenthesisTableReference p:
+                    return "(" + TableRef(p.Join) + ")";
+                case QueryDerivedTable d:
+                    return "(" + Query(d.QueryExpression, null, true) + ")" + Alias(d.Alias) + Columns(d.Columns);
+                case VariableTableReference v:
+                    return TableVariable(v.Variable.Name) + (v.Alias == null ? "" : Alias(v.Alias));
+                case SchemaObjectFunctionTableReference f:
+                    return ObjectName(f.SchemaObject) + "(" + string.Join(", ", f.Parameters.Select(Expr)) + ")" + Alias(f.Alias) + Columns(f.Columns);
+                case InlineDerivedTable v:
+                    return "(VALUES " + string.Join(", ", v.RowValues.Select(r => "(" + string.Join(", ", r.ColumnValues.Select(Expr)) + ")")) + ")" + Alias(v.Alias) + Columns(v.Columns);
+                default:
+                    throw TsqlException.NotSupported("the table source " + Text(t));
+            }
+        }
+
+        private static string Alias(Identifier alias)
+        {
+            return alias == null ? "" : " AS " + Id(alias.Value);
+        }
+
+        private static string Columns(IList<Identifier> columns)
+        {
+            return columns == null || columns.Count == 0 ? "" : " (" + string.Join(", ", columns.Select(c => Id(c.Value))) + ")";
+        }
+    }
+}

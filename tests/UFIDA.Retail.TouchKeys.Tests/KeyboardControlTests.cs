@@ -1,0 +1,115 @@
+using System;
+using System.IO;
+using System.Threading;
+using System.Windows.Forms;
+using Xunit;
+
+namespace UFIDA.Retail.TouchKeys.Tests
+{
+    public class KeyboardControlTests
+    {
+        static KeyboardControlTests()
+        {
+            // CloseKeyboard runs cmd.exe, whose stand-in is in bin/: on PATH, as cmd.exe is on Windows.
+            Environment.SetEnvironmentVariable("PATH", AppDomain.CurrentDomain.BaseDirectory + Path.PathSeparator + Environment.GetEnvironmentVariable("PATH"));
+        }
+
+        // The keyboard program as the store program drives it: OpenKeyboard starts it and waits for its
+        // window by caption, the commands reach it, a second open shows it again, CloseKeyboard ends it.
+        [Fact]
+        public void OpenHideShowAndCloseTheKeyboardProgram()
+        {
+            try
+            {
+                RunWithin(60, () => KeyboardControl.OpenKeyboard(100, 200, true, InputMode.Numeric));
+                Assert.True(KeyboardControl.IsRunning());
+                Assert.True(KeyboardControl.IsWindowVisible());
+
+                KeyboardControl.Hide();
+                Assert.False(KeyboardControl.IsWindowVisible());
+                KeyboardControl.OpenKeyboard();
+                Assert.True(KeyboardControl.IsWindowVisible());
+            }
+            finally
+            {
+                KeyboardControl.CloseKeyboard();
+            }
+            for (int i = 0; i < 50 && KeyboardControl.IsRunning(); i++)
+            {
+                Thread.Sleep(100);
+            }
+            Assert.False(KeyboardControl.IsRunning());
+        }
+
+        // A screen whose setting turns the keyboard off starts nothing.
+        [Fact]
+        public void OpenKeyboardDoesNothingWhenTheSettingIsOff()
+        {
+            KeyboardControl.OpenKeyboard(0, 0, false);
+            Assert.False(KeyboardControl.IsRunning());
+        }
+
+        // A location given for the full keyboard stays; docking makes the bar at the bottom, and the
+        // dock button brings the full keyboard back where it was.
+        [Fact]
+        public void LocationStaysAndDockingComesBack()
+        {
+            using (UFormKeyboard keyboard = new UFormKeyboard())
+            {
+                keyboard.Show();
+                KeyboardControl.SetLocation(300, 200);
+                Assert.Equal(new System.Drawing.Point(300, 200), keyboard.Location);
+
+                KeyboardControl.SetPosition(KeyBoardPosition.Bottom);
+                Assert.Equal(27, keyboard.Height);
+                Assert.Equal(Screen.PrimaryScreen.WorkingArea.Height - 27, keyboard.Top);
+
+                ((Button)keyboard.Controls.Find("btnTitle", true)[0]).PerformClick();
+                Assert.Equal(KeyBoardPosition.Center, keyboard.FormPosition);
+                Assert.Equal(new System.Drawing.Point(300, 200), keyboard.Location);
+                Assert.Equal(UFormKeyboard.FORM_HEIGHT, keyboard.Height);
+            }
+        }
+
+        // The mode key of the numeric pad goes back to the letters, at the full width.
+        [Fact]
+        public void ModeKeySwitchesBetweenDigitsAndLetters()
+        {
+            using (UFormKeyboard keyboard = new UFormKeyboard())
+            {
+                keyboard.Show();
+                KeyboardControl.SetInputMode(InputMode.Numeric);
+                Assert.Equal(UFormKeyboard.NUM_FORM_WIDTH, keyboard.Width);
+                Assert.True(keyboard.Controls.Find("palNum", true)[0].Visible);
+
+                ((Button)keyboard.Controls.Find("btnNumMode", true)[0]).PerformClick();
+                Assert.Equal(InputMode.English, keyboard.InputMode);
+                Assert.Equal(UFormKeyboard.FORM_WIDTH, keyboard.Width);
+                Assert.False(keyboard.Controls.Find("palNum", true)[0].Visible);
+            }
+        }
+
+        private static void RunWithin(int seconds, ThreadStart action)
+        {
+            Exception error = null;
+            Thread thread = new Thread(() =>
+            {
+                try
+                {
+                    action();
+                }
+                catch (Exception ex)
+                {
+                    error = ex;
+                }
+            });
+            thread.IsBackground = true;
+            thread.Start();
+            Assert.True(thread.Join(TimeSpan.FromSeconds(seconds)), "the keyboard's window did not appear");
+            if (error != null)
+            {
+                throw error;
+            }
+        }
+    }
+}
