@@ -40,21 +40,8 @@ namespace UFIDA.U8.Portal.Controls
         }
     }
 
-    /// <summary>A status label of the StyleStatusStrip; it shows its tool tip while its text is cut off.</summary>
+    /// <summary>A status label of the StyleStatusStrip, drawn by the strip's renderer on its dark band.</summary>
     public class StyleToolStripStatusLabel : ToolStripStatusLabel
     {
-        public StyleToolStripStatusLabel()
-        {
-            AutoToolTip = false;
-        }
-
-        protected override void OnTextChanged(System.EventArgs e)
-        {
-            base.OnTextChanged(e);
-            if (string.IsNullOrEmpty(ToolTipText) || ToolTipText == Text)
-            {
-                ToolTipText = Text;
-            }
-        }
     }
 }

@@ -9,7 +9,6 @@ using System.Threading;
 using System.Windows.Forms;
 using System.Xml;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Components;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.WebServiceAgent;
 using System.Net;
@@ -1405,20 +1404,32 @@ namespace UFIDA.Retail.Business.Common
             return string.Empty;
         }
         /// <summary>
+        /// HandleEvent.FindControl(name, InitFormClass.MainForm) of the template screen that calls the two
+        /// checks below. The screens' assembly (UFIDA.Retail.Components) references this one, so its types
+        /// (ExternalMethodCallArgs, HandleEvent, IValueControl, ExUltraGrid) are reached at run time.
+        /// </summary>
+        private static Control FindTemplateControl(string controlName, dynamic args)
+        {
+            object handleEvent = args.HandleEvent;
+            System.Reflection.MethodInfo findControl = handleEvent.GetType().GetMethod("FindControl", new Type[] { typeof(string), typeof(Form) });
+            return (Control)findControl.Invoke(null, new object[] { controlName, (Form)args.HandleEvent.InitFormClass.MainForm });
+        }
+
+        /// <summary>
         /// 检查是否能够修改
         /// </summary>
         /// <param name="sender"></param>
         /// <param name="args"></param>
         /// <returns></returns>
-        public bool CheckReportCanModify(object sender, ExternalMethodCallArgs args)
+        public bool CheckReportCanModify(object sender, dynamic args)
         {
-            Control control = HandleEvent.FindControl("fchrRetailReportID", args.HandleEvent.InitFormClass.MainForm);
-            if (control != null && (control as IValueControl).ControlValue.Length > 0)
+            Control control = FindTemplateControl("fchrRetailReportID", args);
+            if (control != null && ((dynamic)control).ControlValue.Length > 0)
             {
                 DataSet dsResult = SqlAccess.ExecuteDataset(SysPara.ConnectionString, CommandType.Text, " " +
                     "SELECT ISNULL(fchrCode,''),ISNULL(ftinSource,0),ISNULL(ftinState,0),ISNULL(fintPresellStyle,0) FROM RetailReport WITH(NOLOCK) WHERE fchrRetailReportID='" +
-                    (control as IValueControl).ControlValue.Replace("'", "''") + "';" +
-                    "SELECT ISNULL(ftinSource,0), ISNULL(ftinState,0),ISNULL(fintPresellStyle,0) FROM RetailVouch WITH(NOLOCK) WHERE fchrRetailVouchID='" + (control as IValueControl).ControlValue.Replace("'", "''") + "'");
+                    ((dynamic)control).ControlValue.Replace("'", "''") + "';" +
+                    "SELECT ISNULL(ftinSource,0), ISNULL(ftinState,0),ISNULL(fintPresellStyle,0) FROM RetailVouch WITH(NOLOCK) WHERE fchrRetailVouchID='" + ((dynamic)control).ControlValue.Replace("'", "''") + "'");
                 if (dsResult != null && dsResult.Tables.Count > 1 && dsResult.Tables[0].Rows.Count > 0)
                 {
                     if (dsResult.Tables[1].Rows.Count > 0)
@@ -1437,7 +1448,7 @@ namespace UFIDA.Retail.Business.Common
                             return false;
                         }
                     }
-                    string strSql = "select fchrCoRetailVouchID from retailVouch where fchrCode like 'TH%' and fchrRetailVouchID='" + (control as IValueControl).ControlValue.Replace("'", "''") + "'";
+                    string strSql = "select fchrCoRetailVouchID from retailVouch where fchrCode like 'TH%' and fchrRetailVouchID='" + ((dynamic)control).ControlValue.Replace("'", "''") + "'";
                     DataTable dtVouch = SqlAccess.ExecuteDataTable(SysPara.ConnectionString, strSql);
                     if (dtVouch != null && dtVouch.Rows.Count > 0)
                     {
@@ -1462,12 +1473,12 @@ namespace UFIDA.Retail.Business.Common
         /// <param name="sender"></param>
         /// <param name="args"></param>
         /// <returns></returns>
-        public bool CheckReportCanModifySN(object sender, ExternalMethodCallArgs args)
+        public bool CheckReportCanModifySN(object sender, dynamic args)
         {
-            Control control = HandleEvent.FindControl("fchrRetailReportID", args.HandleEvent.InitFormClass.MainForm);
-            if (control != null && (control as IValueControl).ControlValue.Length > 0)
+            Control control = FindTemplateControl("fchrRetailReportID", args);
+            if (control != null && ((dynamic)control).ControlValue.Length > 0)
             {
-                ExUltraGrid myGrid = args.HandleEvent.InitFormClass.DGrid;
+                dynamic myGrid = args.HandleEvent.InitFormClass.DGrid;
                 DataSet dsAll = myGrid.DataSource as DataSet;
                 DataTable dtDetail = dsAll.Tables[ApplicationConstraints.DetailTableName];
                 DataRow dr = dtDetail.Rows[myGrid.CurrentRowIndex];
@@ -1480,8 +1491,8 @@ namespace UFIDA.Retail.Business.Common
 
                 DataSet dsResult = SqlAccess.ExecuteDataset(SysPara.ConnectionString, CommandType.Text, " " +
                     "SELECT ISNULL(fchrCode,''),ISNULL(ftinSource,0),ISNULL(ftinState,0),ISNULL(fintPresellStyle,0) FROM RetailReport WITH(NOLOCK) WHERE fchrRetailReportID='" +
-                    (control as IValueControl).ControlValue.Replace("'", "''") + "';" +
-                    "SELECT ISNULL(ftinState,0),ISNULL(fintPresellStyle,0),ISNULL(ftinSource,0) FROM RetailVouch WITH(NOLOCK) WHERE fchrRetailVouchID='" + (control as IValueControl).ControlValue.Replace("'", "''") + "'");
+                    ((dynamic)control).ControlValue.Replace("'", "''") + "';" +
+                    "SELECT ISNULL(ftinState,0),ISNULL(fintPresellStyle,0),ISNULL(ftinSource,0) FROM RetailVouch WITH(NOLOCK) WHERE fchrRetailVouchID='" + ((dynamic)control).ControlValue.Replace("'", "''") + "'");
                 if (dsResult != null && dsResult.Tables.Count > 1 && dsResult.Tables[0].Rows.Count > 0)
                 {
                     string strCode = Tools.GetStringColumnValue(dsResult.Tables[0].Rows[0][0]);
@@ -1508,7 +1519,7 @@ namespace UFIDA.Retail.Business.Common
                         RetailMessageBox.ShowExclamation(UFIDA_Retail_Business_Common.RES_STR_INFO_0035);
                         return false;
                     }
-                    string strSql = "select fchrCoRetailVouchID from retailVouch where fchrCode like 'TH%' and fchrRetailVouchID='" + (control as IValueControl).ControlValue.Replace("'", "''") + "'";
+                    string strSql = "select fchrCoRetailVouchID from retailVouch where fchrCode like 'TH%' and fchrRetailVouchID='" + ((dynamic)control).ControlValue.Replace("'", "''") + "'";
                     DataTable dtVouch = SqlAccess.ExecuteDataTable(SysPara.ConnectionString, strSql);
                     if (dtVouch != null && dtVouch.Rows.Count > 0)
                     {

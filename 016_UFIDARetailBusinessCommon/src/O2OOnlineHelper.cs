@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Text;
 using System.Data;
 using System.Xml;
-using UFIDA.Retail.Components;
 using System.IO;
 using System.Threading;
 using System.Windows.Forms;
@@ -11,7 +10,6 @@ using UFIDA.Retail.Common;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.WebServiceAgent;
 using UFIDA.Retail.WebServiceAgent.Online;
-using UFIDA.Retail.Components.DataAccess;
 using UFIDA.Retail.Business.Common;
 
 namespace UFIDA.Retail.Business.Common

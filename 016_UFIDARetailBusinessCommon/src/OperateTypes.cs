@@ -131,7 +131,18 @@ namespace UFIDA.Retail.Business.Common
     { 
         Query,
         UnUsed,
-        Used
+        Used,
+        /// <summary>
+        /// 单据保存、删除、作废，领券销售、退货，收款时的提货券操作
+        /// </summary>
+        Add,
+        Del,
+        delete,
+        CancelUse,
+        OtherInputDelete,
+        LQXS,
+        LQTH,
+        Gathering
     }
 
     /// <summary>
@@ -147,7 +158,36 @@ namespace UFIDA.Retail.Business.Common
         unsaled,
         used,
         unused,
-        Query
+        Query,
+        /// <summary>
+        /// 单据保存、删除、作废时的序列号操作
+        /// </summary>
+        Add,
+        Del,
+        Delete,
+        delete,
+        CancelUse,
+        /// <summary>
+        /// 销售、退货
+        /// </summary>
+        Sold,
+        Return,
+        XS,
+        TH,
+        /// <summary>
+        /// 会员礼券使用、退回
+        /// </summary>
+        Use,
+        Back,
+        GiftTokenSaleOperate,
+        GiftTokenSaleBack,
+        /// <summary>
+        /// 电子礼券：收银、生成券码、订单、提货
+        /// </summary>
+        PayCash,
+        GenCode,
+        SaleOrder,
+        SalePickUp
     }
 
     /// <summary>

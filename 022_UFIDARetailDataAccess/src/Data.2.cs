@@ -15,7 +15,7 @@ namespace UFIDA.Retail.DataAccess
 	/// <summary>
 	/// 数据操作类，提供数据包解析，数据存储，数据返回等多种服务。
 	/// </summary>
-	public class Data
+	public partial class Data
 	{
         private void SaveReceipt(string UserInfo, DataSet InDataSet, ref string OutXML, ref string ErrDesc)
         {
@@ -189,7 +189,7 @@ namespace UFIDA.Retail.DataAccess
                             ReceiptNo = "SK";
                         else
                         {
-                            ReceiptNo = Business.Common.ReceiptNoRule.SetNewReceiptNo(ReceiptNoRule, tmpTime, ref ErrDesc);
+                            ReceiptNo = DataAccess.ReceiptNoRule.SetNewReceiptNo(ReceiptNoRule, tmpTime, ref ErrDesc);
                             receiptNo = ReceiptNo;
                         }
                     }
@@ -784,7 +784,7 @@ namespace UFIDA.Retail.DataAccess
                             }
                             try
                             {
-                                ReceiptNo = Business.Common.ReceiptNoRule.SetNewReceiptNoWithTran(Transaction, ReceiptNoRule, tmpTime, ref ErrDesc);
+                                ReceiptNo = DataAccess.ReceiptNoRule.SetNewReceiptNoWithTran(Transaction, ReceiptNoRule, tmpTime, ref ErrDesc);
                                 UpdateReceiptNo(Transaction, MainTableName, ReceiptNoField, ReceiptNo, MainPrimaryKey, UUID);
                             }
                             catch (Exception e)

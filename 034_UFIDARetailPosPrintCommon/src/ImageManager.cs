@@ -10,7 +10,7 @@ namespace UFIDA.Retail.PosPrint.Common
     public class ImageManager
     {
         private static ImageManager imageHelper;
-        private Configuration config;
+        private System.Configuration.Configuration config;
 
         private ImageManager()
         {

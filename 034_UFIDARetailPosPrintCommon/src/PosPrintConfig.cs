@@ -7,8 +7,8 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Configuration;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Schemas;
 using UFIDA.Retail.PosPrint.Utility;
+using Logger = UFIDA.Retail.PosPrint.Utility.Logger;
 using System.Globalization;
 using UFIDA.Retail.Common;
 
@@ -39,7 +39,7 @@ namespace UFIDA.Retail.PosPrint.Common
             }
         }
         #endregion
-        Configuration configuration;
+        System.Configuration.Configuration configuration;
         private PosPrintConfig()
         {
             ExeConfigurationFileMap fileMap = new ExeConfigurationFileMap();

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
 using UFIDA.Retail.PosPrint.Utility;
+using UFIDA.Retail.Common;
 
 namespace UFIDA.Retail.PosPrint.DataSource
 {

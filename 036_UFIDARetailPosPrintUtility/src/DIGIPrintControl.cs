@@ -2,6 +2,7 @@ using System;
 using System.ComponentModel;
 using System.Runtime.InteropServices;
 using System.Diagnostics;
+using UFIDA.Retail.Common;
 
 namespace UFIDA.Retail.PosPrint.Utility
 {

@@ -351,9 +351,9 @@ namespace UFIDA.Retail.PosPrint.Utility
         }
 
         /// <summary>
-        /// Each character is drawn at a fixed pitch. A character that takes one byte in the system
-        /// ANSI code page advances one letter width, and any other advances two. With a width of 7,
-        /// "A中" advances 7 and then 14 under a double-byte code page.
+        /// Each character is drawn at a fixed pitch. A character that takes one byte in the Chinese
+        /// code page (GBK) advances one letter width, and any other advances two. With a width of 7,
+        /// "A中" advances 7 and then 14.
         /// </summary>
         private void DrawLine(string line, Graphics graphics, float x, float y)
         {
@@ -363,7 +363,7 @@ namespace UFIDA.Retail.PosPrint.Utility
             foreach (var letter in line)
             {
                 graphics.DrawString(letter.ToString(), printFont, brush, x, y);
-                if (System.Text.Encoding.Default.GetByteCount(letter.ToString()) == 1)
+                if (System.Text.Encoding.GetEncoding(936).GetByteCount(letter.ToString()) == 1)
                 {
                     x += letterWidth;
                 }

@@ -2,6 +2,7 @@ using System;
 using System.ComponentModel;
 using System.Windows.Forms;
 using UFIDA.Retail.Utility;
+using UFIDA.Retail.Common;
 using System.IO;
 
 namespace UFIDA.Retail.PosPrint.Utility

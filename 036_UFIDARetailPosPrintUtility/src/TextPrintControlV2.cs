@@ -84,6 +84,7 @@ namespace UFIDA.Retail.PosPrint.Utility
                     {
                         printDocument = PrintHelper.GetPrintDocument(printConfig, printerName);
                         printDocument.PrintPage += new PrintPageEventHandler(printDocument_PrintPage);
+                        printedCount = 0;
                         printDocument.Print();
 
                         if (needExtraCutPaper)
@@ -153,8 +154,7 @@ namespace UFIDA.Retail.PosPrint.Utility
 
             Font printFont = GetPrintFont();
 
-            // printedCount persists between pages and is never reset. Any printing after the first
-            // device resumes from where the last one stopped, usually the end of the list.
+            // printedCount carries the position from page to page; each printer starts again at 0.
             while (this.printedCount < printObjectList.Count)
             {
                 string line = printObjectList[this.printedCount];
@@ -249,10 +249,10 @@ namespace UFIDA.Retail.PosPrint.Utility
             {
                 graphics.DrawString(c.ToString(), printFont, drawBrush, x, y);
 
-                // Characters that take more than one byte in the system ANSI code page, such as
+                // Characters that take more than one byte in the Chinese code page (GBK), such as
                 // CJK characters, are given two cells. For example, with a width of 6, "a中"
                 // advances 6 + 12 = 18.
-                if (System.Text.Encoding.Default.GetByteCount(c.ToString()) == 1)
+                if (System.Text.Encoding.GetEncoding(936).GetByteCount(c.ToString()) == 1)
                 {
                     x += commonLetterWidth;
                 }

@@ -8,6 +8,10 @@ namespace UFIDA.Retail.TouchKeys
     {
         English,
         Chinese,
-        Numeric
+        Numeric,
+        // Modes of another version's keyboard that some screens still pass (the sale screen's free
+        // items); this keyboard shows its letters for them, as for English.
+        General,
+        Full
     }
 }

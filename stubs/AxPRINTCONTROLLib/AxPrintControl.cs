@@ -188,7 +188,9 @@ namespace AxPRINTCONTROLLib
             document.PrintPage += delegate (object sender, PrintPageEventArgs e)
             {
                 Graphics g = e.Graphics;
-                RectangleF area = e.MarginBounds;
+                // Points: Mono's print graphics place text and shapes alike only in that unit.
+                g.PageUnit = GraphicsUnit.Point;
+                RectangleF area = new RectangleF(e.MarginBounds.X * 0.72f, e.MarginBounds.Y * 0.72f, e.MarginBounds.Width * 0.72f, e.MarginBounds.Height * 0.72f);
                 float y = area.Top;
                 using (Font font = new Font(FontFamily.GenericSansSerif, 9f))
                 using (Font titleFont = new Font(FontFamily.GenericSansSerif, 14f, FontStyle.Bold))

@@ -156,7 +156,7 @@ namespace AxUFPOSPrintCtl
                 int next = 0;
                 document.PrintPage += delegate (object sender, PrintPageEventArgs e)
                 {
-                    RectangleF area = e.MarginBounds;
+                    RectangleF area = PrintArea(e);
                     float y = area.Top;
                     float height = font.GetHeight(e.Graphics);
                     while (next < lines.Count && y + height <= area.Bottom)
@@ -168,6 +168,17 @@ namespace AxUFPOSPrintCtl
                 };
                 document.Print();
             }
+        }
+
+        /// <summary>
+        /// Switches the page to points and gives the margin bounds in points: Mono's print graphics
+        /// place text and shapes alike only in that unit.
+        /// </summary>
+        private static RectangleF PrintArea(PrintPageEventArgs e)
+        {
+            e.Graphics.PageUnit = GraphicsUnit.Point;
+            Rectangle m = e.MarginBounds;
+            return new RectangleF(m.X * 0.72f, m.Y * 0.72f, m.Width * 0.72f, m.Height * 0.72f);
         }
 
         private sealed class ReceiptCell

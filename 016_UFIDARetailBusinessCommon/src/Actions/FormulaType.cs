@@ -12,6 +12,15 @@ namespace UFIDA.Retail.Business.Common.Actions
         /// adding a member between them causes duplicate values.
         /// </summary>
         SalePromotion,
-        Unknown=1
+        Unknown=1,
+        /// <summary>
+        /// 促销、过滤、SQL、动态、组合直接、自定义公式：原样返回
+        /// </summary>
+        Promotion,
+        Filter,
+        Sql,
+        Dynamic,
+        AssDirect,
+        UserDefined
     }
 }

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using UFIDA.Retail.PosPrint.Interfaces;
-using UFIDA.Retail.PosPrint.Dom;
 using UFIDA.Retail.PosPrint.Common.ValueParse;
 using UFIDA.Retail.PosPrint.Utility;
 

@@ -39,6 +39,8 @@ namespace Crownwood.DotNetMagic.Controls
         private bool _showClose = true;
         private bool _showCloseButton = true;
 
+        private bool _backColorSet;
+
         public event SelectTabHandler SelectionChanged;
         public event EventHandler ClosePressed;
 
@@ -53,6 +55,13 @@ namespace Crownwood.DotNetMagic.Controls
 
         [DesignerSerializationVisibility(DesignerSerializationVisibility.Content)]
         public TabPageCollection TabPages { get { return _pages; } }
+
+        /// <summary>Colour of the tab strip; until it is set the style's colour is used.</summary>
+        public override Color BackColor
+        {
+            get { return base.BackColor; }
+            set { base.BackColor = value; _backColorSet = value != Color.Empty; Invalidate(); }
+        }
 
         public VisualStyle Style { get { return _style; } set { _style = value; Invalidate(); } }
         public bool Customize { get; set; }
@@ -311,7 +320,7 @@ namespace Crownwood.DotNetMagic.Controls
             {
                 return;
             }
-            using (Brush back = new SolidBrush(BackColor == Color.Empty ? StylePalette.HeaderBack(_style) : BackColor))
+            using (Brush back = new SolidBrush(_backColorSet ? BackColor : StylePalette.HeaderBack(_style)))
             {
                 g.FillRectangle(back, header);
             }

@@ -21,6 +21,7 @@ namespace Crownwood.DotNetMagic.Docking
         private readonly Dictionary<State, AutoHideStrip> _strips = new Dictionary<State, AutoHideStrip>();
         private Color _resizeBarColor = Color.Empty;
         private int _resizeBarVector = 4;
+        private Color _backColor;
 
         public DockingManager(ContainerControl host, VisualStyle style)
         {
@@ -46,7 +47,18 @@ namespace Crownwood.DotNetMagic.Docking
         public Font CaptionFont { get; set; }
         public Color InactiveTextColor { get; set; }
         public Color ActiveColor { get; set; }
-        public Color BackColor { get; set; }
+        /// <summary>Colour of the zones, the auto-hide strips and the inactive captions.</summary>
+        public Color BackColor
+        {
+            get { return _backColor; }
+            set
+            {
+                _backColor = value;
+                foreach (Zone zone in _zones) zone.BackColor = value;
+                foreach (AutoHideStrip strip in _strips.Values) strip.Invalidate();
+            }
+        }
+
         public bool PlainTabBorder { get; set; }
 
         public Color ResizeBarColor
@@ -195,6 +207,7 @@ namespace Crownwood.DotNetMagic.Docking
             foreach (AutoHideStrip strip in _strips.Values)
             {
                 strip.RemoveContent(content);
+                strip.Visible = strip.Count > 0;
             }
             Zone zone = window.Zone;
             if (zone != null)

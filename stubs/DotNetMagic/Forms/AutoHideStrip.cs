@@ -98,9 +98,16 @@ namespace Crownwood.DotNetMagic.Forms
                     f.LineAlignment = StringAlignment.Center;
                     if (Vertical)
                     {
-                        f.FormatFlags = StringFormatFlags.DirectionVertical;
+                        // Side tabs read top to bottom: the text is drawn turned a quarter right.
+                        e.Graphics.TranslateTransform(r.Right, r.Top);
+                        e.Graphics.RotateTransform(90f);
+                        e.Graphics.DrawString(_contents[i].Title, _manager.CaptionFont, b, new RectangleF(0, 0, r.Height, r.Width), f);
+                        e.Graphics.ResetTransform();
                     }
-                    e.Graphics.DrawString(_contents[i].Title, _manager.CaptionFont, b, r, f);
+                    else
+                    {
+                        e.Graphics.DrawString(_contents[i].Title, _manager.CaptionFont, b, r, f);
+                    }
                 }
             }
         }

@@ -169,18 +169,19 @@ namespace Infragistics.Win.UltraWinGrid
             {
                 member = dataSet.Tables[0].TableName;
             }
-            PropertyDescriptorCollection fields = _dataSource == null ? null : ListBindingHelper.GetListItemProperties(_dataSource, member, null);
+            IList list = ResolveList(_dataSource, member);
+            PropertyDescriptorCollection fields = FieldsOf(list);
             _view.DataSource = null;
             _layout.Bands[0].SetFields(member, fields);
-            _view.DataMember = member;
-            _view.DataSource = _dataSource;
-            if (_dataSource != null)
+            // The view is bound to the resolved list itself (a DataSource then a DataMember set on
+            // an unbound DataGridView shows no rows under Mono).
+            _view.DataMember = string.Empty;
+            _view.DataSource = list;
+            _view.ClearSelection();
+            _boundList = list as IBindingList;
+            if (_boundList != null)
             {
-                _boundList = ListBindingHelper.GetList(_dataSource, member) as IBindingList;
-                if (_boundList != null)
-                {
-                    _boundList.ListChanged += BoundList_ListChanged;
-                }
+                _boundList.ListChanged += BoundList_ListChanged;
             }
             _activeRowIndex = -1;
             _dirtyRowIndex = -1;
@@ -189,6 +190,37 @@ namespace Infragistics.Win.UltraWinGrid
                 InitializeLayout(this, new InitializeLayoutEventArgs(_layout));
             }
             RefreshDisplay();
+        }
+
+        /// <summary>The list a data source and member name stand for: a table's default view, or the source's own list.</summary>
+        private static IList ResolveList(object dataSource, string member)
+        {
+            DataSet dataSet = dataSource as DataSet;
+            if (dataSet != null)
+            {
+                return member.Length > 0 && dataSet.Tables.Contains(member) ? dataSet.Tables[member].DefaultView : null;
+            }
+            DataTable table = dataSource as DataTable;
+            if (table != null)
+            {
+                return table.DefaultView;
+            }
+            IListSource source = dataSource as IListSource;
+            return source != null ? source.GetList() : dataSource as IList;
+        }
+
+        private static PropertyDescriptorCollection FieldsOf(IList list)
+        {
+            ITypedList typed = list as ITypedList;
+            if (typed != null)
+            {
+                return typed.GetItemProperties(null);
+            }
+            if (list != null && list.Count > 0 && list[0] != null)
+            {
+                return TypeDescriptor.GetProperties(list[0]);
+            }
+            return null;
         }
 
         private void BoundList_ListChanged(object sender, ListChangedEventArgs e)
@@ -310,8 +342,24 @@ namespace Infragistics.Win.UltraWinGrid
                     AfterSelectChange(this, EventArgs.Empty);
                 }
             };
+            // As with the real grid, binding selects no row; only the caller or the user does.
+            _view.DataBindingComplete += delegate (object s, DataGridViewBindingCompleteEventArgs e)
+            {
+                if (e.ListChangedType == ListChangedType.Reset)
+                {
+                    _view.ClearSelection();
+                }
+            };
             _view.Scroll += delegate { _footer.Invalidate(); };
-            _view.ColumnWidthChanged += delegate { _footer.Invalidate(); };
+            _view.ColumnWidthChanged += delegate (object s, DataGridViewColumnEventArgs e)
+            {
+                UltraGridColumn column = e.Column.Tag as UltraGridColumn;
+                if (column != null && e.Column.Visible)
+                {
+                    column.KeepWidth(e.Column.Width);
+                }
+                _footer.Invalidate();
+            };
             _view.ColumnDisplayIndexChanged += delegate { _footer.Invalidate(); };
             _view.Click += delegate (object s, EventArgs e) { OnClick(e); };
             _view.DoubleClick += delegate (object s, EventArgs e) { OnDoubleClick(e); };

@@ -177,6 +177,12 @@ namespace Infragistics.Win.UltraWinGrid
             }
         }
 
+        /// <summary>Takes over a width the user dragged the column to.</summary>
+        internal void KeepWidth(int width)
+        {
+            _width = width;
+        }
+
         internal void Apply()
         {
             DataGridViewColumn c = _viewColumn;

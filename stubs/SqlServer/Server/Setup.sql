@@ -23,6 +23,13 @@ CREATE TABLE IF NOT EXISTS tds.logins (
     default_database citext,
     created timestamp(3) NOT NULL DEFAULT localtimestamp
 );
+CREATE TABLE IF NOT EXISTS tds.users (
+    db citext NOT NULL,
+    name citext NOT NULL,
+    login citext,
+    roles text[] NOT NULL DEFAULT '{}',
+    PRIMARY KEY (db, name)
+);
 CREATE TABLE IF NOT EXISTS tds.configuration (
     name citext PRIMARY KEY,
     value integer NOT NULL
@@ -423,14 +430,17 @@ BEGIN
         SELECT coalesce(obj_description(c.oid, 'pg_class'), c.relname)::citext, c.oid::integer,
                (CASE c.relkind WHEN 'r' THEN 'U' ELSE 'V' END)::citext, 0, localtimestamp(3)
         FROM pg_class c
-        WHERE c.relnamespace = sch::regnamespace AND c.relkind IN ('r', 'v') AND c.relname <> 'tds$modules' AND c.relname NOT LIKE '%.%'
-              AND c.relname NOT IN ('sysobjects', 'syscolumns', 'sysindexes', 'sysdatabases', 'syscomments')
+        WHERE c.relnamespace = sch::regnamespace AND c.relkind IN ('r', 'v') AND c.relname NOT LIKE 'tds$%' AND c.relname NOT LIKE '%.%'
+              AND c.relname NOT IN ('sysobjects', 'syscolumns', 'sysindexes', 'sysdatabases', 'syscomments', 'syslogins', 'sysusers')
         UNION ALL
         SELECT k.conname::citext, k.oid::integer,
                (CASE k.contype WHEN 'p' THEN 'PK' WHEN 'u' THEN 'UQ' WHEN 'f' THEN 'F' ELSE 'C' END)::citext, k.conrelid::integer, localtimestamp(3)
         FROM pg_constraint k WHERE k.connamespace = sch::regnamespace AND k.contype IN ('p', 'u', 'f', 'c');
     IF to_regclass(format('%I.%I', sch, 'tds$modules')) IS NOT NULL THEN
         RETURN QUERY EXECUTE format('SELECT m.name, m.id, m.type, 0, m.created FROM %I."tds$modules" m', sch);
+    END IF;
+    IF to_regclass(format('%I.%I', sch, 'tds$defaults')) IS NOT NULL THEN
+        RETURN QUERY EXECUTE format('SELECT d.name, d.id, ''D''::citext, coalesce(to_regclass(d.table_name)::oid::integer, 0), localtimestamp(3) FROM %I."tds$defaults" d', sch);
     END IF;
 END $$;
 
@@ -482,7 +492,6 @@ DECLARE
 BEGIN
     INSERT INTO tds.databases (name, schema_name) VALUES (dbname, sch);
     EXECUTE format('CREATE SCHEMA %I', sch);
-    EXECUTE format('CREATE TABLE %I."tds$modules" (id integer PRIMARY KEY DEFAULT nextval(''tds.module_ids''), name citext NOT NULL UNIQUE, type citext NOT NULL, definition text NOT NULL, created timestamp(3) NOT NULL DEFAULT localtimestamp)', sch);
     PERFORM tds.create_catalog_views(sch);
 END $$;
 
@@ -492,6 +501,8 @@ DECLARE
     v record;
     a record;
 BEGIN
+    EXECUTE format('CREATE TABLE IF NOT EXISTS %I."tds$modules" (id integer PRIMARY KEY DEFAULT nextval(''tds.module_ids''), name citext NOT NULL UNIQUE, type citext NOT NULL, definition text NOT NULL, created timestamp(3) NOT NULL DEFAULT localtimestamp)', sch);
+    EXECUTE format('CREATE TABLE IF NOT EXISTS %I."tds$defaults" (id integer PRIMARY KEY DEFAULT nextval(''tds.module_ids''), name citext NOT NULL UNIQUE, table_name text NOT NULL, column_name text NOT NULL)', sch);
     EXECUTE format($v$CREATE OR REPLACE VIEW %I.sysobjects AS
         SELECT o.name, o.id, o.type AS xtype, 1 AS uid, 0::smallint AS info, 0 AS status, o.parent_obj, o.crdate, o.type, 0 AS category, 0 AS base_schema_ver, 0 AS replinfo
         FROM tds.objects(%s) o$v$, sch, q);
@@ -569,6 +580,14 @@ BEGIN
                (CASE WHEN d.recovery = 'SIMPLE' THEN 8 ELSE 0 END + CASE WHEN d.user_access = 'SINGLE_USER' THEN 4096 ELSE 0 END + 65536) AS status,
                0 AS status2, d.created AS crdate, 110::smallint AS cmptlevel, (d.name || '.mdf')::citext AS filename, 661::smallint AS version
         FROM tds.databases d$v$, sch);
+    EXECUTE format($v$CREATE OR REPLACE VIEW %I.syslogins AS
+        SELECT l.name, l.name AS loginname, coalesce(l.default_database, 'master')::citext AS dbname, l.created AS createdate,
+               (l.password IS NULL)::integer AS isntname, 0 AS sysadmin
+        FROM tds.logins l$v$, sch);
+    EXECUTE format($v$CREATE OR REPLACE VIEW %I.sysusers AS
+        SELECT u.name, u.uid::smallint AS uid, u.issqlrole FROM (
+            SELECT 'dbo'::citext AS name, 1 AS uid, 0 AS issqlrole UNION ALL SELECT 'guest'::citext, 2, 0 UNION ALL SELECT 'public'::citext, 0, 1
+            UNION ALL SELECT x.name, 5 + row_number() OVER (ORDER BY x.name), 0 FROM tds.users x, tds.databases d WHERE x.db = d.name AND d.schema_name = %s) u$v$, sch, q);
     -- Result columns of these views keep SQL Server's spelling.
     FOR v IN SELECT c.oid, c.relname FROM pg_class c WHERE c.relnamespace = sch::regnamespace AND c.relname LIKE 'information\_schema.%' LOOP
         FOR a IN SELECT attnum, attname FROM pg_attribute WHERE attrelid = v.oid AND attnum > 0 LOOP
@@ -577,14 +596,6 @@ BEGIN
     END LOOP;
 END $$;
 
-DO $$
-BEGIN
-    IF NOT EXISTS (SELECT 1 FROM tds.databases WHERE name = 'master') THEN
-        PERFORM tds.create_database('master');
-    END IF;
-    -- Catalog views follow this file: make them anew for every database at each start.
-    PERFORM tds.create_catalog_views(schema_name) FROM tds.databases;
-END $$;
 CREATE OR REPLACE FUNCTION tds.ident_current(text) RETURNS numeric LANGUAGE plpgsql STABLE AS $$
 DECLARE
     rel integer := tds.object_id($1);
@@ -596,4 +607,13 @@ BEGIN
     IF seq IS NULL THEN RETURN NULL; END IF;
     EXECUTE 'SELECT last_value FROM ' || seq INTO v;
     RETURN v;
+END $$;
+
+DO $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM tds.databases WHERE name = 'master') THEN
+        PERFORM tds.create_database('master');
+    END IF;
+    -- Catalog views follow this file: make them anew for every database at each start.
+    PERFORM tds.create_catalog_views(schema_name) FROM tds.databases;
 END $$;

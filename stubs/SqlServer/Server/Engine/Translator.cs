@@ -445,12 +445,15 @@ namespace SqlServerStandIn.Engine
         {
             SqlType type = TypeOf(dataType);
             bool lengthless = dataType is SqlDataTypeReference sd && sd.Parameters.Count == 0;
-            string v = Expr(value);
-            string s = style == null ? "0" : Expr(style);
             if (value is NullLiteral)
             {
                 return "CAST(NULL AS " + type.PgType + ")";
             }
+            return ConvertSql(type, lengthless, Expr(value), style == null ? "0" : Expr(style));
+        }
+
+        public static string ConvertSql(SqlType type, bool lengthless, string v, string s = "0")
+        {
             switch (type.Kind)
             {
                 case SqlTypeKind.Char:
@@ -459,13 +462,14 @@ namespace SqlServerStandIn.Engine
                 case SqlTypeKind.NVarChar:
                 case SqlTypeKind.SysName:
                     {
-                        string text = "CAST(tds.text_of(" + v + ", " + s + ") AS citext)";
                         int length = lengthless ? 30 : type.Length;
-                        return length < 0 ? text : "CAST(left(tds.text_of(" + v + ", " + s + "), " + length + ") AS citext)";
+                        return length < 0 ? "CAST(tds.text_of(" + v + ", " + s + ") AS citext)"
+                            : "CAST(left(tds.text_of(" + v + ", " + s + "), " + length + ") AS citext)";
                     }
                 case SqlTypeKind.Text:
                 case SqlTypeKind.NText:
                 case SqlTypeKind.Xml:
+                case SqlTypeKind.SqlVariant:
                     return "CAST(tds.text_of(" + v + ", " + s + ") AS citext)";
                 case SqlTypeKind.Int:
                 case SqlTypeKind.BigInt:

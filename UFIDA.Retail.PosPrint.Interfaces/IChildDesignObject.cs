@@ -1,0 +1,6 @@
+namespace UFIDA.Retail.PosPrint.Interfaces
+{
+    public interface IChildDesignObject
+    {
+    }
+}

@@ -1,0 +1,158 @@
+using System;
+using System.Data.SqlClient;
+using U860RM_Public.U860RM_Public;
+using Xunit;
+
+namespace U860RM_Public.Tests
+{
+    /// <summary>
+    /// The stored-value card and change-number calls as the head office's handlers make them: the
+    /// back-office connection string and the till's request XML, on the back-office database.
+    /// </summary>
+    public class StoredCardTests : IDisposable
+    {
+        const string BackOffice = "Data Source=127.0.0.1,1433;Initial Catalog=RetailBackOffice;User ID=sa;Password=RetailPos1";
+
+        readonly string account = Guid.NewGuid().ToString();
+        readonly string store = Guid.NewGuid().ToString();
+        readonly string card = Guid.NewGuid().ToString();
+        readonly string code = "T" + Guid.NewGuid().ToString("N").Substring(0, 12);
+
+        public StoredCardTests()
+        {
+            Execute("INSERT INTO StoreDefine (fchrStoreDefineID, fchrAccountID, fchrStoreCode, fchrStoreName, fbitUsed) VALUES (@id, @account, 'S01', 'Store', 1)", "@id", store, "@account", account);
+            Execute("INSERT INTO StoredCard (fchrStoredCardID, fchrAccountID, fchrStoredCardCode, flotAmount, flotDiscount, fchrPassword, fintState, fbitIsStop, fbitNoused, fbitUE) VALUES (@id, @account, @code, 100, 0, 'PW1', 0, 0, 0, 0)",
+                "@id", card, "@account", account, "@code", code);
+            Execute("INSERT INTO StoredCardOrg (fchrStoredCardID, fchrAccountID) VALUES (@id, @account)", "@id", card, "@account", account);
+        }
+
+        public void Dispose()
+        {
+            Execute("DELETE FROM StoredCardRecord WHERE fchrStoredCardID=@id", "@id", card);
+            Execute("DELETE FROM StoredCardOperatingLog WHERE fchrStoredCardID=@id", "@id", card);
+            Execute("DELETE FROM StoredCardOrg WHERE fchrStoredCardID=@id", "@id", card);
+            Execute("DELETE FROM StoredCard WHERE fchrStoredCardID=@id", "@id", card);
+            Execute("DELETE FROM StoreDefine WHERE fchrStoreDefineID=@id", "@id", store);
+            Execute("DELETE FROM ChangeNo WHERE fchrAccountID=@account", "@account", account);
+        }
+
+        static string Filter(string field, object value)
+        {
+            return string.Format("<MyFilter Field=\"{0}\" Expression=\"=\" LMark=\"\" Value=\"{1}\" RMark=\"\"/>", field, value);
+        }
+
+        /// <summary>A movement as the till spells it (SpellXmlForRecharge / SpellXml).</summary>
+        string Movement(int type, decimal amount, string gathering)
+        {
+            return "<data><Filter>" + Filter("fintType", type) + Filter("fchrStoredCode", code) + Filter("fchrStoreDefineID", store)
+                + Filter("flotAmount", amount) + Filter("fchrOperator", "cashier") + Filter("fchrGatheringVouchDetailID", gathering)
+                + Filter("Language", "zh-CN") + "</Filter></data>";
+        }
+
+        static void Execute(string sql, params object[] nameValues)
+        {
+            using (SqlConnection conn = new SqlConnection(BackOffice))
+            using (SqlCommand cmd = new SqlCommand(sql, conn))
+            {
+                for (int i = 0; i < nameValues.Length; i += 2) cmd.Parameters.AddWithValue((string)nameValues[i], nameValues[i + 1]);
+                conn.Open();
+                cmd.ExecuteNonQuery();
+            }
+        }
+
+        static object Scalar(string sql, params object[] nameValues)
+        {
+            using (SqlConnection conn = new SqlConnection(BackOffice))
+            using (SqlCommand cmd = new SqlCommand(sql, conn))
+            {
+                for (int i = 0; i < nameValues.Length; i += 2) cmd.Parameters.AddWithValue((string)nameValues[i], nameValues[i + 1]);
+                conn.Open();
+                return cmd.ExecuteScalar();
+            }
+        }
+
+        decimal Balance()
+        {
+            return Convert.ToDecimal(Scalar("SELECT flotAmount FROM StoredCard WHERE fchrStoredCardID=@id", "@id", card));
+        }
+
+        // Handler StoredCard, MethodID 1 then 2: a top-up and a payment move the balance and are recorded.
+        [Fact]
+        public void TopUpAndPaymentMoveTheBalance()
+        {
+            object error = "";
+            object reply = new ClsStoredCard().setCardAmountsForSave(BackOffice, "<Root MethodID=\"1\">" + Movement(1, 50, "G1-" + card) + "</Root>", ref error);
+            Assert.Equal("", error);
+            Assert.Contains("150", reply.ToString());
+
+            reply = new ClsStoredCard().setCardAmounts(BackOffice, "<Root>" + Movement(2, 30, "G2-" + card) + "</Root>", ref error);
+            Assert.Equal("", error);
+            Assert.Equal(120m, Balance());
+            Assert.Equal(2, Convert.ToInt32(Scalar("SELECT COUNT(*) FROM StoredCardRecord WHERE fchrStoredCardID=@id", "@id", card)));
+            Assert.NotNull(Scalar("SELECT fchrCryString FROM StoredCard WHERE fchrStoredCardID=@id", "@id", card));
+        }
+
+        [Fact]
+        public void PaymentBeyondTheBalanceIsRefused()
+        {
+            object error = "";
+            new ClsStoredCard().setCardAmounts(BackOffice, "<Root>" + Movement(2, 130, "G3-" + card) + "</Root>", ref error);
+            Assert.Contains("余额不足", error.ToString());
+            Assert.Equal(100m, Balance());
+        }
+
+        // MethodID 14: payments made offline are applied once, however often the till sends them.
+        [Fact]
+        public void OfflinePaymentsAreAppliedOnce()
+        {
+            object error = "";
+            string request = "<Root MethodID=\"14\">" + Movement(2, 10, "G4-" + card) + "</Root>";
+            new ClsStoredCard().setCardReceipts(BackOffice, request, ref error);
+            new ClsStoredCard().setCardReceipts(BackOffice, request, ref error);
+            Assert.Equal("", error);
+            Assert.Equal(90m, Balance());
+        }
+
+        // MethodID 9 and 10: the password check, and a changed password.
+        [Fact]
+        public void PasswordIsCheckedAndChanged()
+        {
+            ClsStoredCard component = new ClsStoredCard();
+            object error = "";
+            component.CheckCardPW(BackOffice, string.Format("<Param fchrStoreDefineID='{0}' fchrStoredCardCode='{1}' fchrPassword='WRONG' fchrType='1' Language='zh-CN'/>", store, code), ref error);
+            Assert.Contains("密码错误", error.ToString());
+
+            component.SetCardPW(BackOffice, string.Format("<Param fchrStoredCardCode='{0}' fchrStoreDefineID='{1}' fchrPassword='PW2' fchrOperator='cashier' Language='zh-CN'/>", code, store), ref error);
+            Assert.Equal("", error);
+            component.CheckCardPW(BackOffice, string.Format("<Param fchrStoreDefineID='{0}' fchrStoredCardCode='{1}' fchrPassword='PW2' fchrType='1' Language='zh-CN'/>", store, code), ref error);
+            Assert.Equal("", error);
+        }
+
+        // MethodID 5: a stopped card takes no payment.
+        [Fact]
+        public void StoppedCardTakesNoPayment()
+        {
+            object error = "", reply = "";
+            new ClsStoredCard().SetCardStopOrStart(BackOffice, string.Format("<Param fchrStoredCardID='{0}' fchrStoredCardCode='{1}' strOperator='cashier' flotAmount='100' fbitIsStop='1' fchrStoreDefineID='{2}' Language='zh-CN'/>", card, code, store), ref reply, ref error);
+            Assert.Equal("", error);
+            new ClsStoredCard().setCardAmounts(BackOffice, "<Root>" + Movement(2, 10, "G5-" + card) + "</Root>", ref error);
+            Assert.Contains("已停用", error.ToString());
+            Assert.Equal(100m, Balance());
+        }
+
+        // Handler ChangeNo: a change number is used once.
+        [Fact]
+        public void ChangeNumberIsUsedOnce()
+        {
+            string number = "C" + Guid.NewGuid().ToString("N").Substring(0, 10);
+            Execute("INSERT INTO ChangeNo (fchrChangeNoID, fchrAccountID, fchrChangeNo, fintState, fbitStop) VALUES (@id, @account, @no, 0, 0)", "@id", Guid.NewGuid().ToString(), "@account", account, "@no", number);
+            string request = string.Format("<Data><Param fintType='Used' fdtmUsedDate='2024-05-01 10:00:00' fchrStoreDefineID='{0}' fchrInOutVouchID='V1' fchrCode='R1' fchrGroupID='' fchrChangeNo='{1}' Language='zh-CN'/></Data>", store, number);
+            object reply = "", error = "";
+            new ClsChangeNo().SetChangeNoUseStatus(BackOffice, request, ref reply, ref error);
+            Assert.Equal("", error);
+            new ClsChangeNo().SetChangeNoUseStatus(BackOffice, request, ref reply, ref error);
+            Assert.Contains("已使用", error.ToString());
+            Assert.Equal(1, Convert.ToInt32(Scalar("SELECT fintState FROM ChangeNo WHERE fchrChangeNo=@no", "@no", number)));
+        }
+    }
+}
