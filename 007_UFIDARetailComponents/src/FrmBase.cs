@@ -9,7 +9,6 @@ using System.Xml.XPath;
 
 using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.DBResource.Executor;
 using UFIDA.Retail.DataAccess;
 namespace UFIDA.Retail.Components {
     public partial class FrmBase : Form, IDataWindow, IEditForm, ICheckableForm {

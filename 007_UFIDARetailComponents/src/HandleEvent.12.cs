@@ -5,7 +5,6 @@ using System.Xml;
 using System.Data;
 using Infragistics.Win.UltraWinGrid;
 using UFIDA.Retail.Interfaces;
-using UFIDA.Retail.SourceGrid2;
 using System.Data.SqlClient;
 using UFIDA.Retail.DataAccess;
 using System.Collections.Specialized;
@@ -137,15 +136,6 @@ namespace UFIDA.Retail.Components
 
         }
 
-
-        /// <summary>
-        /// Doubles single quotes so a value can sit inside a quoted SQL literal; null passes
-        /// through as null.
-        /// </summary>
-        private static string EscapeSqlLiteral(string value)
-        {
-            return value == null ? null : value.Replace("'", "''");
-        }
 
         private void ShowFormInTabControl(frmMain mainForm)
         {

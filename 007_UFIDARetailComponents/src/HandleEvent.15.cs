@@ -10,7 +10,6 @@ namespace UFIDA.Retail.Components
     using UFIDA.Retail.DataAccess;
     using UFIDA.Retail.Utility;
     using UFIDA.Retail.Business.Common;
-    using UFIDA.Retail.SourceGrid2;
 
     #endregion
 

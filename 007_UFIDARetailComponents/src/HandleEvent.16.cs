@@ -11,9 +11,6 @@ using UFIDA.Retail.Utility;
 namespace UFIDA.Retail.Components {
     #region EventArgs
     public partial class HandleEvent {
-        #region 委托
-        private delegate void SingleMethod();
-        #endregion
         #region 单据保存
         //单据保存
         public string SaveVouchMain(XmlElement el, Control src) {

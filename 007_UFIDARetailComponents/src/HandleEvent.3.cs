@@ -8,10 +8,8 @@ using System.Xml.Xsl;
 using System.Xml.XPath;
 using System.Text;   
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Common.Interface;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Interface;
 using UFIDA.Retail.DBResource;
 
 namespace UFIDA.Retail.Components

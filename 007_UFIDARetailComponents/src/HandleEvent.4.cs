@@ -7,7 +7,6 @@ using System.Windows.Forms;
 using System.Xml;
 using UFIDA.Retail.BankPosInterface;
 using UFIDA.Retail.Business.Common;
-using UFIDA.Retail.CardScanner;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.RetailPrint;

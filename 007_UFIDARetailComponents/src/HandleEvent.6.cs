@@ -12,8 +12,6 @@ using UFIDA.Retail.ReadCardEquipment;
 using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.NPos.DigitalScale;
 using UFIDA.Retail.RetailPrint;
-using UFIDA.Retail.SourceLibrary;
-using UFIDA.Retail.SourceGrid2;
 using UFIDA.Retail.TouchKeys;
 using UFIDA.Retail.Utility;
 namespace UFIDA.Retail.Components

@@ -5,7 +5,6 @@ using System.Reflection;
 using System.Xml;
 using System.Windows.Forms;
 
-using UFIDA.Retail.SourceLibrary;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.DBResource;
 using UFIDA.Retail.Common;

@@ -8,6 +8,5 @@ namespace UFIDA.Retail.Components
     /// <summary>
     /// Event delegates; gerenalEventAgrs is used under its own name.
     /// </summary>
-    public delegate void CustomEventHandler(object sender, gerenalEventAgrs e);
     public delegate void LocateInputChangedEventHandler(object sender, LocateInputChangedEventArgs e);
 }

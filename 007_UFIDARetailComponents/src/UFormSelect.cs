@@ -8,10 +8,8 @@ using System.Windows.Forms;
 using System.Xml;
 using System.Data.SqlClient;
 
-using UFIDA.U8.InfragisticsWin.UltraWinGrid;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Utility.Utils;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.TouchKeys;
 using System.ComponentModel;

@@ -3,16 +3,9 @@ using System.Drawing;
 using System.Windows.Forms;
 using System.Xml;
 using System.Runtime.CompilerServices;
-using UFIDA.Retail.SourceGrid2.Cells;
-using UFIDA.Retail.SourceGrid2.Cells.Controllers;
-using UFIDA.Retail.SourceGrid2.Cells.Real;
-using UFIDA.Retail.SourceGrid2.Cells.Views;
-using UFIDA.Retail.SourceGrid2;
 using System.Drawing.Design;
 
-using UFIDA.Retail.Commerce.Base.BusinessRules;
 using UFIDA.Retail.Business.Common;
-using UFIDA.Retail.Commerce.Base;
 
 
 

@@ -6,7 +6,6 @@ using System.Reflection;
 using System.Windows.Forms;
 using System.Xml;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.SourceGrid2;
 using System.Data;
 using System.Data.SqlClient;
 using UFIDA.Retail.Utility;

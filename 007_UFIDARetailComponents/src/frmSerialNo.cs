@@ -7,7 +7,6 @@ using System.Drawing.Configuration;
 using System.Windows.Forms;
 
 using Crownwood.DotNetMagic.Forms;
-using UFIDA.Retail.SourceGrid2;
 using UFIDA.U8.Portal.Controls;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Common;

@@ -3,8 +3,6 @@ using System.Drawing;
 using System.Windows.Forms;
 using System.ComponentModel;
 
-using UFIDA.Retail.Commerce.Base;
-using UFIDA.Retail.Commerce.Base.BusinessRules;
 using UFIDA.Retail.Components.Properties;
 
 

@@ -21,6 +21,11 @@ namespace UFIDA.Retail.PosPrint.Common.ValueParse
                 return string.Empty;
             }
             string format = paramterList[1];
+            // 格式字符串也可以是模板参数，如 @MoneyFormat
+            if (format.StartsWith("@"))
+            {
+                format = Convert.ToString(this.ParseParameterValue(format));
+            }
             string dataType = paramterList.Count == 3 ? paramterList[2].ToLower() : string.Empty;
             switch (dataType)
             {

@@ -5,6 +5,7 @@
 -- Schema tds holds the list of databases and the functions and operators that T-SQL expressions are
 -- translated into. Text is citext, so comparisons are case-insensitive as in Chinese_PRC_CI_AS.
 
+SET check_function_bodies = off;
 CREATE EXTENSION IF NOT EXISTS citext SCHEMA public;
 CREATE SCHEMA IF NOT EXISTS tds;
 
@@ -367,17 +368,17 @@ BEGIN
         SELECT c.oid::integer INTO result FROM pg_class c WHERE c.relnamespace = pg_my_temp_schema() AND c.relname = lower(p[2]) AND c.relkind IN ('r', 'v');
         RETURN result;
     END IF;
-    IF p[1] = '' THEN sch := current_schema(); ELSE SELECT schema_name INTO sch FROM tds.databases WHERE name = p[1]::citext; END IF;
+    IF p[1] = '' THEN sch := current_schema()::text; ELSE SELECT schema_name INTO sch FROM tds.databases WHERE name = p[1]::citext; END IF;
     IF sch IS NULL THEN RETURN NULL; END IF;
     SELECT o.id INTO result FROM tds.objects(sch) o WHERE o.name = p[2]::citext AND ($2 IS NULL OR btrim(o.type) = upper(btrim($2))) LIMIT 1;
     RETURN result;
 END $$;
-CREATE OR REPLACE FUNCTION tds.object_name(integer) RETURNS citext LANGUAGE sql STABLE AS $$SELECT name FROM tds.objects(current_schema()) WHERE id = $1 LIMIT 1$$;
+CREATE OR REPLACE FUNCTION tds.object_name(integer) RETURNS citext LANGUAGE sql STABLE AS $$SELECT name FROM tds.objects(current_schema()::text) WHERE id = $1 LIMIT 1$$;
 CREATE OR REPLACE FUNCTION tds.objectproperty(integer, text) RETURNS integer LANGUAGE plpgsql STABLE AS $$
 DECLARE
     t text;
 BEGIN
-    SELECT btrim(o.type) INTO t FROM tds.objects(current_schema()) o WHERE o.id = $1 LIMIT 1;
+    SELECT btrim(o.type) INTO t FROM tds.objects(current_schema()::text) o WHERE o.id = $1 LIMIT 1;
     IF t IS NULL THEN
         SELECT CASE c.relkind WHEN 'r' THEN 'U' WHEN 'v' THEN 'V' END INTO t FROM pg_class c WHERE c.oid = $1::oid AND c.relnamespace = pg_my_temp_schema();
     END IF;

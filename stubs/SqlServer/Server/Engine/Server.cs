@@ -91,12 +91,19 @@ namespace SqlServerStandIn.Engine
                 {
                     cmd.ExecuteNonQuery();
                 }
+                // citext may be new: the type list that Npgsql keeps for this database is read again.
+                c.ReloadTypes();
                 using (var cmd = new NpgsqlCommand("SELECT version()", c))
                 {
                     string pg = (string)cmd.ExecuteScalar();
                     Version = "Microsoft SQL Server 2012 - " + ProductVersion + " (X64) (SQL Server stand-in on " + pg.Split(',')[0] + ")";
                 }
                 ReloadDatabases(c);
+                using (var cmd = new NpgsqlCommand("INSERT INTO tds.logins (name) VALUES ($1) ON CONFLICT (name) DO NOTHING", c))
+                {
+                    cmd.Parameters.Add(new NpgsqlParameter { Value = Settings.Login });
+                    cmd.ExecuteNonQuery();
+                }
             }
         }
 
@@ -128,13 +135,26 @@ namespace SqlServerStandIn.Engine
             return names.TryGetValue(database, out var n) ? n : database;
         }
 
-        public bool CheckLogin(string login, string password, Session probe)
+        /// <summary>The configured login, or one that sp_addlogin / CREATE LOGIN made.</summary>
+        public bool CheckLogin(string login, string password, out string defaultDatabase)
         {
-            if (string.Equals(login, Settings.Login, StringComparison.OrdinalIgnoreCase))
+            defaultDatabase = null;
+            using (var c = new NpgsqlConnection(PgConnectionString))
             {
-                return password == Settings.Password;
+                c.Open();
+                using var cmd = new NpgsqlCommand("SELECT password, default_database::text FROM tds.logins WHERE name = $1", c);
+                cmd.Parameters.Add(new NpgsqlParameter { Value = login ?? "" });
+                using var r = cmd.ExecuteReader();
+                if (r.Read())
+                {
+                    defaultDatabase = r.IsDBNull(1) ? null : r.GetString(1);
+                    if (!r.IsDBNull(0))
+                    {
+                        return r.GetString(0) == Session.Hash(password);
+                    }
+                }
             }
-            return false;
+            return string.Equals(login, Settings.Login, StringComparison.OrdinalIgnoreCase) && password == Settings.Password;
         }
     }
 

@@ -527,8 +527,9 @@ namespace SqlServerStandIn.Engine
                 throw new TsqlException(4513, 16, "A view cannot use variables.");
             }
             // The view's columns take the names and types that the query's result has.
-            List<ResultColumn> columns = null;
-            Run(select, new List<Npgsql.NpgsqlParameter>(), r => columns = Describe(r, names), System.Data.CommandBehavior.SchemaOnly);
+            PgResult probe = null;
+            Run(select, new List<Npgsql.NpgsqlParameter>(), r => probe = ReadResult(r, false), System.Data.CommandBehavior.SchemaOnly);
+            var columns = Describe(probe.Schema, names);
             if (view.Columns.Count > 0)
             {
                 for (int i = 0; i < columns.Count && i < view.Columns.Count; i++)

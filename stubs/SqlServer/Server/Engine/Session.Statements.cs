@@ -234,8 +234,6 @@ namespace SqlServerStandIn.Engine
                     return Flow.Next;
                 case BeginEndBlockStatement block:
                     return Run(block.StatementList.Statements, scope);
-                case BeginEndAtomicBlockStatement atomic:
-                    return Run(atomic.StatementList.Statements, scope);
                 case BreakStatement _:
                     return Flow.Break;
                 case ContinueStatement _:
@@ -302,17 +300,17 @@ namespace SqlServerStandIn.Engine
                 case SetTransactionIsolationLevelStatement iso:
                     switch (iso.Level)
                     {
-                        case IsolationLevel.Serializable: IsolationLevel = "SERIALIZABLE"; break;
-                        case IsolationLevel.RepeatableRead:
-                        case IsolationLevel.Snapshot: IsolationLevel = "REPEATABLE READ"; break;
+                        case Microsoft.SqlServer.TransactSql.ScriptDom.IsolationLevel.Serializable: IsolationLevel = "SERIALIZABLE"; break;
+                        case Microsoft.SqlServer.TransactSql.ScriptDom.IsolationLevel.RepeatableRead:
+                        case Microsoft.SqlServer.TransactSql.ScriptDom.IsolationLevel.Snapshot: IsolationLevel = "REPEATABLE READ"; break;
                         default: IsolationLevel = null; break;
                     }
                     return Flow.Next;
                 case SetRowCountStatement rc:
                     RowCountLimit = Convert.ToInt32(Evaluate(rc.NumberRows, SqlType.Int, scope), CultureInfo.InvariantCulture);
                     return Flow.Next;
-                case GeneralSetCommandStatement general:
-                    foreach (var c in general.Commands)
+                case SetCommandStatement general:
+                    foreach (var c in general.Commands.OfType<GeneralSetCommand>())
                     {
                         if (c.CommandType == GeneralSetCommandType.DateFormat)
                         {
@@ -753,12 +751,13 @@ namespace SqlServerStandIn.Engine
                 return SelectAssign(s, spec, scope);
             }
             var names = new List<OutputName>();
-            int count = 0;
+            PgResult result = null;
             Execute(scope, t =>
             {
                 names.Clear();
                 return t.Select(s, s.QueryExpression, names);
-            }, r => count = SendResult(r, names), FmtOnly ? CommandBehavior.SchemaOnly : CommandBehavior.Default);
+            }, r => result = ReadResult(r, !FmtOnly), FmtOnly ? CommandBehavior.SchemaOnly : CommandBehavior.Default);
+            int count = SendResult(result, names);
             RowCount = count;
             Reply.Done(count, 0xC1, false);
             return Flow.Next;
@@ -857,7 +856,7 @@ namespace SqlServerStandIn.Engine
             switch (target)
             {
                 case NamedTableReference n: return t.ObjectName(n.SchemaObject);
-                case VariableTableReference v: return Translator.Id(t == null ? v.Variable.Name : null) is string _ ? t.TableRef(v) : null;
+                case VariableTableReference v: return t.TableVariable(v.Variable.Name);
                 default: throw TsqlException.NotSupported("the target " + Translator.Text(target));
             }
         }
@@ -891,6 +890,7 @@ namespace SqlServerStandIn.Engine
                 columns = null;
             }
             var outputNames = new List<OutputName>();
+            PgResult output = null;
             object lastIdentity = null;
             int count = Execute(scope, t =>
             {
@@ -926,7 +926,7 @@ namespace SqlServerStandIn.Engine
             {
                 if (spec.OutputClause != null)
                 {
-                    SendResult(r, outputNames);
+                    output = ReadResult(r);
                     return;
                 }
                 if (identity != null)
@@ -947,8 +947,9 @@ namespace SqlServerStandIn.Engine
                 scope.ScopeIdentity = System.Convert.ToDecimal(lastIdentity, CultureInfo.InvariantCulture);
                 LastIdentity = scope.ScopeIdentity;
             }
-            if (spec.OutputClause != null)
+            if (output != null)
             {
+                SendResult(output, outputNames);
                 Reply.Done(count, 0xC1, false);
             }
             RowCount = count;
@@ -1025,6 +1026,7 @@ namespace SqlServerStandIn.Engine
                 throw TsqlException.NotSupported("UPDATE ... WHERE CURRENT OF");
             }
             var outputNames = new List<OutputName>();
+            PgResult output = null;
             int count = Execute(scope, t =>
             {
                 var sb = new StringBuilder(t.With(s)).Append("UPDATE ");
@@ -1084,9 +1086,10 @@ namespace SqlServerStandIn.Engine
                     sb.Append(" RETURNING ").Append(Returning(spec.OutputClause, t, outputNames));
                 }
                 return sb.ToString();
-            }, spec.OutputClause == null ? (Action<NpgsqlDataReader>)null : r => SendResult(r, outputNames));
-            if (spec.OutputClause != null)
+            }, spec.OutputClause == null ? (Action<NpgsqlDataReader>)null : r => output = ReadResult(r));
+            if (output != null)
             {
+                SendResult(output, outputNames);
                 Reply.Done(count, 0xC1, false);
             }
             RowCount = count;
@@ -1098,6 +1101,7 @@ namespace SqlServerStandIn.Engine
         {
             var spec = s.DeleteSpecification;
             var outputNames = new List<OutputName>();
+            PgResult output = null;
             int count = Execute(scope, t =>
             {
                 var sb = new StringBuilder(t.With(s)).Append("DELETE FROM ");
@@ -1139,9 +1143,10 @@ namespace SqlServerStandIn.Engine
                     sb.Append(" RETURNING ").Append(Returning(spec.OutputClause, t, outputNames));
                 }
                 return sb.ToString();
-            }, spec.OutputClause == null ? (Action<NpgsqlDataReader>)null : r => SendResult(r, outputNames));
-            if (spec.OutputClause != null)
+            }, spec.OutputClause == null ? (Action<NpgsqlDataReader>)null : r => output = ReadResult(r));
+            if (output != null)
             {
+                SendResult(output, outputNames);
                 Reply.Done(count, 0xC1, false);
             }
             RowCount = count;

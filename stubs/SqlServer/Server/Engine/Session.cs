@@ -247,34 +247,45 @@ namespace SqlServerStandIn.Engine
 
         // ------------------------------------------------------------ results
 
-        /// <summary>Sends a PostgreSQL result to the client with the names and types T-SQL gives it.</summary>
-        public int SendResult(NpgsqlDataReader r, List<OutputName> names)
+        /// <summary>A PostgreSQL result read whole, so that the catalog can be asked about it afterwards.</summary>
+        internal sealed class PgResult
         {
-            var columns = Describe(r, names);
-            var rows = new List<object[]>();
+            public IReadOnlyList<Npgsql.Schema.NpgsqlDbColumn> Schema;
+            public readonly List<object[]> Rows = new List<object[]>();
+        }
+
+        public PgResult ReadResult(NpgsqlDataReader r, bool rows = true)
+        {
+            var result = new PgResult { Schema = r.GetColumnSchema() };
             int limit = RowCountLimit > 0 ? RowCountLimit : int.MaxValue;
-            while (rows.Count < limit && r.Read())
+            while (rows && result.Rows.Count < limit && r.Read())
             {
-                var row = new object[columns.Count];
+                var row = new object[r.FieldCount];
                 for (int i = 0; i < row.Length; i++)
                 {
                     row[i] = r.IsDBNull(i) ? null : ReadValue(r, i);
                 }
-                rows.Add(row);
+                result.Rows.Add(row);
             }
-            FitTypes(columns, rows);
+            return result;
+        }
+
+        /// <summary>Sends a PostgreSQL result to the client with the names and types T-SQL gives them.</summary>
+        public int SendResult(PgResult result, List<OutputName> names)
+        {
+            var columns = Describe(result.Schema, names);
+            FitTypes(columns, result.Rows);
             Reply.Columns(columns);
-            foreach (var row in rows)
+            foreach (var row in result.Rows)
             {
                 Reply.Row(row);
             }
-            return rows.Count;
+            return result.Rows.Count;
         }
 
         /// <summary>The result's columns with the names and types T-SQL gives them.</summary>
-        public List<ResultColumn> Describe(NpgsqlDataReader r, List<OutputName> names)
+        public List<ResultColumn> Describe(IReadOnlyList<Npgsql.Schema.NpgsqlDbColumn> schema, List<OutputName> names)
         {
-            var schema = r.GetColumnSchema();
             var columns = new List<ResultColumn>();
             int stars = names?.Count(n => n.Star) ?? 0;
             int starWidth = names == null ? 0 : schema.Count - (names.Count - stars);

@@ -327,7 +327,7 @@ namespace SqlServerStandIn.Engine
         {
             switch (kind)
             {
-                case AssignmentKind.AddEquals: return current + " OPERATOR(tds.+) " + value;
+                case AssignmentKind.AddEquals: return current + " + " + value;
                 case AssignmentKind.SubtractEquals: return current + " - " + value;
                 case AssignmentKind.MultiplyEquals: return current + " * " + value;
                 case AssignmentKind.DivideEquals: return current + " / " + value;
@@ -381,7 +381,7 @@ namespace SqlServerStandIn.Engine
                 case VariableTableReference v:
                     return TableVariable(v.Variable.Name) + (v.Alias == null ? "" : Alias(v.Alias));
                 case SchemaObjectFunctionTableReference f:
-                    return ObjectName(f.SchemaObject) + "(" + string.Join(", ", f.Parameters.Select(Expr)) + ")" + Alias(f.Alias) + Columns(f.Columns);
+                    return ObjectName(f.SchemaObject) + "(" + UserArgs(f.SchemaObject.DatabaseIdentifier?.Value, f.SchemaObject.BaseIdentifier.Value, f.Parameters) + ")" + Alias(f.Alias) + Columns(f.Columns);
                 case InlineDerivedTable v:
                     return "(VALUES " + string.Join(", ", v.RowValues.Select(r => "(" + string.Join(", ", r.ColumnValues.Select(Expr)) + ")")) + ")" + Alias(v.Alias) + Columns(v.Columns);
                 default:

@@ -26,6 +26,8 @@ namespace SqlServerStandIn.Engine
         public readonly List<NpgsqlParameter> Parameters = new List<NpgsqlParameter>();
         /// <summary>Inside a function body: variables are PL/pgSQL variables named as in T-SQL.</summary>
         public bool Plpgsql;
+        /// <summary>Variables written as this SQL instead (a function's parameters while its result is described).</summary>
+        public Dictionary<string, string> Substitutes;
         /// <summary>Strings go as citext instead of untyped (used when PostgreSQL cannot infer a type).</summary>
         public bool TypedStrings;
         private readonly HashSet<string> cteNames = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
@@ -78,7 +80,7 @@ namespace SqlServerStandIn.Engine
             return Id(baseName);
         }
 
-        private string TableVariable(string name)
+        public string TableVariable(string name)
         {
             return Id(scope.TableVariable(name));
         }
@@ -100,11 +102,11 @@ namespace SqlServerStandIn.Engine
             {
                 case SqlTypeKind.Int:
                     p.NpgsqlDbType = NpgsqlDbType.Integer;
-                    p.Value = isNull ? DBNull.Value : Convert.ToInt32(value is bool b1 ? (b1 ? 1 : 0) : value, CultureInfo.InvariantCulture);
+                    p.Value = isNull ? DBNull.Value : System.Convert.ToInt32(value is bool b1 ? (b1 ? 1 : 0) : value, CultureInfo.InvariantCulture);
                     return;
                 case SqlTypeKind.BigInt:
                     p.NpgsqlDbType = NpgsqlDbType.Bigint;
-                    p.Value = isNull ? DBNull.Value : Convert.ToInt64(value, CultureInfo.InvariantCulture);
+                    p.Value = isNull ? DBNull.Value : System.Convert.ToInt64(value, CultureInfo.InvariantCulture);
                     return;
                 case SqlTypeKind.SmallInt:
                 case SqlTypeKind.TinyInt:
@@ -116,15 +118,15 @@ namespace SqlServerStandIn.Engine
                 case SqlTypeKind.Money:
                 case SqlTypeKind.SmallMoney:
                     p.NpgsqlDbType = NpgsqlDbType.Numeric;
-                    p.Value = isNull ? DBNull.Value : Convert.ToDecimal(value, CultureInfo.InvariantCulture);
+                    p.Value = isNull ? DBNull.Value : System.Convert.ToDecimal(value, CultureInfo.InvariantCulture);
                     return;
                 case SqlTypeKind.Float:
                     p.NpgsqlDbType = NpgsqlDbType.Double;
-                    p.Value = isNull ? DBNull.Value : Convert.ToDouble(value, CultureInfo.InvariantCulture);
+                    p.Value = isNull ? DBNull.Value : System.Convert.ToDouble(value, CultureInfo.InvariantCulture);
                     return;
                 case SqlTypeKind.Real:
                     p.NpgsqlDbType = NpgsqlDbType.Real;
-                    p.Value = isNull ? DBNull.Value : Convert.ToSingle(value, CultureInfo.InvariantCulture);
+                    p.Value = isNull ? DBNull.Value : System.Convert.ToSingle(value, CultureInfo.InvariantCulture);
                     return;
                 case SqlTypeKind.DateTime:
                 case SqlTypeKind.SmallDateTime:
@@ -180,7 +182,7 @@ namespace SqlServerStandIn.Engine
                 if (s.Equals("true", StringComparison.OrdinalIgnoreCase)) return 1;
                 if (s.Equals("false", StringComparison.OrdinalIgnoreCase)) return 0;
             }
-            return Convert.ToInt16(value, CultureInfo.InvariantCulture);
+            return System.Convert.ToInt16(value, CultureInfo.InvariantCulture);
         }
 
         // ------------------------------------------------------------ types
@@ -334,6 +336,10 @@ namespace SqlServerStandIn.Engine
 
         private string Variable(string name)
         {
+            if (Substitutes != null && Substitutes.TryGetValue(name, out var substitute))
+            {
+                return substitute;
+            }
             if (Plpgsql)
             {
                 return Id(name);
@@ -344,6 +350,10 @@ namespace SqlServerStandIn.Engine
 
         private string GlobalVariable(string name)
         {
+            if (Plpgsql && name.Equals("@@FETCH_STATUS", StringComparison.OrdinalIgnoreCase))
+            {
+                return "\"tds$fetch\"";
+            }
             switch (name.ToUpperInvariant())
             {
                 case "@@IDENTITY": return Param(session.LastIdentity, SqlType.Identity);
@@ -412,8 +422,8 @@ namespace SqlServerStandIn.Engine
                     {
                         return l + " || " + r;
                     }
-                    return l + " OPERATOR(tds.+) " + r;
-                case BinaryExpressionType.Subtract: return l + " OPERATOR(tds.-) " + r;
+                    return l + " + " + r;
+                case BinaryExpressionType.Subtract: return l + " - " + r;
                 case BinaryExpressionType.Multiply: return l + " * " + r;
                 case BinaryExpressionType.Divide: return l + " / " + r;
                 case BinaryExpressionType.Modulo: return l + " % " + r;
@@ -516,12 +526,9 @@ namespace SqlServerStandIn.Engine
             {
                 // dbo.f(...) or db.dbo.f(...): a user function of that database.
                 var ids = target.MultiPartIdentifier.Identifiers;
-                string fn = Id(f.FunctionName.Value) + "(" + Args(f) + ")";
-                if (ids.Count >= 2 && !string.IsNullOrEmpty(ids[0].Value))
-                {
-                    return Id(DbSchema(ids[0].Value)) + "." + fn;
-                }
-                return fn;
+                string db = ids.Count >= 2 && !string.IsNullOrEmpty(ids[0].Value) ? ids[0].Value : null;
+                string fn = Id(f.FunctionName.Value) + "(" + UserArgs(db, f.FunctionName.Value, f.Parameters) + ")";
+                return db != null ? Id(DbSchema(db)) + "." + fn : fn;
             }
             string over = f.OverClause == null ? "" : " " + Over(f.OverClause);
             string distinct = f.UniqueRowFilter == UniqueRowFilter.Distinct ? "DISTINCT " : "";
@@ -673,6 +680,13 @@ namespace SqlServerStandIn.Engine
                 default:
                     return Id(f.FunctionName.Value) + "(" + distinct + Args(f) + ")" + over;
             }
+        }
+
+        /// <summary>Arguments of a user function, each converted to its parameter's declared type.</summary>
+        public string UserArgs(string db, string function, IList<ScalarExpression> args)
+        {
+            var types = session.FunctionParameters(DbSchema(db ?? session.Database), function);
+            return string.Join(", ", args.Select((a, i) => types != null && i < types.Count && !(a is DefaultLiteral) ? ConvertSql(types[i], false, Expr(a)) : Expr(a)));
         }
 
         private static bool IsStar(ScalarExpression e)
