@@ -381,7 +381,7 @@ namespace UFIDA.Retail.Components
         private string LastPictureName = "末张(末页)-g";
 
 
-        private ExTextPageSize txtPageSize;
+        private UNumbericText txtPageSize;
         private System.Windows.Forms.PictureBox pictureBoxFirst;
         private System.Windows.Forms.PictureBox pictureBoxPrevious;
         private System.Windows.Forms.PictureBox pictureBoxNext;
@@ -398,7 +398,7 @@ namespace UFIDA.Retail.Components
             System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(ExPageGrid));
             this.panelPager = new System.Windows.Forms.Panel();
             this.chkAll = new System.Windows.Forms.CheckBox();
-            this.txtPageSize = new ExTextPageSize();
+            this.txtPageSize = new UNumbericText();
             this.pictureBoxFirst = new System.Windows.Forms.PictureBox();
             this.pictureBoxPrevious = new System.Windows.Forms.PictureBox();
             this.pictureBoxNext = new System.Windows.Forms.PictureBox();

@@ -1,6 +1,7 @@
 namespace UFIDA.Retail.Discount
 {
 	using System;
+	using UFIDA.Retail.Common;
 	/// <summary>
 	/// Description of DisMoneyMLowerLimitAddM.
 	/// </summary>
@@ -30,7 +31,7 @@ namespace UFIDA.Retail.Discount
             bool isVIPUser = Tools.GetBoolColumnValue(objMdlDisInfo.GetDisNodeAttributeValue("VIP折扣", "折扣状态"));
             //促销活动数据结构添加VIP的相关属性
             objModelPreferentialQuomodoDetail.IsVIPUser = isVIPUser;
-            objModelPreferentialQuomodoDetail.ItemAllMoney = Business.Common.Utility.FactSellMoneyTotal(itemDataTepm, objMdlDisInfo);
+            objModelPreferentialQuomodoDetail.ItemAllMoney = Utility.FactSellMoneyTotal(itemDataTepm, objMdlDisInfo);
             objModelPreferentialQuomodoDetail.ItemAllQuantity = itemDataTepm.QuantityTotal;
             // With no chosen lines, the result is set to False and no discount is applied.
             if (itemDataTepm.Count < 1)
@@ -53,7 +54,7 @@ namespace UFIDA.Retail.Discount
             MLowerLimit = objModelPreferentialQuomodoDetail.MLowerLimit;
             AddMoney = objModelPreferentialQuomodoDetail.AddMoney;
 
-            double allMoney = Business.Common.Utility.FactSellMoneyTotal(itemDataTepm, objMdlDisInfo);
+            double allMoney = Utility.FactSellMoneyTotal(itemDataTepm, objMdlDisInfo);
             // A zero step would divide by zero below, so the method leaves without touching the
             // result flag.
             if (AddMoney == 0)
@@ -61,18 +62,18 @@ namespace UFIDA.Retail.Discount
                 return;
             }
             // When the first-level check on the total fails, the result is set to False.
-            if(!(Business.Common.Utility.DisMoneyFirstLevelCheck(objModelPreferentialQuomodoDetail, allMoney)))
+            if(!(Utility.DisMoneyFirstLevelCheck(objModelPreferentialQuomodoDetail, allMoney)))
             {
                 objMdlDisInfo.SetDisNodeAttributeValue("促销活动", "判断结果", "False");
                 return;
             }
             // Example: DiscMoney 10, MLowerLimit 100, AddMoney 50, total 230 gives (230 − 100) /
             // 50 = 2.6. That quotient goes through INT before it is multiplied by 10.
-            double formula3AccountMoney = DiscMoney * Business.Common.Utility.INT((allMoney - MLowerLimit) / AddMoney);//根据计算方式进行计算
+            double formula3AccountMoney = DiscMoney * Utility.INT((allMoney - MLowerLimit) / AddMoney);//根据计算方式进行计算
             DiscMoney = formula3AccountMoney;
 
             // The money discount is spread over the selected lines but written into the full sale.
-            Business.Common.Utility.AccountDiscounMoney(ref objItemData, objMdlDisInfo, itemDataTepm, objModelPreferentialQuomodo, DiscMoney, objModelPreferentialQuomodoDetail);
+            Utility.AccountDiscounMoney(ref objItemData, objMdlDisInfo, itemDataTepm, objModelPreferentialQuomodo, DiscMoney, objModelPreferentialQuomodoDetail);
         }
 		#endregion
 
@@ -87,7 +88,7 @@ namespace UFIDA.Retail.Discount
 		/// <returns></returns>
         public bool QuomodoDetailOperate(ItemData itemData, ModelPreferentialQuomodo objModelPreferentialQuomodo, ref ModelPreferentialQuomodoDetail objModelPreferentialQuomodoDetaill, ModelDiscountInfo objMdlDisInfo)
         {
-            return Business.Common.Utility.QuomodoDetailOperate(itemData, objModelPreferentialQuomodo, ref objModelPreferentialQuomodoDetaill, objMdlDisInfo);
+            return Utility.QuomodoDetailOperate(itemData, objModelPreferentialQuomodo, ref objModelPreferentialQuomodoDetaill, objMdlDisInfo);
         }
 		#endregion
 	}

@@ -2,7 +2,6 @@ namespace UFIDA.Retail.Discount
 {
 	using System;
 	using System.Windows.Forms;
-    using UFIDA.Retail.Common.Resource;
     using UFIDA.Retail.Common;
     using UFIDA.Retail.Components;
 	using System.Xml;

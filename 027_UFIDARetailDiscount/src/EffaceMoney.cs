@@ -19,7 +19,7 @@ namespace UFIDA.Retail.Discount
         /// above 2, when the discount is already flagged on but nothing is rounded, or when
         /// rounding would not change any amount.
         /// </summary>
-        public bool ExecuteDistinguish(ref UFIDA.Retail.Business.Common.ModelItem objModelItem, ref UFIDA.Retail.Business.Common.ModelDiscountInfo objMdlDisInfo)
+        public bool ExecuteDistinguish(ref ModelItem objModelItem, ref ModelDiscountInfo objMdlDisInfo)
         {
             Hashtable htblEffaceRule = GetEffaceRule();
 
@@ -49,7 +49,7 @@ namespace UFIDA.Retail.Discount
         /// Entry point for rounding the current sale. If rounding is already applied, this call
         /// undoes it, so the same action toggles rounding on and off.
         /// </summary>
-        public bool ItemDiscount(ref UFIDA.Retail.Business.Common.ModelItem objModelItem, ref UFIDA.Retail.Business.Common.ModelDiscountInfo objMdlDisInfo)
+        public bool ItemDiscount(ref ModelItem objModelItem, ref ModelDiscountInfo objMdlDisInfo)
         {
             if (objModelItem.ItemData.PresellState > 2)//预订单原来未锁单
             {

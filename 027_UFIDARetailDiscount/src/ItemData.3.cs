@@ -8,10 +8,6 @@ using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Business.Common.Actions;
-using UFIDA.Retail.Ecommerce;
-using UFIDA.U9.SM.RetailVouch;
-using UFIDA.Retail.Business.im.VoucherIntegrate.fzModel;
-using UFIDA.Retail.Business.Common.QDT;
 
 namespace UFIDA.Retail.Discount
 {

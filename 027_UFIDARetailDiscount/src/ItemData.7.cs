@@ -13,7 +13,6 @@ namespace UFIDA.Retail.Discount
     /// <summary>
     /// 商品销售-行
     /// </summary>
-    [Serializable]
     public partial class ItemData : DataTable
     {
         #region 发货店铺、是否为其他店铺

@@ -9,9 +9,6 @@ using UFIDA.Retail;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
-using UFIDA.Retail.BusinessEntry.Promotion;
-using UFIDA.U9.Retail.Promotion.PublicStruct;
-using UFIDA.U9.Retail.Promotion.BPView;
 
 namespace UFIDA.Retail.Discount
 {

@@ -1,6 +1,7 @@
 namespace UFIDA.Retail.Discount
 {
 	using System;
+	using UFIDA.Retail.Common;
 	/// <summary>
 	/// Description of LarNLowerLimitAddN.
 	/// </summary>
@@ -29,10 +30,10 @@ namespace UFIDA.Retail.Discount
             bool isVIPUser = Tools.GetBoolColumnValue(objMdlDisInfo.GetDisNodeAttributeValue("VIP折扣", "折扣状态"));
             //促销活动数据结构添加VIP的相关属性
             objModelPreferentialQuomodoDetail.IsVIPUser = isVIPUser;
-            objModelPreferentialQuomodoDetail.ItemAllMoney = Business.Common.Utility.FactSellMoneyTotal(itemDataTepm, objMdlDisInfo);
+            objModelPreferentialQuomodoDetail.ItemAllMoney = Utility.FactSellMoneyTotal(itemDataTepm, objMdlDisInfo);
             objModelPreferentialQuomodoDetail.ItemAllQuantity = itemDataTepm.QuantityTotal;
             // The selected total is stored on the sale, so later gift handling can read it.
-            objItemData.AllMoneyForSelectItem = Business.Common.Utility.FactSellMoneyTotal(itemDataTepm, objMdlDisInfo);
+            objItemData.AllMoneyForSelectItem = Utility.FactSellMoneyTotal(itemDataTepm, objMdlDisInfo);
             if (itemDataTepm.Count < 1)
             {
                 objMdlDisInfo.SetDisNodeAttributeValue("促销活动", "判断结果", "False");
@@ -67,8 +68,8 @@ namespace UFIDA.Retail.Discount
             }
             // Example: LargessQuantity 1, NLowerLimit 10, AddQuantity 5, total quantity 22 gives
             // (22 − 10) / 5 = 2.4 before INT. The gift money uses the same factor.
-            double formula1LargessQuantity = LargessQuantity * Business.Common.Utility.INT(((AllQuantity - NLowerLimit) / AddQuantity));//根据计算方式进行计算
-            double formula1LargessAddMoney = LargessAddMoney * Business.Common.Utility.INT(((AllQuantity - NLowerLimit) / AddQuantity));//根据计算方式进行计算
+            double formula1LargessQuantity = LargessQuantity * Utility.INT(((AllQuantity - NLowerLimit) / AddQuantity));//根据计算方式进行计算
+            double formula1LargessAddMoney = LargessAddMoney * Utility.INT(((AllQuantity - NLowerLimit) / AddQuantity));//根据计算方式进行计算
             LargessQuantity = formula1LargessQuantity;
             LargessAddMoney = formula1LargessAddMoney;
 
@@ -88,7 +89,7 @@ namespace UFIDA.Retail.Discount
             // the per-step values.
             objModelPreferentialQuomodoDetail.LargessQuantity = LargessQuantity;
             objModelPreferentialQuomodoDetail.LargessAddMoney = LargessAddMoney;
-            Business.Common.Utility.AccountLargess(ref objItemData, ref objMdlDisInfo, objMdlQuomodo, objModelPreferentialQuomodoDetail, itemDataTepm);
+            Utility.AccountLargess(ref objItemData, ref objMdlDisInfo, objMdlQuomodo, objModelPreferentialQuomodoDetail, itemDataTepm);
         }
         #endregion
 
@@ -103,7 +104,7 @@ namespace UFIDA.Retail.Discount
         /// <returns></returns>
         public bool QuomodoDetailOperate(ItemData itemData, ModelPreferentialQuomodo objModelPreferentialQuomodo, ref ModelPreferentialQuomodoDetail objModelPreferentialQuomodoDetail, ModelDiscountInfo objMdlDisInfo)
         {
-            return Business.Common.Utility.QuomodoDetailOperate(itemData, objModelPreferentialQuomodo, ref objModelPreferentialQuomodoDetail, objMdlDisInfo);
+            return Utility.QuomodoDetailOperate(itemData, objModelPreferentialQuomodo, ref objModelPreferentialQuomodoDetail, objMdlDisInfo);
         }
         #endregion
     }

@@ -2,7 +2,6 @@ using System;
 using System.Windows.Forms;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Common.Resource;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Business.Common;
 

@@ -4,17 +4,6 @@ using UFIDA.Retail.Common;
 using System.Data;
 using System.Collections;
 using System.Windows.Forms;
-using UFIDA.Retail.Balance;
-using selbenex.Retail.Promotion;
-using selbenex.Retail.Promotion.Ploy;
-using selbenex.Retail.Promotion.Condition;
-using selbenex.Retail.Promotion.Obj;
-using selbenex.Retail.Promotion.Group;
-using UFIDA.Retail.Business.Common.VIP;
-using UFIDA.Retail.Business.Common.VIP.Model;
-using UFIDA.Retail.Business.Common.VIP.Bussiness;
-using SELBENEX.Retail.CommonBase.Device;
-using UFIDA.Retail.Business.Device;
 using System.Data.SqlClient;
 
 namespace UFIDA.Retail.Discount

@@ -9,7 +9,6 @@ namespace UFIDA.Retail.Discount
     using UFIDA.Retail.Utility;
     using UFIDA.Retail.Business.Common.Actions;
     using UFIDA.Retail.Common;
-    using UFIDA.Retail.UI.Enum;
     using UFIDA.Retail.Business.Common;
 
     /// <summary>

@@ -45,7 +45,7 @@ namespace UFIDA.Retail.NPos
                 return _icashdrawer;
             }
             DeviceConfig hconfig = DeviceManager.getConfig(false);
-            if (hconfig == null)
+            if (hconfig == null || hconfig.CashDrawers == null)
             {
                 return _icashdrawer;
             }
@@ -96,7 +96,7 @@ namespace UFIDA.Retail.NPos
                 return _ilinedisplay;
             }
             DeviceConfig hconfig = DeviceManager.getConfig(false);
-            if (hconfig == null)
+            if (hconfig == null || hconfig.lineDisplay == null)
             {
                 return _ilinedisplay;
             }

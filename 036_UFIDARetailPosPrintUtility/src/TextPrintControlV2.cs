@@ -84,6 +84,7 @@ namespace UFIDA.Retail.PosPrint.Utility
                     {
                         printDocument = PrintHelper.GetPrintDocument(printConfig, printerName);
                         printDocument.PrintPage += new PrintPageEventHandler(printDocument_PrintPage);
+                        printedCount = 0;
                         printDocument.Print();
 
                         if (needExtraCutPaper)

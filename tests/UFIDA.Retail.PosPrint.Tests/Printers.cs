@@ -53,7 +53,7 @@ namespace UFIDA.Retail.PosPrint.Tests
 
         private static string PdfText(string file)
         {
-            ProcessStartInfo startInfo = new ProcessStartInfo("pdftotext", "-enc UTF-8 \"" + file + "\" -");
+            ProcessStartInfo startInfo = new ProcessStartInfo("pdftotext", "-layout -enc UTF-8 \"" + file + "\" -");
             startInfo.UseShellExecute = false;
             startInfo.RedirectStandardOutput = true;
             startInfo.StandardOutputEncoding = System.Text.Encoding.UTF8;

@@ -5,8 +5,9 @@ using System.Text;
 namespace UFIDA.Retail.PosPrint.Common.Layout
 {
     /// <summary>
-    /// Builds fixed-width printer text for a text element, measuring width in Encoding.Default
-    /// bytes divided by a per-character width (LetterFixel).
+    /// Builds fixed-width printer text for a text element, measuring width in bytes of the
+    /// receipt printer's Chinese code page (GBK: a Chinese character is two columns wide), with
+    /// the element width divided by a per-character width (LetterFixel).
     /// </summary>
     public class TextLayoutElementPrintTextBuilder : LayoutElementPrintTextBuilder
     {
@@ -62,13 +63,13 @@ namespace UFIDA.Retail.PosPrint.Common.Layout
         {
             strInput = strInput.Trim();
             strOutput = "";
-            byte[] bysStr = (Encoding.Default.GetBytes(strInput));
+            byte[] bysStr = (Encoding.GetEncoding(936).GetBytes(strInput));
             if (bysStr.Length > (intLen))
             {
                 string strRes = "";
                 for (int i = 0; i < strInput.Length; i++)
                 {
-                    byte[] bytesSingle = (Encoding.Default.GetBytes(strRes));
+                    byte[] bytesSingle = (Encoding.GetEncoding(936).GetBytes(strRes));
                     if ((bytesSingle.Length) < (intLen))
                     {
                         strRes += strInput.Substring(i, 1);
@@ -133,19 +134,19 @@ namespace UFIDA.Retail.PosPrint.Common.Layout
             for (int k = 0; k < strlist.Length; k++)
             {
 
-                int PrintTextLenChang = Encoding.Default.GetBytes(strlist[k]).Length;
+                int PrintTextLenChang = Encoding.GetEncoding(936).GetBytes(strlist[k]).Length;
                 string preCuttext = "";
                 string postCuttext = strlist[k];
                 while (PrintTextLenChang > maxeffectivewidth)
                 {
                     preCuttext = cutString(postCuttext, maxeffectivewidth, out postCuttext);
-                    PrintTextLenChang = Encoding.Default.GetBytes(postCuttext).Length;
+                    PrintTextLenChang = Encoding.GetEncoding(936).GetBytes(postCuttext).Length;
                     // Only the first piece fits the element's own width; wrapped lines after it
                     // use the full report width.
                     maxeffectivewidth = maxreportwidth;
                     printText += preCuttext + "\r\n";
                 }
-                if (Encoding.Default.GetBytes(postCuttext).Length > 0)
+                if (Encoding.GetEncoding(936).GetBytes(postCuttext).Length > 0)
                 {
                     printText += postCuttext;
                 }
@@ -217,7 +218,7 @@ namespace UFIDA.Retail.PosPrint.Common.Layout
                 return 0;
             }
 
-            int printTextLen = Encoding.Default.GetBytes(printText).Length;
+            int printTextLen = Encoding.GetEncoding(936).GetBytes(printText).Length;
             // Text that is already too wide is not padded and is not cut here.
             if (printTextLen > maxeffectivewidth)
             {
