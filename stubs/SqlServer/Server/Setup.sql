@@ -610,6 +610,54 @@ BEGIN
     RETURN v;
 END $$;
 
+-- ---------------------------------------------------------------- T-SQL's implicit conversions
+-- ISNULL(x, literal): the literal in x's type, as ISNULL returns the type of its first argument ('' is 0 or 1900-01-01).
+CREATE OR REPLACE FUNCTION tds.as_type_of(v text, sample anyelement) RETURNS anyelement LANGUAGE plpgsql STABLE AS $$
+DECLARE
+    t text := pg_typeof(sample)::text;
+    r sample%TYPE;
+BEGIN
+    IF v IS NULL THEN RETURN NULL; END IF;
+    IF btrim(v) = '' AND t IN ('integer', 'bigint', 'smallint', 'double precision', 'real', 'numeric') THEN v := '0'; END IF;
+    IF btrim(v) = '' AND t LIKE 'timestamp%' THEN v := '1900-01-01'; END IF;
+    IF t = 'smallint' AND lower(btrim(v)) IN ('true', 'false') THEN v := CASE WHEN lower(btrim(v)) = 'true' THEN '1' ELSE '0' END; END IF;
+    EXECUTE format('SELECT %L::%s', v, t) INTO r;
+    RETURN r;
+END $$;
+-- A string compared with a number, a date or a uniqueidentifier is converted to that type first.
+CREATE OR REPLACE FUNCTION tds.num_of(text) RETURNS numeric LANGUAGE sql IMMUTABLE STRICT AS $$
+    SELECT CASE WHEN lower(btrim($1)) = 'true' THEN 1 WHEN lower(btrim($1)) = 'false' THEN 0 WHEN btrim($1) = '' THEN 0 ELSE btrim($1)::numeric END$$;
+CREATE OR REPLACE FUNCTION tds.uuid_text(uuid) RETURNS text LANGUAGE sql IMMUTABLE STRICT AS $$SELECT $1::text$$;
+DO $$
+DECLARE
+    op record;
+    s text;
+    t text;
+BEGIN
+    FOR op IN SELECT * FROM (VALUES ('=', 'eq'), ('<>', 'ne'), ('<', 'lt'), ('>', 'gt'), ('<=', 'le'), ('>=', 'ge')) AS o(name, tag) LOOP
+        FOREACH s IN ARRAY ARRAY['citext', 'text'] LOOP
+            FOREACH t IN ARRAY ARRAY['numeric', 'timestamp', 'uuid'] LOOP
+                EXECUTE format('CREATE OR REPLACE FUNCTION tds.cmp_%s_%s_%s(%s, %s) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS %L',
+                    op.tag, s, t, s, t, 'SELECT ' || CASE t
+                        WHEN 'numeric' THEN 'tds.num_of($1::text) ' || op.name || ' $2'
+                        WHEN 'timestamp' THEN 'tds.datetime_of($1::text) ' || op.name || ' $2'
+                        ELSE 'lower($1::text) ' || op.name || ' tds.uuid_text($2)' END);
+                EXECUTE format('CREATE OR REPLACE FUNCTION tds.cmp_%s_%s_%s(%s, %s) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS %L',
+                    op.tag, t, s, t, s, 'SELECT ' || CASE t
+                        WHEN 'numeric' THEN '$1 ' || op.name || ' tds.num_of($2::text)'
+                        WHEN 'timestamp' THEN '$1 ' || op.name || ' tds.datetime_of($2::text)'
+                        ELSE 'tds.uuid_text($1) ' || op.name || ' lower($2::text)' END);
+                IF NOT EXISTS (SELECT 1 FROM pg_operator WHERE oprname = op.name AND oprleft = s::regtype AND oprright = t::regtype) THEN
+                    EXECUTE format('CREATE OPERATOR tds.%s (LEFTARG = %s, RIGHTARG = %s, FUNCTION = tds.cmp_%s_%s_%s)', op.name, s, t, op.tag, s, t);
+                END IF;
+                IF NOT EXISTS (SELECT 1 FROM pg_operator WHERE oprname = op.name AND oprleft = t::regtype AND oprright = s::regtype) THEN
+                    EXECUTE format('CREATE OPERATOR tds.%s (LEFTARG = %s, RIGHTARG = %s, FUNCTION = tds.cmp_%s_%s_%s)', op.name, t, s, op.tag, t, s);
+                END IF;
+            END LOOP;
+        END LOOP;
+    END LOOP;
+END $$;
+
 DO $$
 BEGIN
     IF NOT EXISTS (SELECT 1 FROM tds.databases WHERE name = 'master') THEN

@@ -129,6 +129,7 @@ namespace SqlServerStandIn.Engine
 
         private Flow RunStatement(TSqlStatement s, Scope scope)
         {
+            currentStatement = s;
             try
             {
                 var flow = Dispatch(s, scope);

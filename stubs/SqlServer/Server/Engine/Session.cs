@@ -242,8 +242,26 @@ namespace SqlServerStandIn.Engine
 
         public TsqlException Map(PgError e)
         {
-            return TsqlException.FromPostgres(e.Error, Catalog);
+            var mapped = TsqlException.FromPostgres(e.Error, Catalog);
+            if ((mapped.Number == 208 || mapped.Number == 207) && currentStatement?.ScriptTokenStream != null)
+            {
+                // The name as the statement wrote it, not as PostgreSQL folded it.
+                int start = mapped.Message.IndexOf('\'') + 1;
+                int end = mapped.Message.IndexOf('\'', start);
+                string name = end > start ? mapped.Message.Substring(start, end - start) : null;
+                for (int i = currentStatement.FirstTokenIndex; name != null && i <= currentStatement.LastTokenIndex; i++)
+                {
+                    string text = currentStatement.ScriptTokenStream[i].Text.Trim('[', ']', '"');
+                    if (string.Equals(text, name, StringComparison.OrdinalIgnoreCase))
+                    {
+                        return new TsqlException(mapped.Number, mapped.Severity, mapped.Message.Replace("'" + name + "'", "'" + text + "'"), mapped.AbortsBatch);
+                    }
+                }
+            }
+            return mapped;
         }
+
+        private TSqlStatement currentStatement;
 
         // ------------------------------------------------------------ results
 

@@ -158,6 +158,10 @@ namespace SqlServerStandIn.Engine
             {
                 sb.Append("DISTINCT ");
             }
+            if (names != null)
+            {
+                fromTables = Tables(s.FromClause);
+            }
             sb.Append(SelectList(s.SelectElements, names));
             AppendFromWhere(sb, s);
             sb.Append(Tail(orderBy, offset, s.TopRowFilter));
@@ -256,7 +260,7 @@ namespace SqlServerStandIn.Engine
                             {
                                 alias = c.MultiPartIdentifier.Identifiers[c.MultiPartIdentifier.Count - 1].Value;
                             }
-                            names?.Add(new OutputName { Name = alias ?? "", Type = TypeHint(scalar.Expression) });
+                            names?.Add(new OutputName { Name = alias ?? "", Type = names == null ? null : TypeHint(scalar.Expression) });
                             parts.Add(sql);
                             break;
                         }
@@ -269,8 +273,46 @@ namespace SqlServerStandIn.Engine
             return string.Join(", ", parts);
         }
 
+        /// <summary>The tables of a FROM clause by the names a column reference qualifies them with.</summary>
+        private List<(string name, TableInfo table)> fromTables;
+
+        private List<(string, TableInfo)> Tables(FromClause from)
+        {
+            var list = new List<(string, TableInfo)>();
+            void Walk(TableReference t)
+            {
+                switch (t)
+                {
+                    case NamedTableReference n when !cteNames.Contains(n.SchemaObject.BaseIdentifier.Value):
+                        {
+                            var info = session.Catalog.Table(ObjectName(n.SchemaObject));
+                            if (info != null)
+                            {
+                                list.Add((n.Alias?.Value ?? n.SchemaObject.BaseIdentifier.Value, info));
+                            }
+                            break;
+                        }
+                    case JoinTableReference j:
+                        Walk(j.FirstTableReference);
+                        Walk(j.SecondTableReference);
+                        break;
+                    case JoinParenthesisTableReference p:
+                        Walk(p.Join);
+                        break;
+                }
+            }
+            if (from != null)
+            {
+                foreach (var t in from.TableReferences)
+                {
+                    Walk(t);
+                }
+            }
+            return list;
+        }
+
         /// <summary>The T-SQL type of a result column where the expression fixes it and PostgreSQL's type would differ.</summary>
-        private static SqlType TypeHint(ScalarExpression e)
+        private SqlType TypeHint(ScalarExpression e)
         {
             while (e is ParenthesisExpression p)
             {
@@ -284,6 +326,15 @@ namespace SqlServerStandIn.Engine
                     return TypeOf(c.DataType);
                 case FunctionCall f when f.FunctionName.Value.Equals("ISNULL", StringComparison.OrdinalIgnoreCase) && f.Parameters.Count > 0:
                     return TypeHint(f.Parameters[0]);
+                case ColumnReferenceExpression c when c.MultiPartIdentifier != null && fromTables != null && c.ColumnType == ColumnType.Regular:
+                    {
+                        var ids = c.MultiPartIdentifier.Identifiers;
+                        string column = ids[ids.Count - 1].Value;
+                        string qualifier = ids.Count > 1 ? ids[ids.Count - 2].Value : null;
+                        var matches = fromTables.Where(t => qualifier == null || string.Equals(t.name, qualifier, StringComparison.OrdinalIgnoreCase))
+                            .Select(t => t.table.Column(column)).Where(x => x != null).ToList();
+                        return matches.Count == 1 ? matches[0].Type : null;
+                    }
                 default:
                     return null;
             }

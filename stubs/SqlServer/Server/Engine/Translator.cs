@@ -552,7 +552,31 @@ namespace SqlServerStandIn.Engine
             switch (name)
             {
                 case "ISNULL":
-                    return "coalesce(" + Args(f) + ")";
+                    {
+                        // ISNULL gives the type of its first argument: a literal second argument is read in that type.
+                        string first = Expr(f.Parameters[0]);
+                        var second = f.Parameters[1];
+                        while (second is ParenthesisExpression p)
+                        {
+                            second = p.Expression;
+                        }
+                        string literal = second is StringLiteral sl ? sl.Value
+                            : second is IntegerLiteral il ? il.Value
+                            : second is NumericLiteral nl ? nl.Value
+                            : second is UnaryExpression u && u.UnaryExpressionType == UnaryExpressionType.Negative && (u.Expression is IntegerLiteral || u.Expression is NumericLiteral) ? "-" + ((Literal)u.Expression).Value
+                            : null;
+                        var head = f.Parameters[0];
+                        while (head is ParenthesisExpression hp)
+                        {
+                            head = hp.Expression;
+                        }
+                        bool untyped = head is Literal || head is VariableReference v && !Plpgsql && Substitutes == null && scope.Variable(v.Name).Type.IsString;
+                        if (literal != null && !untyped)
+                        {
+                            return "coalesce(" + first + ", tds.as_type_of(" + Literal(literal) + ", " + first + "))";
+                        }
+                        return "coalesce(" + first + ", " + Expr(f.Parameters[1]) + ")";
+                    }
                 case "GETDATE":
                 case "SYSDATETIME":
                 case "CURRENT_TIMESTAMP":
@@ -703,6 +727,10 @@ namespace SqlServerStandIn.Engine
             if (e is StringLiteral s)
             {
                 return Literal(s.Value);
+            }
+            if (e is IdentifierLiteral id)
+            {
+                return Literal(id.Value);
             }
             return Expr(e);
         }
