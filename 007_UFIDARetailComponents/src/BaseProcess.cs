@@ -289,7 +289,7 @@ namespace UFIDA.Retail.Components
             string strErrMsg = "";
             // The new number is built from the template's Rule and today's date. A non-empty
             // strErrMsg means no number could be made, and nothing is written.
-            string strReceiptNo = ReceiptNoRule.SetNewReceiptNo(rule, System.DateTime.Today, out strErrMsg);
+            string strReceiptNo = ReceiptNoRule.SetNewReceiptNo(rule, System.DateTime.Today, ref strErrMsg);
 
             if (strErrMsg == "")
             {

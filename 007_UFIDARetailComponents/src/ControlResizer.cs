@@ -13,6 +13,12 @@ namespace UFIDA.Retail.Components
 	/// </summary>
 	public class ControlResizer
 	{
+		/// <summary>
+		/// 标题宽度的参考字符串：Ex 控件、U 控件的标题不短于它的宽度
+		/// </summary>
+		public const string C_ReferString = "单据编号：";
+		public const string U_ReferString = "单据编号：";
+
 		#region public methods
 		/// <summary>
 		/// 调整窗口中对象的位置.
@@ -68,7 +74,7 @@ namespace UFIDA.Retail.Components
 			if (autoCaptionWidth)
 			{
 				//是否多字节.
-				if (captionControl.Text.Length > Common.C_ReferString.Length)
+				if (captionControl.Text.Length > ControlResizer.C_ReferString.Length)
 				{
 					// Captions longer than the reference string get 10 px of padding; e.g. a 73.6
 					// px measurement rounds to 74 and becomes 84.
@@ -79,7 +85,7 @@ namespace UFIDA.Retail.Components
 				{
 					// Short captions take the reference string's width with no padding, so every
 					// short caption in a panel lines up at the same width.
-					SizeF size = g.MeasureString(Common.C_ReferString, captionControl.Font);
+					SizeF size = g.MeasureString(ControlResizer.C_ReferString, captionControl.Font);
 					captionWidth = Convert.ToInt32(size.Width);
 				}
 			}
@@ -87,14 +93,14 @@ namespace UFIDA.Retail.Components
 			{
 				// Both branches of the flag compute the same width, so the flag has no effect on
 				// the result.
-				if (captionControl.Text.Length > Common.C_ReferString.Length)
+				if (captionControl.Text.Length > ControlResizer.C_ReferString.Length)
 				{
 					SizeF size = g.MeasureString(captionControl.Text, captionControl.Font);
 					captionWidth = Convert.ToInt32(size.Width) + 10;
 				}
 				else
 				{
-					SizeF size = g.MeasureString(Common.C_ReferString, captionControl.Font);
+					SizeF size = g.MeasureString(ControlResizer.C_ReferString, captionControl.Font);
 					captionWidth = Convert.ToInt32(size.Width);
 				}
 			}
@@ -131,27 +137,27 @@ namespace UFIDA.Retail.Components
             if (autoCaptionWidth)
             {
                 //是否多字节.
-                if (captionControl.Text.Length > Common.U_ReferString.Length)
+                if (captionControl.Text.Length > ControlResizer.U_ReferString.Length)
                 {
                     captionWidth = Convert.ToInt32(
                         g.MeasureString(captionControl.Text, captionControl.Font).Width) + 10;
                 }
                 else
                 {
-                    SizeF size = g.MeasureString(Common.U_ReferString, captionControl.Font);
+                    SizeF size = g.MeasureString(ControlResizer.U_ReferString, captionControl.Font);
                     captionWidth = Convert.ToInt32(size.Width);
                 }
             }
             else
             {
-                if (captionControl.Text.Length > Common.U_ReferString.Length)
+                if (captionControl.Text.Length > ControlResizer.U_ReferString.Length)
                 {
                     SizeF size = g.MeasureString(captionControl.Text, captionControl.Font);
                     captionWidth = Convert.ToInt32(size.Width) + 10;
                 }
                 else
                 {
-                    SizeF size = g.MeasureString(Common.U_ReferString, captionControl.Font);
+                    SizeF size = g.MeasureString(ControlResizer.U_ReferString, captionControl.Font);
                     captionWidth = Convert.ToInt32(size.Width);
                 }
             }

@@ -422,7 +422,7 @@ namespace UFIDA.Retail.Components
 			string sCaption = null;
 			try
 			{
-				DataSet dsCaption = SqlAccess.ExecuteDataset(SysPara.GetSysPara("SysConn"),
+				DataSet dsCaption = SqlAccess.ExecuteDataset(SysPara.GetSysPara("SysConn").ToString(),
 					CommandType.Text,sFrom);
 				if( !(dsCaption==null || dsCaption.Tables.Count<=0 || dsCaption.Tables[0].Rows.Count<=0))
 				{

@@ -290,7 +290,7 @@ namespace UFIDA.Retail.Components
                 select.MappingName = ApplicationConstraints.SelectColumnName;
                 select.Caption = "选择";
                 select.DataType = typeof(bool);
-                select.Style = ColumnStyle.CheckBox;
+                select.Style = Infragistics.Win.UltraWinGrid.ColumnStyle.CheckBox;
                 select.AllowEdit = true;
                 select.Width = 40;
                 bandsList[0].Insert(0, select);

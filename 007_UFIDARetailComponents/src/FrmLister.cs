@@ -10,6 +10,7 @@ using System.Data;
 
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Common;
+using AppContext = UFIDA.Retail.Common.AppContext;
 using Infragistics.Win.UltraWinGrid;
 using UFIDA.U8.Portal.Controls;
 

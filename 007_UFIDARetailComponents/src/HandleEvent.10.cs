@@ -128,7 +128,7 @@ namespace UFIDA.Retail.Components
             {
                 return "";
             }
-            Control control = this.FindControl(controlName, mainForm);
+            Control control = FindControl(controlName, mainForm);
             if (control == null) return "";
 
             // The control found must expose ControlValue, otherwise GetPropertyValue throws for
@@ -669,7 +669,7 @@ namespace UFIDA.Retail.Components
             }
             else if (InitFormClass.ListGrid != null)
             {
-                listGrid = InitFormClass.ListGrid.DBGrid;
+                listGrid = ((ExPageGrid)InitFormClass.ListGrid).DBGrid;
                 ds = listGrid.DataSource as DataSet;
                 bForm = false;
             }
@@ -681,8 +681,8 @@ namespace UFIDA.Retail.Components
                 ds.Tables[ApplicationConstraints.DetailTableName].Rows.Clear();
                 if (bForm == false)
                 {
-                    InitFormClass.ListGrid.DataBind();
-                    InitFormClass.ListGrid.PageNum = 1;
+                    ((ExPageGrid)InitFormClass.ListGrid).DataBind();
+                    ((ExPageGrid)InitFormClass.ListGrid).PageNum = 1;
                 }
             }
             if (ds != null && ds.Tables.Contains(ApplicationConstraints.SerialNoTableName) && ds.Tables[ApplicationConstraints.SerialNoTableName].Rows.Count > 0)
@@ -776,7 +776,7 @@ namespace UFIDA.Retail.Components
             // null here.
             if (s == "frmList")
             {
-                grid = InitFormClass.ListGrid.DBGrid;
+                grid = ((ExPageGrid)InitFormClass.ListGrid).DBGrid;
                 if (grid.
                     DataSource != null)
                 {

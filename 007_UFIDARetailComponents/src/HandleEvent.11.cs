@@ -538,8 +538,7 @@ namespace UFIDA.Retail.Components
 
 			//该方法是为下级单据的启动、单据间的多级验证而用的
 			string errInfo="";
-			// The check runs against row 0, not the current row.
-			if(!CanDoNextOperation(ReceiptDataSet.Tables[ApplicationConstraints.DetailTableName].Rows[0],el,ref errInfo))
+			if(!CanDoNextOperation(ReceiptDataSet.Tables[ApplicationConstraints.DetailTableName].Rows[iCurrentRowIndex],el,ref errInfo))
 			{
 				RetailMessageBox.ShowWarning(UFIDA_Retail_Components.RES_STR_INFO_0093+errInfo);				
 				return;
@@ -681,7 +680,7 @@ namespace UFIDA.Retail.Components
 			}
 			catch(Exception ex)
 			{
-				Utility.Logger.WriteLine(ex.ToString());
+				UFIDA.Retail.Utility.Logger.WriteLine(ex.ToString());
 				RetailMessageBox.ShowWarning(UFIDA_Retail_Components.RES_STR_INFO_0116);
 				return;
 			}

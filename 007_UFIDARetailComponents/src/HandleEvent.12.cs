@@ -80,7 +80,7 @@ namespace UFIDA.Retail.Components
             }
             catch (Exception ex)
             {
-                Utility.Logger.WriteLine(ex.Message);
+                UFIDA.Retail.Utility.Logger.WriteLine(ex.Message);
                 RetailMessageBox.Show(UFIDA_Retail_Components.RES_STR_INFO_0117 + ex.Message);
 
             }
@@ -99,7 +99,7 @@ namespace UFIDA.Retail.Components
             // Every "@PrimaryKey" in QueryText is replaced by the escaped key, so the template
             // must put that placeholder inside quotes.
             string query = configNode.Attributes["QueryText"].Value.Replace("@PrimaryKey", safePrimaryKey);
-            DataTable table = Utility.SqlAccess.ExecuteDataTable(SysPara.ConnectionString, query);
+            DataTable table = UFIDA.Retail.Utility.SqlAccess.ExecuteDataTable(SysPara.ConnectionString, query);
 
             // An empty result returns null rather than an empty collection; callers must tell the
             // two apart.
@@ -293,7 +293,7 @@ namespace UFIDA.Retail.Components
             }
             catch (Exception exch)
             {
-                Utility.Logger.WriteLine(exch.Message);
+                UFIDA.Retail.Utility.Logger.WriteLine(exch.Message);
                 RetailMessageBox.ShowWarning(UFIDA_Retail_Components.RES_STR_INFO_0116);
                 return;
             }
@@ -680,7 +680,7 @@ namespace UFIDA.Retail.Components
             }
             catch (Exception exch)
             {
-                Utility.Logger.WriteLine(exch.Message);
+                UFIDA.Retail.Utility.Logger.WriteLine(exch.Message);
                 RetailMessageBox.ShowError(UFIDA_Retail_Components.RES_STR_INFO_0118 + exch.Message);
             }
             #endregion

@@ -14,6 +14,7 @@ using System.IO;
 using System.Globalization;
 using Infragistics.Win.UltraWinGrid.ExcelExport;
 using UFIDA.Retail.Common;
+using AppContext = UFIDA.Retail.Common.AppContext;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Interfaces;

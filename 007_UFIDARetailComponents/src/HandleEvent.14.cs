@@ -13,6 +13,7 @@ using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Common;
+using AppContext = UFIDA.Retail.Common.AppContext;
 using UFIDA.Retail.RetailPrint;
 using UFIDA.Retail.TouchKeys;
 using UFIDA.Retail.ReadCardEquipment;

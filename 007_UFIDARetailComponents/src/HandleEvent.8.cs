@@ -1056,7 +1056,7 @@ namespace UFIDA.Retail.Components
         /// <param name="src"></param>
         public void SelectqueryBackReceipt(XmlElement no, Control src, ref string strBackMsg, ref string strSelectButton)
         {
-            string pid = UFIDA.Retail.Common.UserAssemblys.GetAssembly("1");
+            string pid = UFIDA.Retail.Common.UserAssemblys.GetAssembly("1").FullName;
 
             frmQuery oQuery;
             {
@@ -1080,7 +1080,7 @@ namespace UFIDA.Retail.Components
         /// <param name="src"></param>
         public void SelectqueryBackReceipt(XmlElement no, Control src, ref string strBackMsg, ref string strSelectButton, ref string strReadyMemo)
         {
-            string pid = UFIDA.Retail.Common.UserAssemblys.GetAssembly("1");
+            string pid = UFIDA.Retail.Common.UserAssemblys.GetAssembly("1").FullName;
 
             frmQuery oQuery;
 

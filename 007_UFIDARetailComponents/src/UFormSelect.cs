@@ -901,7 +901,7 @@ namespace UFIDA.Retail.Components
             // 1 is digits, 2 is English, and any other value is Chinese.
             if (iInputMode == 1)
             {
-                return InputMode.Digit;
+                return InputMode.Numeric;
             }
             else if (iInputMode == 2)
             {

@@ -221,9 +221,9 @@ namespace UFIDA.Retail.Components
         {
             //调整控件左侧标题的宽度
             Graphics gs = this.CreateGraphics();
-            // The caption column is as wide as Common.U_ReferString in the caption font, so
+            // The caption column is as wide as ControlResizer.U_ReferString in the caption font, so
             // controls sharing that font start their values at the same x.
-            this.lblCaption.Width = Convert.ToInt32(gs.MeasureString(Common.U_ReferString, lblCaption.Font).Width);
+            this.lblCaption.Width = Convert.ToInt32(gs.MeasureString(ControlResizer.U_ReferString, lblCaption.Font).Width);
             Size szCation = gs.MeasureString(this.Caption, lblCaption.Font).ToSize();
             //判断标题名的长度大于标题控件的长度，更改控件长度
             

@@ -293,7 +293,7 @@ namespace UFIDA.Retail.Components
         void ResizeSelf()
         {
             // Touch style: unless AutoCaptionWidth is set, the caption width is fixed by measuring
-            // Common.U_ReferString. The box fills the rest: with Width 191 and a caption 45 wide,
+            // ControlResizer.U_ReferString. The box fills the rest: with Width 191 and a caption 45 wide,
             // the box is 145 wide at x 46.
             if (_IsTouchPanelStyle)
             {
@@ -301,7 +301,7 @@ namespace UFIDA.Retail.Components
                 lblCaption.AutoSize = AutoCaptionWidth;
                 if (!AutoCaptionWidth)
                 {
-                    lblCaption.Width = Convert.ToInt32(g.MeasureString(Common.U_ReferString, lblCaption.Font).Width);
+                    lblCaption.Width = Convert.ToInt32(g.MeasureString(ControlResizer.U_ReferString, lblCaption.Font).Width);
                 }
                 Size capSize = g.MeasureString(Caption, lblCaption.Font).ToSize();
                 // A zero-width caption hides the label, and the box then takes the whole width

@@ -400,11 +400,11 @@ namespace UFIDA.Retail.Components
             // 14) / 2 + 1 = 11. Both buttons reuse this top.
             iTop = (this.Height - size.Height) / 2 + 1;
             this.lblCaption.AutoSize = _bAutoCaptionWidth;
-            // Without auto width, the caption width is the measured width of Common.U_ReferString,
+            // Without auto width, the caption width is the measured width of ControlResizer.U_ReferString,
             // so it does not depend on the caption's own text.
             if (!this.lblCaption.AutoSize)
             {
-                lblCaption.Width = Convert.ToInt32(g.MeasureString(Common.U_ReferString, this.lblCaption.Font).Width);
+                lblCaption.Width = Convert.ToInt32(g.MeasureString(ControlResizer.U_ReferString, this.lblCaption.Font).Width);
             }
             this.lblCaption.Height = size.Height + 3;
             // Only the horizontal part of the alignment counts. The enum name is checked for

@@ -178,14 +178,14 @@ namespace UFIDA.Retail.Components
         public void ResizeSelf()
         {
             Graphics myGraphics = this.CreateGraphics();
-            // With AutoCaptionWidth false, every caption gets the width of Common.U_ReferString in
+            // With AutoCaptionWidth false, every caption gets the width of ControlResizer.U_ReferString in
             // the caption font, so fields line up regardless of caption text.
             lblCaption.AutoSize = this.AutoCaptionWidth;
             if (this.AutoCaptionWidth == false)
             {
                 //使用标准的英文字符来测试 避免中文问题
 
-                lblCaption.Width = Convert.ToInt32(myGraphics.MeasureString(Common.U_ReferString, lblCaption.Font).Width);
+                lblCaption.Width = Convert.ToInt32(myGraphics.MeasureString(ControlResizer.U_ReferString, lblCaption.Font).Width);
             }
             System.Drawing.Size MeaSize = myGraphics.MeasureString(this.Caption, lblCaption.Font).ToSize();
             // A zero-width caption hides the label and gives the text box the full width.

@@ -50,6 +50,13 @@ namespace UFIDA.Retail.Components
       /// 淡入淡出效果。   
       /// </summary>   
       public const int AW_BLEND = 0X00080000;
+      /// <summary>
+      /// 非客户区测试消息及其结果（客户区、标题栏），非客户区双击消息
+      /// </summary>
+      public const int WM_NCHITTEST = 0x0084;
+      public const int WM_NCLBUTTONDBLCLK = 0x00A3;
+      public const int HTCLIENT = 1;
+      public const int HTCAPTION = 2;
 
       /// <summary>
       /// The DLL name has a trailing space; these imports rely on the loader accepting it.

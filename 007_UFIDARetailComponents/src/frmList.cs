@@ -8,6 +8,7 @@ using System.Reflection;
 using System.Windows.Forms;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Common;
+using AppContext = UFIDA.Retail.Common.AppContext;
 using Infragistics.Win.UltraWinGrid;
 using Infragistics.Shared;
 using UFIDA.Retail.Interfaces;
@@ -64,7 +65,7 @@ namespace UFIDA.Retail.Components
         {
             InitializeComponent();
             ApplyUIText();
-            this.BackColor = UFIDA.Retail.Common.Style.Instance.MainFormColor;
+            this.BackColor = Style.Instance.MainFormColor;
             InitForm(MainForm, ListMainID);
             try
             {

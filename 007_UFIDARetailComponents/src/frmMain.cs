@@ -20,5 +20,13 @@ namespace UFIDA.Retail.Components
         {
             get { return this.Init; }
         }
+
+        /// <summary>
+        /// 单据模板号
+        /// </summary>
+        public string GetTemplateID
+        {
+            get { return this.sTemplateID; }
+        }
     }
 }

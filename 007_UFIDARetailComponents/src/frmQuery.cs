@@ -8,6 +8,7 @@ using System.Windows.Forms;
 using System.Xml;
 using System.Reflection;
 using UFIDA.Retail.Common;
+using AppContext = UFIDA.Retail.Common.AppContext;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Interfaces;
 

@@ -5,7 +5,6 @@ using System.Text;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.InputData;
 
 namespace UFIDA.Retail.Barcode //命名空间
 {
@@ -1381,7 +1380,9 @@ namespace UFIDA.Retail.Barcode //命名空间
 
         private bool JudgeIsItemFree(string strItemID)
         {
-            if (!InputData.UtilityOperate.JudgeIsItemFree(strItemID))
+            // UFIDA.Retail.InputData uses this assembly (through BarcodeInput), so it is reached by name.
+            Type utilityOperate = Type.GetType("UFIDA.Retail.InputData.UtilityOperate, UFIDA.Retail.InputData", true);
+            if (!(bool)utilityOperate.GetMethod("JudgeIsItemFree").Invoke(null, new object[] { strItemID }))
             {
                 return false;
             }

@@ -401,7 +401,7 @@ namespace UFIDA.Retail.BarcodeInput
             parser.ConnectString = SysPara.ConnectionString;
             // Only items with ftinItemModel=1 are considered by the parser.
             parser.ParentCondition = "ftinItemModel=1";
-            parser.DoParse(barCode.Trim(), ref dsItems, ref errInfo);
+            parser.DoParse(barCode.Trim(), out dsItems, out errInfo);
             // Success is signalled only by an empty errInfo. The parser does not return a status.
             if (errInfo == null || errInfo == "")
             {

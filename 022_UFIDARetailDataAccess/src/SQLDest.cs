@@ -98,7 +98,7 @@ namespace UFIDA.Retail.DataAccess
         /// <param name="strVoucherName"></param>
         /// <param name="dtmEndDate"></param>
         /// <param name="strError"></param>
-        public void ClearDatas(string strVoucherName, DateTime dtmEndDate, out string strError)
+        public void ClearDatas(string strVoucherName, DateTime dtmEndDate, ref string strError)
         {
             strError = ""; 
             string strSql = string.Format("Select * from voucherset where fchrvouchername='{0}'",EscapeSqlValue(strVoucherName));

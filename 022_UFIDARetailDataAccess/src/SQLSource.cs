@@ -331,7 +331,7 @@ namespace UFIDA.Retail.DataAccess
         /// <param name="strInput">XML格式输入字符串</param>
         /// <param name="strOutXml">输出XML字符串</param>
         /// <param name="strError">错误信息</param>
-        public void GetPrintColumnWidth(string strInput, out string strOutXml, out string strError)
+        public void GetPrintColumnWidth(string strInput, ref string strOutXml, ref string strError)
         {
             strError = "";
             strOutXml = "";

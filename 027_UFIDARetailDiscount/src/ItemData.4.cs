@@ -942,7 +942,7 @@ namespace UFIDA.Retail.Discount
                     {
                         strQuantity = objModelGiftToken.LargessQuantity.ToString((SysPara.FormatQuantity()));
                         strQuantity += UFIDA_Retail_Discount.RES_STR_INFO_0021 + objModelGiftToken.LargessAreaDescription;
-                        this.MessageBox("保存单据", "BCDJ0017", objModelGiftToken.BluePrintName, objModelGiftToken.QuomodoName, strQuantity);
+                        MessageBox("保存单据", "BCDJ0017", objModelGiftToken.BluePrintName, objModelGiftToken.QuomodoName, strQuantity);
                         check = false;
                         break;
                     }

@@ -958,7 +958,7 @@ namespace UFIDA.Retail.Discount
             object objC1 = objA1.CreateInstance(stfFrom);
 
             
-            decimal dVipPrice =objModelItem.ModelVIP.VIPUnitPrice ;
+            decimal dVipPrice =(decimal)objModelItem.ModelVIP.VIPUnitPrice ;
 
             double dQuantity = objModelItem.Quantity;
             StringBuilder sb = new StringBuilder();

@@ -11,7 +11,6 @@ using UFIDA.Retail.Utility;
 using UFIDA.Retail.GatheringReceipt.business;
 using UFIDA.Retail.NPos;
 using UFIDA.Retail.ReadCardEquipment;
-using UFIDA.Retail.NPos.Interfaces;
 using UFIDA.Retail.WebServiceAgent;
 using UFIDA.Retail.Business.Session;
 

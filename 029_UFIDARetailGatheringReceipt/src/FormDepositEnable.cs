@@ -7,7 +7,6 @@ namespace UFIDA.Retail.GatheringReceipt
     using System.Drawing;
     using System.Windows.Forms;
     using UFIDA.Retail.Business.Common;
-    using UFIDA.Retail.BusinessProxy.TransactionProxy;
     using UFIDA.Retail.Common;
     using UFIDA.Retail.Components;
     using UFIDA.Retail.DataAccess;

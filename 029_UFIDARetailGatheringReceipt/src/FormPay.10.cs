@@ -6,7 +6,6 @@ using System.Xml;
 using System.Text;
 
 using UFIDA.Retail.Components;
-using UFIDA.Retail.Component.UIProcess;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.Business.Common;
@@ -14,7 +13,6 @@ using UFIDA.Retail.BankPosInterface;
 using UFIDA.Retail.ReadCardEquipment;
 
 
-using UFIDA.Retail.Component.InputAssistant.Edit;
 
 namespace UFIDA.Retail.GatheringReceipt
 {

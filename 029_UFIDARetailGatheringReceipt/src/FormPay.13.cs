@@ -7,7 +7,6 @@ using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Interfaces;
 using System.Collections.Generic;
-using UFIDA.Retail.NPos.Interfaces.Card;
 using Crownwood.DotNetMagic.Controls;
 using UFIDA.Retail.TouchKeys;
 using Hashtable = System.Collections.Hashtable;

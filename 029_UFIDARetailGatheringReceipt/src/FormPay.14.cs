@@ -3,26 +3,18 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
 using System.Windows.Forms;
-using Model = UFIDA.Retail.Busniness.LogicLayer.SaleVouch.ReceiveVouchModel;
-using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Business.Session;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
-using UFIDA.Retail.Components.Message;
 using UFIDA.Retail.Interfaces;
-using UFIDA.Retail.NPos.DeviceManager;
-using UFIDA.Retail.NPOS.Interfaces;
 using UFIDA.Retail.TouchKeys;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.DataAccess;
-using UFIDA.Retail.Busniness.DataAccess;
 using UFIDA.Retail.NewComponents;
 using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.VipDoWith;
 using UFIDA.Retail.WebServiceAgent;
-using UFIDA.Retail.AdvPOS.MKTActivity;
-using GatheringReceiptExtendUtility;
 
 namespace UFIDA.Retail.GatheringReceipt
 {

@@ -1,19 +1,13 @@
 using System;
 using System.Data.OleDb;
 using System.Windows.Forms;
-using UFIDA.Retail.BankPosInterface.CustomerClass;
-using UFIDA.Retail.Biz.ValueObject;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Business.Session;
-using UFIDA.Retail.Business.Session.BillModels;
-using UFIDA.Retail.Business.Session.Verification;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Common.BankPosService;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Utility.Common;
 
 namespace UFIDA.Retail.GatheringReceipt
 {

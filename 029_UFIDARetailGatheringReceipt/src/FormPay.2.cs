@@ -12,20 +12,15 @@ using UFIDA.Retail.Business.Session;
 using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Interfaces;
-using UFIDA.Retail.NPos.Interfaces;
 using UFIDA.Retail.ReadCardEquipment;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.BankPosInterface;
 using UFIDA.Retail.TouchKeys;
 using UFIDA.Retail.UserControls;
 
-using UFIDA.POS.SalesRetailInterface;
 using UFIDA.Retail.Business.Common;
 
-using UFIDA.Retail.Business.Common.ControllerActionListener;
-using UFIDA.Retail.Business.Common.EventRules;
 using System.Linq;
-using UFIDA.Retail.Business.Common.VoucherAddNewServiceImp;
 
 namespace UFIDA.Retail.GatheringReceipt
 {

@@ -5,15 +5,11 @@ using System.Windows.Forms;
 
 using UFIDA.Retail.WebServiceAgent;
 using UFIDA.Retail.GatheringReceipt.Properties;
-using UFIDA.Retail.SaleSettle;
-using UFIDA.Retail.StoredCard;
-using UFIDA.Retail.BonusOperate;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Common;
 using System.Data;
 using UFIDA.Retail.Interfaces;
 
-using UFIDA.Retail.Utility.Barcode;
 
 
 namespace UFIDA.Retail.GatheringReceipt {
@@ -116,8 +112,8 @@ namespace UFIDA.Retail.GatheringReceipt {
             } else {
                 this.Close();
             }
-            if (closeForm != null) {
-                closeForm(this, e); closeForm = null;
+            if (cancelHandler != null) {
+                cancelHandler(this, e); cancelHandler = null;
             }
         }
         /// <summary>
@@ -130,8 +126,8 @@ namespace UFIDA.Retail.GatheringReceipt {
             } else {
                 this.Close();
             }
-            if (closeForm != null) {
-                closeForm(this, e); closeForm = null;
+            if (cancelHandler != null) {
+                cancelHandler(this, e); cancelHandler = null;
             }
         }
 
@@ -188,7 +184,7 @@ namespace UFIDA.Retail.GatheringReceipt {
                 myGridView.DataSource = dt;
                 myGridView.ResetGiftToken();
             } catch (Exception e) {
-                RetailMessageBox.ShowExclamation(Resources.RES_STR_INFO_0110);
+                RetailMessageBox.ShowExclamation(UFIDA_Retail_GatheringReceipt.RES_STR_INFO_0110);
                 canOpened = false;
                 return;
             }
@@ -649,7 +645,7 @@ namespace UFIDA.Retail.GatheringReceipt {
                     if (dt4 != null && dt4.Rows.Count == 1) {
                         txtMemo.ControlValue = dt4.Rows[0][0].ToString();
                     } else {
-                        txtMemo.ControlValue = string.Format(Resources.RES_STR_INFO_0111, Tools.GetStringSysPara("StoreName"));
+                        txtMemo.ControlValue = string.Format(UFIDA_Retail_GatheringReceipt.RES_STR_INFO_0111, Tools.GetStringSysPara("StoreName"));
                     }
                 } catch {
                 }

@@ -15,10 +15,8 @@ using UFIDA.Retail.Common;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.UserControls;
 using UFIDA.Retail.BankPosInterface;
-using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.VipDoWith;
-using UFIDA.Retail.WebServiceAgent.MembershipCardService;
 
 namespace UFIDA.Retail.GatheringReceipt
 {

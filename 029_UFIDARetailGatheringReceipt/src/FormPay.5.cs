@@ -8,17 +8,13 @@ namespace UFIDA.Retail.GatheringReceipt
     using System.Xml;
     using UFIDA.Retail.BankPosInterface;
     using UFIDA.Retail.Business.Common;
-    using UFIDA.Retail.Business.Common.CardPay;
-    using UFIDA.Retail.Business.Common.PayMoney;
     using UFIDA.Retail.Business.Data;
     using UFIDA.Retail.Business.Data.Classes;
-    using UFIDA.Retail.Business.Session.Classes;
     using UFIDA.Retail.Common;
     using UFIDA.Retail.Components;
     using UFIDA.Retail.DataAccess;
     using UFIDA.Retail.Interfaces;
     using UFIDA.Retail.NewComponents;
-    using UFIDA.Retail.NPos.Interfaces;
     using UFIDA.Retail.Report;
     using UFIDA.Retail.ReadCardEquipment;
     using UFIDA.Retail.Utility;
@@ -436,11 +432,11 @@ namespace UFIDA.Retail.GatheringReceipt
                 }
             }
 
-            // Handler h is invoked after every click that gets past the validation checks, whether
+            // The pay handler is invoked after every click that gets past the validation checks, whether
             // or not the save succeeded.
-            if (this.h != null)
+            if (this.payHandler != null)
             {
-                this.h(this, e);
+                this.payHandler(this, e);
             }
 
         }
@@ -545,12 +541,12 @@ namespace UFIDA.Retail.GatheringReceipt
             {
                 this.Close();
             }
-            if (this.h != null)
+            if (this.payHandler != null)
             {
-                this.h(this, e);
-                // h is cleared after one call, so a later click does not notify the same listener
+                this.payHandler(this, e);
+                // The pay handler is cleared after one call, so a later click does not notify the same listener
                 // twice. btnConfirm_Click does not clear it.
-                this.h = null;
+                this.payHandler = null;
             }
         }
 

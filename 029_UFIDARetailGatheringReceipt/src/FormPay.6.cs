@@ -3,7 +3,6 @@ using System.Data;
 using System.Windows.Forms;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Business.Common;
 using System.Collections.Generic;
 using UFIDA.Retail.Business.Session;
@@ -531,7 +530,7 @@ namespace UFIDA.Retail.GatheringReceipt
                     // Returns, full returns, unfinished presales and model calls write the
                     // stored-value card as a cancel, not a charge. The same rule is repeated in
                     // the rollback and post-commit branches below.
-                    if (gatheringData.payString == "退" || gatheringData.IsAllBackItem || gatheringData.PresellBillState == (int)PresellState.未收清未下单 || gatheringData.PresellBillState == (int)PresellState.未收尾款未下单 ||
+                    if (gatheringData.payString == "退" || gatheringData.IsAllBackItem || gatheringData.PresellBillState == 5 || gatheringData.PresellBillState == 6 ||
                 gatheringData.IsModelCall)
                     {
                         IsCancel = true;
@@ -627,7 +626,7 @@ namespace UFIDA.Retail.GatheringReceipt
                 if (!isWriteSuccess)
                 {
                     bool IsCancel = false;
-                    if (gatheringData.payString == "退" || gatheringData.IsAllBackItem || gatheringData.PresellBillState == (int)PresellState.未收清未下单 || gatheringData.PresellBillState == (int)PresellState.未收尾款未下单 ||
+                    if (gatheringData.payString == "退" || gatheringData.IsAllBackItem || gatheringData.PresellBillState == 5 || gatheringData.PresellBillState == 6 ||
                 gatheringData.IsModelCall)
                     {
                         IsCancel = true;
@@ -765,7 +764,7 @@ namespace UFIDA.Retail.GatheringReceipt
                     if (trans != null)
                     {
                         bool IsCancel = false;
-                        if (gatheringData.payString == "退" || gatheringData.IsAllBackItem || gatheringData.PresellBillState == (int)PresellState.未收清未下单 || gatheringData.PresellBillState == (int)PresellState.未收尾款未下单 ||
+                        if (gatheringData.payString == "退" || gatheringData.IsAllBackItem || gatheringData.PresellBillState == 5 || gatheringData.PresellBillState == 6 ||
                 gatheringData.IsModelCall)
                         {
                             IsCancel = true;

@@ -599,11 +599,9 @@ namespace UFIDA.Retail.GatheringReceipt
                                             oInfo.ReferenceCode = Tools.GetStringColumnValue(row1["fchrReferenceCode"]);
                                         }
 
-                                        // The original must have a 12-character reference number
-                                        // and a 6-character voucher number. On the same-day path
-                                        // the reference number is not set from the query, so this
-                                        // check reads whatever oInfo already held.
-                                        if (oInfo.ReferenceCode.Length != 12 || oInfo.VoucherCode.Length != 6)
+                                        // A same-day cancel needs the original's 6-character voucher
+                                        // number, a later refund its 12-character reference number.
+                                        if ((oInfo.BankPosType == "01" && oInfo.VoucherCode.Length != 6) || (oInfo.BankPosType == "02" && oInfo.ReferenceCode.Length != 12))
                                         {
                                             flag = false;
                                             strOutMsg = "原单银联卡收款信息错误，不能退款到银联卡！";
@@ -831,13 +829,6 @@ namespace UFIDA.Retail.GatheringReceipt
             }
 
             return self;
-        }
-
-        private static string EscapeSqlValue(object value)
-        {
-            // Doubles single quotes so a value stays inside its quoted SQL literal; null becomes
-            // an empty string.
-            return Convert.ToString(value).Replace("'", "''");
         }
 
     }

@@ -7,7 +7,6 @@ using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Business.Session;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.GatheringReceipt.business;
-using UFIDA.Retail.GatheringReceipt.ui;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.VipDoWith;
 using System.Data;
@@ -732,17 +731,6 @@ namespace UFIDA.Retail.GatheringReceipt
             }
 
             return true;
-        }
-
-        /// <summary>
-        /// 转义SQL字符串中的单引号
-        /// </summary>
-        private static string EscapeSqlText(string value)
-        {
-            // Doubling single quotes only makes the text safe inside a single-quoted T-SQL
-            // literal. Null stays null, and the result must still be wrapped in quotes by the
-            // caller.
-            return value == null ? null : value.Replace("'", "''");
         }
     }
 }

@@ -7,17 +7,12 @@ using System.Reflection;
 using System.Windows.Forms;
 using System.Xml;
 using UFIDA.Retail.Business.Common;
-using UFIDA.Retail.Businesses;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Component.editor;
-using UFIDA.Retail.Component.interfaces;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.Report;
 using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.NPos.Interfaces.DataStruct;
-using UFIDA.Retail.NPos.Interfaces;
 
 
 namespace UFIDA.Retail.GatheringReceipt
@@ -27,11 +22,6 @@ namespace UFIDA.Retail.GatheringReceipt
     /// </summary>
     public partial class FormPay : UFormBaseNew ,ICheckableForm
     {
-        /// <summary>
-        /// 是否离线
-        /// </summary>
-        protected int iOffLine = 0;
-
         /// <summary>
         /// 保存序列号
         /// </summary>

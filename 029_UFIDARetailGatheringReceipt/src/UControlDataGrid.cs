@@ -9,8 +9,6 @@ using UFIDA.Retail.Common;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Business.Session;
-using UFIDA.Retail.Business.Session.BillModels;
-using UFIDA.Retail.Business.Session.Verification;
 namespace UFIDA.Retail.GatheringReceipt
 {
     /// <summary>

@@ -3,16 +3,11 @@ using System.Data;
 using System.Windows.Forms;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Business.Data;
-using UFIDA.Retail.Muldb;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.NPosCardOperator;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Business.Session;
 using UFIDA.Retail.Business.Common;
-using UFIDA.Retail.BaseInterfaceUI.Intf;
 using UFIDA.Retail.WebServiceAgent;
-using UFIDA.Retail.NPosCPExtPlugin;
-using UFIDA.Retail.CommonForm;
 using UFIDA.Retail.GatheringReceipt.business;
 using System.Linq;
 

@@ -4,36 +4,13 @@ using System.Data;
 using System.Windows.Forms;
 using UFIDA.Retail.BankPosInterface;
 using UFIDA.Retail.Business.Common;
-using UFIDA.Retail.Business.Common.WSSaleService;
-using UFIDA.Retail.Business.Common.WSSettleService;
-using UFIDA.Retail.Business.Common.WSUDCNET;
 using UFIDA.Retail.Business.Session;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Common.Languages;
-using UFIDA.Retail.CouponsDowith;
 using UFIDA.Retail.DataAccess;
-using UFIDA.Retail.DataAccess.Scheme;
-using UFIDA.Retail.DeviceToolkit.NPos.DrawerProvider;
-using UFIDA.Retail.DeviceToolkit.NPos.IO;
-using UFIDA.Retail.Irisia.Business.CouponBusiness;
-using UFIDA.Retail.Irisia.Shared.MemberCommon;
 using UFIDA.Retail.Report;
-using UFIDA.Retail.Report.Control;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.UtilityProject;
 using UFIDA.Retail.VipDoWith;
 using UFIDA.Retail.WebServiceAgent;
-using UFIDA.Retail.WPFTouchKeys.ScreenKeys;
-using UFIDA.Retail.Business.Common.WSPaymentService;
-using UFIDA.Retail.Business.Session.SessionOperation;
-using UFIDA.Retail.Business.Common.UPOSO;
-using UFIDA.Retail.Business.Service.Foundation.CustomerBusinessObjects.PromotionAssociatedBusinessObjects;
-using UFIDA.Retail.Business.Service.Foundation.CustomerBusinessObjects;
-using UFIDA.Retail.Business.Common.MultiInterface;
-using UFIDA.Retail.Busniness.LogicLayer;
-using UFIDA.Retail.Common.Common.AuthorizeBus;
-using UFIDA.Retail.Common.FormStorage;
-using UFIDA.Retail.Common.GeneralPrinterDllMananger;
 
 namespace UFIDA.Retail.GatheringReceipt
 {

@@ -4,27 +4,15 @@ using System.Data;
 using System.Windows.Forms;
 using Infragistics.Win;
 using Infragistics.Win.UltraWinGrid;
-using UFIDA.Retail.Busniness.LogicLayer;
-using UFIDA.Retail.BusinessLogic.Utility;
-using UFIDA.Retail.CentralizedCustomerService.Business.BusinessObjects;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.DataAccess.StaticObjects;
 using UFIDA.Retail.Business.Common;
-using UFIDA.Retail.Business.Common.Settings;
 using UFIDA.Retail.Utility;
 
 using UFIDA.Retail.Components;
 using UFIDA.Retail.NewComponents;
-using SelsaRo.Retail.CentralizedCustomerService.Business.BusinessObjects;
-using UFIDA.Retail.NPos.DeviceManager.ReadCardEquipment;
 using System.Windows.Forms.VisualStyles;
-using UFIDA.Retail.NPos.DeviceManager;
-using UFIDA.Retail.NPos.DeviceManager.DeviceInterface;
-using UFIDA.Retail.Busniness.BeautyBusiness;
-using UFIDA.Retail.DataAccess.IDAO;
 using UFIDA.Retail.GatheringReceipt.business;
 using UFIDA.Retail.GatheringReceipt.Modle;
-using UFIDA.Retail.BankPos;
 using UFIDA.Retail.BankPosInterface;
 
 namespace UFIDA.Retail.GatheringReceipt

@@ -8,10 +8,7 @@ namespace UFIDA.Retail.GatheringReceipt
 	using System.Threading;
 	using System.Xml;
 	using UFIDA.Retail.Components;
-	using UFIDA.Retail.NPos.DeviceManager.Base;
 	using UFIDA.Retail.Business.Common;
-	using UFIDA.Retail.NPos.DeviceManager;
-	using RetailNewComponents;
 	using UFIDA.Retail.Common;
 	using UFIDA.Retail.Utility;
 	using System.Text;

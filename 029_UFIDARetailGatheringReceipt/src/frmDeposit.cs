@@ -3,21 +3,11 @@ using System.Windows.Forms;
 using UFIDA.Retail.BankPosInterface;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Business.Data;
-using UFIDA.Retail.Business.POS.BusinessObject;
-using UFIDA.Retail.Busniness.LogicLayer.POS;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Common.Business;
-using UFIDA.Retail.Common.Utilities;
 using UFIDA.Retail.Components;
-using UFIDA.Retail.Components.Utilities;
 using UFIDA.Retail.Interfaces;
-using UFIDA.Retail.POSControl;
 using UFIDA.Retail.ReadCardEquipment;
-using UFIDA.Retail.VipDoWith.Util;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Utility.MetaData;
-using UFIDA.Retail.Business.POS;
-using UFIDA.Retail.Business.BusinessLogic;
 
 namespace UFIDA.Retail.GatheringReceipt
 {

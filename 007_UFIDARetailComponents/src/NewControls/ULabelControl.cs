@@ -391,7 +391,7 @@ namespace UFIDA.Retail.Components.NewControls
                         this.labText.AutoSize = this.AutoCaptionWidth;
                         if (!this.AutoCaptionWidth)
                         {
-                            this.labText.Width = System.Convert.ToInt32(g.MeasureString(Common.U_ReferString, this.labText.Font).Width);
+                            this.labText.Width = System.Convert.ToInt32(g.MeasureString(ControlResizer.U_ReferString, this.labText.Font).Width);
                         }
 
                         //Label的宽和高

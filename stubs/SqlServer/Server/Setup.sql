@@ -658,6 +658,15 @@ BEGIN
     END LOOP;
 END $$;
 
+-- A uniqueidentifier put into a string column is written in upper case, as SQL Server writes it.
+CREATE OR REPLACE FUNCTION tds.uuid_citext(uuid) RETURNS citext LANGUAGE sql IMMUTABLE STRICT AS $$SELECT upper($1::text)::citext$$;
+DO $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM pg_cast WHERE castsource = 'uuid'::regtype AND casttarget = 'citext'::regtype) THEN
+        CREATE CAST (uuid AS citext) WITH FUNCTION tds.uuid_citext(uuid) AS ASSIGNMENT;
+    END IF;
+END $$;
+
 DO $$
 BEGIN
     IF NOT EXISTS (SELECT 1 FROM tds.databases WHERE name = 'master') THEN

@@ -56,6 +56,12 @@ namespace SqlServerStandIn.Engine
                         DropModule(o, drop.IsIfExists, "FN", scope);
                     }
                     return Flow.Next;
+                case DropTriggerStatement drop:
+                    foreach (var o in drop.Objects)
+                    {
+                        DropModule(o, drop.IsIfExists, "TR", scope);
+                    }
+                    return Flow.Next;
                 case DropIndexStatement drop:
                     DropIndex(drop, scope);
                     return Flow.Next;
@@ -182,7 +188,8 @@ namespace SqlServerStandIn.Engine
                 throw TsqlException.NotSupported("computed columns (" + c.ColumnIdentifier.Value + ")");
             }
             var type = Translator.TypeOf(c.DataType);
-            var sb = new StringBuilder(column).Append(' ').Append(type.PgType);
+            // An identity is an integer in PostgreSQL; decimal(p,0) identities become bigint (the comment keeps the type).
+            var sb = new StringBuilder(column).Append(' ').Append(c.IdentityOptions != null && type.Kind == SqlTypeKind.Decimal ? "bigint" : type.PgType);
             if (c.IdentityOptions != null)
             {
                 string seed = c.IdentityOptions.IdentitySeed == null ? "1" : t.Expr(c.IdentityOptions.IdentitySeed);
@@ -338,6 +345,7 @@ namespace SqlServerStandIn.Engine
             var column = info.Column(alter.ColumnIdentifier.Value) ?? throw new TsqlException(4924, 16, "ALTER TABLE ALTER COLUMN failed because column '" + alter.ColumnIdentifier.Value + "' does not exist in table '" + info.Name + "'.");
             string col = Catalog.Quote(column.PgName);
             var statements = new List<string>();
+            List<(uint oid, string name, string definition, string comment)> views = null;
             if (alter.DataType != null)
             {
                 var type = Translator.TypeOf(alter.DataType);
@@ -346,6 +354,7 @@ namespace SqlServerStandIn.Engine
                     statements.Add("ALTER TABLE " + table + " ALTER COLUMN " + col + " TYPE " + type.PgType + " USING " + Translator.ConvertSql(type, false, col));
                 }
                 statements.Add("COMMENT ON COLUMN " + table + "." + col + " IS " + Comment(column.Name, type));
+                statements = AroundDependentViews(info.Oid, statements, out views);
                 bool inKey = Convert.ToInt64(PgScalar("SELECT count(*) FROM pg_index i WHERE i.indrelid = $1 AND i.indisprimary AND $2 = ANY(i.indkey)", (long)info.Oid, (long)column.Attnum)) > 0;
                 if (alter.AlterTableAlterColumnOption == AlterTableAlterColumnOption.NotNull)
                 {
@@ -357,6 +366,72 @@ namespace SqlServerStandIn.Engine
                 }
             }
             Atomic(statements);
+            if (views != null && views.Count > 0)
+            {
+                // The views made again take the types their queries have now.
+                var comments = new List<string>();
+                foreach (var v in views)
+                {
+                    PgResult probe = null;
+                    Run(v.definition.TrimEnd(';', ' ', '\n'), new List<Npgsql.NpgsqlParameter>(), r => probe = ReadResult(r, false), System.Data.CommandBehavior.SchemaOnly);
+                    var described = Describe(probe.Schema, null);
+                    var info2 = Catalog.Table(v.name);
+                    for (int i = 0; info2 != null && i < info2.Columns.Count && i < described.Count; i++)
+                    {
+                        comments.Add("COMMENT ON COLUMN " + v.name + "." + Catalog.Quote(info2.Columns[i].PgName) + " IS " + Comment(info2.Columns[i].Name, described[i].Type));
+                    }
+                }
+                Atomic(comments);
+            }
+        }
+
+        /// <summary>
+        /// SQL Server lets a column change under the views that read it; PostgreSQL does not. The views
+        /// that depend on the table are dropped before the change and made again after it, comments and all.
+        /// </summary>
+        private List<string> AroundDependentViews(uint table, List<string> statements, out List<(uint oid, string name, string definition, string comment)> views)
+        {
+            views = new List<(uint oid, string name, string definition, string comment)>();
+            var found = views;
+            Run(@"WITH RECURSIVE dep(oid) AS (
+                    SELECT DISTINCT r.ev_class FROM pg_depend d JOIN pg_rewrite r ON r.oid = d.objid
+                    WHERE d.refobjid = $1 AND d.classid = 'pg_rewrite'::regclass AND r.ev_class <> $1
+                    UNION
+                    SELECT r.ev_class FROM dep JOIN pg_depend d ON d.refobjid = dep.oid AND d.classid = 'pg_rewrite'::regclass
+                    JOIN pg_rewrite r ON r.oid = d.objid WHERE r.ev_class <> dep.oid)
+                SELECT c.oid, quote_ident(n.nspname) || '.' || quote_ident(c.relname), pg_get_viewdef(c.oid), obj_description(c.oid, 'pg_class')
+                FROM dep JOIN pg_class c ON c.oid = dep.oid JOIN pg_namespace n ON n.oid = c.relnamespace WHERE c.relkind = 'v' ORDER BY c.oid",
+                new List<Npgsql.NpgsqlParameter> { new Npgsql.NpgsqlParameter { Value = table, NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Oid } }, r =>
+            {
+                while (r.Read())
+                {
+                    found.Add(((uint)r.GetValue(0), r.GetString(1), r.GetString(2), r.IsDBNull(3) ? null : r.GetString(3)));
+                }
+            });
+            if (views.Count == 0)
+            {
+                return statements;
+            }
+            var result = new List<string>();
+            foreach (var v in Enumerable.Reverse(views))
+            {
+                result.Add("DROP VIEW IF EXISTS " + v.name);
+            }
+            result.AddRange(statements);
+            foreach (var v in views)
+            {
+                result.Add("CREATE VIEW " + v.name + " AS " + v.definition.TrimEnd(';', ' ', '\n'));
+                if (v.comment != null)
+                {
+                    result.Add("COMMENT ON VIEW " + v.name + " IS " + Translator.Literal(v.comment));
+                }
+                var info = Catalog.Table(v.oid);
+                foreach (var c in info?.Columns ?? new List<ColumnInfo>())
+                {
+                    result.Add("COMMENT ON COLUMN " + v.name + "." + Catalog.Quote(c.PgName) + " IS " + Comment(c.Name, c.Type));
+                }
+            }
+            return result;
         }
 
         private void AlterTableDrop(AlterTableDropTableElementStatement drop, Scope scope)
@@ -610,7 +685,7 @@ namespace SqlServerStandIn.Engine
             Catalog.Changed();
             if (n == 0 && !ifExists)
             {
-                throw new TsqlException(3701, 11, "Cannot drop the " + (kind == "P" ? "procedure" : "function") + " '" + name.BaseIdentifier.Value + "', because it does not exist or you do not have permission.", false);
+                throw new TsqlException(3701, 11, "Cannot drop the " + (kind == "P" ? "procedure" : kind == "TR" ? "trigger" : "function") + " '" + name.BaseIdentifier.Value + "', because it does not exist or you do not have permission.", false);
             }
         }
 

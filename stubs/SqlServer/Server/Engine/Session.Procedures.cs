@@ -39,7 +39,7 @@ namespace SqlServerStandIn.Engine
                         {
                             throw TsqlException.NotSupported("EXEC (...) with parameters");
                         }
-                        RunDynamic(text.ToString(), new Scope { NestLevel = scope.NestLevel + 1, InProcedure = scope.InProcedure }, capture);
+                        RunDynamic(text.ToString(), new Scope { NestLevel = scope.NestLevel + 1, InProcedure = true }, capture);
                         return Flow.Next;
                     }
                 case ExecutableProcedureReference p:
@@ -363,7 +363,8 @@ namespace SqlServerStandIn.Engine
         /// <summary>sp_executesql: the statement runs in a scope of its own with the declared parameters.</summary>
         public void ExecuteSql(string statement, string declarations, List<Argument> args, Scope caller)
         {
-            var scope = new Scope { NestLevel = caller.NestLevel + 1 };
+            // Like a procedure, sp_executesql drops the #tables its statement made when it ends.
+            var scope = new Scope { NestLevel = caller.NestLevel + 1, InProcedure = true };
             var outputs = new List<(Argument, string)>();
             if (!string.IsNullOrWhiteSpace(declarations))
             {

@@ -32,7 +32,25 @@ namespace SqlServerStandIn.Engine
         private int tryDepth;
         private string gotoLabel;
 
+        private static readonly System.Collections.Concurrent.ConcurrentDictionary<string, TSqlScript> parsed = new System.Collections.Concurrent.ConcurrentDictionary<string, TSqlScript>(StringComparer.Ordinal);
+
+        /// <summary>Parses a batch (the program sends the same texts again and again: parsed once).</summary>
         public static TSqlScript Parse(string sql)
+        {
+            if (parsed.TryGetValue(sql, out var known))
+            {
+                return known;
+            }
+            var script = ParseText(sql);
+            if (parsed.Count > 5000)
+            {
+                parsed.Clear();
+            }
+            parsed[sql] = script;
+            return script;
+        }
+
+        private static TSqlScript ParseText(string sql)
         {
             var parser = new TSql110Parser(true);
             var script = (TSqlScript)parser.Parse(new StringReader(sql), out IList<ParseError> errors);

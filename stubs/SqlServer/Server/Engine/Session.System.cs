@@ -155,6 +155,11 @@ namespace SqlServerStandIn.Engine
                 case "sp_addsrvrolemember":
                 case "sp_changedbowner":
                     return true;
+                case "sp_addextendedproperty":
+                case "sp_updateextendedproperty":
+                case "sp_dropextendedproperty":
+                    // Descriptions of objects (MS_Description): the stand-in keeps none.
+                    return true;
                 case "sp_attach_db":
                 case "sp_attach_single_file_db":
                 case "sp_detach_db":
@@ -384,7 +389,11 @@ namespace SqlServerStandIn.Engine
 
         private void Dbcc(DbccStatement dbcc, Scope scope)
         {
-            var literals = dbcc.Literals.Select(l => l.Value == null ? null : Evaluate(l.Value, null, scope)).ToList();
+            // DBCC's arguments: names (written bare or in brackets) and values.
+            var literals = dbcc.Literals.Select(l => l.Value == null ? (object)l.Name
+                : l.Value is ColumnReferenceExpression c && c.MultiPartIdentifier?.Count == 1 ? c.MultiPartIdentifier.Identifiers[0].Value
+                : l.Value is IdentifierLiteral id ? id.Value
+                : Evaluate(l.Value, null, scope)).ToList();
             switch (dbcc.Command)
             {
                 case DbccCommand.CheckDB:

@@ -345,9 +345,80 @@ namespace SqlServerStandIn.Engine
             return d is SqlDataTypeReference s && s.Parameters.Count == 0 && (TypeOf(d)?.IsString ?? false);
         }
 
+        /// <summary>
+        /// SELECT @s = @s + x FROM ...: T-SQL adds each row's x in turn. The rows are numbered in the
+        /// query's order and added up by string_agg (strings) or sum (numbers); the other variables
+        /// get the last row's values. One row always comes back: with no rows, each variable keeps its value.
+        /// </summary>
+        private string AccumulatingQuery(QuerySpecification s, List<VariableReference> targets)
+        {
+            var inner = new List<string>();
+            var outer = new List<string>();
+            for (int i = 0; i < s.SelectElements.Count; i++)
+            {
+                var assign = (SelectSetVariable)s.SelectElements[i];
+                targets.Add(assign.Variable);
+                var rest = Accumulated(assign);
+                string current = Variable(assign.Variable.Name);
+                if (rest == null)
+                {
+                    string value = Expr(assign.Expression);
+                    if (assign.AssignmentKind != AssignmentKind.Equals)
+                    {
+                        value = Compound(assign.AssignmentKind, current, value);
+                    }
+                    inner.Add(value + " AS c" + i);
+                    outer.Add("CASE WHEN count(*) = 0 THEN " + current + " ELSE (array_agg(c" + i + " ORDER BY tds_rn DESC))[1] END");
+                    continue;
+                }
+                inner.Add(Expr(rest) + " AS c" + i);
+                bool text = Plpgsql || scope.Variable(assign.Variable.Name).Type.IsString;
+                string again = Variable(assign.Variable.Name);
+                outer.Add(text
+                    ? "CASE WHEN count(*) = 0 THEN " + current + " WHEN bool_or(c" + i + " IS NULL) OR " + again + " IS NULL THEN NULL ELSE " + Variable(assign.Variable.Name) + " || string_agg(CAST(c" + i + " AS text), '' ORDER BY tds_rn) END"
+                    : "CASE WHEN count(*) = 0 THEN " + current + " ELSE " + again + " + sum(c" + i + ") END");
+            }
+            var sb = new StringBuilder("SELECT ").Append(string.Join(", ", inner));
+            sb.Append(", row_number() OVER (").Append(s.OrderByClause != null ? OrderBy(s.OrderByClause) : "").Append(") AS tds_rn");
+            AppendFromWhere(sb, s);
+            return "SELECT " + string.Join(", ", outer) + " FROM (" + sb + ") tds_rows";
+        }
+
+        /// <summary>What an assignment adds to its own variable (@v = @v + a + b gives a + b), or null.</summary>
+        private static ScalarExpression Accumulated(SelectSetVariable assign)
+        {
+            if (assign.AssignmentKind == AssignmentKind.AddEquals)
+            {
+                return assign.Expression;
+            }
+            var e = assign.Expression;
+            while (e is ParenthesisExpression p)
+            {
+                e = p.Expression;
+            }
+            ScalarExpression Strip(ScalarExpression x)
+            {
+                if (x is BinaryExpression b && b.BinaryExpressionType == BinaryExpressionType.Add)
+                {
+                    if (b.FirstExpression is VariableReference v && string.Equals(v.Name, assign.Variable.Name, StringComparison.OrdinalIgnoreCase))
+                    {
+                        return b.SecondExpression;
+                    }
+                    var first = Strip(b.FirstExpression);
+                    return first == null ? null : new BinaryExpression { BinaryExpressionType = BinaryExpressionType.Add, FirstExpression = first, SecondExpression = b.SecondExpression };
+                }
+                return null;
+            }
+            return assign.Expression is BinaryExpression ? Strip(e) : null;
+        }
+
         /// <summary>The columns of a SELECT that assigns variables (SELECT @a = x, @b = y FROM ...), in order.</summary>
         public string AssignmentQuery(QuerySpecification s, List<VariableReference> targets)
         {
+            if (s.FromClause != null && s.SelectElements.OfType<SelectSetVariable>().Any(a => Accumulated(a) != null))
+            {
+                return AccumulatingQuery(s, targets);
+            }
             var sb = new StringBuilder("SELECT ");
             if (s.UniqueRowFilter == UniqueRowFilter.Distinct)
             {

@@ -1,0 +1,400 @@
+using System;
+using System.Data;
+using System.Data.SqlClient;
+using UFIDA.Retail.Business.Common;
+using UFIDA.Retail.Business.Session;
+using UFIDA.Retail.Common;
+using UFIDA.Retail.DataAccess;
+using UFIDA.Retail.Discount;
+using UFIDA.Retail.Utility;
+using VouchSession = UFIDA.Retail.Business.Session.VouchSession;
+
+namespace UFIDA.Retail.Business.Data.Classes
+{
+    /// <summary>
+    /// 零售单（销售与收款一起）的保存：把收银界面的零售单主表、商品行、收款单与储值卡商品卡号整理成
+    /// RetailVouch、RetailVouchDetail、GatheringVouch、GatheringVouchDetail、ReceiptSavingCardNO（session.bulkDataSet），
+    /// 在事务中写入并调整库存。挂账上传在线时先把单据记入会话，中断后由 DealUnNormalVouch 补存。
+    /// </summary>
+    public class RetailDataHelper : IRepaireDataHelper
+    {
+        private VouchSession.VouchSessionAgent agent = null;
+        private bool isRepair = false;
+
+        private static readonly string[] BulkTables = { "RetailVouch", "RetailVouchDetail", "GatheringVouch", "GatheringVouchDetail", "ReceiptSavingCardNO" };
+
+        #region IRepaireDataHelper 成员
+        public string Message
+        {
+            get { return agent == null ? string.Empty : agent.strErrorMsg; }
+        }
+
+        /// <summary>
+        /// 在事务中保存零售单；失败时 message 为原因，isContinue 表示已有部分写入
+        /// </summary>
+        public bool SaveVouch(ISerializableData data, IDbTransaction transaction, ref bool isContinue, ref string message)
+        {
+            RetailSession session = (RetailSession)data;
+            try
+            {
+                CreateBulkData(session, transaction);
+                bool online = IsUploadOnline(session);
+                if (online)
+                {
+                    if (agent == null)
+                    {
+                        agent = new VouchSession.VouchSessionAgent();
+                        agent.vouchType = VouchSession.VouchDataType.SaleRetail;
+                    }
+                    agent.data = session;
+                    if (!agent.InsertSession())
+                    {
+                        message = string.Format(UFIDA_Retail_Business_Data.RES_STR_INFO_0005, agent.strErrorMsg);
+                        return false;
+                    }
+                }
+                if (!WriteBulkData(session, transaction, ref isContinue, ref message))
+                {
+                    return false;
+                }
+                if (online)
+                {
+                    if (!BusinessHelper.DoUpdateOweRelations(transaction, session.bulkDataSet, 2, OweRelationMode.Retail, ref message))
+                    {
+                        return false;
+                    }
+                    if (!agent.DeleteSession())
+                    {
+                        message = string.Format(UFIDA_Retail_Business_Data.RES_STR_INFO_0006, agent.strErrorMsg);
+                        return false;
+                    }
+                }
+                return true;
+            }
+            catch (Exception ex)
+            {
+                isContinue = true;
+                message = string.Format(UFIDA_Retail_Business_Data.RES_STR_INFO_0013, ex.Message);
+                Logger.WriteLine(ex.ToString());
+                return false;
+            }
+        }
+
+        /// <summary>
+        /// 补存上次中断的零售单：本地没有该单时在新事务中写入会话中的单据
+        /// </summary>
+        public bool DealUnNormalVouch()
+        {
+            if (agent == null)
+            {
+                agent = new VouchSession.VouchSessionAgent();
+            }
+            agent.vouchType = VouchSession.VouchDataType.SaleRetail;
+            if (!agent.IsSessionExisted())
+            {
+                return string.IsNullOrEmpty(agent.strErrorMsg);
+            }
+            string sessionData = agent.GetSessionData();
+            if (!string.IsNullOrEmpty(agent.strErrorMsg))
+            {
+                return false;
+            }
+            RetailSession session;
+            try
+            {
+                session = new VouchSerializable().Deserialize(sessionData) as RetailSession;
+            }
+            catch (Exception ex)
+            {
+                Logger.WriteLine(ex.ToString());
+                session = null;
+            }
+            agent.data = session;
+            int result = agent.CheckSession();
+            if (result == 0)
+            {
+                agent.RepaireHanle = DealUnNormalVouch;
+                isRepair = true;
+                bool ret = agent.DoRepaire(session, ref agent.strErrorMsg);
+                string repairMessage = agent.strErrorMsg;
+                if (ret)
+                {
+                    agent.DeleteSession();
+                }
+                else
+                {
+                    agent.RepairSessionStatus();
+                }
+                agent.strErrorMsg = repairMessage;
+                isRepair = false;
+                return false;
+            }
+            if (result == -99)
+            {
+                agent.RepairSessionStatus();
+                agent.strErrorMsg = UFIDA_Retail_Business_Data.RES_STR_INFO_0003;
+                return false;
+            }
+            return agent.DeleteSession();
+        }
+        #endregion
+
+        /// <summary>
+        /// 挂账销售且需要上传在线核销关系
+        /// </summary>
+        public bool IsUploadOnline(RetailSession session)
+        {
+            OweCustomer oweCustomer = session.oweCustomer;
+            if (Tools.GetIntSysPara("ReceiveMethod") == 1
+                && Tools.GetBoolSysPara("IsOweSale")
+                && Tools.GetBoolSysPara("IsCreditManage")
+                && oweCustomer != null && !string.IsNullOrEmpty(oweCustomer.OweCustID))
+            {
+                return oweCustomer.IsControl || !string.IsNullOrEmpty(Tools.GetStringSysPara("StoreCreditValue"));
+            }
+            return false;
+        }
+
+        #region 补存
+        private bool DealUnNormalVouch(ISerializableData data, ref string message)
+        {
+            RetailSession session = (RetailSession)data;
+            bool isContinue = false;
+            SqlConnection connection = new SqlConnection(SysPara.ConnectionString);
+            SqlAccess.Open(connection);
+            IDbTransaction transaction = SqlAccess.BeginTransaction(connection);
+            try
+            {
+                bool ret = WriteBulkData(session, transaction, ref isContinue, ref message)
+                    && agent.CreateReportData(transaction, ref message);
+                if (!ret)
+                {
+                    transaction.Rollback();
+                    return false;
+                }
+                transaction.Commit();
+                string codes = "";
+                foreach (DataRow row in session.bulkDataSet.Tables["RetailVouch"].Rows)
+                {
+                    codes += (Tools.GetBoolColumnValue(row["fbitNegative"]) ? UFIDA_Retail_Business_Data.RES_STR_INFO_0007 : UFIDA_Retail_Business_Data.RES_STR_INFO_0008)
+                        + Tools.GetStringColumnValue(row["fchrCode"]) + "\r\n";
+                }
+                foreach (DataRow row in session.bulkDataSet.Tables["GatheringVouch"].Rows)
+                {
+                    codes += (Tools.GetBoolColumnValue(row["fbitNegative"]) ? UFIDA_Retail_Business_Data.RES_STR_INFO_0009 : UFIDA_Retail_Business_Data.RES_STR_INFO_0010)
+                        + Tools.GetStringColumnValue(row["fchrCode"]) + "\r\n";
+                }
+                message = string.Format(UFIDA_Retail_Business_Data.RES_STR_INFO_0011, codes,
+                    session.oweCustomer == null ? "" : session.oweCustomer.OCTName);
+                return true;
+            }
+            catch (Exception ex)
+            {
+                transaction.Rollback();
+                message = ex.Message;
+                return false;
+            }
+            finally
+            {
+                connection.Close();
+            }
+        }
+        #endregion
+
+        #region 保存
+        /// <summary>
+        /// 写入 bulkDataSet 的各表并调整库存（退预订不调整）
+        /// </summary>
+        private bool WriteBulkData(RetailSession session, IDbTransaction transaction, ref bool isContinue, ref string message)
+        {
+            if (isRepair)
+            {
+                foreach (string name in new string[] { "RetailVouch", "GatheringVouch" })
+                {
+                    foreach (DataRow row in session.bulkDataSet.Tables[name].Rows)
+                    {
+                        row["fbitExport"] = true;
+                    }
+                }
+            }
+            DataSet ds = new DataSet();
+            foreach (string name in BulkTables)
+            {
+                ds.Tables.Add(session.bulkDataSet.Tables[name].Copy());
+            }
+            SqlAccess.ExecuteSqlBulkCopy(transaction, SysPara.ConnectionString, ds);
+            isContinue = true;
+
+            foreach (DataRow row in session.bulkDataSet.Tables["RetailVouch"].Rows)
+            {
+                int presellState = Tools.GetIntColumnValue(row["fintPresellState"]);
+                if (presellState == (int)PresellStatus.Back || presellState == (int)PresellStatus.DeterminedBack
+                    || presellState == (int)PresellStatus.BackVirtualStocks || presellState == (int)PresellStatus.DeterminedBackVirtualStocks)
+                {
+                    continue;
+                }
+                SqlAccess.ExecuteNonQuery(transaction, CommandType.Text, "Exec [sp_ModifyItemStocks] @ReceiptID=@id, @ReceiptType='RetailVouch'",
+                    new SqlParameter("@id", Tools.GetStringColumnValue(row["fchrRetailVouchID"])));
+            }
+            return true;
+        }
+
+        /// <summary>
+        /// 按数据库各表的列整理要写入的单据，补上主键、单号与相互的关联
+        /// </summary>
+        private void CreateBulkData(RetailSession session, IDbTransaction transaction)
+        {
+            DataSet bulk = new DataSet();
+            foreach (string name in BulkTables)
+            {
+                SqlAccess.FillDataset(transaction, CommandType.Text, "SELECT * FROM " + name + " WHERE 1=2", bulk, name);
+            }
+            DataTable retailVouch = bulk.Tables["RetailVouch"];
+            DataTable retailDetail = bulk.Tables["RetailVouchDetail"];
+            DataTable gatheringVouch = bulk.Tables["GatheringVouch"];
+            DataTable gatheringDetail = bulk.Tables["GatheringVouchDetail"];
+            DataTable savingCardNO = bulk.Tables["ReceiptSavingCardNO"];
+            MDLSellBill sellBill = session.sellBill;
+
+            // 零售单
+            DataRow main = CopyRow(session.mainData.Rows[0], retailVouch);
+            DateTime billDate = main["fdtmDate"] == DBNull.Value ? DateTime.Now : Convert.ToDateTime(main["fdtmDate"]);
+            main["fdtmDate"] = billDate;
+            if (Tools.GetStringColumnValue(main["fchrRetailVouchID"]).Length == 0)
+            {
+                main["fchrRetailVouchID"] = Guid.NewGuid().ToString();
+            }
+            string retailVouchID = Tools.GetStringColumnValue(main["fchrRetailVouchID"]);
+            bool isBack = Tools.GetBoolColumnValue(main["fbitNegative"]);
+            if (Tools.GetStringColumnValue(main["fchrCode"]).Length == 0)
+            {
+                main["fchrCode"] = NewCode(transaction, sellBill == null ? "" : (isBack ? sellBill.fchrBreakCode : sellBill.fchrCode),
+                    isBack ? "退货单" : "零售单", billDate);
+            }
+            main["fbitExport"] = false;
+            retailVouch.Rows.Add(main);
+
+            // 商品行
+            ItemData itemData = session.detailData;
+            for (int i = 0; i < itemData.Count; i++)
+            {
+                DataRow source = itemData.Rows[i];
+                if (Tools.GetStringColumnValue(source["GUID"]).Length == 0)
+                {
+                    continue;
+                }
+                DataRow detail = CopyRow(source, retailDetail);
+                if (Tools.GetStringColumnValue(detail["fchrRetailVouchDetailID"]).Length == 0)
+                {
+                    detail["fchrRetailVouchDetailID"] = source["GUID"];
+                }
+                detail["fchrRetailVouchID"] = retailVouchID;
+                detail["ftinOrder"] = retailDetail.Rows.Count + 1;
+                retailDetail.Rows.Add(detail);
+            }
+
+            // 收款单
+            if (session.billData != null && session.billData.Tables.Contains("Main") && session.billData.Tables["Main"].Rows.Count > 0)
+            {
+                DataRow gathering = CopyRow(session.billData.Tables["Main"].Rows[0], gatheringVouch);
+                if (Tools.GetStringColumnValue(gathering["fchrGatheringVouchID"]).Length == 0)
+                {
+                    gathering["fchrGatheringVouchID"] = Guid.NewGuid().ToString();
+                }
+                string gatheringVouchID = Tools.GetStringColumnValue(gathering["fchrGatheringVouchID"]);
+                bool isGatheringBack = Tools.GetBoolColumnValue(gathering["fbitNegative"]);
+                if (Tools.GetStringColumnValue(gathering["fchrCode"]).Length == 0)
+                {
+                    gathering["fchrCode"] = NewCode(transaction, sellBill == null ? "" : (isGatheringBack ? sellBill.fchrBreakGathCode : sellBill.fchrGathCode),
+                        isGatheringBack ? "退款单" : "收款单", billDate);
+                }
+                gathering["fchrRetailVouchID"] = retailVouchID;
+                if (gathering["fdtmDate"] == DBNull.Value)
+                {
+                    gathering["fdtmDate"] = billDate;
+                }
+                gathering["fbitExport"] = false;
+                gatheringVouch.Rows.Add(gathering);
+                if (retailVouch.Columns.Contains("fchrGatheringVouchID"))
+                {
+                    main["fchrGatheringVouchID"] = gatheringVouchID;
+                }
+                if (session.billData.Tables.Contains("Detail"))
+                {
+                    foreach (DataRow source in session.billData.Tables["Detail"].Rows)
+                    {
+                        DataRow detail = CopyRow(source, gatheringDetail);
+                        if (Tools.GetStringColumnValue(detail["fchrGatheringVouchDetailID"]).Length == 0)
+                        {
+                            detail["fchrGatheringVouchDetailID"] = Guid.NewGuid().ToString();
+                        }
+                        detail["fchrGatheringVouchID"] = gatheringVouchID;
+                        gatheringDetail.Rows.Add(detail);
+                    }
+                }
+            }
+
+            // 储值卡商品的卡号
+            if (session.dtSavingCardNO != null)
+            {
+                foreach (DataRow source in session.dtSavingCardNO.Rows)
+                {
+                    if (source.RowState == DataRowState.Deleted)
+                    {
+                        continue;
+                    }
+                    DataRow card = CopyRow(source, savingCardNO);
+                    if (savingCardNO.Columns.Contains("fchrReceiptSavingCardNOID") && Tools.GetStringColumnValue(card["fchrReceiptSavingCardNOID"]).Length == 0)
+                    {
+                        card["fchrReceiptSavingCardNOID"] = Guid.NewGuid().ToString();
+                    }
+                    card["fchrReceiptID"] = retailVouchID;
+                    savingCardNO.Rows.Add(card);
+                }
+            }
+            session.bulkDataSet = bulk;
+        }
+
+        /// <summary>
+        /// 按列名把行的值复制为目标表的新行（只取两表都有的列）
+        /// </summary>
+        private static DataRow CopyRow(DataRow source, DataTable target)
+        {
+            DataRow row = target.NewRow();
+            foreach (DataColumn column in target.Columns)
+            {
+                if (source.Table.Columns.Contains(column.ColumnName))
+                {
+                    object value = source[column.ColumnName];
+                    if (value == null || value == DBNull.Value || (value is string && ((string)value).Length == 0 && column.DataType != typeof(string)))
+                    {
+                        continue;
+                    }
+                    try
+                    {
+                        row[column] = Convert.ChangeType(value, column.DataType);
+                    }
+                    catch (Exception)
+                    {
+                        row[column] = value;
+                    }
+                }
+            }
+            return row;
+        }
+
+        /// <summary>
+        /// 收银时已取得的单号，没有时按单据编号规则新取
+        /// </summary>
+        private static string NewCode(IDbTransaction transaction, string code, string receiptType, DateTime date)
+        {
+            if (!string.IsNullOrEmpty(code))
+            {
+                return code;
+            }
+            string err = "";
+            return ReceiptNoRule.SetNewReceiptNoWithTran(transaction, receiptType, date, ref err);
+        }
+        #endregion
+    }
+}
