@@ -55,8 +55,9 @@ namespace UFIDA.Retail.Utility
             var settings = ConfigurationManager.AppSettings;
             var builder = new SqlConnectionStringBuilder();
             builder.DataSource = settings["databaseServer"] ?? ".";
-            builder.InitialCatalog = settings["databaseName"] ?? string.Empty;
-            if (string.Equals(settings["SSPI"], "true", StringComparison.OrdinalIgnoreCase))
+            builder.InitialCatalog = settings["databaseName"] ?? "RetailStore";
+            // 与 AppConfig 一致：没有 SSPI 设置时使用 Windows 身份验证
+            if (settings["SSPI"] == null || string.Equals(settings["SSPI"], bool.TrueString, StringComparison.OrdinalIgnoreCase))
             {
                 builder.IntegratedSecurity = true;
             }

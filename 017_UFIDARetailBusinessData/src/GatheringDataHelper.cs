@@ -11,7 +11,6 @@ using UFIDA.Retail.Discount;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Business.Session;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Business.Common.ReceiveBusiness;
 using UFIDA.Retail.Business.Data.Classes;
 using UFIDA.Retail.Business.Session.VouchSession;
 using UFIDA.Retail.VipDoWith;

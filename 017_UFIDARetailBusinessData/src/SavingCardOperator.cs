@@ -241,7 +241,7 @@ namespace UFIDA.Retail.Business.Data
             catch (Exception ex)
             {
                 Logger.WriteLine(ex.ToString());
-                message = UFIDA_Retail_Business_Data.RES_STR_INFO_0024;
+                message = UFIDA_Retail_Business_Data.RES_STR_INFO_0025;
                 return false;
             }
         }

@@ -288,7 +288,7 @@ namespace UFIDA.Retail.Common
             // that call ToString() on the result therefore get "" instead of an exception.
             if (ParaName == null || ParaName.Length <= 0)
                 return "";
-            if (!hSysPara.Contains(ParaName))
+            if (hSysPara == null || !hSysPara.Contains(ParaName))
                 return "";
             // A stored null connection string is reported as "", so ConnectionString-based calls
             // get an empty string.

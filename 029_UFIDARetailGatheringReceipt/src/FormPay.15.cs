@@ -8,6 +8,7 @@ using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Utility;
+using UFIDA.Retail.Interfaces;
 
 namespace UFIDA.Retail.GatheringReceipt
 {

@@ -591,7 +591,8 @@ namespace UFIDA.Retail.GatheringReceipt
             txtAllFactSellMoney.ControlValue = (0).ToString(SysPara.FormatMoney());
             // Keeps the height from the designer before any resizing, for later restoring.
             intDefaultHeight = this.Height;
-            this.KeyboardInputMode = KeyboardInputMode.DelegateKeyboardEvent;
+            // 虚拟键盘输入模式：数字（English = 0,Chinese = 1,Numeric = 2）
+            this.KeyboardInputMode = 2;
             // With ReceiveMethod 2 the form switches to low rendering.
             if (Tools.GetIntSysPara("ReceiveMethod") == 2)
             {

@@ -7,7 +7,7 @@ namespace UFIDA.Retail.InputData
     /// <summary>
     /// 收货单外部方法类
     /// </summary>
-    public class ExteriorFunctionForReceipt
+    public partial class ExteriorFunctionForReceipt
     {
         /// <summary>
         /// 数量检查（数量不能为0）

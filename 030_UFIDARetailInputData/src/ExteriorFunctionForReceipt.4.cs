@@ -5,21 +5,13 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Reflection;
 using System.Windows.Forms;
-using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Business.Common;
-using UFIDA.Retail.Business.Domain;
-using UFIDA.Retail.BusinessService;
-using UFIDA.Retail.CommandFacade;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.DataCache;
 using UFIDA.Retail.DataExchange.Front;
 using UFIDA.Retail.NPos.DigitalScale;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.VipDoWith;
 using UFIDA.Retail.BarcodeInput;
-using UFIDA.Retail.UI;
-using UFIDA.Retail.WSProxy;
 using UFIDA.Retail.Components;
 
 namespace UFIDA.Retail.InputData

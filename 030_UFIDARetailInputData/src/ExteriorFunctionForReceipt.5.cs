@@ -8,20 +8,12 @@ using UFIDA.Retail.Utility;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using System.Xml.Serialization;
-using UFIDA.Retail.Business.BASE.Processor;
-using UFIDA.Retail.Business.Process;
 using UFIDA.Retail.Business.Common;
-using UFIDA.Retail.Business.Process.Models;
-using UFIDA.Retail.UserControls;
-using UFIDA.Retail.Business.Interface;
 using UFIDA.Retail.Business;
 using UFIDA.Retail.Report;
-using UFIDA.Retail.Business.RetailExpert;
-using UFIDA.Retail.DataExchange.WSProxy;
 using UFIDA.Retail.DataExchange.Front;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.BarcodeInput;
-using UFIDA.Retail.Business.RULTable;
 
 
 

@@ -81,7 +81,7 @@ namespace UFIDA.Retail.InputData
                     if (BusinessHelper.IsConnecttion())
                     {
                         ChangeNoOnlineOperator.OnlineSetChangeNo(ChangeNoOperationType.OtherInputDelete, dtBusiness,
-                                                                 SysPara.GetString("StoreId"), strInOutVouchID, strVouchCode, dtChangeNo, out strErrMsg);
+                                                                 SysPara.GetString("StoreId"), strInOutVouchID, strVouchCode, dtChangeNo, ref strErrMsg);
                         // Any error text from the online call blocks the deletion.
                         if (strErrMsg != string.Empty)
                         {

@@ -5,7 +5,6 @@ using System.Xml;
 using System.Collections;
 using System.Windows.Forms;
 using UFIDA.Retail.Report;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Common;
@@ -247,7 +246,7 @@ namespace UFIDA.Retail.InputData
                 if (dtVipConsumer == null || dtVipConsumer.Rows.Count == 0)
                 {
                     DataSet tempDataSet = new DataSet();
-                    int nRowCount = VIPOnlineOperater.QueryVIPConsumer(decryptValue, decryptValue, "", out errorString, out tempDataSet);
+                    int nRowCount = VIPOnlineOperater.QueryVIPConsumer(decryptValue, decryptValue, "", ref errorString, ref tempDataSet);
                     if (nRowCount == -1)
                     {
                         if (!string.IsNullOrEmpty(errorString))

@@ -7,9 +7,7 @@ using System.Windows.Forms;
 
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Common.UIUtils;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Utility.Constants;
 using System.Text;
 
 

@@ -7,7 +7,6 @@ using System.Xml.Serialization;
 
 using UFIDA.Retail.BarcodeInput;
 using UFIDA.Retail.Business.Common;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Utility;
@@ -61,7 +60,7 @@ namespace UFIDA.Retail.InputData
             MF.Height = 400;
 
             // 获取到集合ds
-            sqlsource.GetOneVoucherData("<Root TemplateName='gatheringvouch' KeyValue='" + id.ControlValue + "'/>", ds, ref where);
+            sqlsource.GetOneVoucherData("<Root TemplateName='gatheringvouch' KeyValue='" + id.ControlValue + "'/>", ds, out where);
             try
             {
                 // A binding failure is logged and reported, and the window is not shown.

@@ -7,7 +7,6 @@ using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.Report;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Utility;
 using Infragistics.Win.UltraWinGrid;
 using UFIDA.Retail.NPos.DigitalScale;

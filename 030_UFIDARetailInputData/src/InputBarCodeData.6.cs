@@ -103,7 +103,7 @@ namespace UFIDA.Retail.InputData
 			dataXml = "<Data ParentCondition=' 1=1 ' PageSize=\"20\"  PageIndex=\"" + ((currentPage == "0" || currentPage == "0") ? "1" : currentPage) + "\" TemplateName='CheckInventory' ><Where><Node Name='ftinItemModel' Value=\"1\"/></Where></Data>";
 			xmlDocument.LoadXml(dataXml);
 			SQLSource sqlSource = new SQLSource(SysPara.GetSysPara("SysConn").ToString());
-			sqlSource.GetReferData(xmlDocument.DocumentElement.OuterXml, resultSet, ref referMessage);
+			sqlSource.GetReferData(xmlDocument.DocumentElement.OuterXml, resultSet, out referMessage);
 			detailTable = resultSet.Tables[ApplicationConstraints.DetailTableName];
 			handleEvent.CalGridTotal(detailTable);
 			gridType.InvokeMember("DataSource", System.Reflection.BindingFlags.SetProperty, null, handleEvent.InitFormClass.ListGrid, new object[]

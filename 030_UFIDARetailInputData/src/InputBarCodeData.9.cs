@@ -8,14 +8,9 @@ using System.Xml.XPath;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Report;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Utility.Constant;
-using UFIDA.Retail.Utility.Reflection;
-using UFIDA.Retail.Utility.Windows;
 using Infragistics.Win.UltraWinGrid;
 using Infragistics.Win.UltraWinEditors;
-using UFIDA.Retail.Utility.CommomData;
 
 namespace UFIDA.Retail.InputData
 {

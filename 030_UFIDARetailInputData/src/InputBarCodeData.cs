@@ -10,11 +10,9 @@ using System.Globalization;
 using UFIDA.Retail.Common;
 using System.Xml.XPath;
 using System.Xml.Xsl;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.BarcodeInput;
-using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.NPos.DigitalScale;
 using UFIDA.Retail.VipDoWith;
 

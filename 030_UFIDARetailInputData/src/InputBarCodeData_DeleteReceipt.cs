@@ -3,15 +3,11 @@ using System.Data;
 using System.Windows.Forms;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
-using UFIDA.Retail.DataExchange.Front.TableMaintain;
-using UFIDA.Retail.DataExchange.Front.Warehouse;
-using UFIDA.Retail.Business.Common.StockService.Enum;
 using UFIDA.Retail.VipDoWith;
 using UFIDA.Retail.Business;
 using UFIDA.Retail.Utility;
 using System.Collections.Generic;
 using UFIDA.Retail.DataExchange.Front;
-using UFIDA.Retail.DataExchange.Front.DataDownload;
 
 namespace UFIDA.Retail.InputData
 {

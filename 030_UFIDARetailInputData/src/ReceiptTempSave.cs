@@ -1345,7 +1345,7 @@ namespace UFIDA.Retail.InputData
 
             // The page index and size are passed through exactly as they appear in the config
             // attributes.
-            sqlSource.GetReferData(@"<Root TemplateName='" + dataSourceLink + "' KeyValue='' PageSize='" + strPageSize + "' PageIndex='" + strPageIndex + "'/>", ds, ref ErrDesc);
+            sqlSource.GetReferData(@"<Root TemplateName='" + dataSourceLink + "' KeyValue='' PageSize='" + strPageSize + "' PageIndex='" + strPageIndex + "'/>", ds, out ErrDesc);
 
             // A missing or empty detail table yields null, so the grid is bound to no data.
             if (ds == null || !ds.Tables.Contains(ApplicationConstraints.DetailTableName) || ds.Tables[ApplicationConstraints.DetailTableName].Rows.Count <= 0)

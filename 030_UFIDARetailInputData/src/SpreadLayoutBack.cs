@@ -3,7 +3,6 @@ using System.Data;
 using System.Data.SqlClient;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Report;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Utility;
 
 

@@ -40,10 +40,10 @@ namespace UFIDA.Retail.InputData
             }
             else
             {
-                DateTime paymentCloseDate;
+                DateTime paymentCloseDate = DateTime.MinValue;
                 // The payment check runs only after the closing-date check passes, so at most one
                 // message is shown.
-                bResult = BusinessHelper.BillDateCompareToCheckSetoutDate(billDate, out paymentCloseDate);
+                bResult = BusinessHelper.BillDateCompareToCheckSetoutDate(billDate, ref paymentCloseDate);
                 if (!bResult)
                 {
                     RetailMessageBox.ShowExclamation(

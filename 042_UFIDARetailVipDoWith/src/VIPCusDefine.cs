@@ -1,7 +1,6 @@
 using System;
 using System.Text;
 using System.Xml;
-using UFIDA.Retail.Busniness.LogicLayer;
 
 using System.Data;
 using UFIDA.Retail.Utility;

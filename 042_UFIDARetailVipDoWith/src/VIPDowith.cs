@@ -8,7 +8,6 @@ using System.Xml;
 using System.Data.SqlClient;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Report;

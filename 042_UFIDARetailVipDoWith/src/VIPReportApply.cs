@@ -1,7 +1,6 @@
 using System;
 using UFIDA.Retail.Report;
 using System.Data;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Utility;
@@ -115,9 +114,9 @@ namespace UFIDA.Retail.VipDoWith
         {
             ExComboBox cmbPeriod = e.QueryControls["periodType"] as ExComboBox;
             string period = cmbPeriod.ControlValue;
-            ExDateTime dtStart = e.QueryControls["startDate"] as ExDateTime;
+            ExDatePicker dtStart = e.QueryControls["startDate"] as ExDatePicker;
             DateTime dtStartDate = Convert.ToDateTime(dtStart.ControlValue);
-            ExDateTime dtEnd = e.QueryControls["endDate"] as ExDateTime;
+            ExDatePicker dtEnd = e.QueryControls["endDate"] as ExDatePicker;
             DateTime dtEndDate = Convert.ToDateTime(dtEnd.ControlValue);
             ExComboBox cmbWeekStart = e.QueryControls["weekStart"] as ExComboBox;
             string weekStart = cmbWeekStart.ControlValue;

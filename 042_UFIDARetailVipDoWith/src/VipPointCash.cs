@@ -457,7 +457,7 @@ namespace UFIDA.Retail.VipDoWith
                 }
                 double maxValue = 0;
                 ExNumbericText fintMinusTotal = HandleEvent.FindControl("fintMinusTotal", args.HandleEvent.SourceForm) as ExNumbericText;
-                ExNumbericText fintMinus = HandleEvent.FindControl("fintMinus", args.HandleEvent.SourceForm) as ExNumbericText;
+                ExNumbericText fintMinusText = HandleEvent.FindControl("fintMinus", args.HandleEvent.SourceForm) as ExNumbericText;
                 if (fintMinusTotal.ControlValue != "")
                 {
                     maxValue = double.Parse(fintMinusTotal.ControlValue);
@@ -465,7 +465,7 @@ namespace UFIDA.Retail.VipDoWith
                 standardControl.IgnoreTextChange = true;
                 standardControl.TextBox.Text = setPoint;
                 standardControl.IgnoreTextChange = false;
-                fintMinus.ControlValue = nPoint.ToString();
+                fintMinusText.ControlValue = nPoint.ToString();
                 SetControlState(args.HandleEvent.SourceForm);//设置标准积分带出方式
                 if (nPoint > maxValue)
                 {

@@ -5,7 +5,7 @@ using System.Data;
 using System.Windows.Forms;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Report;
-using UFIDA.Retail.UserControls;
+using UFIDA.Retail.Components;
 
 namespace UFIDA.Retail.VipDoWith
 {

@@ -164,17 +164,44 @@ namespace UFIDA.Retail.Utility.Tests
         }
 
         [Fact]
+        public void StoredProcedureTakesValuesInOrderOrNamedParameters()
+        {
+            string procedure = table + "Get";
+            SqlAccess.ExecuteNonQuery(ConnectionString, CommandType.Text, "INSERT INTO " + table + " VALUES ('G01', N'枣', 7)");
+            SqlAccess.ExecuteNonQuery(ConnectionString, CommandType.Text,
+                "CREATE PROCEDURE " + procedure + " @code varchar(20), @min float AS SELECT fchrName FROM " + table + " WHERE fchrCode = @code AND flotQuantity >= @min");
+            try
+            {
+                DataSet ds = SqlAccess.ExecuteDataset(ConnectionString, procedure, "G01", 5);
+                Assert.Equal("枣", ds.Tables[0].Rows[0][0]);
+
+                using (SqlConnection connection = new SqlConnection(ConnectionString))
+                using (IDataReader reader = SqlAccess.ExecuteReader(connection, procedure, new SqlParameter("@min", 8), new SqlParameter("@code", "G01")))
+                {
+                    Assert.False(reader.Read());
+                }
+            }
+            finally
+            {
+                SqlAccess.ExecuteNonQuery(ConnectionString, CommandType.Text, "DROP PROCEDURE " + procedure);
+            }
+        }
+
+        [Fact]
         public void ConnectionTestReportsTheLoginError()
         {
             int errNumber = 0;
             Assert.True(SqlAccess.TestDbConnection(ConnectionString, ref errNumber));
+
+            // The sale and stock screens connect with the settings of the program's config file.
+            Assert.True(SqlAccess.TestDbConnection(SqlAccess.GetConnectionString(), ref errNumber));
 
             Assert.False(SqlAccess.TestDbConnection(ConnectionString.Replace("RetailPos1", "wrong"), ref errNumber));
             // The start-up check repairs the database for a server's error, but not for -1, an
             // unreachable server.
             Assert.Equal(18456, errNumber);
 
-            Assert.False(SqlAccess.TestDbConnection(ConnectionString.Replace("127.0.0.1,1433", "127.0.0.1,1"), ref errNumber));
+            Assert.False(SqlAccess.TestDbConnection(ConnectionString.Replace("127.0.0.1,1433", "127.0.0.1,1").Replace("Connect Timeout=30", "Connect Timeout=2"), ref errNumber));
             Assert.Equal(-1, errNumber);
         }
     }

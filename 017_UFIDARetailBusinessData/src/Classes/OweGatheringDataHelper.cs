@@ -9,6 +9,7 @@ using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Business.Session;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Business.Common;
+using VouchSession = UFIDA.Retail.Business.Session.VouchSession;
 
 namespace UFIDA.Retail.Business.Data.Classes
 {
@@ -321,7 +322,7 @@ namespace UFIDA.Retail.Business.Data.Classes
             // from the save result.
             if (!string.IsNullOrEmpty(session.gatheringVouchID))
             {
-                GatheringOperator operater = new GatheringOperator();
+                GatheringDataHelper operater = new GatheringDataHelper();
                 bool isSaleReject = session.payString.Equals("退");
                 bStatus = operater.SaveGiftToken(transaction, session.gatheringVouchID, session.dtGridView, isSaleReject, 0, ref isContinue, ref message);
                 if (!bStatus)

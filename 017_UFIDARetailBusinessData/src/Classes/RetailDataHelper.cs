@@ -74,7 +74,7 @@ namespace UFIDA.Retail.Business.Data.Classes
             catch (Exception ex)
             {
                 isContinue = true;
-                message = string.Format(UFIDA_Retail_Business_Data.RES_STR_INFO_0013, ex.Message);
+                message = string.Format(UFIDA_Retail_Business_Data.RES_STR_INFO_0019, ex.Message);
                 Logger.WriteLine(ex.ToString());
                 return false;
             }
@@ -132,7 +132,7 @@ namespace UFIDA.Retail.Business.Data.Classes
             if (result == -99)
             {
                 agent.RepairSessionStatus();
-                agent.strErrorMsg = UFIDA_Retail_Business_Data.RES_STR_INFO_0003;
+                agent.strErrorMsg = UFIDA_Retail_Business_Data.RES_STR_INFO_0020;
                 return false;
             }
             return agent.DeleteSession();

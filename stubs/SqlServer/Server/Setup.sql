@@ -667,6 +667,25 @@ BEGIN
     END IF;
 END $$;
 
+-- T-SQL triggers run in the stand-in after the statement; PostgreSQL's statement triggers keep the
+-- rows the statement inserted and deleted for them, in the session's tables tds$ins$<table oid> and
+-- tds$del$<table oid> (T-SQL's inserted and deleted).
+CREATE OR REPLACE FUNCTION tds.capture() RETURNS trigger LANGUAGE plpgsql AS $$
+DECLARE
+    ins text := 'tds$ins$' || TG_RELID;
+    del text := 'tds$del$' || TG_RELID;
+BEGIN
+    EXECUTE format('CREATE TEMP TABLE IF NOT EXISTS %I (LIKE %I.%I)', ins, TG_TABLE_SCHEMA, TG_TABLE_NAME);
+    EXECUTE format('CREATE TEMP TABLE IF NOT EXISTS %I (LIKE %I.%I)', del, TG_TABLE_SCHEMA, TG_TABLE_NAME);
+    IF TG_OP IN ('INSERT', 'UPDATE') THEN
+        EXECUTE format('INSERT INTO pg_temp.%I SELECT * FROM tds_new', ins);
+    END IF;
+    IF TG_OP IN ('DELETE', 'UPDATE') THEN
+        EXECUTE format('INSERT INTO pg_temp.%I SELECT * FROM tds_old', del);
+    END IF;
+    RETURN NULL;
+END $$;
+
 DO $$
 BEGIN
     IF NOT EXISTS (SELECT 1 FROM tds.databases WHERE name = 'master') THEN

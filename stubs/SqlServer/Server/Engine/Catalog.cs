@@ -25,6 +25,8 @@ namespace SqlServerStandIn.Engine
         public string PgName;
         public string Name;
         public char Kind;
+        /// <summary>T-SQL triggers are on this table (PostgreSQL keeps the rows of each change for them).</summary>
+        public bool HasTriggers;
         public readonly List<ColumnInfo> Columns = new List<ColumnInfo>();
 
         public ColumnInfo IdentityColumn => Columns.Find(c => c.Identity);
@@ -48,6 +50,8 @@ namespace SqlServerStandIn.Engine
         {
             this.session = session;
         }
+
+        public static int Version => Volatile.Read(ref version);
 
         public static void Changed()
         {
@@ -94,7 +98,8 @@ namespace SqlServerStandIn.Engine
             }
             info = null;
             using (var cmd = session.PgCommand(@"SELECT c.oid, c.relkind, obj_description(c.oid, 'pg_class'), n.nspname, c.relname,
-                    a.attnum, a.attname, col_description(c.oid, a.attnum), a.attidentity, format_type(a.atttypid, a.atttypmod), a.attnotnull, a.attgenerated
+                    a.attnum, a.attname, col_description(c.oid, a.attnum), a.attidentity, format_type(a.atttypid, a.atttypmod), a.attnotnull, a.attgenerated,
+                    EXISTS (SELECT 1 FROM pg_trigger t WHERE t.tgrelid = c.oid AND t.tgname LIKE 'tds_capture%')
                 FROM pg_class c JOIN pg_namespace n ON n.oid = c.relnamespace
                 JOIN pg_attribute a ON a.attrelid = c.oid AND a.attnum > 0 AND NOT a.attisdropped
                 WHERE c.oid = $1 ORDER BY a.attnum"))
@@ -113,6 +118,7 @@ namespace SqlServerStandIn.Engine
                                 Name = r.IsDBNull(2) ? r.GetString(4) : r.GetString(2),
                                 Schema = r.GetString(3),
                                 PgName = r.GetString(4),
+                                HasTriggers = r.GetBoolean(12),
                             };
                         }
                         string comment = r.IsDBNull(7) ? null : r.GetString(7);

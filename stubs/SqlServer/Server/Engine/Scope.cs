@@ -48,6 +48,9 @@ namespace SqlServerStandIn.Engine
         public string ProcName;
         public bool InProcedure;
         public int? ReturnValue;
+        /// <summary>In a trigger: the tables that hold T-SQL's inserted and deleted rows.</summary>
+        public string TriggerInserted;
+        public string TriggerDeleted;
 
         public Variable Declare(string name, SqlType type, object value = null)
         {

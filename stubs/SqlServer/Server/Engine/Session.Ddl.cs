@@ -118,8 +118,9 @@ namespace SqlServerStandIn.Engine
                 case CreateStatisticsStatement _:
                 case DropStatisticsStatement _:
                     return Flow.Next;
-                case CreateTriggerStatement _:
-                    throw TsqlException.NotSupported("triggers (CREATE TRIGGER)");
+                case TriggerStatementBody trigger:
+                    CreateTrigger(trigger, scope);
+                    return Flow.Next;
                 default:
                     throw TsqlException.NotSupported("the statement " + s.GetType().Name.Replace("Statement", "") + " (" + Translator.Text(s) + ")");
             }
@@ -673,6 +674,11 @@ namespace SqlServerStandIn.Engine
         private void DropModule(SchemaObjectName name, bool ifExists, string kind, Scope scope)
         {
             string table = ModulesTable(name);
+            TableInfo triggered = null;
+            if (kind == "TR" && FindModule(SchemaOf(name), name.BaseIdentifier.Value)?.Statement is TriggerStatementBody trigger)
+            {
+                triggered = Catalog.Table(new Translator(this, scope).ObjectName(trigger.TriggerObject.Name));
+            }
             int n = PgNonQuery("DELETE FROM " + table + " WHERE name = $1", name.BaseIdentifier.Value);
             if (kind == "FN")
             {
@@ -683,9 +689,134 @@ namespace SqlServerStandIn.Engine
             }
             Server.Modules.Clear();
             Catalog.Changed();
+            if (triggered != null && TriggersOf(triggered).Count == 0)
+            {
+                // No T-SQL trigger is left on the table: its rows need not be kept any more.
+                Atomic(new List<string>
+                {
+                    "DROP TRIGGER IF EXISTS tds_capture_insert ON " + Catalog.Quote(triggered.Schema) + "." + Catalog.Quote(triggered.PgName),
+                    "DROP TRIGGER IF EXISTS tds_capture_update ON " + Catalog.Quote(triggered.Schema) + "." + Catalog.Quote(triggered.PgName),
+                    "DROP TRIGGER IF EXISTS tds_capture_delete ON " + Catalog.Quote(triggered.Schema) + "." + Catalog.Quote(triggered.PgName),
+                });
+            }
             if (n == 0 && !ifExists)
             {
                 throw new TsqlException(3701, 11, "Cannot drop the " + (kind == "P" ? "procedure" : kind == "TR" ? "trigger" : "function") + " '" + name.BaseIdentifier.Value + "', because it does not exist or you do not have permission.", false);
+            }
+        }
+
+        // ------------------------------------------------------------ triggers
+
+        /// <summary>
+        /// A trigger is kept as T-SQL and run by the stand-in after each statement that changes its
+        /// table; PostgreSQL statement triggers on the table keep the statement's rows for it.
+        /// </summary>
+        private void CreateTrigger(TriggerStatementBody trigger, Scope scope)
+        {
+            if (trigger.TriggerType == TriggerType.InsteadOf)
+            {
+                throw TsqlException.NotSupported("INSTEAD OF triggers");
+            }
+            if (trigger.TriggerObject?.Name == null)
+            {
+                throw TsqlException.NotSupported("database and server triggers");
+            }
+            var t = new Translator(this, scope);
+            string table = t.ObjectName(trigger.TriggerObject.Name);
+            var info = Catalog.Table(table) ?? throw new TsqlException(8197, 16, "The object '" + trigger.TriggerObject.Name.BaseIdentifier.Value + "' does not exist or is invalid for this operation.");
+            StoreModule(trigger.Name, "TR", trigger, !(trigger is CreateTriggerStatement));
+            var statements = new List<string>();
+            foreach (var (op, referencing) in new[] { ("INSERT", "NEW TABLE AS tds_new"), ("UPDATE", "OLD TABLE AS tds_old NEW TABLE AS tds_new"), ("DELETE", "OLD TABLE AS tds_old") })
+            {
+                string name = "tds_capture_" + op.ToLowerInvariant();
+                statements.Add("IF NOT EXISTS (SELECT 1 FROM pg_trigger WHERE tgrelid = " + info.Oid + " AND tgname = '" + name + "') THEN CREATE TRIGGER " + name
+                    + " AFTER " + op + " ON " + Catalog.Quote(info.Schema) + "." + Catalog.Quote(info.PgName) + " REFERENCING " + referencing
+                    + " FOR EACH STATEMENT EXECUTE FUNCTION tds.capture(); END IF");
+            }
+            Atomic(new List<string> { "DO $tds$ BEGIN " + string.Join("; ", statements) + "; END $tds$" });
+        }
+
+        private readonly Dictionary<uint, List<(Module module, TriggerStatementBody body)>> triggers = new Dictionary<uint, List<(Module, TriggerStatementBody)>>();
+        private int triggersSeen = -1;
+        private readonly HashSet<uint> firing = new HashSet<uint>();
+
+        private List<(Module module, TriggerStatementBody body)> TriggersOf(TableInfo info)
+        {
+            if (triggersSeen != Catalog.Version)
+            {
+                triggers.Clear();
+                triggersSeen = Catalog.Version;
+            }
+            if (triggers.TryGetValue(info.Oid, out var list))
+            {
+                return list;
+            }
+            list = new List<(Module, TriggerStatementBody)>();
+            var names = new List<string>();
+            Run("SELECT name::text FROM " + Catalog.Quote(info.Schema) + ".\"tds$modules\" WHERE type = 'TR'", new List<Npgsql.NpgsqlParameter>(), r =>
+            {
+                while (r.Read())
+                {
+                    names.Add(r.GetString(0));
+                }
+            });
+            foreach (var name in names)
+            {
+                var module = FindModule(info.Schema, name);
+                if (module?.Statement is TriggerStatementBody body
+                    && (string.Equals(body.TriggerObject.Name.BaseIdentifier.Value, info.Name, StringComparison.OrdinalIgnoreCase)
+                        || string.Equals(body.TriggerObject.Name.BaseIdentifier.Value, info.PgName, StringComparison.OrdinalIgnoreCase)))
+                {
+                    list.Add((module, body));
+                }
+            }
+            triggers[info.Oid] = list;
+            return list;
+        }
+
+        /// <summary>Runs the table's T-SQL triggers for a statement that changed it (inserted and deleted hold its rows).</summary>
+        private void FireTriggers(TableInfo info, TriggerActionType action, Scope caller)
+        {
+            if (info == null || !info.HasTriggers)
+            {
+                return;
+            }
+            string inserted = "tds$ins$" + info.Oid;
+            string deleted = "tds$del$" + info.Oid;
+            bool first = firing.Add(info.Oid);
+            try
+            {
+                // A trigger's own changes to its table do not fire it again (RECURSIVE_TRIGGERS is off).
+                if (!first)
+                {
+                    return;
+                }
+                foreach (var (module, body) in TriggersOf(info))
+                {
+                    if (!body.TriggerActions.Any(a => a.TriggerActionType == action))
+                    {
+                        continue;
+                    }
+                    var scope = new Scope { InProcedure = true, NestLevel = caller.NestLevel + 1, ProcName = module.Name, ProcId = module.Id, TriggerInserted = inserted, TriggerDeleted = deleted };
+                    Depth++;
+                    try
+                    {
+                        Run(body.StatementList.Statements, scope);
+                    }
+                    finally
+                    {
+                        Depth--;
+                        EndScope(scope);
+                    }
+                }
+            }
+            finally
+            {
+                if (first)
+                {
+                    firing.Remove(info.Oid);
+                    PgNonQuery("DO $tds$ BEGIN IF to_regclass('pg_temp." + inserted + "') IS NOT NULL THEN TRUNCATE pg_temp.\"" + inserted + "\", pg_temp.\"" + deleted + "\"; END IF; END $tds$");
+                }
             }
         }
 

@@ -451,6 +451,8 @@ namespace SqlServerStandIn.Engine
             int count = InsertRows(target, columns, capture.Columns?.Select(c => c.Type).ToList(), capture.Rows, scope);
             RowCount = count;
             Reply.Done(NoCount ? null : count, 0xC3, false);
+            FireTriggers(Catalog.Table(target), TriggerActionType.Insert, scope);
+            RowCount = count;
             return Flow.Next;
         }
 

@@ -973,6 +973,8 @@ namespace SqlServerStandIn.Engine
             }
             RowCount = count;
             Reply.Done(NoCount ? null : count, 0xC3, false);
+            FireTriggers(info, TriggerActionType.Insert, scope);
+            RowCount = count;
             return Flow.Next;
         }
 
@@ -1035,6 +1037,15 @@ namespace SqlServerStandIn.Engine
             }
             return all.FirstOrDefault(n => n.Alias == null && string.Equals(n.SchemaObject.BaseIdentifier.Value, name, StringComparison.OrdinalIgnoreCase))
                 ?? all.FirstOrDefault(n => string.Equals(n.SchemaObject.BaseIdentifier.Value, name, StringComparison.OrdinalIgnoreCase));
+        }
+
+        /// <summary>The table an UPDATE or DELETE changes (for its triggers); null when it has none.</summary>
+        private TableInfo ChangedTable(FromClause from, TableReference target, Scope scope)
+        {
+            var t = new Translator(this, scope);
+            var found = FindTarget(from, target);
+            var info = Catalog.Table(found != null ? t.ObjectName(found.SchemaObject) : TargetName(target, t));
+            return info != null && info.HasTriggers ? info : null;
         }
 
         private Flow Update(UpdateStatement s, Scope scope)
@@ -1113,6 +1124,8 @@ namespace SqlServerStandIn.Engine
             }
             RowCount = count;
             Reply.Done(NoCount ? null : count, 0xC5, false);
+            FireTriggers(ChangedTable(spec.FromClause, spec.Target, scope), TriggerActionType.Update, scope);
+            RowCount = count;
             return Flow.Next;
         }
 
@@ -1170,6 +1183,8 @@ namespace SqlServerStandIn.Engine
             }
             RowCount = count;
             Reply.Done(NoCount ? null : count, 0xC4, false);
+            FireTriggers(ChangedTable(spec.FromClause, spec.Target, scope), TriggerActionType.Delete, scope);
+            RowCount = count;
             return Flow.Next;
         }
 

@@ -88,8 +88,10 @@ namespace SqlServerStandIn.Engine
         {
             if (TranCount > 0)
             {
-                PgNonQuery("ROLLBACK");
                 TranCount = 0;
+                savepoints.Clear();
+                savepointPending = false;
+                PgRaw("ROLLBACK");
             }
             PgNonQuery("DISCARD TEMP");
             cursors.Clear();
@@ -480,12 +482,15 @@ namespace SqlServerStandIn.Engine
             }
             if (!string.IsNullOrEmpty(savepoint) && savepoints.Contains(savepoint))
             {
+                // This also ends the statement savepoint above the user's.
                 PgRaw("ROLLBACK TO SAVEPOINT " + Catalog.Quote("user_" + savepoint.ToLowerInvariant()));
+                savepointPending = false;
                 return;
             }
             var old = TransactionDescriptor;
             TranCount = 0;
             savepoints.Clear();
+            savepointPending = false;
             PgRaw("ROLLBACK");
             Reply?.EnvChangeBinary(10, null, old);
         }
@@ -497,6 +502,12 @@ namespace SqlServerStandIn.Engine
             if (TranCount == 0)
             {
                 throw new TsqlException(628, 16, "Cannot issue SAVE TRANSACTION when there is no active transaction.", false);
+            }
+            if (savepointPending)
+            {
+                // Released first: releasing it later would release the user's savepoint with it.
+                PgRaw("RELEASE SAVEPOINT tds_statement");
+                savepointPending = false;
             }
             PgRaw("SAVEPOINT " + Catalog.Quote("user_" + (name ?? "").ToLowerInvariant()));
             savepoints.Add(name ?? "");

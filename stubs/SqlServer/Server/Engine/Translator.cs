@@ -65,6 +65,17 @@ namespace SqlServerStandIn.Engine
             }
             string schema = name.SchemaIdentifier?.Value;
             string db = name.DatabaseIdentifier?.Value;
+            if (name.Count == 1 && scope.TriggerInserted != null)
+            {
+                if (baseName.Equals("inserted", StringComparison.OrdinalIgnoreCase))
+                {
+                    return "pg_temp." + Catalog.Quote(scope.TriggerInserted);
+                }
+                if (baseName.Equals("deleted", StringComparison.OrdinalIgnoreCase))
+                {
+                    return "pg_temp." + Catalog.Quote(scope.TriggerDeleted);
+                }
+            }
             if (!string.IsNullOrEmpty(schema) && (schema.Equals("sys", StringComparison.OrdinalIgnoreCase) || schema.Equals("INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase)))
             {
                 baseName = schema + "." + baseName;

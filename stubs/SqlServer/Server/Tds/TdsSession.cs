@@ -502,13 +502,13 @@ namespace SqlServerStandIn.Tds
                 {
                     case 5:
                         Isolation(r.Byte());
-                        r.BVarChar();
+                        TransactionName(r);
                         session.BeginTransaction(null);
                         break;
                     case 7:
                     case 8:
                         {
-                            string name = r.BVarChar();
+                            string name = TransactionName(r);
                             byte flags = r.AtEnd ? (byte)0 : r.Byte();
                             if (request == 7)
                             {
@@ -521,13 +521,13 @@ namespace SqlServerStandIn.Tds
                             if ((flags & 0x01) != 0)
                             {
                                 Isolation(r.Byte());
-                                r.BVarChar();
+                                TransactionName(r);
                                 session.BeginTransaction(null);
                             }
                             break;
                         }
                     case 9:
-                        session.SaveTransaction(r.BVarChar());
+                        session.SaveTransaction(TransactionName(r));
                         break;
                     default:
                         throw TsqlException.NotSupported("the transaction manager request " + request);
@@ -540,6 +540,12 @@ namespace SqlServerStandIn.Tds
                 w.DoneToken(0xFD, Done.Error, 0, 0);
             }
             w.End();
+        }
+
+        /// <summary>A transaction name in a transaction manager request: its length byte counts bytes, not characters.</summary>
+        private static string TransactionName(TdsReader r)
+        {
+            return r.AtEnd ? "" : r.Unicode(r.Byte() / 2);
         }
 
         private void Isolation(byte level)

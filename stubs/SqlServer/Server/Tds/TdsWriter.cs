@@ -259,9 +259,14 @@ namespace SqlServerStandIn.Tds
             return t.Length < 0 || t.Length > 4000 || t.Kind == SqlTypeKind.Text || t.Kind == SqlTypeKind.NText || t.Kind == SqlTypeKind.Xml || t.Kind == SqlTypeKind.SqlVariant;
         }
 
+        /// <summary>
+        /// Decimals always go with the longest length, 17 (sign and 16 bytes). SqlClient's bulk copy
+        /// writes 16 bytes whatever length the target's metadata gives, so a shorter length would not
+        /// match what it sends back.
+        /// </summary>
         private static byte DecimalLength(byte precision)
         {
-            return precision <= 9 ? (byte)5 : precision <= 19 ? (byte)9 : precision <= 28 ? (byte)13 : (byte)17;
+            return 17;
         }
 
         public void Value(SqlType t, object value)
