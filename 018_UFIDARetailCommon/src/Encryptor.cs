@@ -6,21 +6,25 @@ namespace UFIDA.Retail.Common
 {
     /// <summary>
     /// Reversible encryption of the passwords the program keeps: the database and proxy passwords
-    /// in its config file, and (with a per-operator salt) the operator passwords. AES with a key
+    /// in its config file (Base64), and (with a per-operator salt) the operator passwords: AES with a key
     /// and IV derived from the salt; the result is Base64 text.
     /// </summary>
     public static class Encryptor
     {
         private const string KeySeed = "Retail.Common.Encryptor";
 
+        // The config file's passwords are Base64 of their UTF-8 text: the patch installer (009
+        // FrontConfigurationReader) and SqlAccess.GetConnectionString read them so.
         public static string Encrypt(string text)
         {
-            return Encrypt(text, string.Empty);
+            if (text == null) return null;
+            return Convert.ToBase64String(Encoding.UTF8.GetBytes(text));
         }
 
         public static string Decrypt(string text)
         {
-            return Decrypt(text, string.Empty);
+            if (text == null) return null;
+            return Encoding.UTF8.GetString(Convert.FromBase64String(text));
         }
 
         public static string Encrypt(string text, string salt)

@@ -10,6 +10,7 @@ using UFIDA.Retail.Utility;
 using UFIDA.Retail.Common;
 using System.Data;
 using UFIDA.Retail.Business.Common;
+using AppContext = UFIDA.Retail.Common.AppContext;
 
 namespace UFIDA.Retail.InputData
 {

@@ -9,6 +9,7 @@ using UFIDA.Retail.Components;
 using System.Data.SqlClient;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.BarcodeInput;
+using OperateType = UFIDA.Retail.Components.OperateType;
 
 namespace UFIDA.Retail.InputData
 {

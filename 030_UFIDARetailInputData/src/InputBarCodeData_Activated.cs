@@ -391,8 +391,8 @@ namespace UFIDA.Retail.InputData
             try
             {
                 HandleEvent handleEventHelper = args.HandleEvent;
-                frmDetail frmDetail = handleEventHelper.InitFormClass;
-                System.Collections.Specialized.NameValueCollection ConfigNode = args.ConfigNode;
+                var frmDetail = handleEventHelper.InitFormClass;
+                var ConfigNode = args.ConfigNode;
                 ExUltraGrid dataGrid = handleEventHelper.GetDataGrid();
                 DataSet Ds = dataGrid.DataSource as System.Data.DataSet;
                 // The detail check needs a dataset whose first table has rows. Otherwise the same

@@ -10,6 +10,7 @@ using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Utility;
 using System.Drawing;
+using AppContext = UFIDA.Retail.Common.AppContext;
 
 namespace UFIDA.Retail.InputData
 {

@@ -3,6 +3,7 @@ using System.Data;
 using System.Data.SqlClient;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Report;
+using UFIDA.Retail.Components;
 using UFIDA.Retail.Utility;
 
 
