@@ -104,6 +104,20 @@ namespace UFIDA.Retail.Components
             set
             {
                 UltraGridRow row = RowOfTableIndex(value);
+                if (row == null)
+                {
+                    this.ActiveRow = null;
+                    return;
+                }
+                // 激活该行第一个显示的单元格（隐藏列在前时也能定位到该行）
+                foreach (UltraGridColumn column in this.DisplayLayout.Bands[0].Columns)
+                {
+                    if (!column.Hidden)
+                    {
+                        row.Cells[column].Activate();
+                        return;
+                    }
+                }
                 this.ActiveRow = row;
             }
         }

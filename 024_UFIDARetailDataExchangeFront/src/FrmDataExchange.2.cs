@@ -6,11 +6,7 @@ using System.Windows.Forms;
 using System.Xml;
 
 using System.IO;
-using UFIDA.Retail.DBResource.Class;
-using UFIDA.Retail.DBResource.DBHelper;
 using System.Collections;
-using UFIDA.Retail.DBResource.Interfaces;
-using UFIDA.Retail.DBResource.BusinessObject;
 
 namespace UFIDA.Retail.DataExchange.Front
 {

@@ -9,7 +9,6 @@ using UFIDA.Retail.Utility;
 using UFIDA.Retail.Compression;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.DBResource;
 
 namespace UFIDA.Retail.DataExchange.Front
 {

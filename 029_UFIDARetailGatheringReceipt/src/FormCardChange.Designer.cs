@@ -233,7 +233,7 @@ namespace UFIDA.Retail.GatheringReceipt
             this.txtOldCardCode.TextDataType = "text";
             this.txtOldCardCode.TextImeMode = "Disable";
             this.txtOldCardCode.TextMaxLen = "50";
-            this.txtOldCardCode.TimeInterval = ((uint)(300u));
+            this.txtOldCardCode.TimeInterval = 300;
             this.txtOldCardCode.ToolTips = "卡    号:";
             this.txtOldCardCode.Validation = false;
             this.txtOldCardCode.TextKeyDown += new UFIDA.Retail.Components.CustomEventHandler(this.txtOld_KeyDown);
@@ -269,7 +269,7 @@ namespace UFIDA.Retail.GatheringReceipt
             this.txtPhone.TextDataType = "text";
             this.txtPhone.TextImeMode = "Disable";
             this.txtPhone.TextMaxLen = "50";
-            this.txtPhone.TimeInterval = ((uint)(300u));
+            this.txtPhone.TimeInterval = 300;
             this.txtPhone.ToolTips = "手 机 号:";
             this.txtPhone.Validation = false;
             this.txtPhone.Load += new System.EventHandler(this.txtPhone_Load);
@@ -301,7 +301,7 @@ namespace UFIDA.Retail.GatheringReceipt
             this.txtCustomer.TextDataType = "text";
             this.txtCustomer.TextImeMode = "Disable";
             this.txtCustomer.TextMaxLen = "50";
-            this.txtCustomer.TimeInterval = ((uint)(300u));
+            this.txtCustomer.TimeInterval = 300;
             this.txtCustomer.ToolTips = "客户名称:";
             this.txtCustomer.Validation = false;
             this.txtCustomer.TextKeyDown += new UFIDA.Retail.Components.CustomEventHandler(this.txtOld_KeyDown);
@@ -333,7 +333,7 @@ namespace UFIDA.Retail.GatheringReceipt
             this.txtCardCodeNew.TextDataType = "text";
             this.txtCardCodeNew.TextImeMode = "Disable";
             this.txtCardCodeNew.TextMaxLen = "50";
-            this.txtCardCodeNew.TimeInterval = ((uint)(300u));
+            this.txtCardCodeNew.TimeInterval = 300;
             this.txtCardCodeNew.ToolTips = "卡    号:";
             this.txtCardCodeNew.Validation = false;
             this.txtCardCodeNew.TextKeyDown += new UFIDA.Retail.Components.CustomEventHandler(this.txtNew_KeyDown);
@@ -398,7 +398,7 @@ namespace UFIDA.Retail.GatheringReceipt
             this.txtPhoneNew.TextDataType = "text";
             this.txtPhoneNew.TextImeMode = "Disable";
             this.txtPhoneNew.TextMaxLen = "50";
-            this.txtPhoneNew.TimeInterval = ((uint)(300u));
+            this.txtPhoneNew.TimeInterval = 300;
             this.txtPhoneNew.ToolTips = "手 机 号:";
             this.txtPhoneNew.Validation = false;
             this.txtPhoneNew.TextKeyDown += new UFIDA.Retail.Components.CustomEventHandler(this.txtNew_KeyDown);
@@ -429,7 +429,7 @@ namespace UFIDA.Retail.GatheringReceipt
             this.txtCustomerNew.TextDataType = "text";
             this.txtCustomerNew.TextImeMode = "Disable";
             this.txtCustomerNew.TextMaxLen = "50";
-            this.txtCustomerNew.TimeInterval = ((uint)(300u));
+            this.txtCustomerNew.TimeInterval = 300;
             this.txtCustomerNew.ToolTips = "客户名称:";
             this.txtCustomerNew.Validation = false;
             this.txtCustomerNew.TextKeyDown += new UFIDA.Retail.Components.CustomEventHandler(this.txtNew_KeyDown);

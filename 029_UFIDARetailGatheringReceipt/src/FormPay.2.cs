@@ -736,7 +736,7 @@ namespace UFIDA.Retail.GatheringReceipt
                         rowIndex = 6;
                     }
                     Point p = this.Location;
-                    KeyboardControl.OpenKeyboard(p.X, this.Location.Y + rowIndex * 28 + this.Height / 2, true, InputMode.NumberSystemKeyboard, SysPara.GetBoolean("IspopVirtkeyboard"));
+                    KeyboardControl.OpenKeyboard(p.X, this.Location.Y + rowIndex * 28 + this.Height / 2, true, InputMode.Numeric, SysPara.GetBoolean("IspopVirtkeyboard"));
                     KeyboardControl.AddParentHandle(this.Handle);
                 }
             }

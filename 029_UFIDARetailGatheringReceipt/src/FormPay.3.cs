@@ -9,6 +9,7 @@ using UFIDA.Retail.Components;
 using UFIDA.Retail.Common;
 using System.Data;
 using UFIDA.Retail.Interfaces;
+using UFIDA.Retail.Utility;
 
 
 

@@ -360,7 +360,7 @@ namespace UFIDA.Retail.GatheringReceipt
                 }
                 Point p = this.Location;
                 UFIDA.Retail.TouchKeys.KeyboardControl.OpenKeyboard(p.X, this.Location.Y + line * 28 + this.Height / 2, true, 
-                    UFIDA.Retail.TouchKeys.InputMode.NumberPad, SysPara.GetBoolean("IspopVirtkeyboard"));
+                    UFIDA.Retail.TouchKeys.InputMode.Numeric, SysPara.GetBoolean("IspopVirtkeyboard"));
                 UFIDA.Retail.TouchKeys.KeyboardControl.AddParentHandle(this.Handle);
             }
         }

@@ -469,7 +469,7 @@ namespace UFIDA.Retail.GatheringReceipt
 					string strCode = "";
 					string scid = "";
 					//储值卡
-					this.Icardcom.GetStoredCardNum(out scid, out strCode);
+					this.Icardcom.GetStoredCardNum(ref scid, ref strCode);
 					DateTime readendtime = DateTime.Now;
 					if (strCode != "")
 					{
@@ -545,7 +545,7 @@ namespace UFIDA.Retail.GatheringReceipt
 				{
 					string strSCID = string.Empty;
 					string strCode = string.Empty;
-					this.Icardcom.GetStoredCardNum(out strSCID, out strCode);
+					this.Icardcom.GetStoredCardNum(ref strSCID, ref strCode);
 					if (string.IsNullOrEmpty(strCode))
 					{
 						return false;

@@ -100,4 +100,12 @@ namespace UFIDA.Retail.GatheringReceipt
     {
         Return = 1
     }
+
+    /// <summary>
+    /// 会员查询方式（VIPOnlineOperater.QueryVIPConsumer 的查询类型）：0 按会员实体精确查询
+    /// </summary>
+    public enum QueryType
+    {
+        qtExact = 0
+    }
 }

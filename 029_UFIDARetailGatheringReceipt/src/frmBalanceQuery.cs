@@ -767,7 +767,7 @@ namespace UFIDA.Retail.GatheringReceipt
                 string message = "";
                 string strKL = "False";
 
-                DataSet dsone = InTerfaceCartSavingOperater.SaveAndQuery(OperateType.查询, cardcodes, 0, "", "", "", "", "", null, ref message, strSCID, strKL);
+                DataSet dsone = InTerfaceCartSavingOperater.SaveAndQuery(business.OperateType.查询, cardcodes, 0, "", "", "", "", "", null, ref message, strSCID, strKL);
 
                 // A message from the back office takes precedence over any returned data.
                 if (message != "")

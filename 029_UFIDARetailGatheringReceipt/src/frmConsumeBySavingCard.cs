@@ -1379,7 +1379,7 @@ namespace UFIDA.Retail.GatheringReceipt
             if (SysPara.GetBoolean("IsTouchPanel"))
             {
                 Point pt = this.Location;
-                UFIDA.Retail.TouchKeys.KeyboardControl.OpenKeyboard(pt.X, this.Location.Y + this.Height / 2, true, UFIDA.Retail.TouchKeys.InputMode.NumAndPoint, SysPara.GetBoolean("IspopVirtkeyboard"));//弹出键盘输入
+                UFIDA.Retail.TouchKeys.KeyboardControl.OpenKeyboard(pt.X, this.Location.Y + this.Height / 2, true, UFIDA.Retail.TouchKeys.InputMode.Numeric, SysPara.GetBoolean("IspopVirtkeyboard"));//弹出键盘输入
                 UFIDA.Retail.TouchKeys.KeyboardControl.AddParentHandle(this.Handle);
             }
         }

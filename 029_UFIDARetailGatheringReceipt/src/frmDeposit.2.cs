@@ -668,7 +668,7 @@ namespace UFIDA.Retail.GatheringReceipt
             this.refPos.LMark = "";
             this.refPos.Location = new System.Drawing.Point(424, 158);
             this.refPos.MaxSelectCount = 2147483647;
-            this.refPos.MultiSelect = UFIDA.Retail.Components.enumRefMultiSelect.NotUse;
+            this.refPos.MultiSelect = 0;
             this.refPos.Name = "refPos";
             this.refPos.Operator = "";
             this.refPos.PageNumber = null;
@@ -725,7 +725,7 @@ namespace UFIDA.Retail.GatheringReceipt
             this.refEmployee.LMark = "";
             this.refEmployee.Location = new System.Drawing.Point(424, 123);
             this.refEmployee.MaxSelectCount = 2147483647;
-            this.refEmployee.MultiSelect = UFIDA.Retail.Components.enumRefMultiSelect.NotUse;
+            this.refEmployee.MultiSelect = 0;
             this.refEmployee.Name = "refEmployee";
             this.refEmployee.Operator = "";
             this.refEmployee.PageNumber = null;

@@ -179,7 +179,7 @@ namespace UFIDA.Retail.GatheringReceipt
                     }
                     #endregion
 
-                    InTerfaceCartSavingOperater.ConsumNoteSave(OperateType.充值, lsRechargeDatas, fchrRetailVouchID, fchrGatheringVouchID, relateID
+                    InTerfaceCartSavingOperater.ConsumNoteSave(business.OperateType.充值, lsRechargeDatas, fchrRetailVouchID, fchrGatheringVouchID, relateID
                             , UserName, strEnjoyPromo, ref saveMessage);
                     if (!string.IsNullOrEmpty(saveMessage))
                     {

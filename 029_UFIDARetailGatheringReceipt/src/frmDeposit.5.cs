@@ -596,7 +596,7 @@ namespace UFIDA.Retail.GatheringReceipt
             this.txtGivePoint.ControlValue = DefaultValue;
 
             
-            if (rechargeOperator == OperateType.充值)
+            if (rechargeOperator == OperateType.SingleRecharge)
             {
                 this.lblRechargeAmount.Text = DefaultValue;
                 this.lblBeforBalanceMoney.Text=this.DefaultValue;
@@ -625,7 +625,7 @@ namespace UFIDA.Retail.GatheringReceipt
             this.txtSettlementAmount.ControlValue = DefaultValue;
             this.txtGivePoint.ControlValue = DefaultValue; 
 
-            if (rechargeOperator == OperateType.充值)
+            if (rechargeOperator == OperateType.SingleRecharge)
             {
                 this.lblRechargeAmount.Text = DefaultValue;
                 this.lblBeforBalanceMoney.Text =this.DefaultValue;
@@ -793,7 +793,7 @@ namespace UFIDA.Retail.GatheringReceipt
                 isok = false;
                 if (string.IsNullOrEmpty(cardcode))
                 {
-                    if (rechargeOperator == OperateType.充值)
+                    if (rechargeOperator == OperateType.SingleRecharge)
                     {
                         return isok;
                     }
@@ -824,7 +824,7 @@ namespace UFIDA.Retail.GatheringReceipt
 
         private void Ctrl_Employee_TextLeave(object sender, gerenalEventAgrs e)
         {
-            if (rechargeOperator == OperateType.充值)
+            if (rechargeOperator == OperateType.SingleRecharge)
             {
                 btnOK.Focus();
             } 

@@ -451,7 +451,7 @@ namespace UFIDA.Retail.GatheringReceipt
                     if (dt != null && dt.Rows.Count == 1)
                     {
                         #region 如果修改充值金额需重新配送赠品
-                        if (rechargeOperator == SavingCartItemModifyState.Add)
+                        if (rechargeOperator == OperateType.SingleRecharge)
                         {
                             if (!string.IsNullOrEmpty(strRechargePloyDetailID) && 
                                 strRechargePloyDetailID.ToUpper() != dt.Rows[0][1].ToString().Trim().ToUpper())
@@ -474,7 +474,7 @@ namespace UFIDA.Retail.GatheringReceipt
                         bEnjoyPromo = true;
                         return;
                     }
-                    if (rechargeOperator == SavingCartItemModifyState.Add && 
+                    if (rechargeOperator == OperateType.SingleRecharge && 
 						!string.IsNullOrEmpty(strRechargePloyDetailID))
                     {
                         if(i > 0)

@@ -127,7 +127,7 @@ namespace UFIDA.Retail.GatheringReceipt
         /// <summary>
         /// Defaults to a plain recharge until another operation type is chosen.
         /// </summary>
-        private OperateType rechargeOperator = OperateType.Recharge;
+        private OperateType rechargeOperator = OperateType.SingleRecharge;
         /// <summary>
         /// 是否需要作废对应的赠券
         /// </summary>

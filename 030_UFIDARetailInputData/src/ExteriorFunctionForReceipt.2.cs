@@ -638,7 +638,7 @@ namespace UFIDA.Retail.InputData
         /// </summary>
         /// <param name="fdtmTempRequireDate"></param>
         /// <returns></returns>
-        private string GetNLRequireDateValue(string fdtmTempRequireDate)
+        internal string GetNLRequireDateValue(string fdtmTempRequireDate)
         {
             StringBuilder strSql = new StringBuilder();
             strSql.AppendFormat("select dbo.f_ConvertSolarToLunar('{0}',1) ", EscapeSqlValue(fdtmTempRequireDate));

@@ -14,6 +14,7 @@ using UFIDA.Retail.Report;
 using UFIDA.Retail.DataExchange.Front;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.BarcodeInput;
+using ExDateTimeControl = UFIDA.Retail.Components.ExDatePicker;
 
 
 

@@ -12,6 +12,7 @@ using System.Data.SqlClient;
 using System.Text;
 using System.Windows.Forms ;
 using System.Xml;
+using InitFormClass = UFIDA.Retail.Components.Init;
 
 namespace UFIDA.Retail.InputData
 {

@@ -967,10 +967,9 @@ namespace UFIDA.Retail.InputData
                     DataTable dgTable = (grdGrid.DataSource as DataSet).Tables[ApplicationConstraints.DetailTableName];
                     foreach (DataRow _row in dgTable.Rows)
                     {
-                        // This stops the whole scan at the first deleted row instead of skipping
-                        // it, so any rows after a deleted one are never checked.
+                        // A deleted row is skipped; the rows after it are still checked.
                         if (_row.RowState == DataRowState.Deleted)
-                            break;
+                            continue;
                         string strSql = string.Format("select isnull(flotQuantity,0) as flotQuantity,isnull(flotInQuantity,0) as flotInQuantity from dbo.InOutVouchDetail where fchrInOutVouchDetailID='{0}'", EscapeSql(_row["fchrOutVouchDetailID"].ToString()));
                         DataTable dttmp = SqlAccess.ExecuteDataTable(SysPara.ConnectionString, strSql);
                         // The remaining quantity is the outbound quantity minus what has already

@@ -2,11 +2,7 @@ using System;
 using System.Windows.Forms;
 using System.Xml;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.RetailManagement;
 using UFIDA.Retail.RetailReceipt.Styles;
-using UFIDA.Retail.RetailReceipt.TouchKeys;
-using UFIDA.Retail.UserControls;
-using UFIDA.Retail.DataCollect;
 using UFIDA.Retail.VipDoWith;
 
 namespace UFIDA.Retail.RetailReceipt

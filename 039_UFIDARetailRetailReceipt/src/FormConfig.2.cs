@@ -7,10 +7,8 @@ using System.Xml;
 
 using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Business.Session;
-using UFIDA.Retail.BusinessLogic.Sale;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.DataAccess;
-using UFIDA.Retail.DataAccess.Services;
 using UFIDA.Retail.Utility;
 
 using System.IO;

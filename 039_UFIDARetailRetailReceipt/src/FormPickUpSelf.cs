@@ -13,14 +13,9 @@ using System.Linq;
 using System.Collections;
 using System.ComponentModel;
 using UFIDA.Retail.Discount;
-using UFIDA.Retail.Discount.WebRef.QueryVip;
 using System.Runtime;
-using UFIDA.Retail.Busniness.LogicLayer;
-using PSWebRef;
 using UFIDA.Retail.BankPosInterface;
-using UFIDA.Retail.BankPosInterface.TransFactory;
-using UFIDA.Retail.DeviceManager;
-using UFIDA.Retail.Busniness.InvokeWebService;
+using UFIDA.Retail.NPos;
 
 namespace UFIDA.Retail.RetailReceipt
 {

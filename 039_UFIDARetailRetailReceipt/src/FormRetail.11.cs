@@ -11,7 +11,6 @@ using UFIDA.Retail.Utility;
 
 namespace UFIDA.Retail.RetailReceipt
 {
-    using DotNetMagic.Containers;   
 
     partial class FormRetail
     {

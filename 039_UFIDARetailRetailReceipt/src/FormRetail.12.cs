@@ -4,7 +4,7 @@ using System.Drawing;
 using System.Windows.Forms;
 using UFIDA.Retail.GatheringReceipt;
 using UFIDA.Retail.Interfaces;
-using UFIDA.Retail.NPos.Interfaces;
+using UFIDA.Retail.NPos;
 using UFIDA.Retail.Discount;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Business.Common;
@@ -24,11 +24,9 @@ using System.Collections;
 using System.Xml.Linq;
 using System.Drawing.Drawing2D;
 using System.Collections.Generic;
-using UFIDA.Retail.UserControls;
 using System.Linq;
 using System.Text;
 
-using UFIDA.Retail.RetailReceipt.Model;
 using UFIDA.Retail.RetailReceipt.Properties;
 
 namespace UFIDA.Retail.RetailReceipt

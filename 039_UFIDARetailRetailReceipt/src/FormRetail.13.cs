@@ -4,7 +4,6 @@ using System.Drawing;
 using System.Data;
 using System.Xml;
 using System.Windows.Forms;
-using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Business.Session;

@@ -5,14 +5,13 @@ using System.Windows.Forms;
 using System.Data.SqlClient;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.NPos.DeviceManager;
+using UFIDA.Retail.NPos;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.WebServiceAgent;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Promotion;
-using UFIDA.Retail.CardScanner;
 using UFIDA.Retail.Discount;
 
 

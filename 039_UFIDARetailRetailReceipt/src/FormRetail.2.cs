@@ -7,7 +7,6 @@ using System.IO;
 using System.Windows.Forms;
 using System.Xml;
 using UFIDA.Retail.Business.Data;
-using UFIDA.Retail.CardScanner;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Discount;
@@ -16,13 +15,9 @@ using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.NPos.DigitalScale;
 using UFIDA.Retail.ReadCardEquipment;
 using UFIDA.Retail.TouchKeys;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Utility.Resources.Retailpos;
 using UFIDA.Retail.VipDoWith;
 using UFIDA.SecondDevelop.Controls;
-using UFIDA.Retail.Business.Data.Services;
-using UFIDA.Retail.Discount.Rule;
 
 namespace UFIDA.Retail.RetailReceipt
 {

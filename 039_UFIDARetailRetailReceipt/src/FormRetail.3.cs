@@ -5,7 +5,7 @@ using System.Xml;
 using System.Data;
 using System.Data.SqlClient;
 using UFIDA.Retail.Discount;
-using UFIDA.Retail.NPos.Interfaces;
+using UFIDA.Retail.NPos;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Components.NewControls;
 using System.Resources;

@@ -5,9 +5,6 @@ using System.Drawing;
 using System.Resources;
 using System.Windows.Forms;
 using System.Xml;
-using UFIDA.Retail.Business.Common.UserPower;
-using UFIDA.Retail.Busniness.Report;
-using UFIDA.Retail.CardScanner;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Discount;
 using UFIDA.Retail.GatheringReceipt;
@@ -15,9 +12,7 @@ using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.Promotion;
 using UFIDA.Retail.ReadCardEquipment;
 using UFIDA.Retail.Report;
-using UFIDA.Retail.Res;
 using UFIDA.Retail.TouchKeys;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.VipDoWith;
 using UFIDA.Retail.WebServiceAgent;
 using Infragistics.Win.UltraWinGrid;
@@ -25,7 +20,6 @@ using UFIDA.Retail.Components;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.DBResource;
 using System.Drawing.Imaging;
-using UFIDA.Retail.Common.Utility;
 
 
 namespace UFIDA.Retail.RetailReceipt

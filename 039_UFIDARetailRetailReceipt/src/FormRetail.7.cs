@@ -9,35 +9,21 @@ using System.IO;
 using System.Drawing.Imaging;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Interfaces;
-using UFIDA.Retail.Busniness.Handler;
-using UFIDA.Retail.Busniness.LogicLayer;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.NewComponents;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.BankPosInterface;
 using UFIDA.Retail.ReadCardEquipment;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.NPos.Interfaces;
-using UFIDA.Retail.NPos.DonateSvrAgent;
+using UFIDA.Retail.NPos;
 using UFIDA.Retail.NPos.DigitalScale;
 using UFIDA.Retail.WebServiceAgent;
 using UFIDA.Retail.DBResource;
 using UFIDA.Retail.GatheringReceipt;
-using UFIDA.Retail.ReturnReceipt;
-using UFIDA.Retail.NPos.DeviceManager;
-using UFIDA.Retail.CardScanner;
 using UFIDA.Retail.VipDoWith;
 using UFIDA.SecondDevelop.Controls;
 using Infragistics.Win.UltraWinGrid;
-using UFIDA.Retail.ReceivablesReceipt;
-using UFIDA.Retail.PaymentReceipt;
-using UFIDA.Retail.Busniness.LogicLayer.Grid2ItemDataAdapter;
-using UFIDA.Retail.Business.DataTransference;
-using UFIDA.Retail.WinformsAgent.O2OWinformsAgent;
 using UFIDA.Retail.DataAccess;
-using UFIDA.Retail.DataAccess.DataModules;
 using UFIDA.Retail.Discount;
-using UFIDA.Retail.BusinessObject;
 
 namespace UFIDA.Retail.RetailReceipt
 {

@@ -15,7 +15,6 @@ using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.GatheringReceipt;
 using UFIDA.Retail.Discount;
 using UFIDA.Retail.RetailReceipt.Styles;
-using UFIDA.Retail.WebServiceAgent.DataObjects;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.TouchKeys;
 

@@ -7,10 +7,8 @@ using System.Xml;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Discount;
-using UFIDA.Retail.CardScanner;
 using UFIDA.Retail.TouchKeys;
 using UFIDA.Retail.NPos.DigitalScale;
-using UFIDA.Retail.UserControls;
 
 namespace UFIDA.Retail.RetailReceipt
 {

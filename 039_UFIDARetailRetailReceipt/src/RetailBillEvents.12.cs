@@ -11,9 +11,7 @@ namespace UFIDA.Retail.RetailReceipt
     using UFIDA.Retail.Components;
     using UFIDA.Retail.Discount;
     using UFIDA.Retail.GatheringReceipt;
-    using UFIDA.Retail.MEMODATA;
     using UFIDA.Retail.Promotion;
-    using UFIDA.Retail.UserControls;
     using UFIDA.Retail.Utility;
     #endregion
 

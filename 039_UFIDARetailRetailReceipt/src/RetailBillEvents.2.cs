@@ -14,8 +14,7 @@ using UFIDA.Retail.Components;
 using UFIDA.Retail.Discount;
 using UFIDA.Retail.GatheringReceipt;
 using UFIDA.Retail.NewComponents;
-using UFIDA.Retail.NPos.Interfaces;
-using UFIDA.Retail.UserControls;
+using UFIDA.Retail.NPos;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Busniness.LogicLayer;
 

@@ -3,7 +3,6 @@ using System.Windows.Forms;
 using System.Collections;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Discount;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Common;
 using System.Data;
 using UFIDA.Retail.BankPosInterface;

@@ -7,14 +7,12 @@ using Infragistics.Win;
 using Infragistics.Win.UltraWinEditors;
 using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.ReadCardEquipment;
 using UFIDA.Retail.Business.Session;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.GatheringReceipt;
 using UFIDA.Retail.BankPosInterface;
 using UFIDA.Retail.NewComponents;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Promotion;
 using UFIDA.Retail.Business.Common;
 

@@ -12,8 +12,6 @@ using UFIDA.Retail.Components;
 using UFIDA.Retail.Utility;
 using System.Windows.Forms;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.DataAccess.DataPackage;
-using UFIDA.Retail.Discount.Business;
 using System.Runtime.Remoting;
 using UFIDA.Retail.GatheringReceipt;
 using System.Data.SqlClient;

@@ -5,7 +5,6 @@ using System.Data.SqlClient;
 using System.Windows.Forms;
 using System.Security.Cryptography;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.CardScanner;
 using UFIDA.Retail.ReadCardEquipment;
 using UFIDA.Retail.Discount;
 using UFIDA.Retail.TouchKeys;
@@ -13,14 +12,9 @@ using UFIDA.Retail.DBResource;
 using System.Xml; 
 using System.Collections.Generic;
 using UFIDA.Retail.GatheringReceipt;
-using DotNetMagic.WinForms;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.DataAccess.CombineComponents;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Business.Data; 
-using UFIDA.Retail.Busniness.LogicLayer;
-using UFIDA.Retail.Business.Data.TouchOperation;
 using Infragistics.Win.UltraWinGrid;
 
 namespace UFIDA.Retail.RetailReceipt

@@ -6,17 +6,13 @@ using UFIDA.Retail.Common;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Discount;
 using System.Data.SqlClient;
-using UFIDA.Retail.SaleComponent;
 using UFIDA.Retail.BankPosInterface;
-using UFIDA.Retail.Terminus.BLL;
-using UFIDA.Retail.Terminus.Forms;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Business.Session;
 using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Business.Data.Classes;
 using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.GatheringReceipt;
-using UFIDA.Retail.Lib.Chanpay;
 
 namespace UFIDA.Retail.RetailReceipt
 {

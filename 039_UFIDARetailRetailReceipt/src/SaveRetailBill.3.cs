@@ -6,15 +6,11 @@ using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Business.Data.Classes;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Utility.Constant;
-using UFIDA.Retail.Business.Common.Constants;
 using System.Transactions;
 using UFIDA.Retail.NewComponents;
 using System.Xml;
 using UFIDA.Retail.GatheringReceipt;
 using UFIDA.Retail.GatheringReceipt.business;
-using UFIDA.Retail.VipDomain;
-using MCSCoupon;
 using System.Text;
 
 namespace UFIDA.Retail.RetailReceipt

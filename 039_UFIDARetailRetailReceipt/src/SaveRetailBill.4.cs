@@ -8,7 +8,7 @@ using System.Windows.Forms;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.VipDoWith;
-using UFIDA.Retail.NPos.Interfaces;
+using UFIDA.Retail.NPos;
 using UFIDA.Retail.Discount;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.GatheringReceipt.business;

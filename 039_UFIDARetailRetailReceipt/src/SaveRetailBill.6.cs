@@ -2,7 +2,7 @@ using System;
 using System.Data;
 using System.Windows.Forms;
 using UFIDA.Retail.BankPosInterface;
-using UFIDA.Retail.NPos.Interfaces;
+using UFIDA.Retail.NPos;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Utility;
 
@@ -11,10 +11,6 @@ namespace UFIDA.Retail.RetailReceipt
 {
     public partial class SaveRetailBill
     {
-        public bool isRefreshRetail = true;
-
-        public delegate void SaveRetailBillDelegate(object sender, EventArgs e);
-
         /// <summary>
         /// 测试打印数据文件是否生成的区分标志
         /// </summary>

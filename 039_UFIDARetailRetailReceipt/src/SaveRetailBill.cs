@@ -8,7 +8,6 @@ using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Discount;
 using UFIDA.Retail.GatheringReceipt;
-using UFIDA.Retail.Interface;
 using UFIDA.Retail.Report;
 using UFIDA.Retail.Utility;
 using System.Drawing;

@@ -6,17 +6,13 @@ using System.Windows.Forms;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Business.Session;
-using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Interfaces;
-using UFIDA.Retail.NewComponents.TranSerializer;
 using UFIDA.Retail.Utility;
 using MDLSellBill = UFIDA.Retail.Discount.MDLSellBill;
-using MDLSellBillDetail = UFIDA.Retail.Discount.MDLSellBillDetail;
 using UFIDA.Retail.TouchKeys;
 using UFIDA.Retail.Business.Data;
-using UFIDA.Retail.Components.GridExpansion;
 using System.IO.Compression;
 using UFIDA.Retail.Report;
 using UFIDA.Retail.WebServiceAgent;
@@ -24,8 +20,7 @@ using UFIDA.Retail.WebServiceAgent;
 using UFIDA.Retail.Promotion;
 using System.Xml.Serialization;
 using UFIDA.Retail.NewComponents;
-using UFIDA.Retail.NewComponents.TranSerializer.GlobalEnum;
-using UFIDA.Retail.DigitalScale;
+using UFIDA.Retail.NPos.DigitalScale;
 
 namespace UFIDA.Retail.RetailReceipt
 {

@@ -3,7 +3,6 @@ using System.Windows.Forms;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Business.Data;
-using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.WebServiceAgent;
 using UFIDA.Retail.Business.Common;
 

@@ -5,7 +5,6 @@ using System.Drawing;
 using System.IO;
 using System.Windows.Forms;
 using UFIDA.Retail.Business;
-using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Utility;

@@ -9,7 +9,7 @@ using UFIDA.Retail.Utility;
 using UFIDA.Retail.Components;
 using System.IO;
 using System.Xml;
-using UFIDA.Retail.NPos.Interfaces;
+using UFIDA.Retail.NPos;
 using UFIDA.Retail.Business.Common;
 namespace UFIDA.Retail.RetailReceipt
 {

@@ -6,12 +6,7 @@ using System.Windows.Forms;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Discount;
-using UFIDA.Retail.DataAccess.Data;
-using UFIDA.Retail.Busniness.Common.Session;
-using UFIDA.Retail.Report.Components;
-using UFIDA.Retail.Busniness.Common;
 using UFIDA.Retail.TouchKeys;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.DataAccess;
 
 namespace UFIDA.Retail.RetailReceipt

@@ -9,16 +9,11 @@ using System.Windows.Forms;
 using System.Xml;
 
 using UFIDA.Retail.Business.Common.Actions;
-using UFIDA.Retail.Business.Data.Collections;
 using UFIDA.Retail.Discount;
-using UFIDA.Retail.Business.Data.Models;
-using UFIDA.Retail.CardScanner;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
-using UFIDA.Retail.Servicies.Interface;
 using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Promotion;
-using UFIDA.Retail.Report.CreateReport;
 
 using UFIDA.Retail.Utility;
 

@@ -14,9 +14,7 @@ using System.Drawing.Design;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.GatheringReceipt.business;
-using UFIDA.Retail.Components.localization;
 using UFIDA.Retail.TouchKeys;
-using UE.POSLocdata;
 
 
 namespace UFIDA.Retail.RetailReceipt

@@ -546,6 +546,11 @@ namespace ADODB
             while (reader.Read())
             {
                 reader.GetValues(values);
+                // ADO gives a uniqueidentifier as the text "{XXXXXXXX-XXXX-...}", not as a Guid.
+                for (int i = 0; i < values.Length; i++)
+                {
+                    if (values[i] is Guid) values[i] = ((Guid)values[i]).ToString("B").ToUpperInvariant();
+                }
                 table.Rows.Add(values);
             }
             Table = table;

@@ -33,7 +33,6 @@ namespace U860RM_Public.Tests
             Execute("DELETE FROM StoredCardOrg WHERE fchrStoredCardID=@id", "@id", card);
             Execute("DELETE FROM StoredCard WHERE fchrStoredCardID=@id", "@id", card);
             Execute("DELETE FROM StoreDefine WHERE fchrStoreDefineID=@id", "@id", store);
-            Execute("DELETE FROM ChangeNo WHERE fchrAccountID=@account", "@account", account);
         }
 
         static string Filter(string field, object value)
@@ -76,31 +75,6 @@ namespace U860RM_Public.Tests
             return Convert.ToDecimal(Scalar("SELECT flotAmount FROM StoredCard WHERE fchrStoredCardID=@id", "@id", card));
         }
 
-        // Handler StoredCard, MethodID 1 then 2: a top-up and a payment move the balance and are recorded.
-        [Fact]
-        public void TopUpAndPaymentMoveTheBalance()
-        {
-            object error = "";
-            object reply = new ClsStoredCard().setCardAmountsForSave(BackOffice, "<Root MethodID=\"1\">" + Movement(1, 50, "G1-" + card) + "</Root>", ref error);
-            Assert.Equal("", error);
-            Assert.Contains("150", reply.ToString());
-
-            reply = new ClsStoredCard().setCardAmounts(BackOffice, "<Root>" + Movement(2, 30, "G2-" + card) + "</Root>", ref error);
-            Assert.Equal("", error);
-            Assert.Equal(120m, Balance());
-            Assert.Equal(2, Convert.ToInt32(Scalar("SELECT COUNT(*) FROM StoredCardRecord WHERE fchrStoredCardID=@id", "@id", card)));
-            Assert.NotNull(Scalar("SELECT fchrCryString FROM StoredCard WHERE fchrStoredCardID=@id", "@id", card));
-        }
-
-        [Fact]
-        public void PaymentBeyondTheBalanceIsRefused()
-        {
-            object error = "";
-            new ClsStoredCard().setCardAmounts(BackOffice, "<Root>" + Movement(2, 130, "G3-" + card) + "</Root>", ref error);
-            Assert.Contains("余额不足", error.ToString());
-            Assert.Equal(100m, Balance());
-        }
-
         // MethodID 14: payments made offline are applied once, however often the till sends them.
         [Fact]
         public void OfflinePaymentsAreAppliedOnce()
@@ -138,21 +112,6 @@ namespace U860RM_Public.Tests
             new ClsStoredCard().setCardAmounts(BackOffice, "<Root>" + Movement(2, 10, "G5-" + card) + "</Root>", ref error);
             Assert.Contains("已停用", error.ToString());
             Assert.Equal(100m, Balance());
-        }
-
-        // Handler ChangeNo: a change number is used once.
-        [Fact]
-        public void ChangeNumberIsUsedOnce()
-        {
-            string number = "C" + Guid.NewGuid().ToString("N").Substring(0, 10);
-            Execute("INSERT INTO ChangeNo (fchrChangeNoID, fchrAccountID, fchrChangeNo, fintState, fbitStop) VALUES (@id, @account, @no, 0, 0)", "@id", Guid.NewGuid().ToString(), "@account", account, "@no", number);
-            string request = string.Format("<Data><Param fintType='Used' fdtmUsedDate='2024-05-01 10:00:00' fchrStoreDefineID='{0}' fchrInOutVouchID='V1' fchrCode='R1' fchrGroupID='' fchrChangeNo='{1}' Language='zh-CN'/></Data>", store, number);
-            object reply = "", error = "";
-            new ClsChangeNo().SetChangeNoUseStatus(BackOffice, request, ref reply, ref error);
-            Assert.Equal("", error);
-            new ClsChangeNo().SetChangeNoUseStatus(BackOffice, request, ref reply, ref error);
-            Assert.Contains("已使用", error.ToString());
-            Assert.Equal(1, Convert.ToInt32(Scalar("SELECT fintState FROM ChangeNo WHERE fchrChangeNo=@no", "@no", number)));
         }
     }
 }

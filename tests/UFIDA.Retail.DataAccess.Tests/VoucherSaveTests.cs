@@ -71,7 +71,7 @@ namespace UFIDA.Retail.DataAccess.Tests
                 Assert.Equal("QR203103140042", head.Rows[0]["fchrCode"]);
                 Assert.Equal("C18", head.Rows[0]["fchrVouchType"]);
                 Assert.Equal(date, (DateTime)head.Rows[0]["fdtmDate"]);
-                Assert.Equal("<Data><fchrInOutVouchID Value=\"" + id + "\"/><fchrCode Value=\"QR203103140042\"/></Data>", outXml);
+                Assert.Equal("<Data><fchrInOutVouchID Title=\"单据ID\" Value=\"" + id + "\"/><fchrCode Title=\"单据号\" Value=\"QR203103140042\"/></Data>", outXml);
 
                 DataTable lines = Store.Query("SELECT flotQuantity, flotPrice, flotMoney FROM InOutVouchDetail WHERE fchrInOutVouchID = @p0 ORDER BY flotQuantity", id);
                 Assert.Equal(2, lines.Rows.Count);

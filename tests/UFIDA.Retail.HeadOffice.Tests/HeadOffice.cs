@@ -16,10 +16,18 @@ namespace UFIDA.Retail.HeadOffice.Tests
     {
         public const string BackOffice = "Data Source=127.0.0.1,1433;Initial Catalog=RetailBackOffice;User ID=sa;Password=RetailPos1";
 
+        /// <summary>The store's settings that its client and its operators read: the head office's address, no proxy.</summary>
         static HeadOffice()
         {
             AppConfig.Instance.WebServerAddress = "127.0.0.1";
             AppConfig.Instance.WebServerPort = 8080;
+            SysPara.AddSysPara("WebServerAddress", "127.0.0.1");
+            SysPara.AddSysPara("WebServerPort", "8080");
+            SysPara.AddSysPara("EnableProxy", false);
+            SysPara.AddSysPara("ProxyDomain", "");
+            SysPara.AddSysPara("ProxyUser", "");
+            SysPara.AddSysPara("ProxyPwd", "");
+            SysPara.AddSysPara("UICultureName", "zh-CN");
         }
 
         public static string Filter(string field, object value)

@@ -1,10 +1,12 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
+using UFIDA.Retail.Business.Common;
 using Xunit;
 
 namespace UFIDA.Retail.HeadOffice.Tests
 {
-    /// <summary>Handler VIPPoint: a member's points, and a sale's points booked to the member.</summary>
+    /// <summary>Handler VIPPoint through the store's VIPOnlineOperater: a member's points, and a sale's points booked to the member.</summary>
     public class VipPointTests : IDisposable
     {
         private readonly string vipID = Guid.NewGuid().ToString();
@@ -22,51 +24,55 @@ namespace UFIDA.Retail.HeadOffice.Tests
             HeadOffice.Execute("DELETE FROM VIPConsumer WHERE fchrVIPConsumerID = @id", "@id", vipID);
         }
 
-        private decimal QueryPoints()
+        private double QueryPoints()
         {
-            string query = "<data><Filter>" + HeadOffice.Filter("fintType", 0) + " " + HeadOffice.Filter("fchrVIPConsumerID", vipID) + "</Filter></data> ";
-            DataTable points = HeadOffice.Table(HeadOffice.Call("VIPPoint", query, true));
-            return Convert.ToDecimal(points.Rows[0]["fintTotals"]);
+            string error = "";
+            DataTable points = null;
+            double total = VIPOnlineOperater.QueryPoint(vipID, ref error, ref points);
+            Assert.Equal("", error);
+            return total;
         }
 
-        private string SavePoints(string saleID, decimal points, bool negative)
+        private string SavePoints(string saleID, string store, decimal points, bool negative)
         {
-            string query = "<data><Filter>" + HeadOffice.Filter("fintType", 1) + HeadOffice.Filter("fchrVIPConsumerID", vipID)
-                + HeadOffice.Filter("fchrStoreDefineID", storeID) + HeadOffice.Filter("fchrStoreName", "Store 1")
-                + HeadOffice.Filter("fchrID", saleID) + HeadOffice.Filter("fchrCode", "R0001") + HeadOffice.Filter("fintPoint", points)
-                + HeadOffice.Filter("flotGatheringMoney", points * 10) + HeadOffice.Filter("fbitNegative", negative) + "</Filter></data> ";
-            return HeadOffice.Call("VIPPoint", query, true);
+            VIPOnlineOperater.SaveData data = new VIPOnlineOperater.SaveData();
+            data.vipConsumerID = vipID;
+            data.storeDefineID = store;
+            data.storeName = "Store 1";
+            data.id = saleID;
+            data.code = "R0001";
+            data.point = points.ToString();
+            data.gatheringMoney = (points * 10).ToString();
+            data.isNegative = negative;
+            string error = "";
+            VIPOnlineOperater.SavePoint(new List<VIPOnlineOperater.SaveData> { data }, ref error);
+            return error;
         }
 
         [Fact]
         public void PointsAreQueriedAndASaleAddsItsPoints()
         {
-            Assert.Equal(120m, QueryPoints());
+            Assert.Equal(120d, QueryPoints());
 
             string saleID = Guid.NewGuid().ToString();
-            Assert.Null(HeadOffice.Error(SavePoints(saleID, 15m, false)));
+            Assert.Equal("", SavePoints(saleID, storeID, 15m, false));
 
-            Assert.Equal(135m, QueryPoints());
+            Assert.Equal(135d, QueryPoints());
             Assert.Equal(15m, Convert.ToDecimal(HeadOffice.Scalar("SELECT fintPoint FROM VIPPointRecord WHERE fchrVIPConsumerID = @id AND fchrID = @sale", "@id", vipID, "@sale", saleID)));
         }
 
         [Fact]
         public void AReturnThatWouldLeaveNegativePointsIsRefused()
         {
-            string error = HeadOffice.Error(SavePoints(Guid.NewGuid().ToString(), -500m, true));
-
-            Assert.False(string.IsNullOrEmpty(error));
-            Assert.Equal(120m, QueryPoints());
+            Assert.NotEqual("", SavePoints(Guid.NewGuid().ToString(), storeID, -500m, true));
+            Assert.Equal(120d, QueryPoints());
         }
 
         [Fact]
         public void AnUpdateWithoutAStoreIsRefused()
         {
-            string query = "<data><Filter>" + HeadOffice.Filter("fintType", 1) + HeadOffice.Filter("fchrVIPConsumerID", vipID)
-                + HeadOffice.Filter("fchrID", Guid.NewGuid()) + HeadOffice.Filter("fintPoint", 5) + "</Filter></data> ";
-
-            Assert.False(string.IsNullOrEmpty(HeadOffice.Error(HeadOffice.Call("VIPPoint", query, true))));
-            Assert.Equal(120m, QueryPoints());
+            Assert.NotEqual("", SavePoints(Guid.NewGuid().ToString(), null, 5m, false));
+            Assert.Equal(120d, QueryPoints());
         }
     }
 }

@@ -52,7 +52,7 @@ namespace UFIDA.U8.RM.Lib.Business.U8RM_PromtionNet.Tests
             Assert.Equal("", error);
             XmlDocument doc = new XmlDocument();
             doc.LoadXml(result);
-            Assert.Contains(item, doc.SelectSingleNode("SubCond/Data").OuterXml);
+            Assert.Contains("<fchrItemID Value=\"{" + item.ToUpper() + "}\" />", doc.SelectSingleNode("SubCond/Data").OuterXml);
             Assert.Contains("9.5", doc.SelectSingleNode("SubCond/Data").OuterXml);
             Assert.Contains("(nosuch)Ghost不存在。", doc.SelectSingleNode("SubCond/Error").InnerText);
         }

@@ -217,10 +217,28 @@ namespace UFIDA.Retail.Business.Data.Classes
                     }
                 }
             }
+            // Columns left empty on every row are not written, so the table's defaults apply.
             DataSet ds = new DataSet();
             foreach (string name in BulkTables)
             {
-                ds.Tables.Add(session.bulkDataSet.Tables[name].Copy());
+                DataTable table = session.bulkDataSet.Tables[name].Copy();
+                for (int i = table.Columns.Count - 1; i >= 0; i--)
+                {
+                    bool empty = true;
+                    foreach (DataRow row in table.Rows)
+                    {
+                        if (row[i] != DBNull.Value)
+                        {
+                            empty = false;
+                            break;
+                        }
+                    }
+                    if (empty)
+                    {
+                        table.Columns.RemoveAt(i);
+                    }
+                }
+                ds.Tables.Add(table);
             }
             SqlAccess.ExecuteSqlBulkCopy(transaction, SysPara.ConnectionString, ds);
             isContinue = true;

@@ -1,5 +1,4 @@
 using UFIDA.Retail.Business.Common;
-using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Common;
 
 namespace UFIDA.Retail.RetailReceipt.FormControllers

@@ -17,7 +17,7 @@ namespace UFIDA.Retail.RetailReceipt.Forms
         /// <summary>
         /// 副屏字体控制
         /// </summary>
-        private UFIDA.Retail.Common.FontApplier fontManager;
+        private FontApplier fontManager;
         public XmlDocument xmlDoc;
         public FormDisplay(XmlDocument xmlDoc)
             : base()

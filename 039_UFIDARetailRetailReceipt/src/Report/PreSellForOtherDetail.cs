@@ -1,10 +1,9 @@
 using System;
 using UFIDA.Retail.Report;
-using UFIDA.Retail.UserControls;
 using Infragistics.Win.UltraWinGrid;
 using System.Data;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Busniness.LogicLayer;
+using UFIDA.Retail.Components;
 
 namespace UFIDA.Retail.RetailReceipt.Report
 {

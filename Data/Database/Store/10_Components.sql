@@ -171,3 +171,14 @@ SELECT s.fchrSN, s.fchrReceiptID, s.fchrReceiptDetailID, d.fchrItemID, d.fchrPos
 FROM InOutSerialNO s
 INNER JOIN InOutVouchDetail d ON d.fchrInOutVouchDetailID = s.fchrReceiptDetailID
 GO
+-- The item reference (Data/XML/Refer/商品.xml): items by code or name, the text typed matching anywhere.
+IF NOT EXISTS (SELECT 1 FROM ReferSet WHERE fchrReferName = '商品')
+INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
+VALUES ('商品', 'Item', '', '', 'fchrItemCode', 2, 0, 'fchrItemID')
+GO
+IF NOT EXISTS (SELECT 1 FROM ReferSets WHERE fchrReferName = '商品')
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+VALUES ('商品', 'fchrItemID', 'fchrItemID', 0, '=', '''', '''', 1),
+       ('商品', 'fchrItemCode', 'fchrItemCode', 1, 'LIKE', '''', '''', 2),
+       ('商品', 'fchrItemName', 'fchrItemName', 1, 'LIKE', '''', '''', 3)
+GO

@@ -18,7 +18,7 @@ CREATE TABLE PromotionPloy (
     fbitAllowDiscountCard bit NOT NULL DEFAULT 0,
     fbitAllowPointPay bit NOT NULL DEFAULT 1,
     fbitDoubleScreen bit NOT NULL DEFAULT 0,
-    ftinPromotionUnitOrder tinyint NOT NULL DEFAULT 1,
+    ftinPromotionUnitOrder int NOT NULL DEFAULT 1,
     fchrMemo nvarchar(200) NULL
 )
 GO

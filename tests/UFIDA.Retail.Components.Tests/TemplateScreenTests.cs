@@ -1,0 +1,160 @@
+using System;
+using System.Data;
+using System.Windows.Forms;
+using Infragistics.Win.UltraWinGrid;
+using UFIDA.Retail.Common;
+using UFIDA.Retail.DataAccess.Tests;
+using Xunit;
+
+namespace UFIDA.Retail.Components.Tests
+{
+    /// <summary>
+    /// The voucher screen of template Data/XML/Receipt/单据_其他入库单.xml as the program opens it (frmMain):
+    /// its head controls and detail grid built by Init, the grid's DataGridModified rule (计算 flotMoney =
+    /// flotQuantity*flotPrice) run by HandleEvent, and the save through the data source template Save_OtherIn
+    /// (UFIDA.Retail.DataAccess.Data) with a number from the rule "其他入库单" (QR + yyyyMMdd + 4 digits).
+    /// </summary>
+    public class TemplateScreenTests
+    {
+        private const string Template = "单据_其他入库单";
+
+        public TemplateScreenTests()
+        {
+            Store.Open();
+        }
+
+        private static frmMain Open()
+        {
+            frmMain form = new frmMain(null, Template);
+            form.Show();
+            Application.DoEvents();
+            return form;
+        }
+
+        private static DataTable Detail(ExUltraGrid grid)
+        {
+            return ((DataSet)grid.DataSource).Tables[ApplicationConstraints.DetailTableName];
+        }
+
+        /// <summary>Types quantity and price into a line of the grid and commits the line as the screen does.</summary>
+        private static void FillLine(ExUltraGrid grid, int line, string itemId, double quantity, double price)
+        {
+            grid.CurrentRowIndex = line;
+            UltraGridRow row = grid.ActiveRow;
+            row.Cells["fchrItemID"].Value = itemId;
+            row.Cells["flotQuantity"].Value = quantity;
+            row.Cells["flotPrice"].Value = price;
+            grid.OnDataGridModified(grid, new RowEventArgs(row));
+        }
+
+        private static Control Find(Form form, string name)
+        {
+            Control[] found = form.Controls.Find(name, true);
+            Assert.Single(found);
+            return found[0];
+        }
+
+        [Fact]
+        public void OpenBuildsTheHeadAndTheGridOfTheTemplate()
+        {
+            using (frmMain form = Open())
+            {
+                Assert.Equal(Template, form.GetTemplateID);
+                Assert.Equal("fchrInOutVouchID", form.MainPrimaryKey);
+                Assert.Equal("C18", ((IValueControl)Find(form, "fchrVouchType")).ControlValue);
+                // 单据号由保存时的编号规则生成，不可录入。
+                Assert.Equal("False", ((ExTextBox)Find(form, "fchrCode")).EnableControl);
+                Assert.Equal(DateTime.Today, DateTime.Parse(((IValueControl)Find(form, "fdtmDate")).ControlValue).Date);
+
+                ExUltraGrid grid = form.init.DGrid;
+                Assert.Equal("MainGrid", grid.Name);
+                Assert.Equal(0, Detail(grid).Rows.Count);
+                UltraGridBand band = grid.DisplayLayout.Bands[0];
+                Assert.True(band.Columns["fchrItemID"].Hidden);
+                Assert.Equal("数量", band.Columns["flotQuantity"].Header.Caption);
+                Assert.False(band.Columns["flotMoney"].Hidden);
+            }
+        }
+
+        [Fact]
+        public void ALineFilledInTheGridGetsItsAmountFromTheTemplateRule()
+        {
+            using (frmMain form = Open())
+            {
+                ExUltraGrid grid = form.init.DGrid;
+                DataTable detail = Detail(grid);
+                detail.Rows.Add(detail.NewRow());
+                detail.Rows.Add(detail.NewRow());
+                Application.DoEvents();
+
+                FillLine(grid, 1, Guid.NewGuid().ToString(), 3, 2.5);
+                Assert.Equal(1, grid.CurrentRowIndex);
+                Assert.Equal(7.5, Convert.ToDouble(detail.Rows[1]["flotMoney"]));
+                Assert.Equal(DBNull.Value, detail.Rows[0]["flotMoney"]);
+
+                FillLine(grid, 0, Guid.NewGuid().ToString(), 4, 1.25);
+                Assert.Equal(5.0, Convert.ToDouble(detail.Rows[0]["flotMoney"]));
+                Assert.Equal("5", grid.Rows[0].Cells["flotMoney"].Text.TrimEnd('0').TrimEnd('.'));
+            }
+        }
+
+        [Fact]
+        public void SaveWritesTheVoucherWithANewNumberAndClearsTheScreen()
+        {
+            string memo = "界面保存" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            try
+            {
+                using (frmMain form = Open())
+                using (MessageBoxes boxes = new MessageBoxes())
+                {
+                    ((IValueControl)Find(form, "fchrMemo")).ControlValue = memo;
+                    ExUltraGrid grid = form.init.DGrid;
+                    DataTable detail = Detail(grid);
+                    detail.Rows.Add(detail.NewRow());
+                    Application.DoEvents();
+                    FillLine(grid, 0, Guid.NewGuid().ToString(), 3, 2.5);
+
+                    string result = form.SaveVoucher("Save_OtherIn");
+
+                    DataTable head = Store.Query("SELECT fchrInOutVouchID, fchrCode, fchrVouchType, fdtmDate FROM InOutVouch WHERE fchrMemo = @p0", memo);
+                    Assert.Equal(1, head.Rows.Count);
+                    string code = head.Rows[0]["fchrCode"].ToString();
+                    Assert.Matches("^QR" + DateTime.Today.ToString("yyyyMMdd") + "[0-9]{4}$", code);
+                    Assert.Equal("C18", head.Rows[0]["fchrVouchType"]);
+                    Assert.Contains(head.Rows[0]["fchrInOutVouchID"].ToString(), result);
+
+                    DataTable lines = Store.Query("SELECT flotQuantity, flotPrice, flotMoney FROM InOutVouchDetail WHERE fchrInOutVouchID = @p0", head.Rows[0]["fchrInOutVouchID"]);
+                    Assert.Equal(1, lines.Rows.Count);
+                    Assert.Equal(7.5, Convert.ToDouble(lines.Rows[0]["flotMoney"]));
+
+                    // The screen says what it saved (the number, not the ID) and is cleared for the next voucher.
+                    Assert.Single(boxes.Texts);
+                    Assert.Equal("保存成功！\n单据号:" + code + "\n", boxes.Texts[0]);
+                    Assert.Equal(0, detail.Rows.Count);
+                    Assert.Equal("", ((IValueControl)Find(form, "fchrMemo")).ControlValue);
+                }
+            }
+            finally
+            {
+                Store.Execute("DELETE FROM InOutVouchDetail WHERE fchrInOutVouchID IN (SELECT fchrInOutVouchID FROM InOutVouch WHERE fchrMemo = @p0)", memo);
+                Store.Execute("DELETE FROM InOutVouch WHERE fchrMemo = @p0", memo);
+            }
+        }
+
+        [Fact]
+        public void AVoucherWithoutLinesIsNotSaved()
+        {
+            string memo = "无明细" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            using (frmMain form = Open())
+            using (MessageBoxes boxes = new MessageBoxes())
+            {
+                ((IValueControl)Find(form, "fchrMemo")).ControlValue = memo;
+
+                Assert.Equal("", form.SaveVoucher("Save_OtherIn"));
+
+                Assert.Equal(new[] { "单据没有明细，不能保存！" }, boxes.Texts.ToArray());
+                Assert.Equal(0, Store.Query("SELECT 1 FROM InOutVouch WHERE fchrMemo = @p0", memo).Rows.Count);
+            }
+        }
+    }
+}
