@@ -290,6 +290,13 @@ namespace UFIDA.Retail.ControlPanel
                 strPassword = Tools.GetStringColumnValue(operatorInfo.Rows[0]["fchrPassword"]);
                 strPasswordInput = Tools.Decrypt(strPassword, strSalt);
             }
+            else
+            {
+                // An unknown login name keeps nothing of the operator loaded before it.
+                strSalt = string.Empty;
+                strPassword = null;
+                strPasswordInput = string.Empty;
+            }
         }
         private void LoadSquadInfo()
         {
@@ -341,7 +348,7 @@ namespace UFIDA.Retail.ControlPanel
         {
             string encrypt = Tools.Encrypt(sPwd, strSalt);
             //如果通过密码验证，进一步处理后续的过程
-            if (encrypt == Tools.GetStringColumnValue(strPassword))
+            if (operatorInfo != null && operatorInfo.Rows.Count > 0 && encrypt == Tools.GetStringColumnValue(strPassword))
             {
                 //判断是否需要调整密码（已经过期，或者第一次登录忽略空密码验证） 
                 _bExpired = IsExpired(Convert.ToDateTime(strLastUpdated), Convert.ToInt32(iExpired));

@@ -5,8 +5,6 @@ using System.Windows.Forms;
 
 namespace UFIDA.Retail.ControlPanel
 {
-    public delegate void ComboBoxDropDown(object sender, string e);
-    public delegate void RowNameTextBoxKeyDown(Keys keyData);
     public partial class RowDropDownUserControl : RowBaseUserControl
     {
         private List<object> dataSources;

@@ -1704,6 +1704,23 @@ namespace UFIDA.Retail.ControlPanel
 			StatusBarManager.ShowStatusText(Text, (int)StateType);
 		}
 
+		// A list window prints its data and layout through the main window, on the report
+		// printer.
+		public void DoPrint(string Data, bool IsDataFile, string Style, bool IsStyleFile, string StylePath)
+		{
+			UFIDA.Retail.RetailPrint.PrintControl.Instance.DoPrint(Data, IsDataFile, Style, IsStyleFile, StylePath);
+		}
+
+		public void DoPrintPreview(string Data, bool IsDataFile, string Style, bool IsStyleFile, string StylePath)
+		{
+			UFIDA.Retail.RetailPrint.PrintControl.Instance.DoPrintPreview(Data, IsDataFile, Style, IsStyleFile, StylePath);
+		}
+
+		public void DoPageSetup(string Data, bool IsDataFile, string Style, bool IsStyleFile, string StylePath)
+		{
+			UFIDA.Retail.RetailPrint.PrintControl.Instance.DoPageSetup(Data, IsDataFile, Style, IsStyleFile, StylePath);
+		}
+
 		private void octrl_HelpRequested(object sender, HelpEventArgs hlpevent)
 		{
 			string helpLink = null;

@@ -9,7 +9,7 @@ using UFIDA.Retail.Utility;
 namespace UFIDA.Retail.GatheringReceipt
 {
     /// <summary>
-    /// 礼券收款：列出在用的礼券商品（面值为参考售价），收银员输入各礼券的张数；
+    /// 礼券收款：列出该礼券结算方式可收的礼券（SettleGiftToken，面值为参考售价），收银员输入各礼券的张数；
     /// 回收券号的礼券（fintBackRule=1）逐张输入券号，张数即券号个数。
     /// 确定后 DataGiftToken 为本结算方式用到的礼券（金额=张数×面值），dtDataCode 为券号。
     /// </summary>
@@ -270,10 +270,12 @@ namespace UFIDA.Retail.GatheringReceipt
         /// </summary>
         public bool SetSettleByItem()
         {
-            string strSql = "SELECT fchrItemID,fchrItemName,fchrSpec,ISNULL(fintBackRule,0) AS fintBackRule,0 AS flotQuantity,"
-                + "ISNULL(flotQuotePrice,0) AS flotQuotePrice,0.00 AS flotMoney,ISNULL(fbitSerialNo,0) AS fbitSerialNo,ISNULL(fintSerialNoLen,0) AS fintSerialNoLen "
-                + "FROM Item WITH(NOLOCK) WHERE fbitIsGiftToken=1 AND ISNULL(fbitNoUsed,0)=0 ORDER BY fchrItemCode";
-            this.tokenTable = SqlAccess.ExecuteDataTable(SysPara.ConnectionString, strSql);
+            string strSql = "SELECT I.fchrItemID,I.fchrItemName,I.fchrSpec,ISNULL(I.fintBackRule,0) AS fintBackRule,0 AS flotQuantity,"
+                + "ISNULL(I.flotQuotePrice,0) AS flotQuotePrice,0.00 AS flotMoney,ISNULL(I.fbitSerialNo,0) AS fbitSerialNo,ISNULL(I.fintSerialNoLen,0) AS fintSerialNoLen "
+                + "FROM Item I WITH(NOLOCK) INNER JOIN SettleGiftToken SGT WITH(NOLOCK) ON I.fchrItemID=SGT.fchrItemID "
+                + "WHERE SGT.fchrSettleID=@fchrSettleID AND ISNULL(I.fbitNoUsed,0)=0 ORDER BY I.fchrItemCode";
+            DataSet ds = SqlAccess.ExecuteDataset(SysPara.ConnectionString, CommandType.Text, strSql, new SqlParameter("@fchrSettleID", this.settleID));
+            this.tokenTable = ds == null || ds.Tables.Count == 0 ? null : ds.Tables[0];
             if (this.tokenTable == null || this.tokenTable.Rows.Count == 0)
             {
                 RetailMessageBox.ShowInformation(UFIDA_Retail_GatheringReceipt.RES_STR_INFO_0101);

@@ -4,6 +4,7 @@ using System.Windows.Forms;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Business.Common;
+using UFIDA.Retail.Busniness.LogicLayer;
 using System.Collections.Generic;
 using UFIDA.Retail.Business.Session;
 using UFIDA.Retail.Interfaces;

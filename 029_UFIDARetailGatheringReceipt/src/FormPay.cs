@@ -975,8 +975,9 @@ namespace UFIDA.Retail.GatheringReceipt
         {
             DirectoryInfo DirInfo = new DirectoryInfo(Application.StartupPath);
             // Images are read from an Images folder next to the startup folder, not inside it; a
-            // missing file makes the Bitmap constructor throw.
-            string strPath = DirInfo.Parent.FullName + "\\" + "Images" + "\\" + ImageName;
+            // missing file makes the Bitmap constructor throw. The path is joined for the platform,
+            // since GDI+ opens the file itself and takes no backslashes outside Windows.
+            string strPath = Path.Combine(Path.Combine(DirInfo.Parent.FullName, "Images"), ImageName);
             Image image = new Bitmap(strPath);
             return image;
         }

@@ -265,9 +265,10 @@ namespace UFIDA.Retail.GatheringReceipt
         public Image getImage(string ImageName)
         {
             // Images are loaded from an Images folder next to the startup folder, not inside it. A
-            // missing file makes the Bitmap constructor throw.
+            // missing file makes the Bitmap constructor throw. The path is joined for the platform,
+            // since GDI+ opens the file itself and takes no backslashes outside Windows.
             DirectoryInfo path = new DirectoryInfo(Application.StartupPath);
-            string imgdir = path.Parent.FullName + "\\Images\\" + ImageName;
+            string imgdir = Path.Combine(Path.Combine(path.Parent.FullName, "Images"), ImageName);
             Image curimage = new Bitmap(imgdir);
             return curimage;
         }

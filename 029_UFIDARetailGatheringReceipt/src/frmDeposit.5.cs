@@ -6,6 +6,7 @@ using Infragistics.Win;
 using Infragistics.Win.UltraWinGrid;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Business.Common;
+using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Utility;
 
 using UFIDA.Retail.Components;

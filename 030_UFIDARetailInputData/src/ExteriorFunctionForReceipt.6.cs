@@ -728,7 +728,7 @@ namespace UFIDA.Retail.InputData
                 SNOperationType snOperType = SNOperationType.Add;
                 string message = string.Empty;
                 bool bNeedCancel = false;
-                bool bResult = SNOnlineOperator.SetVIPSNBack(snOperType, SysPara.AutoEmployee, SysPara.StoreId, DateTime.Now, 0, dtSN, out bNeedCancel, out message);
+                bool bResult = SNOnlineOperator.SetVIPSNBack(snOperType, SysPara.AutoEmployee, SysPara.StoreId, DateTime.Now, 0, dtSN, ref bNeedCancel, ref message);
                 if (!bResult)
                 {
                     if (!string.IsNullOrEmpty(message))
@@ -795,7 +795,7 @@ namespace UFIDA.Retail.InputData
                         SNOperationType snOperType = SNOperationType.Delete;
                         string message = string.Empty;
                         bool bNeedCancel = false;
-                        bool bResult = SNOnlineOperator.SetVIPSNBack(snOperType, SysPara.AutoEmployee, SysPara.StoreId, DateTime.Now, 0, dtCancelSN, out bNeedCancel, out message);
+                        bool bResult = SNOnlineOperator.SetVIPSNBack(snOperType, SysPara.AutoEmployee, SysPara.StoreId, DateTime.Now, 0, dtCancelSN, ref bNeedCancel, ref message);
                         if (!bResult)
                         {
                             if (!string.IsNullOrEmpty(message))
@@ -831,7 +831,7 @@ namespace UFIDA.Retail.InputData
                 SNOperationType snOperType = SNOperationType.Add;
                 string message = string.Empty;
                 bool bNeedCancel = false;
-                bool bResult = SNOnlineOperator.SetVIPSNBack(snOperType, SysPara.AutoEmployee, SysPara.StoreId, DateTime.Now, 0, dtSN, out bNeedCancel, out message);
+                bool bResult = SNOnlineOperator.SetVIPSNBack(snOperType, SysPara.AutoEmployee, SysPara.StoreId, DateTime.Now, 0, dtSN, ref bNeedCancel, ref message);
                 if (!bResult)
                 {
                     if (!string.IsNullOrEmpty(message))

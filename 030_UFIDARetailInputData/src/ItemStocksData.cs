@@ -1170,7 +1170,7 @@ namespace UFIDA.Retail.InputData
 
             if (!bCheckMustBeAllItem)
             {
-                handle.SelectqueryBackReceipt(elem, ctl_Sender, out strcmp, out strTag, out userMsg);
+                handle.SelectqueryBackReceipt(elem, ctl_Sender, ref strcmp, ref strTag, ref userMsg);
                 if (strTag != "OK")
                 {
                     return;

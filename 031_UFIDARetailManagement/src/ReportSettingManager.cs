@@ -5,7 +5,6 @@ using System.Windows.Forms;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Common.BusinessEntities;
 
 namespace UFIDA.Retail.Management
 {

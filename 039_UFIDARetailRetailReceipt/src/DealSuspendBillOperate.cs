@@ -60,7 +60,7 @@ namespace UFIDA.Retail.RetailReceipt
 
             SQLSource sqlSource = new SQLSource(SysPara.GetSysPara("SysConn").ToString());
             DataSet dsResumeReceipt = new DataSet("Main");
-            sqlSource.GetOneVoucherData("<Root TemplateName='retailvouch' KeyValue='" + ReceiptID + "'/>", dsResumeReceipt, ref UserName);
+            sqlSource.GetOneVoucherData("<Root TemplateName='retailvouch' KeyValue='" + ReceiptID + "'/>", dsResumeReceipt, out UserName);
 
             if (!UserName.Equals(""))
             {
@@ -485,7 +485,7 @@ namespace UFIDA.Retail.RetailReceipt
 
             SQLSource sqlSource = new SQLSource(SysPara.GetSysPara("SysConn").ToString());
             DataSet dsResumeReceipt = new DataSet("Main");
-            sqlSource.GetOneVoucherData("<Root TemplateName='retailvouch' KeyValue='" + ReceiptID + "'/>", dsResumeReceipt, ref strUserName);
+            sqlSource.GetOneVoucherData("<Root TemplateName='retailvouch' KeyValue='" + ReceiptID + "'/>", dsResumeReceipt, out strUserName);
 
             if (!strUserName.Equals(""))
             {

@@ -333,7 +333,7 @@ namespace UFIDA.Retail.RetailReceipt
                     {
                         treeFunction.ImageIndex = 1;
                     }
-                    bool isTouch = TouchKeys.CommonOperator.Condition(functionNode.ChildNodes[iIndex], true);
+                    bool isTouch = CommonOperator.Condition(functionNode.ChildNodes[iIndex], true);
                     if (!isTouch)
                     {
                         treeFunction.ImageIndex = 1;
@@ -444,7 +444,7 @@ namespace UFIDA.Retail.RetailReceipt
                 this.trKey.SelectedNode.BackColor = System.Drawing.Color.Black;
                 this.trKey.SelectedNode.ForeColor = System.Drawing.Color.White;
 
-                bool isTouch = TouchKeys.CommonOperator.Condition(selNode, true);//是否为触摸
+                bool isTouch = CommonOperator.Condition(selNode, true);//是否为触摸
                 this.ckKeyIsUsed.Visible = isTouch;
                 this.lbKeyCommand.Visible = !isTouch;
                 this.cbKeyCommand.Visible = !isTouch;

@@ -1085,7 +1085,7 @@ namespace UFIDA.Retail.RetailReceipt
             string[] dateRange = this.dateOrder.ControlValue.Split(new string[] { "{##}" }, StringSplitOptions.RemoveEmptyEntries);
 
             O2OOrderQueryParams q = new O2OOrderQueryParams();
-            q.queryEnum = O2OOrderOperEnum.BackOrder;
+            q.queryEnum = O2OOrderOperEnum.DownloadBack;
             q.startDate = dateRange[0];
             q.endDate = dateRange[1];
             q.mobileNo = txtMobileNo.Text.Trim();
@@ -1093,7 +1093,7 @@ namespace UFIDA.Retail.RetailReceipt
             q.backWaybillCode = txtWaybillCode.Text.Trim();
 
             string msg = string.Empty;
-            ds = O2OOnlineHelper.DownLoadECOrders(q,out msg );
+            ds = O2OOnlineHelper.DownLoadECOrders(q,ref msg );
             if (ds == null || ds.Tables.Count != 2)
             {
                 if (string.IsNullOrEmpty(msg))
@@ -1265,7 +1265,7 @@ namespace UFIDA.Retail.RetailReceipt
                 #region 线上查找vip
                 string msg = string.Empty;
                 DataSet vipData = new DataSet();
-                int rtn = VIPOnlineOperater.QueryVIPConsumer(mobilePhone, wechatMemberID, "", "", "", "", out msg, out vipData);
+                int rtn = VIPOnlineOperater.QueryVIPConsumer(mobilePhone, wechatMemberID, "", "", "", "", ref msg, ref vipData);
                 // An online lookup error is only logged and the order still proceeds without a
                 // member. Only a missing connection blocks the order.
                 if (rtn == -1)

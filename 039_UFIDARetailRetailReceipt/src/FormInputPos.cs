@@ -76,7 +76,7 @@ namespace UFIDA.Retail.RetailReceipt
             // The designer width is saved and restored around SetRefControlType so the control
             // keeps its layout width in this dialog.
             int oldWidth = this.refControl.Width;
-            UFIDA.Retail.Business.Common.RetailTools.SetRefControlType(ref this.refControl);
+            RetailTools.SetRefControlType(ref this.refControl);
             this.refControl.Width = oldWidth;
         }
 
@@ -134,7 +134,7 @@ namespace UFIDA.Retail.RetailReceipt
             if (SysPara.GetBoolean("IsTouchPanel"))
             {
                 System.Drawing.Point location = this.Location;
-                UFIDA.Retail.TouchKeys.KeyboardControl.OpenKeyboard(location.X, this.Location.Y + this.Height, true, UFIDA.Retail.TouchKeys.InputMode.Default, SysPara.GetBoolean("IspopVirtkeyboard"));
+                UFIDA.Retail.TouchKeys.KeyboardControl.OpenKeyboard(location.X, this.Location.Y + this.Height, true, UFIDA.Retail.TouchKeys.InputMode.English, SysPara.GetBoolean("IspopVirtkeyboard"));
                 UFIDA.Retail.TouchKeys.KeyboardControl.AddParentHandle(this.Handle);
             }
         }

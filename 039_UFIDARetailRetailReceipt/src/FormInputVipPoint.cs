@@ -402,7 +402,7 @@ namespace UFIDA.Retail.RetailReceipt
                 System.Drawing.Point location = this.Location;
                 // On touch panels the on-screen keyboard opens just below the dialog, in Passcode
                 // mode.
-                UFIDA.Retail.TouchKeys.KeyboardControl.OpenKeyboard(location.X, this.Location.Y + this.Height, true, UFIDA.Retail.TouchKeys.InputMode.Passcode, SysPara.GetBoolean("IspopVirtkeyboard"));
+                UFIDA.Retail.TouchKeys.KeyboardControl.OpenKeyboard(location.X, this.Location.Y + this.Height, true, UFIDA.Retail.TouchKeys.InputMode.Numeric, SysPara.GetBoolean("IspopVirtkeyboard"));
                 // The handle registered here is removed in FormClosed. The two must stay paired.
                 UFIDA.Retail.TouchKeys.KeyboardControl.AddParentHandle(this.Handle);
             }

@@ -561,7 +561,7 @@ namespace UFIDA.Retail.RetailReceipt
                 return;
             }
             O2OOrderQueryParams queryParams = default(O2OOrderQueryParams);
-            queryParams.queryEnum = O2OOrderOperEnum.Pick;
+            queryParams.queryEnum = O2OOrderOperEnum.Download;
             queryParams.startDate = datestrs[0];
             queryParams.endDate = datestrs[1];
             queryParams.cusPerson = this.txtName.Text;

@@ -10,6 +10,7 @@ using UFIDA.Retail.Utility;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Interfaces;
+using AppContext = UFIDA.Retail.Common.AppContext;
 
 namespace UFIDA.Retail.RetailReceipt
 {

@@ -527,7 +527,7 @@ namespace UFIDA.Retail.RetailReceipt
             DealSuspendID = "";
             SetMultiSelect();
             //清空会员信息
-            this.VipOperate.dsVipInfo = new DataSet();
+            VipOperate.dsVipInfo = new DataSet();
             VipOperate.VipOnLine = false;
             #region 重置权限（材料：用完某工号，改变此工号权限，该权限延续到下一单，故要清空，重新连数据库获取一次权限）
             // Operator rights may have changed during the last bill; when flagged, they are

@@ -247,7 +247,7 @@ namespace UFIDA.Retail.RetailReceipt
             // initialised in either case.
             if (SysPara.GetBoolean("IsTouchPanel"))
             {
-                KeyboardControl.OpenKeyboard(70, 300, true, InputMode.NumberandLetterAll, SysPara.GetBoolean("IspopVirtkeyboard"));
+                KeyboardControl.OpenKeyboard(70, 300, true, InputMode.English, SysPara.GetBoolean("IspopVirtkeyboard"));
                 KeyboardControl.ShowTitle();
             }
             this.InitReadEquipment();

@@ -515,7 +515,7 @@ namespace UFIDA.Retail.RetailReceipt
 				if (SysPara.GetBoolean("IsTouchPanel") && UFIDA.Retail.Common.Tools.GetBoolSysPara("AutoJumpNextLine"))
 				{
 					Point ucQuantity = GridDirectionPanel.PointToScreen(this.uc3.Location);
-					KeyboardControl.OpenKeyboard(this.groupItemPicker.PointToScreen(ItemSelect.Location).X - KeyboardControl.GetKeyboardWidth(InputMode.NumberMode), ucQuantity.Y - KeyboardControl.GetKeyboardHeight(InputMode.NumberMode) - 5, true, InputMode.NumberMode, true);
+					KeyboardControl.OpenKeyboard(this.groupItemPicker.PointToScreen(ItemSelect.Location).X - KeyboardControl.GetKeyboardWidth(InputMode.Numeric), ucQuantity.Y - KeyboardControl.GetKeyboardHeight(InputMode.Numeric) - 5, true, InputMode.Numeric, true);
 					KeyboardControl.ShowTitle();
 				}
 				this.uc3.TextBox.TextBox.Focus();
@@ -575,7 +575,7 @@ namespace UFIDA.Retail.RetailReceipt
 				// This keyboard opens at the same spot as the one from the click handler. The last
 				// argument here comes from IspopVirtkeyboard, while the click handler always
 				// passes true.
-				KeyboardControl.OpenKeyboard(this.groupItemPicker.PointToScreen(ItemSelect.Location).X - KeyboardControl.GetKeyboardWidth(InputMode.NumberMode), ucQuantity.Y - KeyboardControl.GetKeyboardHeight(InputMode.NumberMode) - 5, true, InputMode.NumberMode, SysPara.GetBoolean("IspopVirtkeyboard"));
+				KeyboardControl.OpenKeyboard(this.groupItemPicker.PointToScreen(ItemSelect.Location).X - KeyboardControl.GetKeyboardWidth(InputMode.Numeric), ucQuantity.Y - KeyboardControl.GetKeyboardHeight(InputMode.Numeric) - 5, true, InputMode.Numeric, SysPara.GetBoolean("IspopVirtkeyboard"));
 				KeyboardControl.ShowTitle();
 			}
 		}

@@ -364,7 +364,7 @@ namespace UFIDA.Retail.RetailReceipt
 					KeyboardControl.SetLocation(infoPoint.X - 594, infoPoint.Y - 234);
 				}
 				KeyboardControl.SetMinStyle(1);
-				KeyboardControl.SetPosition(KeyBoardPosition.Custom);
+				KeyboardControl.SetPosition(KeyBoardPosition.Bottom);
 				KeyboardControl.AddParentHandle(this.Handle);
 			}
 			// Shown fires once per form, so this adds a single handler.

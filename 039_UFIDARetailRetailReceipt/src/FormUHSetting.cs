@@ -1564,7 +1564,7 @@ namespace UFIDA.Retail.RetailReceipt
                 Point p = this.Location;
                 // The on-screen keyboard opens just below the dialog and is registered to this
                 // window. FormClosed removes that registration.
-                KeyboardControl.OpenKeyboard(p.X, this.Location.Y + this.Height, true, InputMode.QWERTY, SysPara.GetBoolean("IspopVirtkeyboard"));
+                KeyboardControl.OpenKeyboard(p.X, this.Location.Y + this.Height, true, InputMode.English, SysPara.GetBoolean("IspopVirtkeyboard"));
                 KeyboardControl.AddParentHandle(this.Handle);
             }
 

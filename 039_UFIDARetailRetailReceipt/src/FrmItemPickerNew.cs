@@ -959,7 +959,7 @@ namespace UFIDA.Retail.RetailReceipt
                 Point p = this.palQuick.PointToScreen(new Point(txtBoxQuick.Location.X, txtBoxQuick.Location.Y));
                 // Closing the search returns the on-screen keyboard to its default position and
                 // focus to the sales screen's item field.
-                KeyboardControl.SetPosition(KeyBoardPosition.DefaultPosition);
+                KeyboardControl.SetPosition(KeyBoardPosition.Bottom);
             }
             if (formRetail != null)
             {
@@ -1242,12 +1242,12 @@ namespace UFIDA.Retail.RetailReceipt
                 // button, one item button and eight item margins.
                 if (UFIDA.Retail.Common.Tools.GetStringSysPara("ItemButtonDock").ToLower() == "buttom")
                 {
-                    KeyboardControl.OpenKeyboard(p.X - 392, p.Y - 189, true, InputMode.Text,UFIDA.Retail.Common.SysPara.GetBoolean("IspopVirtkeyboard"));
+                    KeyboardControl.OpenKeyboard(p.X - 392, p.Y - 189, true, InputMode.English,UFIDA.Retail.Common.SysPara.GetBoolean("IspopVirtkeyboard"));
                 }
                 else
                 {
                     Point p2 = this.PointToScreen(new Point(palItemType.Location.X, palItemType.Location.Y));
-                    KeyboardControl.OpenKeyboard(p.X - 392, p2.Y + itemTypeStyle.ButtonHeight + itemStyle.ButtonHeight + 8 * itemStyle.Margin, true, InputMode.Text, UFIDA.Retail.Common.SysPara.GetBoolean("IspopVirtkeyboard"));
+                    KeyboardControl.OpenKeyboard(p.X - 392, p2.Y + itemTypeStyle.ButtonHeight + itemStyle.ButtonHeight + 8 * itemStyle.Margin, true, InputMode.English, UFIDA.Retail.Common.SysPara.GetBoolean("IspopVirtkeyboard"));
                 }
                 //显示字母键盘
                 KeyboardControl.Show();

@@ -411,9 +411,9 @@ namespace UFIDA.Retail.RetailReceipt
                     // Puts the digital keyboard's bottom-right corner at the top-right corner of
                     // the row edit panel, so the keyboard sits just above the panel.
                     KeyboardControl.OpenKeyboard(detailPoint.X + objFormRetail.RowEditPanel.Width
-                        - KeyboardControl.GetKeyboardWidth(InputMode.DigitalMode)
-                           , detailPoint.Y - KeyboardControl.GetKeyboardHeight(InputMode.DigitalMode),
-                        true, InputMode.DigitalMode, SysPara.GetBoolean("IspopVirtkeyboard"));
+                        - KeyboardControl.GetKeyboardWidth(InputMode.Numeric)
+                           , detailPoint.Y - KeyboardControl.GetKeyboardHeight(InputMode.Numeric),
+                        true, InputMode.Numeric, SysPara.GetBoolean("IspopVirtkeyboard"));
                     KeyboardControl.ShowTitle();
                 }
                 else
@@ -421,8 +421,8 @@ namespace UFIDA.Retail.RetailReceipt
                     Point point = objFormRetail.RetailInfo.PointToScreen(new Point(0, 0));
                     // Without the row edit panel, the keyboard goes to the left of the retail info
                     // area and a further 50 pixels above its top.
-                    KeyboardControl.OpenKeyboard(point.X - KeyboardControl.GetKeyboardWidth(InputMode.DigitalMode),
-                        point.Y - KeyboardControl.GetKeyboardHeight(InputMode.DigitalMode) - 50, true, InputMode.DigitalMode, SysPara.GetBoolean("IspopVirtkeyboard"));
+                    KeyboardControl.OpenKeyboard(point.X - KeyboardControl.GetKeyboardWidth(InputMode.Numeric),
+                        point.Y - KeyboardControl.GetKeyboardHeight(InputMode.Numeric) - 50, true, InputMode.Numeric, SysPara.GetBoolean("IspopVirtkeyboard"));
                     KeyboardControl.ShowTitle();
                 }
 

@@ -705,11 +705,11 @@ namespace UFIDA.Retail.RetailReceipt
                     ModelDiscountInfo modelDiscountInfo =
                      objFormRetail.ModelDisInfo;
                     modelDiscountInfo.DiscountName = discountType;
-                    modelDiscountInfo.SetDisNodeAttributeValue(discountName, "撤消折扣", true);
+                    modelDiscountInfo.SetDisNodeAttributeValue(discountName, "撤消折扣", "True");
                     iDiscount.ItemDiscount(ref modelItem, ref modelDiscountInfo);
                 }
             }
-            objFormRetail.ModelDisInfo.SetDisNodeAttributeValue("促销活动", "允许保存", true);
+            objFormRetail.ModelDisInfo.SetDisNodeAttributeValue("促销活动", "允许保存", "True");
             return result;
         }
         /// <summary>

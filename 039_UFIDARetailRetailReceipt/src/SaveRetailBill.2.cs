@@ -441,7 +441,7 @@ namespace UFIDA.Retail.RetailReceipt
                     SavingCardOperator operator1 = new SavingCardOperator();
                     // The last argument says whether the upload goes online. It is computed from
                     // the session after SaveVouch has filled it in.
-                    isSuccess = operator1.WriteCard(isSaveSavingCardWrite, retailSession.savingCard, ref errorMessage, false, dataHelperDeliverConcept.IsUploadOnline(retailSession));
+                    isSuccess = SavingCardOperator.WriteCard(isSaveSavingCardWrite, retailSession.savingCard, ref errorMessage, false, dataHelperDeliverConcept.IsUploadOnline(retailSession));
                     //删除离线保存销售自提单残留的卡
                     string detailID = "";
                     if (retailSession.bulkDataSet != null && retailSession.bulkDataSet.Tables["GatheringVouchDetail"] != null)
@@ -627,7 +627,7 @@ namespace UFIDA.Retail.RetailReceipt
                         isSaveSavingCardWrite = false;
                     }
                     SavingCardOperator operator1 = new SavingCardOperator();
-                    operator1.WriteCard(isSaveSavingCardWrite, retailSession.savingCard, ref errorMessage, true, false);
+                    SavingCardOperator.WriteCard(isSaveSavingCardWrite, retailSession.savingCard, ref errorMessage, true, false);
 
                     if (objTrans != null)
                     {
@@ -893,7 +893,7 @@ namespace UFIDA.Retail.RetailReceipt
                             isSaveSavingCardWrite = false;
                         }
                         SavingCardOperator operator1 = new SavingCardOperator();
-                        operator1.WriteCard(isSaveSavingCardWrite, retailSession.savingCard, ref errorMessage, true, false);
+                        SavingCardOperator.WriteCard(isSaveSavingCardWrite, retailSession.savingCard, ref errorMessage, true, false);
                     }
                 }
 

@@ -4,6 +4,7 @@ using System.Data.SqlClient;
 using UFIDA.Retail.Discount;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Business.Data.Classes;
+using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Common;
 using System.Transactions;
@@ -485,7 +486,7 @@ namespace UFIDA.Retail.RetailReceipt
                                 objMDLSellBill.IsVirtualPresellBack = true;
                                 if (objMDLSellBill.virtualPresellBackData == null)
                                 {
-                                    objMDLSellBill.virtualPresellBackData = new VirtualPresellBackData();
+                                    objMDLSellBill.virtualPresellBackData = new Discount.VirtualPresellBackData();
                                 }
                                 objMDLSellBill.virtualPresellBackData.RetailVouchID = Tools.GetStringColumnValue(dtShipmentBack.Rows[0]["零售单ID"]);
                                 objMDLSellBill.virtualPresellBackData.RetailVouchCode = Tools.GetStringColumnValue(dtShipmentBack.Rows[0]["零售单号"]);

@@ -13,6 +13,7 @@ using UFIDA.Retail.Discount;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.GatheringReceipt.business;
 using UFIDA.Retail.Business.Data.Classes;
+using UFIDA.Retail.Business.Data;
 
 namespace UFIDA.Retail.RetailReceipt
 {

@@ -21,6 +21,7 @@ using UFIDA.Retail.Promotion;
 using System.Xml.Serialization;
 using UFIDA.Retail.NewComponents;
 using UFIDA.Retail.NPos.DigitalScale;
+using UFIDA.Retail.GatheringReceipt;
 
 namespace UFIDA.Retail.RetailReceipt
 {
@@ -69,7 +70,7 @@ namespace UFIDA.Retail.RetailReceipt
                             if (objSellBill.PresellBillState == 6 || (wxPayParameter.negative == 0 && flotMoney < 0) || (wxPayParameter.negative == 1 && flotMoney > 0))//退货
                             {
                                 wxPayParameter.negative = 1;
-                                wxPayParameter.operateType = WXPayOperateType.ReFund;
+                                wxPayParameter.operateType = WXPayOperateType.Refund;
                                 wxPayParameter.outRefundNO = wxPayParameter.outTradNO;
                                 wxPayParameter.body = string.Format("门店{0}退货", Tools.GetStringSysPara("StoreName"));
                                 wxPayParameter.reFundFee = wxPayParameter.totalFee;
@@ -357,7 +358,7 @@ namespace UFIDA.Retail.RetailReceipt
                             if (objSellBill.PresellBillState == 6 || (aliPayParameter.negative == 0 && flotMoney < 0) || (aliPayParameter.negative == 1 && flotMoney > 0))//退货
                             {
                                 aliPayParameter.negative = 1;
-                                aliPayParameter.operateType = AliPayOperateType.Undo;
+                                aliPayParameter.operateType = AliPayOperateType.Refund;
                                 aliPayParameter.outRefundNO = aliPayParameter.outTradNO;
                                 aliPayParameter.body = string.Format("门店{0}退货", Tools.GetStringSysPara("StoreName"));
                                 aliPayParameter.reFundFee = aliPayParameter.totalFee;

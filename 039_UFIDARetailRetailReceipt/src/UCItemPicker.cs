@@ -745,7 +745,7 @@ namespace UFIDA.Retail.RetailReceipt
             if (SysPara.GetBoolean("IsTouchPanel"))
             {
                 Point point = this.palQuick.PointToScreen(new Point(this.txtBoxQuick.Location.X, this.txtBoxQuick.Location.Y));
-                KeyboardControl.SetPosition(KeyBoardPosition.DownRight);
+                KeyboardControl.SetPosition(KeyBoardPosition.Right);
             }
         }
         #endregion

@@ -421,9 +421,9 @@ namespace UFIDA.Retail.RetailReceipt
                                 MainPanel.Location.Y));
                             if (!KeyboardControl.IsWindowVisible())
                             {
-                                KeyboardControl.OpenKeyboard(pt.X - 594, pt.Y - 164, true, InputMode.Number);
+                                KeyboardControl.OpenKeyboard(pt.X - 594, pt.Y - 164, true, InputMode.Numeric);
                             }
-                            KeyboardControl.SetInputMode(InputMode.Number);
+                            KeyboardControl.SetInputMode(InputMode.Numeric);
                             KeyboardControl.SetPosition(KeyBoardPosition.Left);
                             KeyboardControl.ShowTitle();
                             KeyboardControl.Show();
@@ -436,9 +436,9 @@ namespace UFIDA.Retail.RetailReceipt
 
                         if (!KeyboardControl.IsWindowVisible())
                         {
-                            KeyboardControl.OpenKeyboard(pt.X - KeyboardControl.GetKeyboardWidth(InputMode.Number) - 2, pt.Y + 36, true, InputMode.Number);
+                            KeyboardControl.OpenKeyboard(pt.X - KeyboardControl.GetKeyboardWidth(InputMode.Numeric) - 2, pt.Y + 36, true, InputMode.Numeric);
                         }
-                        KeyboardControl.SetInputMode(InputMode.Number);
+                        KeyboardControl.SetInputMode(InputMode.Numeric);
                         KeyboardControl.SetPosition(KeyBoardPosition.Left);
                         KeyboardControl.ShowTitle();
                         KeyboardControl.Show();

@@ -275,7 +275,7 @@ namespace UFIDA.Retail.RetailReceipt
                 }
                 // If sending fails, IsSendOver, VerificationCode and VerifiPhone keep their
                 // earlier values, so a code from a previous successful send still confirms.
-                if (VIPOnlineOperater.GetVerifiCodeToPhone(strMobiletel, VeriType.FAIL_SHIFT_RETURN.ToString(), out strVerifiaction))
+                if (VIPOnlineOperater.GetVerifiCodeToPhone(strMobiletel, VeriType.FAIL_SHIFT_RETURN.ToString(), ref strVerifiaction))
                 {
                     controlVerifiCode.IsSendOver = true;
                     controlVerifiCode.VerificationCode = strVerifiaction;
@@ -379,7 +379,7 @@ namespace UFIDA.Retail.RetailReceipt
                 int iScreenWidth = Screen.PrimaryScreen.WorkingArea.Width;
                 int iScreenHeight = Screen.PrimaryScreen.WorkingArea.Height;
                 this.Location = new System.Drawing.Point(this.Location.X, (iScreenHeight - iHeight) / 2);
-                KeyboardControl.OpenKeyboard(this.Location.X, (iScreenHeight - iHeight) / 2 + this.Height, true, InputMode.Numerical, SysPara.GetBoolean("IspopVirtkeyboard"));
+                KeyboardControl.OpenKeyboard(this.Location.X, (iScreenHeight - iHeight) / 2 + this.Height, true, InputMode.Numeric, SysPara.GetBoolean("IspopVirtkeyboard"));
                 // Registering the handle here is paired with RemoveParentHandle in FormClosed,
                 // under the same IsTouchPanel check.
                 KeyboardControl.AddParentHandle(this.Handle);

@@ -724,16 +724,16 @@ select fchrItemid,fbitFree1,fbitFree2,fbitFree3,fbitFree4,fbitFree5,fbitFree6,fb
                     // dialog refuses to open.
                     if (UFIDA.Retail.GatheringReceipt.business.InTerfaceCartSavingOperater.IsConnecttion())
                     {
-                        OperateType operateType = OperateType.ADD;
+                        Components.OperateType operateType = Components.OperateType.ADD;
                         if (this.IsReferData)
                         {
                             DataSet dsReferData = (ParentFormRetail.myGridView.DataSource as DataTable).DataSet;
                             // The original card list is copied only the first time, so repeated
                             // calls keep the state from before any edit. The pre list is refreshed
                             // from the grid each time.
-                            if (this.dtOldSavingCardNO == null && dsReferData != null && dsReferData.Tables.Contains("DTSavingCardNO"))
+                            if (dtOldSavingCardNO == null && dsReferData != null && dsReferData.Tables.Contains("DTSavingCardNO"))
                             {
-                                this.dtOldSavingCardNO = dsReferData.Tables["DTSavingCardNO"].Copy();
+                                dtOldSavingCardNO = dsReferData.Tables["DTSavingCardNO"].Copy();
                             }
                             if (this.dtPreSavingCardNO != null)
                             {
@@ -821,13 +821,13 @@ select fchrItemid,fbitFree1,fbitFree2,fbitFree3,fbitFree4,fbitFree5,fbitFree6,fb
                                     }
                                 }
                             }
-                            OperateType operateType = OperateType.ADD;//录入序列号
+                            Components.OperateType operateType = Components.OperateType.ADD;//录入序列号
                             if (this.IsReferData)
                             {
                                 DataSet dsReferData = (ParentFormRetail.myGridView.DataSource as DataTable).DataSet;
-                                if (this.dtOldSerialNo == null && dsReferData != null && dsReferData.Tables.Contains("DTSerialNo"))
+                                if (dtOldSerialNo == null && dsReferData != null && dsReferData.Tables.Contains("DTSerialNo"))
                                 {
-                                    this.dtOldSerialNo = dsReferData.Tables["DTSerialNo"].Copy();
+                                    dtOldSerialNo = dsReferData.Tables["DTSerialNo"].Copy();
                                 }
                                 if (this.dtPreSerialNo != null)
                                 {
@@ -884,13 +884,13 @@ select fchrItemid,fbitFree1,fbitFree2,fbitFree3,fbitFree4,fbitFree5,fbitFree6,fb
                         //录入礼券号--销售，使用单号管理的录入条码窗口
                         if (UFIDA.Retail.GatheringReceipt.business.InTerfaceCartSavingOperater.IsConnecttion())
                         {
-                            OperateType operateType = OperateType.ADD;//销售录礼券号
+                            Components.OperateType operateType = Components.OperateType.ADD;//销售录礼券号
                             if (this.IsReferData)
                             {
                                 DataSet dsReferData = (ParentFormRetail.myGridView.DataSource as DataTable).DataSet;
-                                if (this.dtOldGiftToKenNO == null && dsReferData != null && dsReferData.Tables.Contains("DTGiftToKenNO"))
+                                if (dtOldGiftToKenNO == null && dsReferData != null && dsReferData.Tables.Contains("DTGiftToKenNO"))
                                 {
-                                    this.dtOldGiftToKenNO = dsReferData.Tables["DTGiftToKenNO"].Copy();
+                                    dtOldGiftToKenNO = dsReferData.Tables["DTGiftToKenNO"].Copy();
                                 }
                                 if (this.dtPreGiftToKenNO != null)
                                 {

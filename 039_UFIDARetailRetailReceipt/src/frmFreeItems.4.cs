@@ -437,12 +437,12 @@ namespace UFIDA.Retail.RetailReceipt
                 {
                     Location = new Point((ncscWith - this.Width) / 2, (ncscHight - nHeight) / 2);
                     Point loc = Location;
-                    KeyboardControl.OpenKeyboard(loc.X, (ncscHight - nHeight) / 2 + this.Height, true, InputMode.others, SysPara.GetBoolean("IspopVirtkeyboard"));
+                    KeyboardControl.OpenKeyboard(loc.X, (ncscHight - nHeight) / 2 + this.Height, true, InputMode.General, SysPara.GetBoolean("IspopVirtkeyboard"));
                 }
                 else if (nWith <= ncscWith)
                 {
                     Location = new Point((ncscWith - nWith) / 2, Location.Y);
-                    KeyboardControl.OpenKeyboard((ncscWith - nWith) / 2 + this.Width, Location.Y, true, InputMode.others, SysPara.GetBoolean("IspopVirtkeyboard"));
+                    KeyboardControl.OpenKeyboard((ncscWith - nWith) / 2 + this.Width, Location.Y, true, InputMode.General, SysPara.GetBoolean("IspopVirtkeyboard"));
                 }
                 else
                 {

@@ -450,12 +450,12 @@ namespace UFIDA.Retail.RetailReceipt
                     this.Location = new Point((usableWidth - this.Width) / 2, (usableHeight - touchy) / 2);
 
                     Point curLocation = this.Location;
-                    KeyboardControl.OpenKeyboard(curLocation.X, (usableHeight - touchy) / 2 + this.Height, true, InputMode.Digital, SysPara.GetBoolean("IspopVirtkeyboard"));
+                    KeyboardControl.OpenKeyboard(curLocation.X, (usableHeight - touchy) / 2 + this.Height, true, InputMode.Full, SysPara.GetBoolean("IspopVirtkeyboard"));
                 }
                 else if (touchx <= usableWidth)
                 {
                     this.Location = new Point((usableWidth - touchx) / 2, this.Location.Y);
-                    KeyboardControl.OpenKeyboard((usableWidth - touchx) / 2 + this.Width, this.Location.Y, true, InputMode.Digital, SysPara.GetBoolean("IspopVirtkeyboard"));
+                    KeyboardControl.OpenKeyboard((usableWidth - touchx) / 2 + this.Width, this.Location.Y, true, InputMode.Full, SysPara.GetBoolean("IspopVirtkeyboard"));
                 }
                 else
                 {

@@ -654,19 +654,19 @@ namespace UFIDA.Retail.RetailReceipt
                 {
                     Location = new Point((swidth - Width) / 2, (sheight - height) / 2);
                     Point p = Location;
-                    KeyboardControl.OpenKeyboard(p.X, (sheight - height) / 2 + Height, true, InputMode.ByPosition,
+                    KeyboardControl.OpenKeyboard(p.X, (sheight - height) / 2 + Height, true, InputMode.English,
                                                  SysPara.GetBoolean("IspopVirtkeyboard"));
                 }
                 else if (width <= swidth)
                 {
                     Location = new Point((swidth - width) / 2, (sheight - Height) / 2);
-                    KeyboardControl.OpenKeyboard((swidth - width) / 2 + Width, Location.Y, true, InputMode.ByPosition,
+                    KeyboardControl.OpenKeyboard((swidth - width) / 2 + Width, Location.Y, true, InputMode.English,
                                                  SysPara.GetBoolean("IspopVirtkeyboard"));
                 }
                 else
                 {
                     Location = new Point((swidth - Width) / 2, (sheight - Height) / 2);
-                    KeyboardControl.OpenKeyboard(KeyBoardPosition.Default, true, InputMode.ByPosition,
+                    KeyboardControl.OpenKeyboard(KeyBoardPosition.Right, true, InputMode.English,
                                                  SysPara.GetBoolean("IspopVirtkeyboard"));
                 }
                 KeyboardControl.AddParentHandle(Handle);

@@ -752,18 +752,18 @@ namespace UFIDA.Retail.RetailReceipt
                     if (Screen.PrimaryScreen.WorkingArea.Width <= 800)
                     {
                         Point langIconLoc = this.Location;
-                        KeyboardControl.OpenKeyboard(langIconLoc.X, this.Location.Y + this.Height, true, InputMode.NumberModel, UFIDA.Retail.Common.SysPara.GetBoolean("IspopVirtkeyboard"));
+                        KeyboardControl.OpenKeyboard(langIconLoc.X, this.Location.Y + this.Height, true, InputMode.Numeric, UFIDA.Retail.Common.SysPara.GetBoolean("IspopVirtkeyboard"));
                     }
                     else
                     {
                         Point langIconLoc = this.Location;
-                        KeyboardControl.OpenKeyboard(langIconLoc.X + this.Width, this.Location.Y, true, InputMode.NumberModel, UFIDA.Retail.Common.SysPara.GetBoolean("IspopVirtkeyboard"));
+                        KeyboardControl.OpenKeyboard(langIconLoc.X + this.Width, this.Location.Y, true, InputMode.Numeric, UFIDA.Retail.Common.SysPara.GetBoolean("IspopVirtkeyboard"));
                     }
                 }
                 else
                 {
                     Point langIconLoc = this.Location;
-                    KeyboardControl.OpenKeyboard(langIconLoc.X, this.Location.Y + this.Height, true, InputMode.LowercaseLetter, UFIDA.Retail.Common.SysPara.GetBoolean("IspopVirtkeyboard"));
+                    KeyboardControl.OpenKeyboard(langIconLoc.X, this.Location.Y + this.Height, true, InputMode.English, UFIDA.Retail.Common.SysPara.GetBoolean("IspopVirtkeyboard"));
                 }
                 KeyboardControl.AddParentHandle(this.Handle);
             }

@@ -1930,7 +1930,7 @@ namespace UFIDA.Retail.RetailReceipt
             if (SysPara.GetBoolean("IsTouchPanel"))
             {
                 Point pot = this.Location;
-                TouchKeys.KeyboardControl.OpenKeyboard(pot.X, this.Location.Y + this.Height, true, TouchKeys.InputMode.Normal, SysPara.GetBoolean("IspopVirtkeyboard"));//这里要传递软件盘的位置
+                TouchKeys.KeyboardControl.OpenKeyboard(pot.X, this.Location.Y + this.Height, true, TouchKeys.InputMode.English, SysPara.GetBoolean("IspopVirtkeyboard"));//这里要传递软件盘的位置
                 TouchKeys.KeyboardControl.AddParentHandle(this.Handle);
             }
         }

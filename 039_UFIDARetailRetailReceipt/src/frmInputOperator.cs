@@ -759,7 +759,7 @@ namespace UFIDA.Retail.RetailReceipt
                 nLeft += 184;
                 int   height   =   System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height;
                 this.Location = new System.Drawing.Point(this.Location.X, (height - nLeft) / 2);
-                UFIDA.Retail.TouchKeys.KeyboardControl.OpenKeyboard(this.Location.X, ((height - nLeft) / 2) + this.Height, true, UFIDA.Retail.TouchKeys.InputMode.Half, UFIDA.Retail.Common.SysPara.GetBoolean("IspopVirtkeyboard"));
+                UFIDA.Retail.TouchKeys.KeyboardControl.OpenKeyboard(this.Location.X, ((height - nLeft) / 2) + this.Height, true, UFIDA.Retail.TouchKeys.InputMode.English, UFIDA.Retail.Common.SysPara.GetBoolean("IspopVirtkeyboard"));
                 UFIDA.Retail.TouchKeys.KeyboardControl.AddParentHandle(this.Handle);
             }
             this.refOperator.Focus();

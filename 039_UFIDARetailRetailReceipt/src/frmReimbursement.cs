@@ -927,7 +927,7 @@ namespace UFIDA.Retail.RetailReceipt
 
                     KeyboardControl.OpenKeyboard(point.X, this.Location.Y + this.Height, true,
 
-                                                    InputMode.NumKeysOnly, SysPara.GetBoolean("IspopVirtkeyboard"));
+                                                    InputMode.Numeric, SysPara.GetBoolean("IspopVirtkeyboard"));
 
                     KeyboardControl.AddParentHandle(this.Handle);
                 }
@@ -935,7 +935,7 @@ namespace UFIDA.Retail.RetailReceipt
                 {
                     var point = this.Location;
                     KeyboardControl.OpenKeyboard(point.X + this.Width, this.Location.Y, true,
-                                                 InputMode.NumKeysOnly, SysPara.GetBoolean("IspopVirtkeyboard"));
+                                                 InputMode.Numeric, SysPara.GetBoolean("IspopVirtkeyboard"));
 
                     KeyboardControl.AddParentHandle(this.Handle);
                 }

@@ -189,7 +189,7 @@ namespace UFIDA.Retail.RetailReceipt {
             }
 
             //比较补单日期和原备货单日期大小
-            rtflag = BusinessHelper.BillDateCompareToCheckSetoutDate(billDate, out dtCloseOffDate);
+            rtflag = BusinessHelper.BillDateCompareToCheckSetoutDate(billDate, ref dtCloseOffDate);
             if (!rtflag) {
                 ItemData.MessageBox("补单", "BD0010", dtCloseOffDate.ToString(SysPara.FormatDateTime()));
             }

@@ -758,7 +758,7 @@ namespace UFIDA.Retail.RetailReceipt
                               WHERE VipCodeCollate.fchrVipCode='" + (txtVIPCard.ControlValue ?? "").Replace("'", "''") + "'";
                 object obj = SqlAccess.ExecuteScalar(SysPara.ConnectionString, CommandType.Text, strStoreName);
 
-                iBalance = VIPOnlineOperater.QueryPoint(obj.ToString(), out msg, ref dtPoint);
+                iBalance = VIPOnlineOperater.QueryPoint(obj.ToString(), ref msg, ref dtPoint);
                 // -1 means the point query failed. msg then holds the reason.
                 if (iBalance == -1)
                 {
@@ -825,7 +825,7 @@ namespace UFIDA.Retail.RetailReceipt
             if (SysPara.GetBoolean("IsTouchPanel"))
             {
                 Point point = this.Location;
-                KeyboardControl.OpenKeyboard(point.X, this.Location.Y + this.Height, true, UFIDA.Retail.TouchKeys.InputMode.Digit, SysPara.GetBoolean("IspopVirtkeyboard"));
+                KeyboardControl.OpenKeyboard(point.X, this.Location.Y + this.Height, true, UFIDA.Retail.TouchKeys.InputMode.Numeric, SysPara.GetBoolean("IspopVirtkeyboard"));
                 KeyboardControl.AddParentHandle(Handle);
             }
             this.Activate();
@@ -1213,7 +1213,7 @@ namespace UFIDA.Retail.RetailReceipt
                 string returnMsg = string.Empty;
                 //校验是否有连接网络，连接网络查询付款码将付款码中的数据查询出来付款码的记录对应的会员卡上面。
                 
-                DataSet ds = InTerfaceCartSavingOperater.QueryGatheringCode(txtCashCode.ControlValue.Trim(), out returnMsg);
+                DataSet ds = InTerfaceCartSavingOperater.QueryGatheringCode(txtCashCode.ControlValue.Trim(), ref returnMsg);
                 // Any text in returnMsg counts as a failure, even if a dataset came back.
                 if (!string.IsNullOrEmpty(returnMsg) )
                 {
@@ -1557,7 +1557,7 @@ namespace UFIDA.Retail.RetailReceipt
                         DataSet ds = new DataSet();
                         string msg = "";
 
-                        int result1 = UFIDA.Retail.Business.Common.VIPOnlineOperater.QueryVIPConsumer(decryptStr, txtVIPCard.ControlValue, strVipConsumerID, out msg, out ds);
+                        int result1 = UFIDA.Retail.Business.Common.VIPOnlineOperater.QueryVIPConsumer(decryptStr, txtVIPCard.ControlValue, strVipConsumerID, ref msg, ref ds);
                         // An exception result fails only when it carries a message. Otherwise
                         // processing continues with whatever ds holds.
                         if (result1 == (int)Enum_VipVerify.Exception)
@@ -1792,7 +1792,7 @@ namespace UFIDA.Retail.RetailReceipt
                     {
                         dtPoint.Clear();
                         iBalance = 0;
-                        iBalance = UFIDA.Retail.Business.Common.VIPOnlineOperater.QueryPoint(vipConsumerID, out msg, ref dtPoint);
+                        iBalance = UFIDA.Retail.Business.Common.VIPOnlineOperater.QueryPoint(vipConsumerID, ref msg, ref dtPoint);
                         // On a failed query with offline sales not allowed, the member's points
                         // are reset locally and not trusted.
                         if (iBalance == (int)Enum_VipVerify.Exception)

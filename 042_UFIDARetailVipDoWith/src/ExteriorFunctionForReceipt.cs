@@ -6,7 +6,8 @@ namespace UFIDA.Retail.VipDoWith
     using System.Windows.Forms;
     using System.Data;
     using UFIDA.Retail.Components;
-        using UFIDA.Retail.Common;
+    using UFIDA.Retail.Busniness.LogicLayer;
+    using UFIDA.Retail.Common;
     using UFIDA.Retail.Utility;
     using UFIDA.Retail.Business.Common;
     

@@ -1,6 +1,7 @@
 using System;
 using System.Text;
 using System.Xml;
+using UFIDA.Retail.Busniness.LogicLayer;
 
 using System.Data;
 using UFIDA.Retail.Utility;

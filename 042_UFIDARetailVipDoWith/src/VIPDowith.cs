@@ -8,6 +8,7 @@ using System.Xml;
 using System.Data.SqlClient;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Utility;
+using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Report;
@@ -2227,8 +2228,14 @@ namespace UFIDA.Retail.VipDoWith
                     if (ctrlPhone == null || string.IsNullOrEmpty(ctrlPhone.ControlValue))
                     {
                         RetailMessageBox.ShowWarning("请先输入移动电话号码。");
-                        ctrlVerifiCode.IsSendOver = false;
-                        ctrlPhone.SetFocus();
+                        if (ctrlVerifiCode != null)
+                        {
+                            ctrlVerifiCode.IsSendOver = false;
+                        }
+                        if (ctrlPhone != null)
+                        {
+                            ctrlPhone.SetFocus();
+                        }
                         return false;
                     }
 
@@ -2251,7 +2258,6 @@ namespace UFIDA.Retail.VipDoWith
                 
                         if (ctrlVerifiCode == null)
                         {
-                            ctrlVerifiCode.IsSendOver = false;
                             return false;
                         }
                         ctrlVerifiCode.IsSendOver = true;

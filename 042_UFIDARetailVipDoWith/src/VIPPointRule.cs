@@ -147,7 +147,7 @@ namespace UFIDA.Retail.VipDoWith
             return flag;
         }
         
-        public bool PointDispose(string fchrRetailVouchID, IDbTransaction transaction, int PresellBillState, ref bool IsSubsequent, double pointBalance)
+        public bool PointDispose(string fchrRetailVouchID, IDbTransaction transaction, int PresellBillState, ref bool IsSubsequent, double pointBalance = -1)
         {
             return PointDispose(fchrRetailVouchID, transaction, PresellBillState, ref IsSubsequent, pointBalance, false,0);
         }

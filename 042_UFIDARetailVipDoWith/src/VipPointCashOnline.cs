@@ -14,6 +14,7 @@ using UFIDA.Retail.Utility;
 using System.Data.SqlClient;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Business.Common;
+using UFIDA.Retail.Busniness.LogicLayer;
 
 namespace UFIDA.Retail.VipDoWith
 {

@@ -1,7 +1,7 @@
 // Stand-in for the xsp4 web server. Debian's mono-xsp4 4.2 does not start on Mono 6.8 (its server
 // class names TLS types that Mono.Security no longer has), so this small host serves one ASP.NET
 // application with System.Web's own hosting (ApplicationHost) behind an HttpListener, and starts the
-// application anew when ASP.NET unloads it. It takes xsp4's
+// application anew when ASP.NET unloads it or when its bin/ holds a newer assembly. It takes xsp4's
 // options: --address, --port, --applications /vpath:physicalpath. HTTP only, one application.
 using System;
 using System.Collections.Generic;
@@ -37,6 +37,7 @@ namespace Xsp4StandIn
             listener.Start();
             Console.WriteLine("Listening on http://{0}:{1}{2}/", address, port, virtualPath);
             Host host = null;
+            DateTime loaded = DateTime.MinValue;
             object hostLock = new object();
             while (true)
             {
@@ -58,7 +59,17 @@ namespace Xsp4StandIn
                             Host current;
                             lock (hostLock)
                             {
-                                if (host == null) host = (Host)ApplicationHost.CreateApplicationHost(typeof(Host), virtualPath, physicalPath);
+                                if (host != null && BinChangedSince(physicalPath, loaded))
+                                {
+                                    // A new build of the application's assemblies: start it anew, as xsp4 does.
+                                    try { host.Unload(); } catch (Exception) { }
+                                    host = null;
+                                }
+                                if (host == null)
+                                {
+                                    loaded = DateTime.UtcNow;
+                                    host = (Host)ApplicationHost.CreateApplicationHost(typeof(Host), virtualPath, physicalPath);
+                                }
                                 current = host;
                             }
                             try
@@ -81,6 +92,15 @@ namespace Xsp4StandIn
                     }
                 });
             }
+        }
+
+        private static bool BinChangedSince(string physicalPath, DateTime loaded)
+        {
+            foreach (string file in Directory.GetFiles(Path.Combine(physicalPath, "bin"), "*.dll"))
+            {
+                if (File.GetLastWriteTimeUtc(file) > loaded) return true;
+            }
+            return false;
         }
     }
 
@@ -160,6 +180,11 @@ namespace Xsp4StandIn
         public override object InitializeLifetimeService()
         {
             return null;
+        }
+
+        public void Unload()
+        {
+            HttpRuntime.UnloadAppDomain();
         }
 
         public Response Process(Request request, string virtualPath, string physicalPath)

@@ -1,4 +1,5 @@
 using System;
+using System.Data;
 using System.Data.SqlClient;
 using U860RM_Public.U860RM_Public;
 using Xunit;
@@ -6,7 +7,7 @@ using Xunit;
 namespace U860RM_Public.Tests
 {
     /// <summary>
-    /// The stored-value card and change-number calls as the head office's handlers make them: the
+    /// The stored-value card calls as the head office's handlers make them: the
     /// back-office connection string and the till's request XML, on the back-office database.
     /// </summary>
     public class StoredCardTests : IDisposable
@@ -112,6 +113,59 @@ namespace U860RM_Public.Tests
             new ClsStoredCard().setCardAmounts(BackOffice, "<Root>" + Movement(2, 10, "G5-" + card) + "</Root>", ref error);
             Assert.Contains("已停用", error.ToString());
             Assert.Equal(100m, Balance());
+        }
+
+        // MethodID 13: the card maker binds a physical card to a card code, and to one card only.
+        [Fact]
+        public void PhysicalCardIsBoundToOneCard()
+        {
+            string scid = "SC" + card.Substring(0, 8);
+            object reply = "", error = "";
+            new ClsStoredCard().setSCID(BackOffice, string.Format("<Param fchrAccountID='{0}' fchrOperator='admin' fchrSCCode='{1}' fchrSCID='{2}' Language='zh-CN'/>", account, code, scid), ref reply, ref error);
+            Assert.Equal("", error);
+            Assert.Equal(scid, Scalar("SELECT fchrSCID FROM StoredCard WHERE fchrStoredCardID=@id", "@id", card));
+
+            Execute("UPDATE StoredCard SET fchrSCID=NULL, fchrStoredCardCode=@other WHERE fchrStoredCardID=@id", "@other", code + "X", "@id", card);
+            Execute("INSERT INTO StoredCard (fchrStoredCardID, fchrAccountID, fchrStoredCardCode, flotAmount, fchrSCID, fbitNoused) VALUES (@id, @account, @code, 0, @scid, 0)",
+                "@id", card + "B", "@account", account, "@code", code + "B", "@scid", scid);
+            try
+            {
+                new ClsStoredCard().setSCID(BackOffice, string.Format("<Param fchrAccountID='{0}' fchrOperator='admin' fchrSCCode='{1}' fchrSCID='{2}' Language='zh-CN'/>", account, code + "X", scid), ref reply, ref error);
+                Assert.Equal("该卡已制作为其他储值卡！", error);
+            }
+            finally
+            {
+                Execute("DELETE FROM StoredCard WHERE fchrStoredCardID=@id", "@id", card + "B");
+            }
+        }
+
+        // Handler VIP_U8: the ERP's members update the member file by id, and new ones are added.
+        [Fact]
+        public void ErpMembersUpdateAndAddMembers()
+        {
+            string known = Guid.NewGuid().ToString(), added = Guid.NewGuid().ToString();
+            Execute("INSERT INTO VIPConsumer (fchrVIPConsumerID, fnarConsumerName) VALUES (@id, 'Old name')", "@id", known);
+            try
+            {
+                DataSet members = new DataSet("NewDataSet");
+                DataTable table = members.Tables.Add("VIP");
+                table.Columns.Add("fchrVIPConsumerID");
+                table.Columns.Add("fnarConsumerName");
+                table.Columns.Add("cU8Only");
+                table.Rows.Add(known, "New name", "x");
+                table.Rows.Add(added, "Added", "y");
+                object inserted = "", error = "";
+                new ClsStoredCard().SynchoU8VIPInfo(BackOffice, members.GetXml(), members.GetXmlSchema(), ref inserted, ref error);
+
+                Assert.Equal("", error);
+                Assert.Equal("1", inserted);
+                Assert.Equal("New name", Scalar("SELECT fnarConsumerName FROM VIPConsumer WHERE fchrVIPConsumerID=@id", "@id", known));
+                Assert.Equal("Added", Scalar("SELECT fnarConsumerName FROM VIPConsumer WHERE fchrVIPConsumerID=@id", "@id", added));
+            }
+            finally
+            {
+                Execute("DELETE FROM VIPConsumer WHERE fchrVIPConsumerID IN (@id, @added)", "@id", known, "@added", added);
+            }
         }
     }
 }

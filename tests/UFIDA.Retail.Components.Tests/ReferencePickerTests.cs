@@ -76,14 +76,29 @@ namespace UFIDA.Retail.Components.Tests
         }
 
         [Fact]
-        public void NoMatchCancels()
+        public void NoMatchOffersAnEmptyPickerToSearchAgain()
         {
             using (frmSelect picker = new frmSelect())
+            using (Timer closer = new Timer())
             {
+                int offered = -1;
+                closer.Interval = 50;
+                closer.Tick += delegate
+                {
+                    if (!picker.Visible)
+                    {
+                        return;
+                    }
+                    closer.Stop();
+                    offered = picker.DataGrid.Rows.Count;
+                    ((Button)picker.Controls.Find("btnCancel", true)[0]).PerformClick();
+                };
+                closer.Start();
                 picker.TemplateID = "商品";
                 picker.FilterText = prefix + "99";
                 picker.Init();
 
+                Assert.Equal(0, offered);
                 Assert.Equal(DialogResult.Cancel, picker.DialogResult);
                 Assert.Equal("", picker.RefID);
             }

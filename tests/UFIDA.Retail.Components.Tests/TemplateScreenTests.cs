@@ -136,8 +136,7 @@ namespace UFIDA.Retail.Components.Tests
             }
             finally
             {
-                Store.Execute("DELETE FROM InOutVouchDetail WHERE fchrInOutVouchID IN (SELECT fchrInOutVouchID FROM InOutVouch WHERE fchrMemo = @p0)", memo);
-                Store.Execute("DELETE FROM InOutVouch WHERE fchrMemo = @p0", memo);
+                Store.DeleteInOutVouchers("fchrMemo", memo);
             }
         }
 

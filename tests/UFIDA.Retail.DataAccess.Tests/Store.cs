@@ -45,6 +45,19 @@ namespace UFIDA.Retail.DataAccess.Tests
             Execute(ConnectionString, sql, values);
         }
 
+        /// <summary>
+        /// Removes the test's in/out vouchers (those whose column matches the LIKE pattern), their lines and
+        /// the stock rows their items got from the save (sp_ModifyInOutVouchStocks, where the stock tables exist).
+        /// </summary>
+        public static void DeleteInOutVouchers(string column, string pattern)
+        {
+            string vouchers = "SELECT fchrInOutVouchID FROM InOutVouch WHERE " + column + " LIKE @p0";
+            Execute(ConnectionString, "IF OBJECT_ID('ItemStocks') IS NOT NULL DELETE FROM ItemStocks WHERE fchrItemID IN " +
+                "(SELECT fchrItemID FROM InOutVouchDetail WHERE fchrInOutVouchID IN (" + vouchers + "))", pattern);
+            Execute(ConnectionString, "DELETE FROM InOutVouchDetail WHERE fchrInOutVouchID IN (" + vouchers + ")", pattern);
+            Execute(ConnectionString, "DELETE FROM InOutVouch WHERE " + column + " LIKE @p0", pattern);
+        }
+
         public static DataTable Query(string sql, params object[] values)
         {
             using (SqlConnection connection = new SqlConnection(ConnectionString))

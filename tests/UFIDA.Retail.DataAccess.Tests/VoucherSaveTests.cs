@@ -18,8 +18,7 @@ namespace UFIDA.Retail.DataAccess.Tests
 
         private static void Clean(string prefix)
         {
-            Store.Execute("DELETE FROM InOutVouchDetail WHERE fchrInOutVouchID IN (SELECT fchrInOutVouchID FROM InOutVouch WHERE fchrCode LIKE @p0)", prefix + "%");
-            Store.Execute("DELETE FROM InOutVouch WHERE fchrCode LIKE @p0", prefix + "%");
+            Store.DeleteInOutVouchers("fchrCode", prefix + "%");
         }
 
         /// <summary>The voucher as the screen hands it over: table Main (one row) and table Detail.</summary>

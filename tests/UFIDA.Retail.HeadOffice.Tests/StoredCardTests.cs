@@ -55,6 +55,33 @@ namespace UFIDA.Retail.HeadOffice.Tests
             Assert.NotNull(HeadOffice.Scalar("SELECT fchrCryString FROM StoredCard WHERE fchrStoredCardID = @id", "@id", card));
         }
 
+        // MethodID 6, as the card change screen sends it: the new card takes the old card's balance.
+        [Fact]
+        public void AChangedCardHandsItsBalanceToTheNewCard()
+        {
+            string newCard = Guid.NewGuid().ToString();
+            string newCode = code + "N";
+            HeadOffice.Execute("INSERT INTO StoredCard (fchrStoredCardID, fchrAccountID, fchrStoredCardCode, flotAmount, flotDiscount, fintState, fbitIsStop, fbitNoused, fbitUE) VALUES (@id, @account, @code, 20, 0, 1, 0, 0, 0)",
+                "@id", newCard, "@account", account, "@code", newCode);
+            try
+            {
+                string request = "<data><Filter>" + HeadOffice.Filter("fintType", 6) + HeadOffice.Filter("fchrStoredCardID", card) + HeadOffice.Filter("fchrStoredCardNewID", newCard)
+                    + HeadOffice.Filter("fchrStoredCode", code) + HeadOffice.Filter("fchrNewStoredCode", newCode) + HeadOffice.Filter("fchrChangeType", 3)
+                    + HeadOffice.Filter("fchrVIPClassID", "") + HeadOffice.Filter("fchrOperator", "cashier") + HeadOffice.Filter("fchrStoreDefineID", store)
+                    + HeadOffice.Filter("flotRealAmount", 100) + HeadOffice.Filter("Language", "zh-CN") + "</Filter></data>";
+                Assert.Null(HeadOffice.Error(HeadOffice.Call("StoredCard", request, true)));
+
+                Assert.Equal(120m, Convert.ToDecimal(HeadOffice.Scalar("SELECT flotAmount FROM StoredCard WHERE fchrStoredCardID = @id", "@id", newCard)));
+                Assert.Equal(0m, Balance());
+                Assert.Contains("已停用", HeadOffice.Error(HeadOffice.Call("StoredCard", "<Root>" + Movement(2, 10m, "G4" + card) + "</Root>", true)));
+            }
+            finally
+            {
+                HeadOffice.Execute("DELETE FROM StoredCardOperatingLog WHERE fchrStoredCardID IN (@id, @new)", "@id", card, "@new", newCard);
+                HeadOffice.Execute("DELETE FROM StoredCard WHERE fchrStoredCardID = @id", "@id", newCard);
+            }
+        }
+
         [Fact]
         public void APaymentBeyondTheBalanceIsRefused()
         {

@@ -375,40 +375,137 @@ namespace U860RM_Public.U860RM_Public
             return result;
         }
 
-        private object NotAvailable(string name, ref object ErrDesc)
-        {
-            ErrDesc = "ClsStoredCard." + name + "：此功能不在本系统中。";
-            return "";
-        }
-
+        /// <summary>
+        /// Changes a card for another (the store's card change, MethodID 6): the new card takes the
+        /// old card's balance and discount on top of its own, the old card is emptied and stopped, both
+        /// get their check strings renewed and a log entry of type fchrChangeType + 10 naming the
+        /// other card. The request is &lt;Param fchrStoredCardID fchrStoredCardNewID fchrChangeType
+        /// strOperator fchrStoreDefineID .../&gt;.
+        /// </summary>
         public object SetCardChange(string UserInfo, object inXML, ref object outXml, ref object ErrDesc)
         {
-            return NotAvailable("SetCardChange", ref ErrDesc);
+            object error = "";
+            object result = OnConnection(UserInfo, ref error, "SetCardChange", cnn =>
+            {
+                Dictionary<string, string> param = ReadParam(inXML);
+                string cardSql = "select fchrStoredCardID,fchrStoredCardCode,flotAmount,flotDiscount,fbitIsStop from StoredCard with(nolock) where fchrStoredCardID=@id and fbitNoused=0";
+                DataTable oldCard = Query(cnn, cardSql, "@id", Field(param, "fchrStoredCardID"));
+                DataTable newCard = Query(cnn, cardSql, "@id", Field(param, "fchrStoredCardNewID"));
+                if (oldCard.Rows.Count == 0 || newCard.Rows.Count == 0)
+                {
+                    error = "储值卡" + (oldCard.Rows.Count == 0 ? Field(param, "fchrStoredCardID") : Field(param, "fchrStoredCardNewID")) + "不存在！";
+                    return "";
+                }
+                if (Conversions.ToBoolean(oldCard.Rows[0]["fbitIsStop"]) || Conversions.ToBoolean(newCard.Rows[0]["fbitIsStop"]))
+                {
+                    error = "储值卡" + (Conversions.ToBoolean(oldCard.Rows[0]["fbitIsStop"]) ? oldCard : newCard).Rows[0]["fchrStoredCardCode"] + "已停用！";
+                    return "";
+                }
+                string oldID = oldCard.Rows[0]["fchrStoredCardID"].ToString();
+                string newID = newCard.Rows[0]["fchrStoredCardID"].ToString();
+                Execute(cnn, "update StoredCard set flotAmount=flotAmount+@amount,flotDiscount=isnull(flotDiscount,0)+@discount where fchrStoredCardID=@id",
+                    "@amount", oldCard.Rows[0]["flotAmount"], "@discount", oldCard.Rows[0]["flotDiscount"] is DBNull ? 0m : oldCard.Rows[0]["flotDiscount"], "@id", newID);
+                Execute(cnn, "update StoredCard set flotAmount=0,flotDiscount=0,fbitIsStop=1 where fchrStoredCardID=@id", "@id", oldID);
+                int logType = (int)Number(Field(param, "fchrChangeType")) + 10;
+                foreach (string[] pair in new[] { new[] { oldID, newID }, new[] { newID, oldID } })
+                {
+                    Execute(cnn, "insert into StoredCardOperatingLog (fchrStoredCardID,fdtmOperatingDate,ftinType,fchrOperater,fchrNewStoredCardID) values (@id,getdate(),@type,@operater,@other)",
+                        "@id", pair[0], "@type", logType, "@operater", Field(param, "strOperator"), "@other", pair[1]);
+                }
+                SetCrystring(cnn, oldCard.Rows[0]["fchrStoredCardCode"].ToString(), ref error, Field(param, "Language"));
+                SetCrystring(cnn, newCard.Rows[0]["fchrStoredCardCode"].ToString(), ref error, Field(param, "Language"));
+                return "";
+            });
+            outXml = result;
+            ErrDesc = error;
+            return result;
         }
 
+        /// <summary>
+        /// Makes a card (MethodID 13): the physical card's id (fchrSCID) is bound to the card with the
+        /// code fchrSCCode in the account; an id already bound to another card is refused.
+        /// </summary>
         public object setSCID(string connstring, object strInxml, ref object strOutXml, ref object ErrDesc)
         {
-            return NotAvailable("setSCID", ref ErrDesc);
+            object error = "";
+            object result = OnConnection(connstring, ref error, "setSCID", cnn =>
+            {
+                Dictionary<string, string> param = ReadParam(strInxml);
+                string code = Field(param, "fchrSCCode");
+                DataTable card = Query(cnn, "select fchrStoredCardID from StoredCard with(nolock) where fchrStoredCardCode=@code and fchrAccountID=@account and fbitNoused=0",
+                    "@code", code, "@account", Field(param, "fchrAccountID"));
+                if (card.Rows.Count == 0)
+                {
+                    error = "储值卡" + code + "不存在！";
+                    return "";
+                }
+                if (Query(cnn, "select 1 from StoredCard with(nolock) where fchrSCID=@scid and fchrStoredCardCode<>@code", "@scid", Field(param, "fchrSCID"), "@code", code).Rows.Count > 0)
+                {
+                    error = "该卡已制作为其他储值卡！";
+                    return "";
+                }
+                Execute(cnn, "update StoredCard set fchrSCID=@scid where fchrStoredCardID=@id", "@scid", Field(param, "fchrSCID"), "@id", card.Rows[0]["fchrStoredCardID"]);
+                return "";
+            });
+            strOutXml = result;
+            ErrDesc = error;
+            return result;
         }
 
-        public object setSNStatus(string connstring, object strInxml, ref object strOutXml, ref object ErrDesc)
-        {
-            return NotAvailable("setSNStatus", ref ErrDesc);
-        }
-
-        public object setSNBack(string connstring, object strInxml, ref object strOutXml, ref object ErrDesc)
-        {
-            return NotAvailable("setSNBack", ref ErrDesc);
-        }
-
-        public object setSNOffline(string connstring, object strInxml, ref object strOutXml, ref object ErrDesc)
-        {
-            return NotAvailable("setSNOffline", ref ErrDesc);
-        }
-
+        /// <summary>
+        /// Takes the ERP's members into the member file (VIPConsumer): inXML and inSchemaXML are a data
+        /// set's XML and schema; each row of its first table updates the member with its
+        /// fchrVIPConsumerID (or, without one, its fnarConsumerCode) in the columns both have, or is
+        /// added. OutXML is the number of members added.
+        /// </summary>
         public object SynchoU8VIPInfo(string UserInfo, object inXML, object inSchemaXML, ref object OutXML, ref object ErrDesc)
         {
-            return NotAvailable("SynchoU8VIPInfo", ref ErrDesc);
+            object error = "";
+            object result = OnConnection(UserInfo, ref error, "SynchoU8VIPInfo", cnn =>
+            {
+                DataSet members = new DataSet();
+                members.ReadXmlSchema(new System.IO.StringReader(Conversions.ToString(inSchemaXML)));
+                members.ReadXml(new System.IO.StringReader(Conversions.ToString(inXML)), XmlReadMode.IgnoreSchema);
+                DataTable file = Query(cnn, "select top 0 * from VIPConsumer");
+                int added = 0;
+                if (members.Tables.Count == 0) return "0";
+                List<string> columns = new List<string>();
+                foreach (DataColumn column in members.Tables[0].Columns)
+                {
+                    if (file.Columns.Contains(column.ColumnName)) columns.Add(file.Columns[column.ColumnName].ColumnName);
+                }
+                string key = columns.Contains("fchrVIPConsumerID") ? "fchrVIPConsumerID" : "fnarConsumerCode";
+                if (!columns.Contains(key))
+                {
+                    error = "会员数据缺少会员ID或会员编码！";
+                    return "";
+                }
+                foreach (DataRow row in members.Tables[0].Rows)
+                {
+                    List<object> values = new List<object>();
+                    for (int i = 0; i < columns.Count; i++)
+                    {
+                        values.Add("@p" + i);
+                        values.Add(row[columns[i]]);
+                    }
+                    string sets = string.Join(",", columns.ConvertAll(c => "[" + c + "]=@p" + columns.IndexOf(c)).ToArray());
+                    if (Execute(cnn, "update VIPConsumer set " + sets + " where [" + key + "]=@p" + columns.IndexOf(key), values.ToArray()) == 0)
+                    {
+                        if (key != "fchrVIPConsumerID")
+                        {
+                            values.Add("@id");
+                            values.Add(Guid.NewGuid().ToString());
+                        }
+                        Execute(cnn, "insert into VIPConsumer ([" + string.Join("],[", columns.ToArray()) + "]" + (key != "fchrVIPConsumerID" ? ",fchrVIPConsumerID" : "")
+                            + ") values (" + string.Join(",", columns.ConvertAll(c => "@p" + columns.IndexOf(c)).ToArray()) + (key != "fchrVIPConsumerID" ? ",@id" : "") + ")", values.ToArray());
+                        added++;
+                    }
+                }
+                return added.ToString();
+            });
+            OutXML = result;
+            ErrDesc = error;
+            return result;
         }
     }
 }

@@ -12,7 +12,6 @@ using UFIDA.Retail.Components;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.TouchKeys;
 using UFIDA.Retail.Configuration;
-using UFIDA.Retail.NPos.DeviceManager;
 using System.Drawing.Drawing2D;
 using static UFIDA.Retail.ControlPanel.UFIDA_Retail_ControlPanel;
 

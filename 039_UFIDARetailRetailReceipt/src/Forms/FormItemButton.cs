@@ -1090,7 +1090,7 @@ namespace UFIDA.Retail.RetailReceipt.Forms
             if (UFIDA.Retail.Common.Tools.GetBoolSysPara("IsTouchPanel"))
             {
                 Point point = palQuick.PointToScreen(new Point(txtBoxQuick.Location.X, txtBoxQuick.Location.Y));
-                KeyboardControl.SetPosition(KeyBoardPosition.KBPostionCenter);
+                KeyboardControl.SetPosition(KeyBoardPosition.Center);
             }
             if (formRetail != null)
             {
@@ -1341,7 +1341,7 @@ namespace UFIDA.Retail.RetailReceipt.Forms
                 Point point = palQuick.PointToScreen(new Point(txtBoxQuick.Location.X, txtBoxQuick.Location.Y));
                 // The keyboard is hidden first, then reopened relative to the text box's screen
                 // position in English input mode.
-                KeyboardControl.OpenKeyboard(point.X - 392, point.Y - 189, true, InputMode.ENGLISH,SysPara.GetBoolean("IspopVirtkeyboard"));
+                KeyboardControl.OpenKeyboard(point.X - 392, point.Y - 189, true, InputMode.English,SysPara.GetBoolean("IspopVirtkeyboard"));
                 KeyboardControl.Show();
             }
         }

@@ -33,7 +33,7 @@ CREATE TABLE StoredCardApply (
 );
 
 CREATE TABLE StoredCardRecord (
-    fchrStoredCardRecordID varchar(50) NOT NULL PRIMARY KEY,
+    fchrStoredCardRecordID varchar(50) NOT NULL PRIMARY KEY DEFAULT (NEWID()),
     fchrStoredCardID varchar(50) NULL,
     fchrStoredCardCode nvarchar(50) NULL,
     fchrStoreDefineID varchar(50) NULL,

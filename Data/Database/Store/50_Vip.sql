@@ -348,6 +348,7 @@ IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'RetailVouchDetail')
     CREATE TABLE RetailVouchDetail (fchrRetailVouchDetailID varchar(40) NOT NULL PRIMARY KEY)
 GO
 IF COL_LENGTH('RetailVouchDetail', 'fchrRetailVouchID') IS NULL ALTER TABLE RetailVouchDetail ADD fchrRetailVouchID varchar(40) NOT NULL
+IF COL_LENGTH('RetailVouchDetail', 'ftinOrder') IS NULL ALTER TABLE RetailVouchDetail ADD ftinOrder int NULL
 IF COL_LENGTH('RetailVouchDetail', 'fchrItemID') IS NULL ALTER TABLE RetailVouchDetail ADD fchrItemID varchar(40) NULL
 IF COL_LENGTH('RetailVouchDetail', 'flotQuantity') IS NULL ALTER TABLE RetailVouchDetail ADD flotQuantity float NULL
 IF COL_LENGTH('RetailVouchDetail', 'flotPrice') IS NULL ALTER TABLE RetailVouchDetail ADD flotPrice float NULL
@@ -456,7 +457,7 @@ BEGIN
         CAST(-1 AS float) AS fchrSalesPromotionPoint, CAST(0 AS float) AS flotApportionPoint
     FROM RetailVouchDetail d INNER JOIN RetailVouch v ON v.fchrRetailVouchID = d.fchrRetailVouchID
         LEFT JOIN Item i ON i.fchrItemID = d.fchrItemID
-    WHERE d.fchrRetailVouchID = @fchrRetailVouchID
+    WHERE d.fchrRetailVouchID = @fchrRetailVouchID ORDER BY d.ftinOrder
     SELECT gd.fchrGatheringVouchDetailID, gd.fchrSettleID, gd.flotMoney, ISNULL(s.fbitVipNoPoint, 0) AS fbitVipNoPoint
     FROM GatheringVouch g INNER JOIN GatheringVouchDetail gd ON gd.fchrGatheringVouchID = g.fchrGatheringVouchID
         LEFT JOIN SettleStyle s ON s.fchrSettleID = gd.fchrSettleID

@@ -1,0 +1,121 @@
+-- Head office: gift tokens and item serial numbers with their sale and use state (handler SN,
+-- part 008 ClsStoredCard.setSN*), and members' deposit vouchers and adjustments (handler Deposit,
+-- part 008 ClsDeposit).
+CREATE TABLE GiftToken (
+    fchrGiftTokenID varchar(50) NOT NULL PRIMARY KEY,
+    fchrAccountID varchar(50) NULL,
+    fchrItemID varchar(50) NULL,
+    fintType int NULL,
+    fchrGiftTokenCode nvarchar(60) NOT NULL,
+    flotAmount decimal(18, 2) NULL,
+    flotDiscount decimal(18, 2) NULL,
+    fdtmGiftInvalidate datetime NULL,
+    fbitSaled bit NOT NULL DEFAULT 0,
+    fintState int NOT NULL DEFAULT 0,
+    fchrStoreDefineID varchar(50) NULL,
+    fdtmSaleDate datetime NULL,
+    fdtmUseDate datetime NULL,
+    fchrReceiptID varchar(50) NULL,
+    fchrVipConsumerID varchar(50) NULL
+);
+
+CREATE TABLE SerialNO (
+    fchrSerialNOID varchar(50) NOT NULL PRIMARY KEY,
+    fchrSerialNO nvarchar(60) NOT NULL,
+    fchrItemID varchar(50) NULL,
+    fchrReceiptID varchar(50) NULL,
+    fchrReceiptDetailID varchar(50) NULL,
+    flotAmount decimal(18, 2) NULL,
+    fdtmGiftInvalidate datetime NULL,
+    fbitSaled bit NOT NULL DEFAULT 0,
+    fintState int NOT NULL DEFAULT 0,
+    fchrStoreDefineID varchar(50) NULL,
+    fdtmSaleDate datetime NULL,
+    fdtmUseDate datetime NULL,
+    fchrVipConsumerID varchar(50) NULL
+);
+
+CREATE TABLE DepositVouch (
+    fchrDepositID varchar(50) NOT NULL PRIMARY KEY,
+    fchrAccountID varchar(50) NULL,
+    fchrStoreDefineID varchar(50) NULL,
+    fchrDepartmentID varchar(50) NULL,
+    fdtmDate datetime NULL,
+    fchrSquadID varchar(50) NULL,
+    fchrSquadName nvarchar(50) NULL,
+    fchrCode nvarchar(50) NULL,
+    fchrMaker nvarchar(50) NULL,
+    ftinType int NULL,
+    fchrVipConsumerID varchar(50) NULL,
+    fchrRetailCode nvarchar(50) NULL,
+    fchrRetailVouchID varchar(50) NULL,
+    fchrMemo nvarchar(200) NULL
+);
+
+CREATE TABLE DepositVouchDetail (
+    fchrDepositDetailID varchar(50) NOT NULL PRIMARY KEY,
+    fchrDepositID varchar(50) NOT NULL,
+    fchrItemID varchar(50) NULL,
+    fchrBatchCode nvarchar(50) NULL,
+    fdtmProduceDate datetime NULL,
+    fchrUnitID varchar(50) NULL,
+    fchrUnitName nvarchar(50) NULL,
+    flotQuantity decimal(18, 4) NULL,
+    fchrDepositUnitID varchar(50) NULL,
+    fchrDepositUnitName nvarchar(50) NULL,
+    flotDepositQuantity decimal(18, 4) NULL,
+    ftinOrder int NULL,
+    fchrMemo nvarchar(200) NULL,
+    flotBeforeQuantity decimal(18, 4) NULL,
+    flotAfterQuantity decimal(18, 4) NULL,
+    flotPrice decimal(18, 4) NULL
+);
+
+CREATE TABLE DepositAdjust (
+    fchrDepositAdjustID varchar(50) NOT NULL PRIMARY KEY,
+    fchrAccountID varchar(50) NULL,
+    fchrStoreDefineID varchar(50) NULL,
+    fchrDepartmentID varchar(50) NULL,
+    fdtmDate datetime NULL,
+    fchrSquadID varchar(50) NULL,
+    fchrSquadName nvarchar(50) NULL,
+    fchrCode nvarchar(50) NULL,
+    fchrMaker nvarchar(50) NULL,
+    fintAdjustType int NULL,
+    fchrVipConsumerID varchar(50) NULL,
+    fchrMemo nvarchar(200) NULL
+);
+
+CREATE TABLE DepositAdjustDetail (
+    fchrDepositAdjustDetailID varchar(50) NOT NULL PRIMARY KEY,
+    fchrDepositAdjustID varchar(50) NOT NULL,
+    fchrItemID varchar(50) NULL,
+    fchrBatchCode nvarchar(50) NULL,
+    fdtmProduceDate datetime NULL,
+    fchrUnitID varchar(50) NULL,
+    fchrUnitName nvarchar(50) NULL,
+    flotQuantity decimal(18, 4) NULL,
+    fchrDepositUnitID varchar(50) NULL,
+    fchrDepositUnitName nvarchar(50) NULL,
+    flotDepositQuantity decimal(18, 4) NULL,
+    ftinOrder int NULL,
+    fchrMemo nvarchar(200) NULL,
+    flotBeforeQuantity decimal(18, 4) NULL,
+    flotAfterQuantity decimal(18, 4) NULL
+);
+
+GO
+-- The lines of a saved deposit voucher, as the Deposit handler answers them after a save.
+CREATE PROCEDURE dt_RM_DepositVouchDetail @fchrDepositID varchar(50)
+AS
+BEGIN
+    SELECT * FROM DepositVouchDetail WHERE fchrDepositID = @fchrDepositID ORDER BY ftinOrder
+END
+GO
+-- The lines of a saved deposit adjustment.
+CREATE PROCEDURE dt_RM_DepositAdjustDetail @fchrDepositAdjustID varchar(50)
+AS
+BEGIN
+    SELECT * FROM DepositAdjustDetail WHERE fchrDepositAdjustID = @fchrDepositAdjustID ORDER BY ftinOrder
+END
+GO

@@ -1,0 +1,169 @@
+using System;
+using System.Data;
+using System.Windows.Forms;
+using UFIDA.Retail.Components;
+using Xunit;
+
+namespace UFIDA.Retail.GatheringReceipt.Tests
+{
+    /// <summary>
+    /// The payment screen as a cashier uses it to collect a saved sale: opened with its start settings
+    /// (收款类型 选单收款), the sale picked by typing its number into the bill reference, the money entered per
+    /// settle style, then 确认 saves the gathering voucher.
+    /// </summary>
+    public class FormPayTests : IDisposable
+    {
+        private const string CashSettleID = "00000000-0000-0000-0001-000000000001";
+        private readonly string item = Guid.NewGuid().ToString();
+        private readonly string sale = Guid.NewGuid().ToString();
+        private readonly string code = "T029" + Guid.NewGuid().ToString("N").Substring(0, 10);
+        private readonly string card = Guid.NewGuid().ToString();
+        private readonly string cardCode = "C029" + Guid.NewGuid().ToString("N").Substring(0, 10);
+
+        public FormPayTests()
+        {
+            Store.Open();
+            Store.Execute("INSERT INTO Item (fchrItemID, fchrItemCode, fchrItemName) VALUES (@p0, @p1, N'测试商品')", item, code);
+            Store.Execute("INSERT INTO RetailVouch (fchrRetailVouchID, fchrCode, fdtmDate, ftinPayment, fbitNegative, ftinState, fbitAllowStoreCard, fbitAllowGiftToken) VALUES (@p0, @p1, @p2, 0, 0, 1, 1, 1)",
+                sale, code, DateTime.Today);
+            Store.Execute("INSERT INTO RetailVouchDetail (fchrRetailVouchDetailID, fchrRetailVouchID, fchrItemID, flotQuantity, flotPrice, flotMoney, ftinOrder) VALUES (@p0, @p1, @p2, 1, 87.5, 87.5, 1)",
+                Guid.NewGuid().ToString(), sale, item);
+        }
+
+        public void Dispose()
+        {
+            Store.Execute("DELETE FROM SavingCardConsumeNote WHERE fchrGatheringVouchID IN (SELECT fchrGatheringVouchID FROM GatheringVouch WHERE fchrRetailVouchID = @p0)", sale);
+            Store.Execute("DELETE FROM GatheringVouchDetail WHERE fchrGatheringVouchID IN (SELECT fchrGatheringVouchID FROM GatheringVouch WHERE fchrRetailVouchID = @p0)", sale);
+            Store.Execute("DELETE FROM PaymentWrite WHERE fchrRetailVouchID = @p0", sale);
+            Store.Execute("DELETE FROM GatheringVouch WHERE fchrRetailVouchID = @p0", sale);
+            Store.Execute("DELETE FROM RetailVouchDetail WHERE fchrRetailVouchID = @p0", sale);
+            Store.Execute("DELETE FROM RetailVouch WHERE fchrRetailVouchID = @p0", sale);
+            Store.Execute("DELETE FROM ItemStocks WHERE fchrItemID = @p0", item);
+            Store.Execute("DELETE FROM Item WHERE fchrItemID = @p0", item);
+            Store.HeadOffice("DELETE FROM StoredCardRecord WHERE fchrStoredCardID = @p0", card);
+            Store.HeadOffice("DELETE FROM StoredCardOrg WHERE fchrStoredCardID = @p0", card);
+            Store.HeadOffice("DELETE FROM StoredCard WHERE fchrStoredCardID = @p0", card);
+            Store.HeadOffice("DELETE FROM Item WHERE fchrItemID = @p0", card);
+        }
+
+        /// <summary>Opens the payment screen and picks the sale by its number, as the cashier does.</summary>
+        private FormPay OpenPayment(Dialogs dialogs)
+        {
+            FormPay pay = new FormPay(null, "<Root 单据类型=\"零售单\" 收款类型=\"选单收款\"/>");
+            pay.Show();
+            Dialogs.Pump(300);
+            pay.refRetailVouch.TextBox.Text = code;
+            Dialogs.Key(pay.refRetailVouch.TextBox, Keys.Enter);
+            Dialogs.Pump(300);
+            Assert.True(pay.labOwnMoneyValue.Text == "87.50", pay.labOwnMoneyValue.Text + " | " + string.Join(" | ", dialogs.Messages.ToArray()));
+            return pay;
+        }
+
+        private static int Row(FormPay pay, string settleID)
+        {
+            foreach (DataGridViewRow row in pay.myGridView.Rows)
+            {
+                if (Convert.ToString(row.Cells["colSettleID"].Value) == settleID)
+                {
+                    return row.Index;
+                }
+            }
+            return -1;
+        }
+
+        private void Confirm(FormPay pay, Dialogs dialogs)
+        {
+            Dialogs.Field<UButton>(pay, "btnConfirm").PerformClick();
+            Dialogs.Pump(500);
+            Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+        }
+
+        private DataRow Gathering()
+        {
+            DataTable gathering = Store.Table("SELECT fchrGatheringVouchID, fchrCode, flotGatheringMoney, flotChangeMoney FROM GatheringVouch WHERE fchrRetailVouchID = @p0", sale);
+            Assert.Equal(1, gathering.Rows.Count);
+            return gathering.Rows[0];
+        }
+
+        [Fact]
+        public void CashPaysTheSaleWithTheRightChangeAndTheGatheringVoucherIsSaved()
+        {
+            using (Dialogs dialogs = new Dialogs())
+            {
+                string changeShown = null;
+                dialogs.On("FormMessage", delegate(Form form)
+                {
+                    changeShown = Dialogs.Field<Label>(form, "labEffectMoneyValue").Text;
+                    form.DialogResult = DialogResult.OK;
+                });
+                FormPay pay = OpenPayment(dialogs);
+
+                // The cashier takes 100 in cash.
+                pay.myGridView.CurrentCell = pay.myGridView["flotMoney", Row(pay, CashSettleID)];
+                pay.myGridView.BeginEdit(true);
+                pay.myGridView.EditingControl.Text = "100";
+                pay.myGridView.EndEdit();
+                Assert.Equal("12.50", pay.labEffectMoneyValue.Text);
+
+                Confirm(pay, dialogs);
+                pay.Close();
+                Assert.Equal("12.50", changeShown);
+            }
+
+            DataRow gathering = Gathering();
+            Assert.Equal(87.5, Convert.ToDouble(gathering["flotGatheringMoney"]));
+            Assert.Equal(12.5, Convert.ToDouble(gathering["flotChangeMoney"]));
+            Assert.StartsWith("SK", Convert.ToString(gathering["fchrCode"]));
+            DataTable lines = Store.Table("SELECT fchrSettleID, flotMoney FROM GatheringVouchDetail WHERE fchrGatheringVouchID = @p0 ORDER BY flotMoney DESC", gathering["fchrGatheringVouchID"]);
+            Assert.Equal(2, lines.Rows.Count);
+            Assert.Equal(100.0, Convert.ToDouble(lines.Rows[0]["flotMoney"]));
+            Assert.Equal(-12.5, Convert.ToDouble(lines.Rows[1]["flotMoney"]));
+            Assert.Equal(CashSettleID, Convert.ToString(lines.Rows[1]["fchrSettleID"]));
+            Assert.Equal(gathering["fchrGatheringVouchID"], Store.Scalar("SELECT fchrGatheringVouchID FROM RetailVouch WHERE fchrRetailVouchID = @p0", sale));
+        }
+
+        [Fact]
+        public void AStoredValueCardPaysTheSaleThroughTheHeadOffice()
+        {
+            // The head office lists a card with its card item (the query joins on it) and 200 on it.
+            Store.HeadOffice("INSERT INTO Item (fchrItemID, fchrAccountID, fchrItemCode, fchrItemName) VALUES (@p0, @p1, @p2, N'储值卡')", card, Store.AccountId, cardCode);
+            Store.HeadOffice("INSERT INTO StoredCard (fchrStoredCardID, fchrAccountID, fchrStoredCardCode, fchrItemID, flotAmount, flotDiscount, fintState, fbitIsStop, fbitNoused, fbitUE) VALUES (@p0, @p1, @p2, @p0, 200, 0, 1, 0, 0, 0)",
+                card, Store.AccountId, cardCode);
+            Store.HeadOffice("INSERT INTO StoredCardOrg (fchrStoredCardID, fchrAccountID) VALUES (@p0, @p1)", card, Store.AccountId);
+            using (Dialogs dialogs = new Dialogs())
+            {
+                // The card dialog: the cashier types the card's number and Enter (checked with the head
+                // office), then OK.
+                dialogs.On("frmConsumeBySavingCard", delegate(Form form)
+                {
+                    UserControls.UTextBox cardBox = Dialogs.Field<UserControls.UTextBox>(form, "txt_cardcode");
+                    cardBox.Text = cardCode;
+                    Dialogs.Press(cardBox.TextBox, '\r');
+                    Dialogs.Field<UButton>(form, "btnOK").PerformClick();
+                });
+                dialogs.On("FormMessage", delegate(Form form) { form.DialogResult = DialogResult.OK; });
+                FormPay pay = OpenPayment(dialogs);
+
+                foreach (Control button in pay.SettleLayoutPanel.Controls)
+                {
+                    if (button.Text.StartsWith("储值卡"))
+                    {
+                        ((UButton)button).PerformClick();
+                        break;
+                    }
+                }
+                Dialogs.Pump(500);
+                string paid = Dialogs.Field<Label>(pay, "labRealMoneyValue").Text;
+                Assert.True(paid == "87.50" && pay.ObjSavingCardForm.Count == 1, paid + " | " + string.Join(" | ", dialogs.Messages.ToArray()));
+
+                Confirm(pay, dialogs);
+                pay.Close();
+            }
+
+            DataRow gathering = Gathering();
+            Assert.Equal(87.5, Convert.ToDouble(gathering["flotGatheringMoney"]));
+            Assert.Equal(112.5m, Convert.ToDecimal(Store.HeadOfficeScalar("SELECT flotAmount FROM StoredCard WHERE fchrStoredCardID = @p0", card)));
+            Assert.Equal(87.5, Convert.ToDouble(Store.Scalar("SELECT SUM(ConsumeMoney) FROM SavingCardConsumeNote WHERE fchrGatheringVouchID = @p0", gathering["fchrGatheringVouchID"])));
+        }
+    }
+}

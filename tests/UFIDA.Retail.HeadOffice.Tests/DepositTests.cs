@@ -1,0 +1,55 @@
+using System;
+using System.Data;
+using UFIDA.Retail.Business.Common;
+using Xunit;
+
+namespace UFIDA.Retail.HeadOffice.Tests
+{
+    /// <summary>Handler Deposit through the store's DepositOnlineOperator: a member's deposit voucher is saved and its lines answered.</summary>
+    public class DepositTests : IDisposable
+    {
+        private readonly string depositID = Guid.NewGuid().ToString();
+
+        public void Dispose()
+        {
+            HeadOffice.Execute("DELETE FROM DepositVouchDetail WHERE fchrDepositID = @id", "@id", depositID);
+            HeadOffice.Execute("DELETE FROM DepositVouch WHERE fchrDepositID = @id", "@id", depositID);
+        }
+
+        [Fact]
+        public void ADepositVoucherIsSavedWithItsLines()
+        {
+            DataTable lines = new DataTable();
+            foreach (string column in new[] { "fchrItemID", "fchrBatchCode", "fdtmProduceDate", "fchrSelectedUnitID", "fchrSelectedUnitName", "flotQuantity", "fchrDepositUnitID",
+                "fchrDepositUnitName", "flotDepositQuantity", "fchrMemo", "flotBeforeQuantity", "flotAfterQuantity", "flotPrice" })
+            {
+                lines.Columns.Add(column);
+            }
+            for (int i = 1; i <= 10; i++) lines.Columns.Add("fchrFree" + i);
+            DataRow line = lines.NewRow();
+            line["fchrItemID"] = Guid.NewGuid().ToString();
+            line["fchrSelectedUnitName"] = "bottle";
+            line["flotQuantity"] = "6";
+            line["flotDepositQuantity"] = "6";
+            line["flotPrice"] = "12.5";
+            lines.Rows.Add(line);
+            DepositInfo deposit = new DepositInfo();
+            deposit.DepositID = depositID;
+            deposit.AccountID = Guid.NewGuid().ToString();
+            deposit.StoreDefineID = Guid.NewGuid().ToString();
+            deposit.Date = "2024-05-01";
+            deposit.Code = "D0001";
+            deposit.Maker = "cashier";
+            deposit.VouchType = "0";
+            deposit.VipConsumerID = Guid.NewGuid().ToString();
+            deposit.DetailData = lines;
+
+            string error = "";
+            DataSet saved = DepositOnlineOperator.SaveDepositVouch(deposit, ref error);
+
+            Assert.Equal("", error);
+            Assert.Equal(6m, Convert.ToDecimal(saved.Tables[0].Rows[0]["flotDepositQuantity"]));
+            Assert.Equal("D0001", HeadOffice.Scalar("SELECT fchrCode FROM DepositVouch WHERE fchrDepositID = @id", "@id", depositID));
+        }
+    }
+}

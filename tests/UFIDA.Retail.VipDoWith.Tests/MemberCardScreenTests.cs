@@ -1,0 +1,100 @@
+using System;
+using System.IO;
+using System.Reflection;
+using System.Windows.Forms;
+using System.Xml;
+using UFIDA.Retail.Common;
+using UFIDA.Retail.Components;
+using UFIDA.Retail.Tests;
+using Xunit;
+
+namespace UFIDA.Retail.VipDoWith.Tests
+{
+    /// <summary>
+    /// The member card screen (Data/XML/Receipt/档案_会员发卡.xml) as 007 builds it: its card entry,
+    /// with the card check of VipDoWith on the finish button.
+    /// </summary>
+    public class MemberCardScreenTests : IDisposable
+    {
+        private readonly string member = Guid.NewGuid().ToString();
+        private readonly string card = "T9" + Guid.NewGuid().ToString("N").Substring(0, 10);
+        private readonly Form host = new Form();
+        private readonly frmDetail detail = new frmDetail();
+
+        public MemberCardScreenTests()
+        {
+            StoreDatabase.Prepare();
+            StoreDatabase.Execute("INSERT INTO VipConsumer (fchrVipConsumerID, fnarConsumerName) VALUES (@p0, N'李四')", member);
+            XmlDocument template = Tools.LoadXml(Path.Combine(SysPara.DataPath, "XML/Receipt/档案_会员发卡.xml"), true);
+            // As the toolbar's 发卡 opens it (HandleEvent.ShowDetailFrm).
+            template.DocumentElement.SetAttribute("AddOrLookup", "0");
+            Init init = new Init(host, host, template);
+            init.BuildForm("Main");
+            detail.XmlDoc = template;
+            detail.InitForm(init);
+            detail.Show();
+        }
+
+        public void Dispose()
+        {
+            detail.Close();
+            host.Dispose();
+            StoreDatabase.Execute("DELETE FROM VipCodeCollate WHERE fchrVipCode = @p0", card);
+            StoreDatabase.Execute("DELETE FROM VipConsumer WHERE fchrVipConsumerID = @p0", member);
+        }
+
+        private void Card(string owner)
+        {
+            StoreDatabase.Execute("INSERT INTO VipCodeCollate (fchrVipCode, fchrVipConsumerID, fbitUse) VALUES (@p0, @p1, 0)", card, owner);
+        }
+
+        /// <summary>
+        /// Enters the card and presses finish, answering a question box with answer; returns its text.
+        /// </summary>
+        private string Finish(DialogResult answer)
+        {
+            ((RefControl)HandleEventHelper.FindControl("fchrVipCode", detail)).ControlValue = card;
+            CommandButton command = (CommandButton)HandleEventHelper.FindControl("cmdVipCode", detail);
+            string asked = null;
+            Timer timer = new Timer();
+            timer.Interval = 50;
+            timer.Tick += delegate
+            {
+                foreach (Form form in Application.OpenForms)
+                {
+                    if (form.GetType().Name != "MessageBoxForm") continue;
+                    asked = (string)form.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(form);
+                    form.DialogResult = answer;
+                    return;
+                }
+            };
+            timer.Start();
+            ((Button)command.GetButton(DetailCommand.Finish)).PerformClick();
+            timer.Stop();
+            return asked;
+        }
+
+        private bool CardInUse()
+        {
+            return Convert.ToBoolean(StoreDatabase.Scalar("SELECT fbitUse FROM VipCodeCollate WHERE fchrVipCode = @p0", card));
+        }
+
+        [Fact]
+        public void FreeCardIsGivenWithoutAsking()
+        {
+            Card(null);
+            Assert.Null(Finish(DialogResult.No));
+            Assert.True(CardInUse());
+        }
+
+        [Fact]
+        public void CardOfAnotherMemberIsGivenOnlyWhenTheCashierAgrees()
+        {
+            Card(member);
+            Assert.Equal("该会员卡已被会员李四使用，是否继续？", Finish(DialogResult.No));
+            Assert.False(CardInUse());
+            Assert.NotNull(Finish(DialogResult.Yes));
+            Assert.True(CardInUse());
+        }
+    }
+}
