@@ -16,7 +16,6 @@ using UFIDA.Retail.ReadCardEquipment;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.BankPosInterface;
 using UFIDA.Retail.TouchKeys;
-using UFIDA.Retail.UserControls;
 
 using UFIDA.Retail.Business.Common;
 

@@ -13,7 +13,6 @@ using UFIDA.Retail.Business.Session;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.BankPosInterface;
 using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.VipDoWith;

@@ -11,7 +11,6 @@ using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.Report;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.Utility;
 
 

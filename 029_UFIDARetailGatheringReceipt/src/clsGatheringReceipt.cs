@@ -8,7 +8,6 @@ using UFIDA.Retail.Components;
 using UFIDA.Retail.Report;
 using UFIDA.Retail.VipDoWith;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.UserControls;
 using UFIDA.Retail.DataAccess;
 
 namespace UFIDA.Retail.GatheringReceipt

@@ -12,7 +12,6 @@ namespace UFIDA.Retail.GatheringReceipt
     using UFIDA.Retail.NPos;
     using UFIDA.Retail.ReadCardEquipment;
     using UFIDA.Retail.TouchKeys;
-    using UFIDA.Retail.UserControls;
     using UFIDA.Retail.Utility;
     using UFIDA.Retail.WebServiceAgent;
 

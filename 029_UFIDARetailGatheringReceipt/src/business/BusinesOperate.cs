@@ -12,7 +12,6 @@ using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.GatheringReceipt.Modle;
 using UFIDA.Retail.Utility;
-using UFIDA.Retail.UserControls;
 
 namespace UFIDA.Retail.GatheringReceipt.business
 {
