@@ -5,6 +5,7 @@ using System.Xml;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.Common;
 using System.Data;
+using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Business.Data.Classes;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Utility;

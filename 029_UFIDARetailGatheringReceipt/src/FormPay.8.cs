@@ -11,6 +11,7 @@ using UFIDA.Retail.Utility;
 using UFIDA.Retail.VipDoWith;
 using System.Data;
 
+using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Business.Data.Classes;
 
 namespace UFIDA.Retail.GatheringReceipt

@@ -5,6 +5,7 @@ using System.Drawing;
 using System.Windows.Forms;
 using UFIDA.Retail.ReadCardEquipment;
 using UFIDA.Retail.Utility;
+using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Business.Data.Classes;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Common;

@@ -2,6 +2,7 @@ using System;
 using System.Data;
 using System.Media;
 using System.Windows.Forms;
+using UFIDA.Retail.Business.Data;
 using UFIDA.Retail.Business.Data.Classes;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;

@@ -1,5 +1,7 @@
 using System;
 using System.Data;
+using System.Globalization;
+using System.Reflection;
 using System.Windows.Forms;
 using Infragistics.Win.UltraWinGrid;
 using UFIDA.Retail.Common;
@@ -36,15 +38,28 @@ namespace UFIDA.Retail.Components.Tests
             return ((DataSet)grid.DataSource).Tables[ApplicationConstraints.DetailTableName];
         }
 
-        /// <summary>Types quantity and price into a line of the grid and commits the line as the screen does.</summary>
+        /// <summary>
+        /// Fills a line as the user does: the item as its reference sets it, then quantity and price typed into
+        /// the grid's cells, and the line committed by the key that moves to the next line (Up on the last).
+        /// </summary>
         private static void FillLine(ExUltraGrid grid, int line, string itemId, double quantity, double price)
         {
+            Detail(grid).Rows[line]["fchrItemID"] = itemId;
             grid.CurrentRowIndex = line;
-            UltraGridRow row = grid.ActiveRow;
-            row.Cells["fchrItemID"].Value = itemId;
-            row.Cells["flotQuantity"].Value = quantity;
-            row.Cells["flotPrice"].Value = price;
-            grid.OnDataGridModified(grid, new RowEventArgs(row));
+            DataGridView view = (DataGridView)grid.Controls[0];
+            Type(view, "flotQuantity", quantity);
+            Type(view, "flotPrice", price);
+            Keys move = line + 1 < grid.Rows.Count ? Keys.Down : Keys.Up;
+            Message key = Message.Create(view.EditingControl.Handle, 0x100 /* WM_KEYDOWN */, (IntPtr)move, IntPtr.Zero);
+            typeof(Control).GetMethod("WndProc", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(view.EditingControl, new object[] { key });
+            Application.DoEvents();
+        }
+
+        private static void Type(DataGridView view, string column, double value)
+        {
+            view.CurrentCell = view.CurrentRow.Cells[column];
+            view.BeginEdit(true);
+            view.EditingControl.Text = value.ToString(CultureInfo.CurrentCulture);
         }
 
         private static Control Find(Form form, string name)
@@ -88,7 +103,7 @@ namespace UFIDA.Retail.Components.Tests
                 Application.DoEvents();
 
                 FillLine(grid, 1, Guid.NewGuid().ToString(), 3, 2.5);
-                Assert.Equal(1, grid.CurrentRowIndex);
+                Assert.Equal(0, grid.CurrentRowIndex);
                 Assert.Equal(7.5, Convert.ToDouble(detail.Rows[1]["flotMoney"]));
                 Assert.Equal(DBNull.Value, detail.Rows[0]["flotMoney"]);
 
@@ -110,6 +125,7 @@ namespace UFIDA.Retail.Components.Tests
                     ((IValueControl)Find(form, "fchrMemo")).ControlValue = memo;
                     ExUltraGrid grid = form.init.DGrid;
                     DataTable detail = Detail(grid);
+                    detail.Rows.Add(detail.NewRow());
                     detail.Rows.Add(detail.NewRow());
                     Application.DoEvents();
                     FillLine(grid, 0, Guid.NewGuid().ToString(), 3, 2.5);

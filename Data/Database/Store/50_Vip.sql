@@ -139,7 +139,7 @@ IF COL_LENGTH('BarCodeRuleCollateDetail', 'fchrFree7') IS NULL ALTER TABLE BarCo
 IF COL_LENGTH('BarCodeRuleCollateDetail', 'fchrFree8') IS NULL ALTER TABLE BarCodeRuleCollateDetail ADD fchrFree8 nvarchar(120) NULL
 IF COL_LENGTH('BarCodeRuleCollateDetail', 'fchrFree9') IS NULL ALTER TABLE BarCodeRuleCollateDetail ADD fchrFree9 nvarchar(120) NULL
 IF COL_LENGTH('BarCodeRuleCollateDetail', 'fchrFree10') IS NULL ALTER TABLE BarCodeRuleCollateDetail ADD fchrFree10 nvarchar(120) NULL
-IF COL_LENGTH('BarCodeRuleCollateDetail', 'flotQuantity') IS NULL ALTER TABLE BarCodeRuleCollateDetail ADD flotQuantity float NULL
+IF COL_LENGTH('BarCodeRuleCollateDetail', 'flotQuantity') IS NULL ALTER TABLE BarCodeRuleCollateDetail ADD flotQuantity float NOT NULL DEFAULT 1
 IF COL_LENGTH('BarCodeRuleCollateDetail', 'flotMoney') IS NULL ALTER TABLE BarCodeRuleCollateDetail ADD flotMoney float NULL
 IF COL_LENGTH('BarCodeRuleCollateDetail', 'fbitSN') IS NULL ALTER TABLE BarCodeRuleCollateDetail ADD fbitSN bit NOT NULL DEFAULT 0
 GO

@@ -117,7 +117,15 @@ namespace Infragistics.Win.UltraWinGrid
                     _view.CurrentCell = null;
                     return;
                 }
-                DataGridViewColumn first = _view.Columns.GetFirstColumn(DataGridViewElementStates.Visible);
+                // The first shown column by display order (Mono's GetFirstColumn answers null).
+                DataGridViewColumn first = null;
+                foreach (DataGridViewColumn column in _view.Columns)
+                {
+                    if (column.Visible && (first == null || column.DisplayIndex < first.DisplayIndex))
+                    {
+                        first = column;
+                    }
+                }
                 if (first != null)
                 {
                     _view.CurrentCell = value.ViewRow.Cells[first.Index];
@@ -301,17 +309,8 @@ namespace Infragistics.Win.UltraWinGrid
                 }
                 _footer.Invalidate();
             };
-            _view.RowValidated += delegate (object s, DataGridViewCellEventArgs e)
-            {
-                if (e.RowIndex == _dirtyRowIndex && e.RowIndex >= 0 && e.RowIndex < _rows.Count)
-                {
-                    _dirtyRowIndex = -1;
-                    if (AfterRowUpdate != null)
-                    {
-                        AfterRowUpdate(this, new RowEventArgs(RowFor(_view.Rows[e.RowIndex])));
-                    }
-                }
-            };
+            _view.RowValidated += delegate (object s, DataGridViewCellEventArgs e) { RowLeft(e.RowIndex); };
+            _view.RowsRemoved += delegate (object s, DataGridViewRowsRemovedEventArgs e) { if (_dirtyRowIndex >= e.RowIndex) _dirtyRowIndex = -1; };
             _view.UserAddedRow += delegate (object s, DataGridViewRowEventArgs e)
             {
                 if (AfterRowInsert != null)
@@ -328,6 +327,8 @@ namespace Infragistics.Win.UltraWinGrid
                 int rowIndex = _view.CurrentCell == null ? -1 : _view.CurrentCell.RowIndex;
                 if (rowIndex != _activeRowIndex)
                 {
+                    // Mono's DataGridView raises no RowValidated: leaving an edited row updates it here.
+                    RowLeft(_activeRowIndex);
                     _activeRowIndex = rowIndex;
                     if (AfterRowActivate != null)
                     {
@@ -368,6 +369,19 @@ namespace Infragistics.Win.UltraWinGrid
             _view.KeyDown += delegate (object s, KeyEventArgs e) { OnKeyDown(e); };
             _view.KeyUp += delegate (object s, KeyEventArgs e) { OnKeyUp(e); };
             _view.KeyPress += delegate (object s, KeyPressEventArgs e) { OnKeyPress(e); };
+        }
+
+        /// <summary>Raises AfterRowUpdate once for a row that was edited and is now left.</summary>
+        private void RowLeft(int rowIndex)
+        {
+            if (rowIndex == _dirtyRowIndex && rowIndex >= 0 && rowIndex < _rows.Count)
+            {
+                _dirtyRowIndex = -1;
+                if (AfterRowUpdate != null)
+                {
+                    AfterRowUpdate(this, new RowEventArgs(RowFor(_view.Rows[rowIndex])));
+                }
+            }
         }
 
         private void View_CellFormatting(object sender, DataGridViewCellFormattingEventArgs e)
