@@ -713,6 +713,12 @@ namespace UFIDA.Retail.Components
                 case DetailCommand.Exit:
                     return this.btnQuit;
                 case DetailCommand.Finish:
+                case DetailCommand.Ok:
+                case DetailCommand.Save:
+                case DetailCommand.Add:
+                case DetailCommand.New:
+                case DetailCommand.Edit:
+                case DetailCommand.SetGridBizData:
                     return this.btnFinish;
                 case DetailCommand.Previous:
                     return this.btnPri;

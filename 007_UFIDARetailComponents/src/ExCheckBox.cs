@@ -47,6 +47,11 @@ namespace UFIDA.Retail.Components {
         /// 当复选框被选定时发生
         /// </summary>
         public event CustomEventHandler CheckBoxCheckedChanged;
+
+        /// <summary>
+        /// 选定状态（ControlValue）改变后（报表查询条件联动）
+        /// </summary>
+        public event EventHandler ValueChanged;
         #endregion
 
         private void myInitializeComponent() {
@@ -188,6 +193,8 @@ namespace UFIDA.Retail.Components {
         private void ExCheckBox_CheckedChanged(object sender, System.EventArgs e) {
             if (this.CheckBoxCheckedChanged != null)
                 this.CheckBoxCheckedChanged(this, new UFIDA.Retail.Components.gerenalEventAgrs(this.Name, this.GetType().ToString(), "CheckBoxCheckedChanged", e));
+            if (this.ValueChanged != null)
+                this.ValueChanged(this, e);
         }
         #endregion
         /// <summary>

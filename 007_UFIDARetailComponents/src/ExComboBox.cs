@@ -34,6 +34,10 @@ namespace UFIDA.Retail.Components
 		private object oOldValue=null;
 		public bool IsEnterGoNextControl = true;
         public event CustomEventHandler TextLeave; //用于当控件失去焦点时激活事件
+        /// <summary>
+        /// 选中的值改变后（报表查询条件联动）
+        /// </summary>
+        public event EventHandler ValueChanged;
 
         private bool _bAutoCaptionWidth;
 
@@ -969,6 +973,10 @@ namespace UFIDA.Retail.Components
 			this.SetComboBoxValue(this.comboBox1.Text);
             this.lblComboBox.Text = this.comboBox1.Text;
             ParentFormChangeCondition();
+            if (ValueChanged != null)
+            {
+                ValueChanged(this, e);
+            }
 
 			if(comboBox1.SelectedIndex<0)
 			{

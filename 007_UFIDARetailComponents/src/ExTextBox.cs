@@ -15,7 +15,7 @@ namespace UFIDA.Retail.Components
     /// <summary>
     /// 自定义文本输入录入
     /// </summary>
-    public class ExTextBox : UserControl, IFocusable, IValueControl, IFormatable, UFIDA.Retail.Interfaces.IQueryControl, IResizableControl
+    public class ExTextBox : UserControl, IFocusable, IValueControl, IFormatable, UFIDA.Retail.Interfaces.IQueryControl, IResizableControl, IExpandControl
     {
         #region Variables Declaration
         private System.Windows.Forms.Label lblCaption;
@@ -55,6 +55,10 @@ namespace UFIDA.Retail.Components
         public event CustomEventHandler TextValidating;
         //文本离开事件
         public event CustomEventHandler TextLeave;
+        //报表查询条件联动：值改变、按键、离开
+        public event EventHandler ValueChanged;
+        public event KeyEventHandler ExKeyDown;
+        public event EventHandler ExLeave;
         private System.Windows.Forms.ToolTip toolTip1;
         private System.ComponentModel.IContainer components;
         readonly string ReadCardInputRatePath = System.IO.Path.Combine(AppConfig.Instance.RootDirectory, @"Data\XML\Config\ReadCardInputRate.xml");
@@ -444,6 +448,14 @@ namespace UFIDA.Retail.Components
             }
         }
 
+        /// <summary>
+        /// 启用或停用输入（查询条件联动）
+        /// </summary>
+        public void Enable(bool enable)
+        {
+            this.Enabled = enable;
+        }
+
         [Description("文本的类型")]
         [DefaultValue(false)]
         [Bindable(false)]
@@ -707,6 +719,10 @@ namespace UFIDA.Retail.Components
             {
                 TextBox.ImeMode = ImeMode.NoControl;
             }
+            if (this.ExLeave != null)
+            {
+                this.ExLeave(this, e);
+            }
             // When no TextLeave subscriber exists, the method returns here, so the Tag type check
             // and SetTextFormat on leave are both skipped.
             if (this.TextLeave == null)
@@ -773,6 +789,10 @@ namespace UFIDA.Retail.Components
                 return;
             }
             #endregion
+            if (this.ExKeyDown != null)
+            {
+                this.ExKeyDown(this, e);
+            }
             // When a TextKeyDown subscriber exists, it takes over fully. The Enter-to-next-field
             // and Tab validation below then never run.
             if (this.TextKeyDown != null)
@@ -840,6 +860,10 @@ namespace UFIDA.Retail.Components
                 }
             }
             this.SetBackText();
+            if (ValueChanged != null)
+            {
+                ValueChanged(this, e);
+            }
             base.OnTextChanged(e);
         }
 

@@ -13,6 +13,11 @@ namespace UFIDA.Retail.Components
         BatchInput = 4,
         CheckInput = 8,
         Delete = 16,
-        All = 31
+        All = 31,
+        /// <summary>
+        /// Entering serial numbers on a voucher: single, modify, batch and delete, without the
+        /// check entry.
+        /// </summary>
+        DataInput = SingleInput | ModifyInput | BatchInput | Delete
     }
 }

@@ -29,7 +29,16 @@ namespace UFIDA.Retail.Components
         Exit = 6,
         Delete = 7,
         TempSave = 8,
-        Undefined = 9
+        Undefined = 9,
+        /// <summary>
+        /// 确定、保存、新增、修改、写入表格业务数据：明细框中都由“完成”按钮保存当前编辑的行
+        /// </summary>
+        Ok = 10,
+        Save = 11,
+        Add = 12,
+        New = 13,
+        Edit = 14,
+        SetGridBizData = 15
     }
 
     /// <summary>

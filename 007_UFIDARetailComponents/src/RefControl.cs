@@ -17,7 +17,7 @@ namespace UFIDA.Retail.Components
     /// number and name. The ID survives only text writes made under ignoreTextChange; a typed edit
     /// drops it.
     /// </summary>
-    public class RefControl : UserControl, IFocusable, IValueControl, IFormatable, UFIDA.Retail.Interfaces.IQueryControl, IResizableControl
+    public class RefControl : UserControl, IFocusable, IValueControl, IFormatable, UFIDA.Retail.Interfaces.IQueryControl, IResizableControl, IExpandControl
     {
         public event CustomEventHandler SelectFormOpenning;
         public event CustomEventHandler SelectFormClosed;
@@ -1131,6 +1131,14 @@ namespace UFIDA.Retail.Components
                 }
                 FireValueControlChanged();
             }
+        }
+
+        /// <summary>
+        /// 启用或停用输入（查询条件联动）
+        /// </summary>
+        public void Enable(bool enable)
+        {
+            this.Enabled = enable;
         }
 
         public bool AutoTrim

@@ -552,6 +552,18 @@ namespace UFIDA.Retail.Components
             }
         }
 
+        /// <summary>
+        /// 选中的（多选时第一条）行；未选时为 null
+        /// </summary>
+        public DataRow GetCurrentDataRow()
+        {
+            if (RowCount == 0)
+            {
+                return null;
+            }
+            return selectedDataSet.Tables[0].Rows[0];
+        }
+
         private static string JoinField(DataRow[] rows, string fieldNames)
         {
             List<string> values = new List<string>();

@@ -904,6 +904,22 @@ namespace UFIDA.Retail.GatheringReceipt
         }
 
         /// <summary>
+        /// A value set in code on the cell being edited (the owed amount put on a settle row) shows in
+        /// its editing control, so that ending the edit keeps it. Windows' grid commits only what the
+        /// cashier typed; Mono's commits the editing control's text as it stands, which would put the
+        /// old amount back.
+        /// </summary>
+        protected override void OnCellValueChanged(DataGridViewCellEventArgs e)
+        {
+            base.OnCellValueChanged(e);
+            if (IsCurrentCellInEditMode && !IsCurrentCellDirty && CurrentCell != null
+                && CurrentCell.RowIndex == e.RowIndex && CurrentCell.ColumnIndex == e.ColumnIndex)
+            {
+                RefreshEdit();
+            }
+        }
+
+        /// <summary>
         /// Dispose all managed and unmanaged code
         /// </summary>
         /// <param name="disposing">Indicate is disposing and has a desire to dispose managed code</param>

@@ -8,6 +8,7 @@ using System.Xml;
 using UFIDA.Retail.Utility;
 using Infragistics.Win.UltraWinGrid;
 using UFIDA.Retail.VipDoWith;
+using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Business.Common;
 
 

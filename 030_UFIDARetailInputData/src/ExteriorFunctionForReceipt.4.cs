@@ -5,6 +5,7 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Reflection;
 using System.Windows.Forms;
+using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.DataExchange.Front;

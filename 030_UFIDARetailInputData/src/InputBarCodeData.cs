@@ -13,6 +13,7 @@ using System.Xml.Xsl;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.BarcodeInput;
+using UFIDA.Retail.Busniness.LogicLayer;
 using UFIDA.Retail.NPos.DigitalScale;
 using UFIDA.Retail.VipDoWith;
 

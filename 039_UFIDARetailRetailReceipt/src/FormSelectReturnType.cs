@@ -46,7 +46,7 @@ namespace UFIDA.Retail.RetailReceipt
             btnMustRefer.Focus();
             // Default kept if the dialog is cancelled or closed without a choice, so callers
             // should check DialogResult before reading returnType.
-            returnType = Discount.ReturnType.马上退货;
+            returnType = Discount.ReturnType.NoneBack;
 
             // imageName is empty, so SetBtnStyle leaves Image alone and only loads the background
             // and pressed images.
@@ -367,12 +367,12 @@ namespace UFIDA.Retail.RetailReceipt
             UFIDA.Retail.Components.UButton btn = sender as UFIDA.Retail.Components.UButton;
             if (btn.Name.Equals("btnNormal"))
             {
-                returnType = Discount.ReturnType.选单退货;
+                returnType = Discount.ReturnType.MustRefer;
 
             }
             else
             {
-                returnType = Discount.ReturnType.马上退货;
+                returnType = Discount.ReturnType.NoneBack;
             }
 
             // Setting DialogResult before Close is what tells ShowDialog callers to read
@@ -468,7 +468,7 @@ namespace UFIDA.Retail.RetailReceipt
             // Any other sender falls back to the enum's default value but still closes with OK.
             if (btn.Name.Equals("btnECOrder"))
             {
-                returnType = Discount.ReturnType.线上订单退货;
+                returnType = Discount.ReturnType.ECOrder;
             }
             else
             {

@@ -296,7 +296,7 @@ namespace UFIDA.Retail.RetailReceipt
             }
 
             // 解析输入的行的输入代号类型
-            objModelItem.ItemData.GroupOrAddCode = ((TextBox)objFormRetail.refItem.TextBox).Text.Trim();
+            objModelItem.ItemData.GroupOrAddCode = objFormRetail.refItem.TextBox.TextBox.Text.Trim();
             // 拷贝上快捷输入的查询信息
             if (!string.IsNullOrEmpty(objModelItem.ItemData.GroupOrAddCode))
             {

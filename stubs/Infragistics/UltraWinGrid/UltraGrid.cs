@@ -310,6 +310,8 @@ namespace Infragistics.Win.UltraWinGrid
                 _footer.Invalidate();
             };
             _view.RowValidated += delegate (object s, DataGridViewCellEventArgs e) { RowLeft(e.RowIndex); };
+            // Mono's DataGridView raises no RowValidated; its RowLeave comes once the edit is in the row.
+            _view.RowLeave += delegate (object s, DataGridViewCellEventArgs e) { RowLeft(e.RowIndex); };
             _view.RowsRemoved += delegate (object s, DataGridViewRowsRemovedEventArgs e) { if (_dirtyRowIndex >= e.RowIndex) _dirtyRowIndex = -1; };
             _view.UserAddedRow += delegate (object s, DataGridViewRowEventArgs e)
             {
@@ -327,8 +329,6 @@ namespace Infragistics.Win.UltraWinGrid
                 int rowIndex = _view.CurrentCell == null ? -1 : _view.CurrentCell.RowIndex;
                 if (rowIndex != _activeRowIndex)
                 {
-                    // Mono's DataGridView raises no RowValidated: leaving an edited row updates it here.
-                    RowLeft(_activeRowIndex);
                     _activeRowIndex = rowIndex;
                     if (AfterRowActivate != null)
                     {

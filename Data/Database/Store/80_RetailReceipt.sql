@@ -1,0 +1,163 @@
+-- Sale screen (part 039: FormRetail and its commands): the item columns and the item view the sale screen
+-- looks items up in (viewItemForSale; references Ref_BarCodeForSale and ref_EmployeeEnabled), the storage
+-- position and special-price level functions its queries call, sale types and member notes. A table or
+-- column that an earlier script of this folder creates is left as it is.
+IF COL_LENGTH('Item', 'fbitCanSale') IS NULL ALTER TABLE Item ADD fbitCanSale bit NOT NULL DEFAULT 1
+IF COL_LENGTH('Item', 'fbitPriceCanBeModify') IS NULL ALTER TABLE Item ADD fbitPriceCanBeModify bit NOT NULL DEFAULT 0
+IF COL_LENGTH('Item', 'ftinCounterId') IS NULL ALTER TABLE Item ADD ftinCounterId int NULL
+IF COL_LENGTH('Item', 'fbitUse') IS NULL ALTER TABLE Item ADD fbitUse bit NOT NULL DEFAULT 0
+IF COL_LENGTH('Item', 'fintProcess') IS NULL ALTER TABLE Item ADD fintProcess int NULL
+IF COL_LENGTH('ItemType', 'fchrItemTypeName') IS NULL ALTER TABLE ItemType ADD fchrItemTypeName nvarchar(60) NULL
+GO
+-- Special-price level of an item as the sale lines show it: 0 否, 1..6 一级..六级.
+IF OBJECT_ID('f_SetSpecialLevels') IS NOT NULL DROP FUNCTION f_SetSpecialLevels
+GO
+CREATE FUNCTION f_SetSpecialLevels (@special int)
+RETURNS nvarchar(10)
+AS
+BEGIN
+    RETURN CASE ISNULL(@special, 0) WHEN 1 THEN N'一级' WHEN 2 THEN N'二级' WHEN 3 THEN N'三级'
+        WHEN 4 THEN N'四级' WHEN 5 THEN N'五级' WHEN 6 THEN N'六级' ELSE N'否' END
+END
+GO
+-- Storage position an item goes out of (sale) or comes back into (return): where the store holds most of
+-- it, else the store's default out or in position.
+IF OBJECT_ID('f_GetOutPosID') IS NOT NULL DROP FUNCTION f_GetOutPosID
+GO
+CREATE FUNCTION f_GetOutPosID (@fchrItemID varchar(40))
+RETURNS varchar(40)
+AS
+BEGIN
+    DECLARE @pos varchar(40)
+    SELECT TOP 1 @pos = fchrPosID FROM ItemStocks WHERE fchrItemID = @fchrItemID AND ISNULL(fchrPosID, '') <> '' ORDER BY flotQuantity DESC
+    IF @pos IS NULL SELECT TOP 1 @pos = fchrDefaultOutPosID FROM StoreDefine
+    RETURN @pos
+END
+GO
+IF OBJECT_ID('f_GetOutPosName') IS NOT NULL DROP FUNCTION f_GetOutPosName
+GO
+CREATE FUNCTION f_GetOutPosName (@fchrItemID varchar(40))
+RETURNS nvarchar(60)
+AS
+BEGIN
+    RETURN (SELECT fchrPosName FROM Position WHERE fchrPosID = dbo.f_GetOutPosID(@fchrItemID))
+END
+GO
+IF OBJECT_ID('f_GetPosID') IS NOT NULL DROP FUNCTION f_GetPosID
+GO
+CREATE FUNCTION f_GetPosID (@fchrItemID varchar(40))
+RETURNS varchar(40)
+AS
+BEGIN
+    DECLARE @pos varchar(40)
+    SELECT TOP 1 @pos = fchrPosID FROM ItemStocks WHERE fchrItemID = @fchrItemID AND ISNULL(fchrPosID, '') <> '' ORDER BY flotQuantity DESC
+    IF @pos IS NULL SELECT TOP 1 @pos = fchrDefaultInPosID FROM StoreDefine
+    RETURN @pos
+END
+GO
+IF OBJECT_ID('f_GetPosName') IS NOT NULL DROP FUNCTION f_GetPosName
+GO
+CREATE FUNCTION f_GetPosName (@fchrItemID varchar(40))
+RETURNS nvarchar(60)
+AS
+BEGIN
+    RETURN (SELECT fchrPosName FROM Position WHERE fchrPosID = dbo.f_GetPosID(@fchrItemID))
+END
+GO
+-- The items the sale screen sells, with their type code and name (the screen adds fbitCanSale=1).
+IF OBJECT_ID('viewItemForSale') IS NOT NULL DROP VIEW viewItemForSale
+GO
+CREATE VIEW viewItemForSale AS
+SELECT i.*, t.fchrItemType, t.fchrItemTypeName
+FROM Item i
+LEFT JOIN ItemType t ON t.fchrItemTypeID = i.fchrItemTypeID
+WHERE ISNULL(i.fbitNoUsed, 0) = 0
+GO
+-- The sale screen's item reference: each field under the name the template's 录入区 reads it by.
+DELETE FROM ReferSet WHERE fchrReferName IN ('Ref_BarCodeForSale', 'ref_EmployeeEnabled')
+DELETE FROM ReferSets WHERE fchrReferName IN ('Ref_BarCodeForSale', 'ref_EmployeeEnabled')
+GO
+INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
+VALUES ('Ref_BarCodeForSale', 'viewItemForSale', '', '', 'fchrItemCode', 1, 1, 'fchrItemID'),
+       ('ref_EmployeeEnabled', 'Employee', 'ISNULL(fbitNoUsed,0)=0', '', 'fchrEmployeeCode', 2, 0, 'fchrEmployeeID')
+GO
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+VALUES ('Ref_BarCodeForSale', 'fchrItemID', N'存货id', 0, '=', '''', '''', 1),
+       ('Ref_BarCodeForSale', 'fchrBarCode', N'条码', 1, 'LIKE', '''', '''', 2),
+       ('Ref_BarCodeForSale', 'fchrItemCode', N'存货编码', 1, 'LIKE', '''', '''', 3),
+       ('Ref_BarCodeForSale', 'fchrItemName', N'存货名称', 1, 'LIKE', '''', '''', 4),
+       ('Ref_BarCodeForSale', 'fchrAddCode', N'助记码', 1, 'LIKE', '''', '''', 5),
+       ('Ref_BarCodeForSale', 'fchrSpec', N'规格型号', 0, '=', '''', '''', 6),
+       ('Ref_BarCodeForSale', 'fchrUnitName', N'计量单位', 0, '=', '''', '''', 7),
+       ('Ref_BarCodeForSale', 'fchrUnitID', 'fchrUnitID', 0, '=', '''', '''', 8),
+       ('Ref_BarCodeForSale', 'ISNULL(flotQuotePrice,0)', N'零售价', 0, '=', '', '', 9),
+       ('Ref_BarCodeForSale', 'ftinItemModel', N'商品模式', 0, '=', '', '', 10),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitPriceCanBeModify,0)', N'是否允许开单改价', 0, '=', '', '', 11),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitVIP,0)', N'是否适用VIP卡', 0, '=', '', '', 12),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitDiscount,0)', N'是否适用折扣卡', 0, '=', '', '', 13),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitOTC,0)', N'是否非处方药', 0, '=', '', '', 14),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitSerialNo,0)', N'是否序列号管理', 0, '=', '', '', 15),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitBatch,0)', N'是否批次管理', 0, '=', '', '', 16),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitValidDay,0)', N'是否有效期管理', 0, '=', '', '', 17),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitIsGiftToken,0)', 'fbitIsGiftToken', 0, '=', '', '', 18),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitIsStoredCard,0)', 'fbitIsStoredCard', 0, '=', '', '', 19),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitElecGift,0)', 'fbitElecGift', 0, '=', '', '', 20),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitInstantSale,0)', 'fbitInstantSale', 0, '=', '', '', 21),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitIngredient,0)', 'fbitIngredient', 0, '=', '', '', 22),
+       ('Ref_BarCodeForSale', 'fintBackRule', 'fintBackRule', 0, '=', '', '', 23),
+       ('Ref_BarCodeForSale', 'fintProcess', 'fintProcess', 0, '=', '', '', 24),
+       ('Ref_BarCodeForSale', 'fintSerialNoLen', N'序列号长度', 0, '=', '', '', 25),
+       ('Ref_BarCodeForSale', 'fintValidDays', N'有效天数', 0, '=', '', '', 26),
+       ('Ref_BarCodeForSale', 'fchrLevel', N'药品等级', 0, '=', '''', '''', 27),
+       ('Ref_BarCodeForSale', 'fchrProducingArea', N'产地', 0, '=', '''', '''', 28),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitSpecial,0)', N'特价编号', 0, '=', '', '', 29),
+       ('Ref_BarCodeForSale', 'dbo.f_SetSpecialLevels(fbitSpecial)', N'是否特殊商品', 0, '=', '', '', 30),
+       ('Ref_BarCodeForSale', 'fchrItemType', N'商品类别编码', 0, '=', '''', '''', 31),
+       ('Ref_BarCodeForSale', 'fchrItemTypeName', 'fchrItemTypeName', 0, '=', '''', '''', 32),
+       ('Ref_BarCodeForSale', 'fchrQuarter', N'季节', 0, '=', '''', '''', 33),
+       ('Ref_BarCodeForSale', 'fchrYear', N'年份', 0, '=', '''', '''', 34),
+       ('Ref_BarCodeForSale', 'ISNULL(flotVipPrice1,0)', N'VIP一级价', 0, '=', '', '', 35),
+       ('Ref_BarCodeForSale', 'ISNULL(flotVipPrice2,0)', N'VIP二级价', 0, '=', '', '', 36),
+       ('Ref_BarCodeForSale', 'ISNULL(flotVipPrice3,0)', N'VIP三级价', 0, '=', '', '', 37),
+       ('Ref_BarCodeForSale', 'ISNULL(flotVipPrice4,0)', N'VIP四级价', 0, '=', '', '', 38),
+       ('Ref_BarCodeForSale', 'ISNULL(flotVipPrice5,0)', N'VIP五级价', 0, '=', '', '', 39),
+       ('Ref_BarCodeForSale', 'ISNULL(flotVipPrice6,0)', N'VIP六级价', 0, '=', '', '', 40),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitfree1,0)', N'启用自由项1', 0, '=', '', '', 41),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitfree2,0)', N'启用自由项2', 0, '=', '', '', 42),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitfree3,0)', N'启用自由项3', 0, '=', '', '', 43),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitfree4,0)', N'启用自由项4', 0, '=', '', '', 44),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitfree5,0)', N'启用自由项5', 0, '=', '', '', 45),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitfree6,0)', N'启用自由项6', 0, '=', '', '', 46),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitfree7,0)', N'启用自由项7', 0, '=', '', '', 47),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitfree8,0)', N'启用自由项8', 0, '=', '', '', 48),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitfree9,0)', N'启用自由项9', 0, '=', '', '', 49),
+       ('Ref_BarCodeForSale', 'ISNULL(fbitfree10,0)', N'启用自由项10', 0, '=', '', '', 50),
+       ('Ref_BarCodeForSale', 'CASE WHEN ftinItemModel = 0 THEN NULL ELSE dbo.f_GetOutPosID(fchrItemID) END', N'货位ID', 0, '=', '', '', 51),
+       ('Ref_BarCodeForSale', 'CASE WHEN ftinItemModel = 0 THEN NULL ELSE dbo.f_GetOutPosName(fchrItemID) END', N'货位名称', 0, '=', '', '', 52),
+       ('ref_EmployeeEnabled', 'fchrEmployeeID', 'fchrEmployeeID', 0, '=', '''', '''', 1),
+       ('ref_EmployeeEnabled', 'fchrEmployeeCode', 'fchrEmployeeCode', 1, 'LIKE', '''', '''', 2),
+       ('ref_EmployeeEnabled', 'fchrEmployeeName', 'fchrEmployeeName', 1, 'LIKE', '''', '''', 3)
+GO
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+SELECT 'Ref_BarCodeForSale', name, name, 0, '=', '''', '''', 60 + colid FROM syscolumns
+WHERE id = OBJECT_ID('Item') AND name LIKE 'fchrItemCDef%'
+GO
+-- Sale types the cashier may give a sale (fintModel 1 sale, 2 other; fbitDefault the one a new sale takes).
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'SaleType')
+CREATE TABLE SaleType (
+    fchrSaleTypeID varchar(40) NOT NULL PRIMARY KEY,
+    fchrSaleTypeCode nvarchar(40) NULL,
+    fchrSaleTypeName nvarchar(60) NULL,
+    fintModel int NULL,
+    fbitDefault bit NOT NULL DEFAULT 0,
+    fbitNoUsed bit NOT NULL DEFAULT 0
+)
+GO
+-- Notes the cashier keeps on a member (the member screen's note list).
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'VipConsumerNote')
+CREATE TABLE VipConsumerNote (
+    fchrVipCode varchar(60) NOT NULL,
+    fdtmNoteDate datetime NULL,
+    fchrNote nvarchar(500) NULL
+)
+GO
