@@ -5,5 +5,12 @@ namespace UFIDA.Retail.Components
     /// </summary>
     public class ExNumbericText : UNumbericText
     {
+        /// <summary>
+        /// 输入框（选中、只读、焦点、鼠标事件）
+        /// </summary>
+        public new System.Windows.Forms.TextBox TextBox
+        {
+            get { return base.TextBox.TextBox; }
+        }
     }
 }

@@ -543,7 +543,7 @@ namespace UFIDA.Retail.Components
         /// 取明细表DataTable
         /// </summary>
         /// <returns>明细表DataTable，操作失败返回null</returns>
-        private DataTable GetDetailTable()
+        public DataTable GetDetailTable()
         {
             if (Init == null)
             {

@@ -1,4 +1,6 @@
+using System;
 using System.Windows.Forms;
+using UFIDA.Retail.NPos.DigitalScale;
 
 namespace UFIDA.Retail.Components
 {
@@ -11,6 +13,49 @@ namespace UFIDA.Retail.Components
         public frmMain(Form parentForm, string templateID)
             : base(parentForm, templateID)
         {
+            Activated += frm_Activated;
+            Deactivate += frm_Deactivate;
+        }
+
+        /// <summary>
+        /// 电子秤：模板的 FormInitialized 事件设 OpenDigitalScale 时由录入回调打开；
+        /// 窗体激活时称重读数交给 DigitalScaleDataChangeHandler（写入当前行的数量）
+        /// </summary>
+        public IDigitalScale digitalScale;
+        public bool openDigitalScale;
+        public frmDetail.DigitalScaleDataChangeDelegate DigitalScaleDataChangeHandler;
+
+        /// <summary>
+        /// 单据表格
+        /// </summary>
+        public ExUltraGrid ParentGrid
+        {
+            get { return this.Init.DGrid; }
+        }
+
+        private void frm_Activated(object sender, EventArgs e)
+        {
+            if (openDigitalScale && digitalScale != null)
+            {
+                if (!digitalScale.IsOpen)
+                    digitalScale.Open();
+                digitalScale.DigitalScaleDataChangeEvent += DigitalScaleDataChangeEvent;
+                digitalScale.NetWeight = 0.000M;
+            }
+        }
+
+        private void frm_Deactivate(object sender, EventArgs e)
+        {
+            if (openDigitalScale && digitalScale != null)
+            {
+                digitalScale.DigitalScaleDataChangeEvent -= DigitalScaleDataChangeEvent;
+            }
+        }
+
+        private void DigitalScaleDataChangeEvent(object sender, DigitalScaleEventArgs e)
+        {
+            if (IsHandleCreated && DigitalScaleDataChangeHandler != null)
+                Invoke(DigitalScaleDataChangeHandler, new object[] { sender, e });
         }
 
         /// <summary>

@@ -12,7 +12,7 @@ namespace UFIDA.Retail.Common
 
         #region 数据集表名与列名
         /// <summary>单据主表</summary>
-        public const string MainTableName = "DTMain";
+        public const string MainTableName = "Main";
         /// <summary>单据明细表</summary>
         public const string DetailTableName = "DTDetail";
         /// <summary>串号表</summary>
@@ -44,7 +44,7 @@ namespace UFIDA.Retail.Common
         /// <summary>保存时传入的用户信息</summary>
         public const string XmlVouch = "<Data/>";
         /// <summary>保存结果中单号所在的节点</summary>
-        public const string CheckSetoutVouchCode = "fchrCheckSetoutCode";
+        public const string CheckSetoutVouchCode = "fchrCode";
         public const string Data = "Data";
         public const string When = "When";
         public const string Condition = "Condition";

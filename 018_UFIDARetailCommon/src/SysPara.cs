@@ -223,6 +223,22 @@ namespace UFIDA.Retail.Common
                 return GetString("SysDataBaseName");
             }
         }
+        /// <summary>当前门店ID</summary>
+        public static string StoreId
+        {
+            get
+            {
+                return GetString("StoreId");
+            }
+        }
+        /// <summary>The account the store's online serial-number calls post under (030 passes it where the others pass "AccountId").</summary>
+        public static string AutoEmployee
+        {
+            get
+            {
+                return GetString("AccountId");
+            }
+        }
         /// <summary>应用程序的数据路径，存放基础数据</summary> 
         public static string DataPath
         {
