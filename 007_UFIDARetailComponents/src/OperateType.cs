@@ -15,9 +15,10 @@ namespace UFIDA.Retail.Components
         Delete = 16,
         All = 31,
         /// <summary>
-        /// Entering serial numbers on a voucher: single, modify, batch and delete, without the
-        /// check entry.
+        /// Entering serial numbers on a voucher (录入序列号; ADD on the sale screen): single, modify,
+        /// batch and delete, without the check entry.
         /// </summary>
-        DataInput = SingleInput | ModifyInput | BatchInput | Delete
+        DataInput = SingleInput | ModifyInput | BatchInput | Delete,
+        ADD = DataInput
     }
 }

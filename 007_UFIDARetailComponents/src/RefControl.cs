@@ -29,6 +29,10 @@ namespace UFIDA.Retail.Components
         public event CustomEventHandler TextLeave;
         public event CustomEventHandler RefIDChange;
         public event CustomEventHandler ContentClear;
+        /// <summary>
+        /// 输入查询参照没有数据：有订阅时不弹出空的选择窗体，由订阅者处理
+        /// </summary>
+        public event CustomEventHandler RecordNoData;
 
         #region Event
         public bool IgnoreTextChange
@@ -125,13 +129,13 @@ namespace UFIDA.Retail.Components
         #region Instance Members
         private System.Windows.Forms.Button btnSelect;
         private System.Windows.Forms.Label lblCaption;
-        private System.Windows.Forms.Label lblBackCap;
+        protected System.Windows.Forms.Label lblBackCap;
         private System.Windows.Forms.TextBox txt;
         private System.ComponentModel.IContainer components;
         private bool ignoreTextChange;
         private System.Windows.Forms.ToolTip toolTip1;
         private XmlElement m_oGetValueElement;
-        private System.Windows.Forms.Button btnClear;
+        protected System.Windows.Forms.Button btnClear;
         private frmSelect selectForm;
         private bool textLeaving;
         private bool isKeyDown;
@@ -718,8 +722,13 @@ namespace UFIDA.Retail.Components
             //如果未选择任何内容
             if (oform.DialogResult != System.Windows.Forms.DialogResult.OK || oform.RowCount < 1)
             {
+                bool noData = oform.CloseWhenNoData && oform.NoData;
                 oform.Dispose();
                 this.SelectAll();
+                if (noData)
+                {
+                    this.RecordNoData(this, new gerenalEventAgrs(this.Name, this.GetType().ToString(), "RecordNoData", e));
+                }
                 return false;
             }
 
@@ -868,6 +877,7 @@ namespace UFIDA.Retail.Components
             // Only 1 enables multi-select.
             selectForm.MultiSelect = (this.intMultiSelect == 1);
             selectForm.MustShowForm = (nMustShowForm == 1);
+            selectForm.CloseWhenNoData = (nMustShowForm == 0 && this.RecordNoData != null);
             selectForm.TextLeaving = textLeaving;
             selectForm.AlwaysShowSelForm = this.AlwaysShowSelForm;
             selectForm.CustomDataGridDoubleClick = this.CustomDataGridDoubleClick;
@@ -978,7 +988,7 @@ namespace UFIDA.Retail.Components
             // is moved to fit.
             if (!ShowIcon)
             {
-                ControlResizer.Resize(this, lblCaption, txt, this.AutoCaptionWidth);
+                ControlResizer.Resize(this, lblCaption, TextHost, this.AutoCaptionWidth);
                 this.SetBackTextLocation();
                 return;
             }
@@ -991,10 +1001,18 @@ namespace UFIDA.Retail.Components
             btnSelect.Left = this.Width - btnSelect.Width - btnClear.Width;
             btnClear.Top = 0;
             btnClear.Left = this.Width - btnClear.Width;
-            txt.Top = 0;
-            txt.Left = lblCaption.Width;
-            txt.Width = this.Width - lblCaption.Width - btnSelect.Width - btnClear.Width;
-            txt.Height = ApplicationConstraints.DetailSubControlHeight;
+            TextHost.Top = 0;
+            TextHost.Left = lblCaption.Width;
+            TextHost.Width = this.Width - lblCaption.Width - btnSelect.Width - btnClear.Width;
+            TextHost.Height = ApplicationConstraints.DetailSubControlHeight;
+        }
+
+        /// <summary>
+        /// 文本列中排放的控件：文本框，或触摸屏样式子类包在文本框外的边框（URefControl）
+        /// </summary>
+        private Control TextHost
+        {
+            get { return txt.Parent == null || txt.Parent == this ? (Control)txt : txt.Parent; }
         }
 
         #endregion
@@ -1957,7 +1975,7 @@ namespace UFIDA.Retail.Components
         /// </summary>
         /// <param name="sender"></param>
         /// <param name="e"></param>
-        private void btnSelect_Click(object sender, EventArgs e)
+        protected void btnSelect_Click(object sender, EventArgs e)
         {
             // The button forces the dialog. When nothing is chosen, or AllowTabKey is off, focus
             // returns to the text box.

@@ -143,6 +143,13 @@ namespace UFIDA.Retail.Components
 
         public bool MultiSelect { get; set; }
 
+        /// <summary>
+        /// 查询没有数据时不显示窗体（参照控件的 RecordNoData 处理）；NoData 为查询是否没有数据
+        /// </summary>
+        public bool CloseWhenNoData { get; set; }
+
+        public bool NoData { get; private set; }
+
         public bool CustomDataGridDoubleClick { get; set; }
 
         public bool AllowExclude { get; set; }
@@ -309,7 +316,8 @@ namespace UFIDA.Retail.Components
             }
             DataTable detail = dsDataSource.Tables[ApplicationConstraints.DetailTableName];
             int count = detail == null ? 0 : detail.Rows.Count;
-            if (count == 0 && !isQueryNoData)
+            this.NoData = count == 0;
+            if (count == 0 && (!isQueryNoData || this.CloseWhenNoData))
             {
                 this.DialogResult = DialogResult.Cancel;
                 return;

@@ -10,6 +10,11 @@ namespace UFIDA.Retail.Business.Common
         PayQuery,
         Refund,
         RefundQuery,
-        Cancel
+        Cancel,
+        /// <summary>
+        /// 撤销（冲正）的别名，与管理端 fintType 5 相同
+        /// </summary>
+        Negative = Cancel,
+        Undo = Cancel
     }
 }

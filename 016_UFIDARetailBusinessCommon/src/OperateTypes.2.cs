@@ -10,7 +10,14 @@ namespace UFIDA.Retail.Business.Common
         PayQuery,
         Refund,
         RefundQuery,
-        Cancel
+        Cancel,
+        /// <summary>
+        /// 支付、退款、撤销（冲正）的别名，与管理端 fintType 1、3、5 相同
+        /// </summary>
+        支付 = Pay,
+        退款 = Refund,
+        Negative = Cancel,
+        Undo = Cancel
     }
 
     public enum SQBPayOperateType

@@ -286,7 +286,18 @@ namespace UFIDA.Retail.Business.Common
     {
         Normal,
         Retail,
-        Gathering
+        Gathering,
+        /// <summary>
+        /// 零售单（新单、赊销、发货）：UpdateOweRelations 按零售单重取报单，管理端上传零售报单
+        /// </summary>
+        Add = Retail,
+        NewSalesBill = Retail,
+        Cancel = Retail,
+        /// <summary>
+        /// 收款核销（挂账收款、订金）：管理端上传核销关系
+        /// </summary>
+        OweRelation = Gathering,
+        Deposit = Gathering
     }
 
     public enum OweGatheringMode

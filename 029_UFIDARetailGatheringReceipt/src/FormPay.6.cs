@@ -407,6 +407,12 @@ namespace UFIDA.Retail.GatheringReceipt
                     isWriteSuccess = DoAliPay(dtRetailVouch, ds_bill, aliPayparamenter, ref strOutMsg, ref IsSubsequent,
                                               aliPayparamenters);
                 }
+                // A refused bank card or online payment tells the cashier why: the failure branch
+                // below reuses strOutMsg for the card cancel and shows only that.
+                if (!isWriteSuccess && !string.IsNullOrEmpty(strOutMsg))
+                {
+                    RetailMessageBox.ShowExclamation(strOutMsg);
+                }
                 if (isWriteSuccess)
                 {
                     isWriteSuccess = payHelp.SaveVouch(gatheringData, trans, ref IsSubsequent, ref strOutMsg);

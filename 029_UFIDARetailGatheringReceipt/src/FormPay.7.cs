@@ -722,7 +722,9 @@ namespace UFIDA.Retail.GatheringReceipt
                                 {
 
 
-                                    string strGatheringVouchID = Tools.GetStringColumnValue(pRow["fchrGatheringVouchID"]);
+                                    // The voucher's key comes from the save (as for WeChat and Alipay below): the
+                                    // bill data's main row is built before the save and has none.
+                                    string strGatheringVouchID = this.gatheringData.gatheringVouchID;
                                     string strSettleID = Tools.GetStringColumnValue(row["fchrSettleID"]);
                                     if (!string.IsNullOrEmpty(strGatheringVouchID) && !string.IsNullOrEmpty(strSettleID))
                                     {
@@ -730,7 +732,7 @@ namespace UFIDA.Retail.GatheringReceipt
                                         sql = string.Format(
                                              sql,
                                              EscapeSqlValue(strfchrGatheringVouchDetailID),//收款明细ID
-                                             EscapeSqlValue(Tools.GetStringColumnValue(pRow["fchrGatheringVouchID"])),//收款单ID
+                                             EscapeSqlValue(strGatheringVouchID),//收款单ID
                                              EscapeSqlValue(Tools.GetStringColumnValue(row["fchrSettleID"])),//结算ID
                                              EscapeSqlValue(oInfo.TradeDate),//交易日期
                                              EscapeSqlValue(oInfo.BankName),//银行名称

@@ -102,7 +102,7 @@ namespace UFIDA.Retail.RetailReceipt
             DirectoryInfo dirinfo = new DirectoryInfo(Application.StartupPath);
             // Images are read from an Images folder beside the startup directory, one level up.
             // The Bitmap is returned to the caller to dispose.
-            string ImageFileName = dirinfo.Parent.FullName + "\\" + "Images" + "\\" + ImageName;
+            string ImageFileName = System.IO.Path.Combine(System.IO.Path.Combine(dirinfo.Parent.FullName, "Images"), ImageName);
             System.Drawing.Image tmpImage = new System.Drawing.Bitmap(ImageFileName);
             return tmpImage;
         }

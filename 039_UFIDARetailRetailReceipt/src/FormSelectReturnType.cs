@@ -446,7 +446,7 @@ namespace UFIDA.Retail.RetailReceipt
             DirectoryInfo absDirectory = new DirectoryInfo(System.Windows.Forms.Application.StartupPath);
             // Images are read from an Images folder beside the startup folder, not inside it; a
             // missing file makes the Bitmap constructor throw.
-            string imgPath = absDirectory.Parent.FullName + "\\Images\\" + ImageName;
+            string imgPath = System.IO.Path.Combine(System.IO.Path.Combine(absDirectory.Parent.FullName, "Images"), ImageName);
             Image image = new Bitmap(imgPath);
             return image;
         }

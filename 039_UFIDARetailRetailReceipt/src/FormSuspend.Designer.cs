@@ -77,7 +77,7 @@ namespace UFIDA.Retail.RetailReceipt
         public Image getImage(string ImageName)
         {
             System.IO.DirectoryInfo tmpDirInfo = new System.IO.DirectoryInfo(Application.StartupPath);
-            string tmpFilePath = tmpDirInfo.Parent.FullName + "\\Images\\" + ImageName;
+            string tmpFilePath = System.IO.Path.Combine(System.IO.Path.Combine(tmpDirInfo.Parent.FullName, "Images"), ImageName);
             Image img = new Bitmap(tmpFilePath);
             return img;
         }

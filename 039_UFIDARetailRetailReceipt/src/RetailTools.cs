@@ -24,7 +24,7 @@ namespace UFIDA.Retail.RetailReceipt {
         Image Result = null;
         if (!string.IsNullOrEmpty(ImageName)) {
           DirectoryInfo dr = new DirectoryInfo(Application.StartupPath);
-          string conPath = dr.Parent.FullName + "\\Images\\" + ImageName;
+          string conPath = System.IO.Path.Combine(System.IO.Path.Combine(dr.Parent.FullName, "Images"), ImageName);
           Result = new Bitmap(conPath);
           return Result;
         }

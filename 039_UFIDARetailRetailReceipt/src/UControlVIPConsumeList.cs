@@ -195,7 +195,7 @@ namespace UFIDA.Retail.RetailReceipt {
 			DirectoryInfo dirctoryInfo = new DirectoryInfo(Application.StartupPath);
 			// Images are loaded from an Images folder next to the startup folder. A missing file
 			// throws, and GDI+ keeps the file open while the Bitmap lives.
-			string path = dirctoryInfo.Parent.FullName + "\\" + "Images" + "\\" + ImageName;
+			string path = System.IO.Path.Combine(System.IO.Path.Combine(dirctoryInfo.Parent.FullName, "Images"), ImageName);
 			Image objImage = new Bitmap(path);
 			return objImage;
 		}

@@ -204,7 +204,7 @@ namespace UFIDA.Retail.RetailReceipt
             DirectoryInfo d = new DirectoryInfo(Application.StartupPath);
             // Images are read from the Images folder next to the startup directory, not inside it.
             // A missing file makes Bitmap throw.
-            string path = d.Parent.FullName + "\\Images\\" + ImageName;
+            string path = System.IO.Path.Combine(System.IO.Path.Combine(d.Parent.FullName, "Images"), ImageName);
             // GDI+ keeps the file open for as long as this bitmap exists.
             Image img = new Bitmap(path);
             return img;

@@ -395,7 +395,7 @@ namespace UFIDA.Retail.RetailReceipt
         public System.Drawing.Image getImage(string ImageName)
         {
             System.IO.DirectoryInfo currentDir = new System.IO.DirectoryInfo(System.Windows.Forms.Application.StartupPath);
-            string ImgPath = currentDir.Parent.FullName + "\\Images\\" + ImageName;
+            string ImgPath = System.IO.Path.Combine(System.IO.Path.Combine(currentDir.Parent.FullName, "Images"), ImageName);
             System.Drawing.Image currentImage = new System.Drawing.Bitmap(ImgPath);
             return currentImage;
         }

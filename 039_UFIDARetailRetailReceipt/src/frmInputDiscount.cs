@@ -1885,7 +1885,7 @@ namespace UFIDA.Retail.RetailReceipt
         public Image getImage(string ImageName)
         {
             DirectoryInfo dir = new DirectoryInfo(Application.StartupPath);
-            string path = dir.Parent.FullName + "\\Images\\" + ImageName;
+            string path = System.IO.Path.Combine(System.IO.Path.Combine(dir.Parent.FullName, "Images"), ImageName);
             Image objImage = new Bitmap(path);
 
             return objImage;

@@ -192,7 +192,7 @@ namespace UFIDA.Retail.RetailReceipt
         {
             DirectoryInfo dirInfo = new DirectoryInfo(Application.StartupPath);
             // Images are loaded from an Images folder next to the startup directory, one level up.
-            string strpath = dirInfo.Parent.FullName + @"\Images\" + ImageName;
+            string strpath = System.IO.Path.Combine(System.IO.Path.Combine(dirInfo.Parent.FullName, "Images"), ImageName);
             System.Drawing.Image image = new System.Drawing.Bitmap(strpath);
             return image;
         }

@@ -8,8 +8,9 @@ using Xunit;
 namespace UFIDA.Retail.GatheringReceipt.Tests
 {
     /// <summary>
-    /// A return of a sale that was paid by bank card: the payment screen refunds it to the card through the
-    /// bank terminal, with the original payment's trade date and reference number.
+    /// A sale slip that takes back an earlier sale paid by bank card (its lines returned, so the money goes
+    /// back): the payment screen refunds it to the card through the bank terminal, with the original
+    /// payment's trade date and reference number.
     /// </summary>
     public class BankRefundTests : IDisposable
     {
@@ -29,8 +30,8 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
                 sale, "S" + backCode, DateTime.Today.AddDays(-1), saleGathering);
             Store.Execute("INSERT INTO GatheringVouchBankPosDetail (fchrGatheringVouchDetailID, fchrGatheringVouchID, fchrSettleID, fchrTradeDate, fchrBankName, fchrCreditCode, fchrVoucherCode, fchrReferenceCode, fchrTradeMoney, ftinType) VALUES (@p0, @p1, @p2, @p3, N'工商银行', '6222000011112222', '000123', '123456789012', '87.5', 0)",
                 Guid.NewGuid().ToString(), saleGathering, BankSettleID, DateTime.Today.AddDays(-1).ToString("yyyyMMdd"));
-            // Its return, to be refunded.
-            Store.Execute("INSERT INTO RetailVouch (fchrRetailVouchID, fchrCode, fdtmDate, ftinPayment, fbitNegative, ftinState, fchrCoRetailVouchID) VALUES (@p0, @p1, @p2, 0, 1, 1, @p3)",
+            // The slip taking it back, to be refunded.
+            Store.Execute("INSERT INTO RetailVouch (fchrRetailVouchID, fchrCode, fdtmDate, ftinPayment, fbitNegative, ftinState, fchrCoRetailVouchID) VALUES (@p0, @p1, @p2, 0, 0, 1, @p3)",
                 back, backCode, DateTime.Today, sale);
             Store.Execute("INSERT INTO RetailVouchDetail (fchrRetailVouchDetailID, fchrRetailVouchID, fchrItemID, flotQuantity, flotPrice, flotMoney, ftinOrder) VALUES (@p0, @p1, @p2, -1, 87.5, -87.5, 1)",
                 Guid.NewGuid().ToString(), back, item);
@@ -48,47 +49,63 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             Store.Execute("DELETE FROM Item WHERE fchrItemID = @p0", item);
         }
 
-        private static bool PendingAnswer() { BankTerminalAnswer a; string m; return BankTerminal.Transact(1, out a, out m); }
+        /// <summary>Opens the payment screen on the slip and puts the amount back on the bank card; then 确认.</summary>
+        private static void RefundToTheCard(string code, Dialogs dialogs)
+        {
+            FormPay pay = FormPayTests.OpenPayment(code, "-87.50", dialogs);
+            // The cashier picks the bank card: the amount to refund goes on it.
+            FormPayTests.PayBy(pay, "银行卡");
+            Dialogs.Field<UButton>(pay, "btnConfirm").PerformClick();
+            Dialogs.Pump(500);
+            pay.Close();
+        }
+
+        /// <summary>True when the terminal still holds an approval (it was not asked); takes it.</summary>
+        private static bool TerminalNotAsked()
+        {
+            BankTerminalAnswer answer;
+            string message;
+            return BankTerminal.Transact(1, out answer, out message);
+        }
+
+        private DataTable Refunds()
+        {
+            return Store.Table("SELECT b.fchrVoucherCode, b.fchrReferenceCode FROM GatheringVouchBankPosDetail b JOIN GatheringVouch g ON g.fchrGatheringVouchID = b.fchrGatheringVouchID WHERE g.fchrRetailVouchID = @p0", back);
+        }
 
         [Fact]
-        public void AReturnOfAnEarlierBankCardSaleIsRefundedToTheCard()
+        public void TakingBackAnEarlierBankCardSaleRefundsItToTheCard()
         {
             using (Dialogs dialogs = new Dialogs())
             {
                 dialogs.On("FormMessage", delegate(Form form) { form.DialogResult = DialogResult.OK; });
-                FormPay pay = new FormPay(null, "<Root 单据类型=\"退货单\" 收款类型=\"选单收款\"/>");
-                pay.Show();
-                Dialogs.Pump(300);
-                pay.refRetailVouch.TextBox.Text = backCode;
-                Dialogs.Key(pay.refRetailVouch.TextBox, Keys.Enter);
-                Dialogs.Pump(300);
-                Assert.True(pay.labOwnMoneyValue.Text.EndsWith("87.50"), pay.labOwnMoneyValue.Text + " | " + string.Join(" | ", dialogs.Messages.ToArray()));
-
-                // The cashier picks the bank card: the amount to refund goes on it.
-                foreach (Control button in pay.SettleLayoutPanel.Controls)
-                {
-                    if (button.Text.StartsWith("银行卡"))
-                    {
-                        ((UButton)button).PerformClick();
-                        break;
-                    }
-                }
-                Dialogs.Pump(300);
-
                 // The terminal approves the refund.
                 BankTerminal.ApproveNext("6222000011112222", "工商银行", "000456", "210987654321");
-                Dialogs.Field<UButton>(pay, "btnConfirm").PerformClick();
-                Dialogs.Pump(500);
-                string grid = "";
-                foreach (DataGridViewRow line in pay.myGridView.Rows) { grid += line.Cells["colSettleID"].Value + "=" + line.Cells["flotMoney"].Value + ";"; }
-                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()) + " DEBUG " + pay.labOwnMoneyValue.Text + " / " + Dialogs.Field<Label>(pay, "labRealMoneyValue").Text + " / " + grid);
-                pay.Close();
+                RefundToTheCard(backCode, dialogs);
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
             }
 
-            DataTable refund = Store.Table("SELECT b.fchrVoucherCode, b.fchrReferenceCode, g.fchrCode FROM GatheringVouchBankPosDetail b JOIN GatheringVouch g ON g.fchrGatheringVouchID = b.fchrGatheringVouchID WHERE g.fchrRetailVouchID = @p0", back);
-            Assert.True(1 == refund.Rows.Count, "DEBUG pending=" + PendingAnswer() + " line=" + Store.Scalar("SELECT d.fchrSettleID + '/' + CAST(d.flotMoney AS varchar(20)) FROM GatheringVouchDetail d JOIN GatheringVouch g ON g.fchrGatheringVouchID=d.fchrGatheringVouchID WHERE g.fchrRetailVouchID = @p0", back) + " gv=" + Store.Scalar("SELECT COUNT(*) FROM GatheringVouch WHERE fchrRetailVouchID = @p0", back) + " rv.gv=" + Store.Scalar("SELECT fchrGatheringVouchID FROM RetailVouch WHERE fchrRetailVouchID = @p0", back) + " bank=" + Store.Scalar("SELECT COUNT(*) FROM GatheringVouchBankPosDetail") + " lines=" + Store.Scalar("SELECT COUNT(*) FROM GatheringVouchDetail d JOIN GatheringVouch g ON g.fchrGatheringVouchID=d.fchrGatheringVouchID WHERE g.fchrRetailVouchID = @p0", back));
+            Assert.False(TerminalNotAsked());
+            DataTable refund = Refunds();
+            Assert.Equal(1, refund.Rows.Count);
             Assert.Equal("000456", Convert.ToString(refund.Rows[0]["fchrVoucherCode"]));
             Assert.Equal("210987654321", Convert.ToString(refund.Rows[0]["fchrReferenceCode"]));
+            Assert.Equal(-87.5, Convert.ToDouble(Store.Scalar("SELECT d.flotMoney FROM GatheringVouchDetail d JOIN GatheringVouch g ON g.fchrGatheringVouchID = d.fchrGatheringVouchID WHERE g.fchrRetailVouchID = @p0", back)));
+        }
+
+        [Fact]
+        public void NoRefundToACardWhenTheOriginalSaleWasNotPaidByCard()
+        {
+            Store.Execute("DELETE FROM GatheringVouchBankPosDetail WHERE fchrGatheringVouchID = @p0", saleGathering);
+            using (Dialogs dialogs = new Dialogs())
+            {
+                BankTerminal.ApproveNext("6222000011112222", "工商银行", "000456", "210987654321");
+                RefundToTheCard(backCode, dialogs);
+                Assert.Contains("原单无银联卡收款，不能退款到银联卡！", dialogs.Messages);
+            }
+
+            Assert.True(TerminalNotAsked());
+            Assert.Equal(0, Convert.ToInt32(Store.Scalar("SELECT COUNT(*) FROM GatheringVouch WHERE fchrRetailVouchID = @p0", back)));
         }
     }
 }

@@ -73,6 +73,32 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             onKeyDown.Invoke(control, new object[] { new KeyEventArgs(key) });
         }
 
+        /// <summary>The text box a cashier types into: the control itself, or the one inside its frame.</summary>
+        public static TextBox InnerBox(Control control)
+        {
+            if (control is TextBox)
+            {
+                return (TextBox)control;
+            }
+            foreach (Control child in control.Controls)
+            {
+                TextBox box = InnerBox(child);
+                if (box != null)
+                {
+                    return box;
+                }
+            }
+            return null;
+        }
+
+        /// <summary>Types a bill number into a reference and presses Enter.</summary>
+        public static void Enter(Control reference, string text)
+        {
+            TextBox box = InnerBox(reference);
+            box.Text = text;
+            Key(box, Keys.Enter);
+        }
+
         public static void Press(Control control, char keyChar)
         {
             MethodInfo onKeyPress = typeof(Control).GetMethod("OnKeyPress", BindingFlags.Instance | BindingFlags.NonPublic);

@@ -47,16 +47,29 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
         }
 
         /// <summary>Opens the payment screen and picks the sale by its number, as the cashier does.</summary>
-        private FormPay OpenPayment(Dialogs dialogs)
+        internal static FormPay OpenPayment(string code, string owed, Dialogs dialogs)
         {
             FormPay pay = new FormPay(null, "<Root 单据类型=\"零售单\" 收款类型=\"选单收款\"/>");
             pay.Show();
             Dialogs.Pump(300);
-            pay.refRetailVouch.TextBox.Text = code;
-            Dialogs.Key(pay.refRetailVouch.TextBox, Keys.Enter);
+            Dialogs.Enter(pay.refRetailVouch.TextBox, code);
             Dialogs.Pump(300);
-            Assert.True(pay.labOwnMoneyValue.Text == "87.50", pay.labOwnMoneyValue.Text + " | " + string.Join(" | ", dialogs.Messages.ToArray()));
+            Assert.True(pay.labOwnMoneyValue.Text == owed, pay.labOwnMoneyValue.Text + " | " + string.Join(" | ", dialogs.Messages.ToArray()));
             return pay;
+        }
+
+        /// <summary>Clicks the settle style's button (it takes what is still owed).</summary>
+        internal static void PayBy(FormPay pay, string settleName)
+        {
+            foreach (Control button in pay.SettleLayoutPanel.Controls)
+            {
+                if (button.Text.StartsWith(settleName))
+                {
+                    ((UButton)button).PerformClick();
+                    break;
+                }
+            }
+            Dialogs.Pump(500);
         }
 
         private static int Row(FormPay pay, string settleID)
@@ -96,7 +109,7 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
                     changeShown = Dialogs.Field<Label>(form, "labEffectMoneyValue").Text;
                     form.DialogResult = DialogResult.OK;
                 });
-                FormPay pay = OpenPayment(dialogs);
+                FormPay pay = OpenPayment(code, "87.50", dialogs);
 
                 // The cashier takes 100 in cash.
                 pay.myGridView.CurrentCell = pay.myGridView["flotMoney", Row(pay, CashSettleID)];
@@ -142,17 +155,9 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
                     Dialogs.Field<UButton>(form, "btnOK").PerformClick();
                 });
                 dialogs.On("FormMessage", delegate(Form form) { form.DialogResult = DialogResult.OK; });
-                FormPay pay = OpenPayment(dialogs);
+                FormPay pay = OpenPayment(code, "87.50", dialogs);
 
-                foreach (Control button in pay.SettleLayoutPanel.Controls)
-                {
-                    if (button.Text.StartsWith("储值卡"))
-                    {
-                        ((UButton)button).PerformClick();
-                        break;
-                    }
-                }
-                Dialogs.Pump(500);
+                PayBy(pay, "储值卡");
                 string paid = Dialogs.Field<Label>(pay, "labRealMoneyValue").Text;
                 Assert.True(paid == "87.50" && pay.ObjSavingCardForm.Count == 1, paid + " | " + string.Join(" | ", dialogs.Messages.ToArray()));
 

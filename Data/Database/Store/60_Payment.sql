@@ -281,3 +281,34 @@ IF COL_LENGTH('RetailVouchDetail', 'flotCardApportion') IS NULL ALTER TABLE Reta
 GO
 IF COL_LENGTH('RetailVouchDetail', 'flotCardDisApportion') IS NULL ALTER TABLE RetailVouchDetail ADD flotCardDisApportion float NULL
 GO
+-- What a sale's lines carry that the payment checks when the cashier takes the money at the till: the
+-- serial numbers sold, the gift tokens sold, and the electronic gift tokens the sale gives.
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'RetailSerialNo')
+CREATE TABLE RetailSerialNo (
+    fchrID varchar(40) NOT NULL PRIMARY KEY DEFAULT NEWID(),
+    fchrReceiptID varchar(40) NOT NULL,
+    fchrReceiptDetailID varchar(40) NOT NULL,
+    fchrItemID varchar(40) NULL,
+    fchrSN nvarchar(60) NOT NULL
+)
+GO
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'ReceiptGiftTokenNO')
+CREATE TABLE ReceiptGiftTokenNO (
+    fchrID varchar(40) NOT NULL PRIMARY KEY DEFAULT NEWID(),
+    fchrReceiptID varchar(40) NOT NULL,
+    fchrReceiptDetailID varchar(40) NOT NULL,
+    fchrItemID varchar(40) NULL,
+    fchrGTNO nvarchar(60) NOT NULL
+)
+GO
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'RetailVouchElecGiftToken')
+CREATE TABLE RetailVouchElecGiftToken (
+    fchrRetailVouchElecGifttokenID varchar(40) NOT NULL PRIMARY KEY,
+    fchrRetailVouchID varchar(40) NULL,
+    fchrRetailVouchDetailID varchar(40) NULL,
+    fchrGiftTokenID varchar(40) NULL,
+    fchrGiftTokenCode nvarchar(60) NULL,
+    flotQuotePrice float NULL,
+    fdtmGiftInvalidate datetime NULL
+)
+GO

@@ -1,0 +1,226 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.IO;
+using System.Reflection;
+using System.Text;
+using System.Threading;
+using System.Windows.Forms;
+
+namespace UFIDA.Retail.ControlPanel.Tests
+{
+    /// <summary>
+    /// Runs bin/UFIDA.Retail.ControlPanel.exe in an application domain of its own (its config file
+    /// is the program's) and plays a user in it: it answers each window as it comes up, the newest
+    /// first. Message boxes get Yes (or OK); the login is tried with SYSTEM and a wrong password,
+    /// with an unknown name and no password, then with SYSTEM and the empty password, which asks
+    /// for a new one, then with the new one; the main window's menu is read, a screen opened from
+    /// it, and the window closed.
+    /// </summary>
+    public class StoreDriver : MarshalByRefObject
+    {
+        private const string NewPassword = "Store#1";
+
+        private readonly StringBuilder log = new StringBuilder();
+        private readonly List<string> menu = new List<string>();
+        private string screen;
+        private int loginStep;
+        private bool mainWindowDone;
+        private volatile bool stopped;
+
+        public bool Exited { get; private set; }
+
+        public string LogText
+        {
+            get { lock (log) { return log.ToString(); } }
+        }
+
+        public string[] Menu
+        {
+            get { lock (log) { return menu.ToArray(); } }
+        }
+
+        public static StoreDriver Run(string screenTitle, TimeSpan timeout)
+        {
+            string bin = AppDomain.CurrentDomain.BaseDirectory;
+            AppDomainSetup setup = new AppDomainSetup();
+            setup.ApplicationBase = bin;
+            setup.ConfigurationFile = Path.Combine(bin, "UFIDA.Retail.ControlPanel.exe.config");
+            AppDomain domain = AppDomain.CreateDomain("store program", null, setup);
+            StoreDriver driver = (StoreDriver)domain.CreateInstanceFromAndUnwrap(typeof(StoreDriver).Assembly.Location, typeof(StoreDriver).FullName);
+            driver.Start(screenTitle);
+
+            Thread program = new Thread(() =>
+            {
+                domain.ExecuteAssembly(Path.Combine(bin, "UFIDA.Retail.ControlPanel.exe"));
+                driver.Exited = true;
+            });
+            program.SetApartmentState(ApartmentState.STA);
+            program.IsBackground = true;
+            program.Start();
+            program.Join(timeout);
+            driver.Stop();
+            return driver;
+        }
+
+        public void Start(string screenTitle)
+        {
+            screen = screenTitle;
+            Thread watcher = new Thread(Watch);
+            watcher.IsBackground = true;
+            watcher.Start();
+        }
+
+        public void Stop()
+        {
+            stopped = true;
+        }
+
+        private void Note(string text)
+        {
+            lock (log)
+            {
+                log.AppendLine(text);
+            }
+        }
+
+        private void Watch()
+        {
+            while (!stopped)
+            {
+                Thread.Sleep(500);
+                try
+                {
+                    List<Form> forms = new List<Form>();
+                    foreach (Form form in Application.OpenForms)
+                    {
+                        forms.Add(form);
+                    }
+                    // The newest visible window is the one waiting for the user.
+                    for (int i = forms.Count - 1; i >= 0; i--)
+                    {
+                        Form form = forms[i];
+                        if (form.IsHandleCreated && form.Visible)
+                        {
+                            form.Invoke(new MethodInvoker(delegate { Answer(form); }));
+                            break;
+                        }
+                    }
+                }
+                catch (Exception ex)
+                {
+                    Note("watch: " + ex.Message);
+                }
+            }
+        }
+
+        private void Answer(Form form)
+        {
+            switch (form.GetType().Name)
+            {
+                case "MessageBoxForm":
+                    Note("box: " + Field(form, "msgbox_text"));
+                    form.DialogResult = HasButton(form, DialogResult.Yes) ? DialogResult.Yes : DialogResult.OK;
+                    break;
+                case "LoginPage":
+                    Login(form);
+                    break;
+                case "frmChangePwd":
+                    Note("change password for " + Field(form, "operName"));
+                    ((TextBox)Field(form, "txtNewPwd")).Text = NewPassword;
+                    ((TextBox)Field(form, "txtConfirmPwd")).Text = NewPassword;
+                    ((Button)Field(form, "btnOK")).PerformClick();
+                    break;
+                case "MainWindow":
+                    if (!mainWindowDone)
+                    {
+                        mainWindowDone = true;
+                        UseMainWindow(form);
+                    }
+                    break;
+            }
+        }
+
+        private void Login(Form loginPage)
+        {
+            string[][] tries = new string[][]
+            {
+                new string[] { "SYSTEM", "x" },
+                new string[] { "NOBODY", "" },
+                new string[] { "SYSTEM", "" },
+                new string[] { "SYSTEM", NewPassword },
+            };
+            if (loginStep > 0)
+            {
+                // Still on the login page after a try: that try was refused.
+                Note("login " + tries[loginStep - 1][0] + "/" + tries[loginStep - 1][1] + " refused");
+            }
+            if (loginStep >= tries.Length)
+            {
+                Stop();
+                return;
+            }
+            string[] attempt = tries[loginStep++];
+            Call(Field(loginPage, "RowOperator"), "SetText", attempt[0]);
+            Call(Field(loginPage, "RowPassword"), "SetText", attempt[1]);
+            Note("login " + attempt[0] + "/" + attempt[1]);
+            Call(loginPage, "SubmitLoginButtonClick", loginPage, EventArgs.Empty);
+        }
+
+        private void UseMainWindow(Form mainWindow)
+        {
+            Note("main window");
+            lock (log)
+            {
+                menu.AddRange((string[])mainWindow.GetType().GetMethod("GetAllMenuNameList").Invoke(mainWindow, null));
+            }
+            mainWindow.GetType().GetMethod("RunMenu").Invoke(mainWindow, new object[] { screen });
+            object tabs = Field(mainWindow, "mainTabControl");
+            foreach (object page in (IEnumerable)tabs.GetType().GetProperty("TabPages").GetValue(tabs, null))
+            {
+                Note("tab " + page.GetType().GetProperty("Title").GetValue(page, null));
+            }
+            mainWindow.Close();
+        }
+
+        private static bool HasButton(Form form, DialogResult result)
+        {
+            foreach (Control control in form.Controls)
+            {
+                Button button = control as Button;
+                if (button != null && button.DialogResult == result)
+                {
+                    return true;
+                }
+            }
+            return false;
+        }
+
+        private static object Field(object target, string name)
+        {
+            for (Type type = target.GetType(); type != null; type = type.BaseType)
+            {
+                FieldInfo field = type.GetField(name, BindingFlags.NonPublic | BindingFlags.Public | BindingFlags.Instance);
+                if (field != null)
+                {
+                    return field.GetValue(target);
+                }
+            }
+            throw new MissingFieldException(target.GetType().Name, name);
+        }
+
+        private static void Call(object target, string name, params object[] args)
+        {
+            for (Type type = target.GetType(); type != null; type = type.BaseType)
+            {
+                MethodInfo method = type.GetMethod(name, BindingFlags.NonPublic | BindingFlags.Public | BindingFlags.Instance);
+                if (method != null)
+                {
+                    method.Invoke(target, args);
+                    return;
+                }
+            }
+            throw new MissingMethodException(target.GetType().Name, name);
+        }
+    }
+}
