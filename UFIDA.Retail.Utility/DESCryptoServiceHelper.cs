@@ -12,8 +12,8 @@ namespace UFIDA.Retail.Utility
     {
         private static readonly byte[] key = Encoding.ASCII.GetBytes("Rt8#pQ2z");
         private static readonly byte[] iv = Encoding.ASCII.GetBytes("3kLm9@Wx");
-        /// <summary>储值卡密码只加密后比较，不解密</summary>
-        private static readonly byte[] cardKey = Encoding.ASCII.GetBytes("Cd4&vB1s");
+        /// <summary>储值卡密码只加密后比较，不解密；与总部 ClsStoredCard 的 desKey 相同</summary>
+        private static readonly byte[] cardKey = Encoding.ASCII.GetBytes("CHANGEME");
 
         public static string Encrypt(string text)
         {
@@ -25,9 +25,26 @@ namespace UFIDA.Retail.Utility
             return Decrypt(text, key, iv);
         }
 
+        /// <summary>
+        /// 储值卡密码：与总部发卡时保存的写法相同（DES，密钥与向量同为 cardKey，系统默认编码，大写十六进制）。
+        /// </summary>
         public static string EncryptCardPassword(string password)
         {
-            return Encrypt(password, cardKey, iv);
+            if (string.IsNullOrEmpty(password))
+            {
+                return password;
+            }
+            using (DESCryptoServiceProvider des = new DESCryptoServiceProvider())
+            using (ICryptoTransform encryptor = des.CreateEncryptor(cardKey, cardKey))
+            {
+                byte[] data = Encoding.Default.GetBytes(password);
+                StringBuilder hex = new StringBuilder();
+                foreach (byte b in encryptor.TransformFinalBlock(data, 0, data.Length))
+                {
+                    hex.AppendFormat("{0:X2}", b);
+                }
+                return hex.ToString();
+            }
         }
 
         internal static string Encrypt(string text, byte[] desKey, byte[] desIV)

@@ -1539,6 +1539,14 @@ namespace UFIDA.Retail.Business.Common
             return true;
         }
         /// <summary>
+        /// 营业日期：登录日期（当前时刻）
+        /// </summary>
+        public static DateTime GetOperateDate()
+        {
+            return Tools.CreateBillDate();
+        }
+
+        /// <summary>
         /// 修改单据日期是否超过盘结日期
         /// </summary>
         /// <param name="billDate"></param>

@@ -729,6 +729,17 @@ public class VIPOnlineOperater
     }
 
     /// <summary>
+    /// 重置会员积分：联机查询失败时本地积分不可信，清零后待联机刷新。
+    /// </summary>
+    /// <param name="vipConsumerID">会员ID。</param>
+    public static void ResetVipPoint(string vipConsumerID)
+    {
+        SqlAccess.ExecuteNonQuery(SysPara.ConnectionString, CommandType.Text,
+            "UPDATE VipConsumer SET fintMinusTotal=0,fintReturnTotal=0,flotInitialTotal=0,fintTotal=0,fintInitTotal=0,fintPointPayTotal=0 WHERE fchrVipConsumerID=@id",
+            new System.Data.SqlClient.SqlParameter("@id", vipConsumerID));
+    }
+
+    /// <summary>
     /// 查询指定会员积分。
     /// </summary>
     /// <param name="filters">过滤条件。</param>

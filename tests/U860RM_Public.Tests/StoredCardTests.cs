@@ -105,6 +105,14 @@ namespace U860RM_Public.Tests
 
         // MethodID 5: a stopped card takes no payment.
         [Fact]
+        public void StorePasswordMatchesTheGeneratedCards()
+        {
+            // Cards made at the head office keep their password as ClsStoredCard encrypts it; the store's
+            // typed password goes through EncryptCardPassword before CheckCardPW compares the two.
+            Assert.Equal("123456", ClsStoredCard.Decrypt(UFIDA.Retail.Utility.DESCryptoServiceHelper.EncryptCardPassword("123456"), "CHANGEME"));
+        }
+
+        [Fact]
         public void StoppedCardTakesNoPayment()
         {
             object error = "", reply = "";

@@ -15,7 +15,8 @@ namespace UFIDA.Retail.ControlPanel.Tests
     /// first. Message boxes get Yes (or OK); the login is tried with SYSTEM and a wrong password,
     /// with an unknown name and no password, then with SYSTEM and the empty password, which asks
     /// for a new one, then with the new one; the main window's menu is read, a screen opened from
-    /// it, and the window closed.
+    /// it (each of the given screens in turn; a screen that comes up as a window of its own is
+    /// noted and closed), and the window closed.
     /// </summary>
     public class StoreDriver : MarshalByRefObject
     {
@@ -23,10 +24,11 @@ namespace UFIDA.Retail.ControlPanel.Tests
 
         private readonly StringBuilder log = new StringBuilder();
         private readonly List<string> menu = new List<string>();
-        private string screen;
+        private string[] screens;
         private int loginStep;
         private bool mainWindowDone;
         private volatile bool stopped;
+        private volatile bool pending;
 
         public bool Exited { get; private set; }
 
@@ -40,7 +42,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
             get { lock (log) { return menu.ToArray(); } }
         }
 
-        public static StoreDriver Run(string screenTitle, TimeSpan timeout)
+        public static StoreDriver Run(string[] screenTitles, TimeSpan timeout)
         {
             string bin = AppDomain.CurrentDomain.BaseDirectory;
             AppDomainSetup setup = new AppDomainSetup();
@@ -48,7 +50,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
             setup.ConfigurationFile = Path.Combine(bin, "UFIDA.Retail.ControlPanel.exe.config");
             AppDomain domain = AppDomain.CreateDomain("store program", null, setup);
             StoreDriver driver = (StoreDriver)domain.CreateInstanceFromAndUnwrap(typeof(StoreDriver).Assembly.Location, typeof(StoreDriver).FullName);
-            driver.Start(screenTitle);
+            driver.Start(screenTitles);
 
             Thread program = new Thread(() =>
             {
@@ -63,9 +65,9 @@ namespace UFIDA.Retail.ControlPanel.Tests
             return driver;
         }
 
-        public void Start(string screenTitle)
+        public void Start(string[] screenTitles)
         {
-            screen = screenTitle;
+            screens = screenTitles;
             Thread watcher = new Thread(Watch);
             watcher.IsBackground = true;
             watcher.Start();
@@ -102,7 +104,13 @@ namespace UFIDA.Retail.ControlPanel.Tests
                         Form form = forms[i];
                         if (form.IsHandleCreated && form.Visible)
                         {
-                            form.Invoke(new MethodInvoker(delegate { Answer(form); }));
+                            // Asynchronous: answering may open a modal window, which the next
+                            // round answers from inside its message loop.
+                            if (!pending)
+                            {
+                                pending = true;
+                                form.BeginInvoke(new MethodInvoker(delegate { pending = false; Answer(form); }));
+                            }
                             break;
                         }
                     }
@@ -136,6 +144,14 @@ namespace UFIDA.Retail.ControlPanel.Tests
                     {
                         mainWindowDone = true;
                         UseMainWindow(form);
+                    }
+                    break;
+                default:
+                    // A screen's own window (a dialog or a window of its own): noted and closed.
+                    if (mainWindowDone && form.TopLevel)
+                    {
+                        Note("window " + form.GetType().FullName);
+                        form.Close();
                     }
                     break;
             }
@@ -174,11 +190,16 @@ namespace UFIDA.Retail.ControlPanel.Tests
             {
                 menu.AddRange((string[])mainWindow.GetType().GetMethod("GetAllMenuNameList").Invoke(mainWindow, null));
             }
-            mainWindow.GetType().GetMethod("RunMenu").Invoke(mainWindow, new object[] { screen });
+            foreach (string screen in screens)
+            {
+                Note("menu " + screen);
+                mainWindow.GetType().GetMethod("RunMenu").Invoke(mainWindow, new object[] { screen });
+            }
             object tabs = Field(mainWindow, "mainTabControl");
             foreach (object page in (IEnumerable)tabs.GetType().GetProperty("TabPages").GetValue(tabs, null))
             {
-                Note("tab " + page.GetType().GetProperty("Title").GetValue(page, null));
+                object control = page.GetType().GetProperty("Control").GetValue(page, null);
+                Note("tab " + page.GetType().GetProperty("Title").GetValue(page, null) + " " + (control == null ? "" : control.GetType().FullName));
             }
             mainWindow.Close();
         }

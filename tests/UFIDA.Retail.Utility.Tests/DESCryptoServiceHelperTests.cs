@@ -43,16 +43,5 @@ namespace UFIDA.Retail.Utility.Tests
             // Callers keep a stored phone number as it is when Decrypt throws.
             Assert.ThrowsAny<FormatException>(() => DESCryptoServiceHelper.Decrypt("13800138000"));
         }
-
-        [Fact]
-        public void CardPasswordEncryptsTheSameEachTime()
-        {
-            // The store writes the encrypted password to the card; the head office encrypts the
-            // typed password and compares the two.
-            string onCard = DESCryptoServiceHelper.EncryptCardPassword("123456");
-
-            Assert.Equal(onCard, DESCryptoServiceHelper.EncryptCardPassword("123456"));
-            Assert.NotEqual(onCard, DESCryptoServiceHelper.EncryptCardPassword("123457"));
-        }
     }
 }

@@ -264,6 +264,7 @@ INSERT INTO Setting (fchrCode, fchrName, fchrValue, fbitCanBeModified) VALUES ('
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fbitCanBeModified) VALUES ('DataStatus', N'数据状态', '0', 0)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fbitCanBeModified) VALUES ('LastSysInitDateTime', N'最后初始化时间', NULL, 0)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fbitCanBeModified) VALUES ('CloseOffDate', N'结账日期', NULL, 0)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fbitCanBeModified) VALUES ('DataBaseDateTime', N'数据库补丁时间', '2010-06-30 00:00:00', 0)
 GO
 INSERT INTO Department (fchrDepartmentID, fchrDepartment, fchrDepartmentName) VALUES ('D0000000-0000-0000-0000-000000000001', '01', N'门店部')
 INSERT INTO Warehouse (fchrWarehouseID, fchrWhCode, fchrWhName) VALUES ('W0000000-0000-0000-0000-000000000001', '01', N'门店仓库')

@@ -486,3 +486,14 @@ BEGIN
     WHERE fchrRetailVouchID = @fchrRetailVouchID
 END
 GO
+-- The member card picker (Refer/Ref_VipCode.xml): cards by code or member name, for member relations and new members.
+IF NOT EXISTS (SELECT 1 FROM ReferSet WHERE fchrReferName = 'Ref_VipCode')
+INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
+VALUES ('Ref_VipCode', 'VipCodeCollate', '', '', 'fchrVipCode', 2, 0, 'fchrVipCode')
+GO
+IF NOT EXISTS (SELECT 1 FROM ReferSets WHERE fchrReferName = 'Ref_VipCode')
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+VALUES ('Ref_VipCode', 'fchrVipCode', 'fchrVipCode', 1, 'LIKE', '''', '''', 1),
+       ('Ref_VipCode', 'fchrVipConsumerID', 'fchrVipConsumerID', 0, '=', '''', '''', 2),
+       ('Ref_VipCode', 'fnarConsumerName', 'fnarConsumerName', 1, 'LIKE', '''', '''', 3)
+GO
