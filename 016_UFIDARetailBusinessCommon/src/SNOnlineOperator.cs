@@ -254,6 +254,11 @@ namespace UFIDA.Retail.Business.Common
                 sn.SetAttribute("Discount", Value(row, "flotDiscount"));
                 sn.SetAttribute("RealAmount", Value(row, "flotRealAmount"));
                 sn.SetAttribute("fchrReceiptDetailID", Value(row, "fchrReceiptDetailID") != string.Empty ? Value(row, "fchrReceiptDetailID") : Value(row, "fchrRetailVouchDetailID"));
+                if (Value(row, "fchrType") != string.Empty)
+                {
+                    // 030/042 set a row's own type (sold, given back) to undo one number of a voucher
+                    sn.SetAttribute("fchrType", Value(row, "fchrType"));
+                }
                 if (snData != null && snData.Columns.Contains("fchrGatheringVouchGiftTokenDetailID") && snData.Columns.Contains("fchrGiftTokenCode"))
                 {
                     foreach (DataRow token in snData.Select("fchrGiftTokenCode='" + code.Replace("'", "''") + "'"))

@@ -231,7 +231,7 @@ namespace UFIDA.Retail.RetailReceipt
             {
                 ModelItem item = objItemData[index];
                 // A row with an empty item id is the blank input row; the display then falls back
-                // one row, but item is not re-read, so this still returns.
+                // to the line above it.
                 if (item.ItemID == string.Empty)
                 {
                     index--;
@@ -239,6 +239,7 @@ namespace UFIDA.Retail.RetailReceipt
                     {
                         return;
                     }
+                    item = objItemData[index];
                     if (item.ItemID == string.Empty)
                         return;
                 }

@@ -29,7 +29,7 @@ namespace UFIDA.Retail.RetailReceipt
         private System.Windows.Forms.Button btnCancel;
         private System.Windows.Forms.Button btnOk;
         private System.Windows.Forms.GroupBox groupBox1;
-        private UFIDA.Retail.ReadCardEquipment.CardScanner cardScanner1;
+        private CardScanner cardScanner1;
 
         XmlDocument xmlDoc = new XmlDocument();
         string strVipConsumerID;
@@ -1708,7 +1708,7 @@ namespace UFIDA.Retail.RetailReceipt
             this.groupBox1 = new System.Windows.Forms.GroupBox();
             this.btnCancel = new System.Windows.Forms.Button();
             this.btnOk = new System.Windows.Forms.Button();
-            this.cardScanner1 = new UFIDA.Retail.ReadCardEquipment.CardScanner(this.components);
+            this.cardScanner1 = new CardScanner(this.components);
             this.panel1.SuspendLayout();
             this.SuspendLayout();
             // 
@@ -1766,8 +1766,8 @@ namespace UFIDA.Retail.RetailReceipt
             // 
             // cardScanner1
             // 
-            this.cardScanner1.cardScannedEvent += new UFIDA.Retail.ReadCardEquipment.CardScanner.CardScannedHandler(this.cardScanner1_cardScannedEvent);
-            this.cardScanner1.cardScanningEvent += new UFIDA.Retail.ReadCardEquipment.CardScanner.CardScanningHandler(this.cardScanner1_cardScanningEvent);
+            this.cardScanner1.cardScannedEvent += new CardScanner.CardScannedHandler(this.cardScanner1_cardScannedEvent);
+            this.cardScanner1.cardScanningEvent += new CardScanner.CardScanningHandler(this.cardScanner1_cardScanningEvent);
             // 
             // frmVIPConsumerInfoModify
             // 

@@ -130,6 +130,11 @@ namespace UFIDA.Retail.ControlPanel.Tests
                     Note("box: " + Field(form, "msgbox_text"));
                     form.DialogResult = HasButton(form, DialogResult.Yes) ? DialogResult.Yes : DialogResult.OK;
                     break;
+                case "ThreadExceptionDialog":
+                    // An exception a screen did not handle: noted, and the program goes on.
+                    Note("exception: " + ((Exception)Field(form, "e")).Message);
+                    form.DialogResult = DialogResult.Ignore;
+                    break;
                 case "LoginPage":
                     Login(form);
                     break;
@@ -190,16 +195,22 @@ namespace UFIDA.Retail.ControlPanel.Tests
             {
                 menu.AddRange((string[])mainWindow.GetType().GetMethod("GetAllMenuNameList").Invoke(mainWindow, null));
             }
+            object tabs = Field(mainWindow, "mainTabControl");
+            List<object> seen = new List<object>();
             foreach (string screen in screens)
             {
                 Note("menu " + screen);
                 mainWindow.GetType().GetMethod("RunMenu").Invoke(mainWindow, new object[] { screen });
-            }
-            object tabs = Field(mainWindow, "mainTabControl");
-            foreach (object page in (IEnumerable)tabs.GetType().GetProperty("TabPages").GetValue(tabs, null))
-            {
-                object control = page.GetType().GetProperty("Control").GetValue(page, null);
-                Note("tab " + page.GetType().GetProperty("Title").GetValue(page, null) + " " + (control == null ? "" : control.GetType().FullName));
+                // The tabs the screen opened (a data exchange tab may close itself again later).
+                foreach (object page in (IEnumerable)tabs.GetType().GetProperty("TabPages").GetValue(tabs, null))
+                {
+                    if (!seen.Contains(page))
+                    {
+                        seen.Add(page);
+                        object control = page.GetType().GetProperty("Control").GetValue(page, null);
+                        Note("tab " + page.GetType().GetProperty("Title").GetValue(page, null) + " " + (control == null ? "" : control.GetType().FullName));
+                    }
+                }
             }
             mainWindow.Close();
         }

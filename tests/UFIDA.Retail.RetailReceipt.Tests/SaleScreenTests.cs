@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
 using System.Globalization;
+using System.Linq;
 using System.IO;
 using System.Reflection;
 using System.Windows.Forms;
@@ -20,7 +21,9 @@ namespace UFIDA.Retail.RetailReceipt.Tests
     {
         private const string ConnectionString = "Data Source=127.0.0.1,1433;Initial Catalog=RetailStore;User ID=sa;Password=RetailPos1;Connect Timeout=30";
         private static readonly string Root = Path.GetFullPath(Path.Combine(Application.StartupPath, ".."));
+        private static readonly string Template = Path.Combine(Root, "Data/XML/Receipt/单据_零售单模板.xml");
         private readonly List<string> items = new List<string>();
+        private readonly byte[] template = File.ReadAllBytes(Template);
         private readonly Form mainWindow = new Form();
         private FormRetail screen;
 
@@ -108,7 +111,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Timer timer = new Timer { Interval = 100 };
             timer.Tick += delegate
             {
-                foreach (Form form in Application.OpenForms)
+                foreach (Form form in new List<Form>(Application.OpenForms.Cast<Form>()))
                 {
                     if (form.GetType().Name == "frmInputBox" && form.Visible)
                     {
@@ -166,12 +169,13 @@ namespace UFIDA.Retail.RetailReceipt.Tests
 
         public void Dispose()
         {
-            // Disposed, not closed: closing asks the cashier and writes the screen's settings back.
             if (screen != null)
             {
                 screen.Dispose();
             }
             mainWindow.Dispose();
+            // The screen writes its settings (and the folder it read them from) back into its template.
+            File.WriteAllBytes(Template, template);
             foreach (string id in items)
             {
                 Execute("DELETE FROM Item WHERE fchrItemID = @p0", id);
