@@ -8,6 +8,7 @@ IF COL_LENGTH('Item', 'ftinCounterId') IS NULL ALTER TABLE Item ADD ftinCounterI
 IF COL_LENGTH('Item', 'fbitUse') IS NULL ALTER TABLE Item ADD fbitUse bit NOT NULL DEFAULT 0
 IF COL_LENGTH('Item', 'fintProcess') IS NULL ALTER TABLE Item ADD fintProcess int NULL
 IF COL_LENGTH('Item', 'fintSaleType') IS NULL ALTER TABLE Item ADD fintSaleType int NULL
+IF COL_LENGTH('RMUserDefBase', 'fbitInput') IS NULL ALTER TABLE RMUserDefBase ADD fbitInput bit NOT NULL DEFAULT 0
 IF COL_LENGTH('ItemType', 'fchrItemTypeName') IS NULL ALTER TABLE ItemType ADD fchrItemTypeName nvarchar(60) NULL
 GO
 -- Special-price level of an item as the sale lines show it: 0 否, 1..6 一级..六级.
