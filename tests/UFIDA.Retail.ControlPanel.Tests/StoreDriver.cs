@@ -29,6 +29,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
         private bool mainWindowDone;
         private volatile bool stopped;
         private volatile bool pending;
+        private bool closing;
 
         public bool Exited { get; private set; }
 
@@ -128,6 +129,14 @@ namespace UFIDA.Retail.ControlPanel.Tests
             {
                 case "MessageBoxForm":
                     Note("box: " + Field(form, "msgbox_text"));
+                    if (HasButton(form, DialogResult.No) && !closing && Environment.StackTrace.Contains("MainWindow_Closing"))
+                    {
+                        // The program is being ended by something else than the user (Mono ends
+                        // the application when a window's Load fails): the user stays.
+                        Note("exit refused");
+                        form.DialogResult = DialogResult.No;
+                        break;
+                    }
                     form.DialogResult = HasButton(form, DialogResult.Yes) ? DialogResult.Yes : DialogResult.OK;
                     break;
                 case "ThreadExceptionDialog":
@@ -212,6 +221,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
                     }
                 }
             }
+            closing = true;
             mainWindow.Close();
         }
 

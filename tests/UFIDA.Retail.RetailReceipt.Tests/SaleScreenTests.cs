@@ -8,7 +8,11 @@ using System.IO;
 using System.Reflection;
 using System.Windows.Forms;
 using UFIDA.Retail.Common;
+using UFIDA.Retail.Components;
 using UFIDA.Retail.Discount;
+using UFIDA.Retail.GatheringReceipt;
+using UFIDA.Retail.GatheringReceipt.Tests;
+using UFIDA.Retail.PosPrint.Tests;
 using Xunit;
 
 namespace UFIDA.Retail.RetailReceipt.Tests
@@ -22,7 +26,9 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         private const string ConnectionString = "Data Source=127.0.0.1,1433;Initial Catalog=RetailStore;User ID=sa;Password=RetailPos1;Connect Timeout=30";
         private static readonly string Root = Path.GetFullPath(Path.Combine(Application.StartupPath, ".."));
         private static readonly string Template = Path.Combine(Root, "Data/XML/Receipt/单据_零售单模板.xml");
+        private const string CashSettleID = "00000000-0000-0000-0001-000000000001";
         private readonly List<string> items = new List<string>();
+        private readonly List<string> sales = new List<string>();
         private readonly byte[] template = File.ReadAllBytes(Template);
         private readonly Form mainWindow = new Form();
         private FormRetail screen;
@@ -32,23 +38,22 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             SysPara.AddSysPara("SysConn", ConnectionString);
             SysPara.AddSysPara("DataPath", Path.Combine(Root, "Data"));
             SysPara.AddSysPara("UICultureName", "zh-CN");
-            SysPara.AddSysPara("StoreId", "00000000-0000-0000-0000-000000000039");
-            SysPara.AddSysPara("StoreName", "测试门店");
-            SysPara.AddSysPara("StoreType", "直营店");
+            // The store and its settings as the program loads them at its start, then the login's values.
+            SysPara.LoadStoreDefine();
+            SysPara.LoadSetting();
+            SysPara.AddSysPara("PosPrintName", Printers.Pdf);
             SysPara.AddSysPara("操作员ID", "00000000-0000-0000-0000-000000000001");
             SysPara.AddSysPara("操作员名称", "测试员");
+            SysPara.AddSysPara("OperatorName", "测试员");
             SysPara.AddSysPara("班次名称", "早班");
+            SysPara.AddSysPara("班次ID", "Q0000000-0000-0000-0000-000000000001");
             SysPara.AddSysPara("营业员ID", "00000000-0000-0000-0000-000000000002");
             SysPara.AddSysPara("营业员名称", "营业员甲");
             SysPara.AddSysPara("EmployeeCode", "E01");
             SysPara.AddSysPara("LoginDate", DateTime.Now);
             SysPara.AddSysPara("PriceDecimalDigits", 2);
             SysPara.AddSysPara("QuantityDecimalDigits", 2);
-            SysPara.AddSysPara("MoneyDecimalDigits", 2);
-            SysPara.AddSysPara("IsTouchPanel", false);
             SysPara.AddSysPara("AutoJumpNextLine", false);
-            SysPara.AddSysPara("IsCheckItemStocks", true);
-            SysPara.AddSysPara("ReceiveMethod", "1");
         }
 
         [Fact]
@@ -67,14 +72,101 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(15.7, Math.Round(screen.ItemData.FactSellMoneyTotal, 2));
 
             // The second line is the current one after a scan; the quantity key asks for its new quantity.
-            AnswerQuantity("3");
-            PressKey(Keys.F3);
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("frmInputBox", delegate(Form box)
+                {
+                    box.Controls.Find("txtInput", true)[0].Text = "3";
+                    ((Button)box.Controls.Find("btnOK", true)[0]).PerformClick();
+                });
+                PressKey(Keys.F3);
+                Dialogs.Pump(300);
+            }
 
             Assert.Equal(3d, Convert.ToDouble(screen.ItemData.Rows[1]["flotQuantity"]));
             Assert.Equal(9.6, Math.Round(Convert.ToDouble(screen.ItemData.Rows[1]["flotMoney"]), 2));
             UControlShowTextNew totals = (UControlShowTextNew)screen.Controls.Find("ucRetailInfo", true)[0];
             Assert.Equal(4d, totals.Quantity);
             Assert.Equal(22.1, Math.Round(totals.Money, 2));
+        }
+
+        /// <summary>
+        /// The cashier's sale: two items scanned, the save key opens the payment screen, 20 in cash is
+        /// taken for 15.70 and the change shown; the sale and its payment are saved, the stock taken, the
+        /// receipt printed on the receipt printer, and the screen is empty for the next customer.
+        /// </summary>
+        [Fact]
+        public void ASalePaidInCashIsSavedTakesTheStockAndPrintsTheReceipt()
+        {
+            string first = AddItem("6939000000035", "T039C", "测试商品丙", 12.5);
+            string second = AddItem("6939000000042", "T039D", "测试商品丁", 3.2);
+            AddStock(first, 10);
+            AddStock(second, 10);
+            screen = OpenFromMenu("0101");
+            screen.Show();
+            Application.DoEvents();
+            Scan("6939000000035");
+            Scan("6939000000042");
+            Assert.Equal(2, screen.ItemData.Count);
+
+            DateTime since = Printers.Now();
+            string changeShown = null;
+            Timer dbg = new Timer { Interval = 2000 }; dbg.Tick += delegate { File.AppendAllText("/tmp/forms.txt", DateTime.Now + " " + string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Visible + ":" + f.Text)) + "\n"); }; dbg.Start();
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("FormPay", delegate(Form form)
+                {
+                    FormPay pay = (FormPay)form;
+                    pay.myGridView.CurrentCell = pay.myGridView["flotMoney", CashRow(pay)];
+                    pay.myGridView.BeginEdit(true);
+                    pay.myGridView.EditingControl.Text = "20";
+                    pay.myGridView.EndEdit();
+                    Dialogs.Field<UButton>(pay, "btnConfirm").PerformClick();
+                });
+                dialogs.On("FormMessage", delegate(Form form)
+                {
+                    changeShown = Dialogs.Field<Label>(form, "labEffectMoneyValue").Text;
+                    form.DialogResult = DialogResult.OK;
+                });
+                PressKey(Keys.F2);
+                Dialogs.Pump(500);
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+            }
+            Assert.Equal("4.30", changeShown);
+
+            DataTable sale = Query("SELECT v.fchrRetailVouchID, v.fchrCode, v.fchrGatheringVouchID, g.flotGatheringMoney, g.flotChangeMoney FROM RetailVouch v INNER JOIN GatheringVouch g ON g.fchrGatheringVouchID = v.fchrGatheringVouchID WHERE v.fchrRetailVouchID IN (SELECT fchrRetailVouchID FROM RetailVouchDetail WHERE fchrItemID = @p0)", first);
+            Assert.Equal(1, sale.Rows.Count);
+            string saleId = Convert.ToString(sale.Rows[0]["fchrRetailVouchID"]);
+            sales.Add(saleId);
+            Assert.Equal(15.7, Convert.ToDouble(sale.Rows[0]["flotGatheringMoney"]), 2);
+            Assert.Equal(4.3, Convert.ToDouble(sale.Rows[0]["flotChangeMoney"]), 2);
+            Assert.Equal(2, Query("SELECT 1 FROM RetailVouchDetail WHERE fchrRetailVouchID = @p0", saleId).Rows.Count);
+            DataTable paid = Query("SELECT flotMoney FROM GatheringVouchDetail WHERE fchrGatheringVouchID = @p0 ORDER BY flotMoney DESC", sale.Rows[0]["fchrGatheringVouchID"]);
+            Assert.Equal(new[] { 20.0, -4.3 }, paid.Rows.Cast<DataRow>().Select(r => Math.Round(Convert.ToDouble(r["flotMoney"]), 2)).ToArray());
+            Assert.Equal(9d, Convert.ToDouble(Query("SELECT SUM(flotQuantity) FROM ItemStocks WHERE fchrItemID = @p0", first).Rows[0][0]));
+            Assert.Equal(9d, Convert.ToDouble(Query("SELECT SUM(flotQuantity) FROM ItemStocks WHERE fchrItemID = @p0", second).Rows[0][0]));
+
+            string code = Convert.ToString(sale.Rows[0]["fchrCode"]);
+            List<string> receipts = Printers.WaitForPrints(since, code, 1);
+            Assert.Single(receipts);
+            foreach (string expected in new[] { "测试商品丙", "测试商品丁", "12.50", "3.20", "15.70", "20.00", "4.30" })
+            {
+                Assert.Contains(expected, receipts[0]);
+            }
+
+            Assert.Equal(0, screen.ItemData.Count);
+        }
+
+        private static int CashRow(FormPay pay)
+        {
+            foreach (DataGridViewRow row in pay.myGridView.Rows)
+            {
+                if (Convert.ToString(row.Cells["colSettleID"].Value) == CashSettleID)
+                {
+                    return row.Index;
+                }
+            }
+            return -1;
         }
 
         /// <summary>The business window of a menu row, created as the control panel creates it: the
@@ -105,34 +197,18 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Application.DoEvents();
         }
 
-        /// <summary>Types the quantity into the quantity box once it opens, and confirms it.</summary>
-        private static void AnswerQuantity(string quantity)
-        {
-            Timer timer = new Timer { Interval = 100 };
-            timer.Tick += delegate
-            {
-                foreach (Form form in new List<Form>(Application.OpenForms.Cast<Form>()))
-                {
-                    if (form.GetType().Name == "frmInputBox" && form.Visible)
-                    {
-                        timer.Stop();
-                        Control input = form.Controls.Find("txtInput", true)[0];
-                        input.Text = quantity;
-                        ((Button)form.Controls.Find("btnOK", true)[0]).PerformClick();
-                        timer.Dispose();
-                        return;
-                    }
-                }
-            };
-            timer.Start();
-        }
-
-        private void AddItem(string barcode, string code, string name, double price)
+        private string AddItem(string barcode, string code, string name, double price)
         {
             string id = Guid.NewGuid().ToString();
             items.Add(id);
             Execute("INSERT INTO Item (fchrItemID, fchrItemCode, fchrItemName, fchrBarCode, fchrUnitName, flotQuotePrice, ftinItemModel) VALUES (@p0, @p1, @p2, @p3, N'个', @p4, 1)",
                 id, code, name, barcode, price);
+            return id;
+        }
+
+        private static void AddStock(string item, double quantity)
+        {
+            Execute("INSERT INTO ItemStocks (fchrItemStocksID, fchrItemID, flotQuantity) VALUES (@p0, @p1, @p2)", Guid.NewGuid().ToString(), item, quantity);
         }
 
         private static DataTable Query(string sql, params object[] values)
@@ -176,8 +252,16 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             mainWindow.Dispose();
             // The screen writes its settings (and the folder it read them from) back into its template.
             File.WriteAllBytes(Template, template);
+            foreach (string id in sales)
+            {
+                Execute("DELETE FROM GatheringVouchDetail WHERE fchrGatheringVouchID IN (SELECT fchrGatheringVouchID FROM RetailVouch WHERE fchrRetailVouchID = @p0)", id);
+                Execute("DELETE FROM GatheringVouch WHERE fchrGatheringVouchID IN (SELECT fchrGatheringVouchID FROM RetailVouch WHERE fchrRetailVouchID = @p0)", id);
+                Execute("DELETE FROM RetailVouchDetail WHERE fchrRetailVouchID = @p0", id);
+                Execute("DELETE FROM RetailVouch WHERE fchrRetailVouchID = @p0", id);
+            }
             foreach (string id in items)
             {
+                Execute("DELETE FROM ItemStocks WHERE fchrItemID = @p0", id);
                 Execute("DELETE FROM Item WHERE fchrItemID = @p0", id);
             }
         }

@@ -388,6 +388,11 @@ namespace UFIDA.Retail.Business.Data.Classes
                     {
                         continue;
                     }
+                    // 零售单明细的标志列（参与折扣、VIP、OTC、可改价）在单据中是“是”/“否”文字
+                    if (column.DataType == typeof(bool) && (Equals(value, "是") || Equals(value, "否")))
+                    {
+                        value = Equals(value, "是");
+                    }
                     try
                     {
                         row[column] = Convert.ChangeType(value, column.DataType);

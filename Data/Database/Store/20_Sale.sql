@@ -388,6 +388,12 @@ CREATE TABLE Setting (
     fchrValue nvarchar(500) NULL
 )
 GO
+-- How the sale screen takes the money (1: the sale is saved without payment; 2: the payment screen takes
+-- it and a gathering voucher is saved with the sale) and whether the receipt prints after the save.
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrValueList, fchrType, fchrNode, fintOrder) VALUES ('ReceiveMethod', N'收款方式', '2', N'1:不开收款单;2:开收款单', 'string', 'Retail', 20)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('RetailVouchPrintAfterSave', N'零售单保存后打印', '1', 'bool', 'Retail', 21)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('GatheringVouchPrintAfterSave', N'收款单保存后打印', '1', 'bool', 'Retail', 22)
+GO
 IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'AppLog')
 CREATE TABLE AppLog (
     fchrMessage nvarchar(2000) NULL,

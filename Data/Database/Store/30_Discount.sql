@@ -100,6 +100,20 @@ CREATE TABLE Promotion (
     fbitNoUsed bit NOT NULL DEFAULT 0
 )
 GO
+-- A bundle's start (@flag 0) or end (@flag 1) date as 'yyyy-MM-dd' text, compared with the bill's date;
+-- no start date is the earliest day, no end date the last.
+CREATE FUNCTION f_GetDateByDateTime (@date datetime, @flag int)
+RETURNS varchar(10)
+AS
+BEGIN
+    IF @date IS NULL
+    BEGIN
+        IF @flag = 0 RETURN '1900-01-01'
+        RETURN '9999-12-31'
+    END
+    RETURN CONVERT(varchar(10), @date, 120)
+END
+GO
 CREATE TABLE PromotionDetail (
     fchrPromotionDetailID varchar(40) NOT NULL PRIMARY KEY,
     fchrPromotionID varchar(40) NOT NULL,
