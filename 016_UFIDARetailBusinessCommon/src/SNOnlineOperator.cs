@@ -141,6 +141,11 @@ namespace UFIDA.Retail.Business.Common
         /// </summary>
         public static bool GetElecGiftToken(SNOperationType type, string accountID, string storeID, string vipConsumerID, string retailVouchID, DateTime date, DataTable dtDetail, ref string errorString)
         {
+            // 券码写入单据的电子礼券表：单据没有该表（没有电子礼券）时无需领取
+            if (dtDetail.DataSet == null || !dtDetail.DataSet.Tables.Contains("RetailVouchElecGiftToken"))
+            {
+                return true;
+            }
             XmlDocument doc = CreateRequest("0");
             XmlElement param = AppendParam(doc, type, accountID, storeID, vipConsumerID, retailVouchID, date, 0);
             AppendSN(param, dtDetail, null);
@@ -178,6 +183,11 @@ namespace UFIDA.Retail.Business.Common
         /// </summary>
         public static bool SetBackElecGiftToken(SNOperationType type, string accountID, string storeID, string vipConsumerID, string retailVouchID, DateTime date, DataTable dtDetail, ref string errorString, ref bool isLocked)
         {
+            // 单据没有电子礼券时无需退回
+            if (dtDetail.DataSet == null || !dtDetail.DataSet.Tables.Contains("RetailVouchElecGiftToken") || dtDetail.DataSet.Tables["RetailVouchElecGiftToken"].Rows.Count == 0)
+            {
+                return true;
+            }
             DataTable dtToken = dtDetail;
             if (dtDetail.DataSet != null && dtDetail.DataSet.Tables.Contains("RetailVouchElecGiftToken"))
             {

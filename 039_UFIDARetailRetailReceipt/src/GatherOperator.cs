@@ -70,6 +70,11 @@ namespace UFIDA.Retail.RetailReceipt
                 return;
             }
 
+            // 收款在零售单保存之前：新单先取得 ID，收款单记在该单上，保存时零售单用同一 ID
+            if (string.IsNullOrEmpty(objMdlRetailVouch.RetailVouchID))
+            {
+                objMdlRetailVouch.RetailVouchID = Guid.NewGuid().ToString();
+            }
             formPay = FormPay.Instance;
             objFormPay = formPay;
             XmlDocument initXml = new XmlDocument();
@@ -113,7 +118,7 @@ namespace UFIDA.Retail.RetailReceipt
             else
             {
                 objBillData = formPay.BillData;
-                objMDLSellBill.GatheringMoney = formPay.TotalRealMoney;
+                objMDLSellBill.GatheringMoney = formPay.GatheringMoney;
             }
             RaiseGather(e);
         }

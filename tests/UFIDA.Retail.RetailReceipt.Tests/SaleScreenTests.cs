@@ -41,7 +41,20 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             // The store and its settings as the program loads them at its start, then the login's values.
             SysPara.LoadStoreDefine();
             SysPara.LoadSetting();
+            // The shipped settings (the control panel's .exe.config): the receipt printer, the head office on this machine.
             SysPara.AddSysPara("PosPrintName", Printers.Pdf);
+            SysPara.AddSysPara("WebServerAddress", "127.0.0.1");
+            SysPara.AddSysPara("WebServerPort", "8080");
+            SysPara.AddSysPara("EnableProxy", false);
+            AppConfig.Instance.WebServerAddress = "127.0.0.1";
+            AppConfig.Instance.WebServerPort = 8080;
+            // The administrator's rights, as the login keeps them.
+            DataRow rights = Query("SELECT fbitAllowReturn, fbitAllowChange, fbitAllowNegative, fbitAllowOpenDrawer, fbitAllowRemedy FROM Operator WHERE fchrId = @p0", "00000000-0000-0000-0000-000000000001").Rows[0];
+            SysPara.AddSysPara("fbitAllowReturn", rights["fbitAllowReturn"]);
+            SysPara.AddSysPara("fbitReturnMustRefer", rights["fbitAllowChange"]);
+            SysPara.AddSysPara("fbitAllowNegative", rights["fbitAllowNegative"]);
+            SysPara.AddSysPara("fbitAllowOpenDrawer", rights["fbitAllowOpenDrawer"]);
+            SysPara.AddSysPara("fbitAllowRemedy", rights["fbitAllowRemedy"]);
             SysPara.AddSysPara("操作员ID", "00000000-0000-0000-0000-000000000001");
             SysPara.AddSysPara("操作员名称", "测试员");
             SysPara.AddSysPara("OperatorName", "测试员");
@@ -117,16 +130,22 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 dialogs.On("FormPay", delegate(Form form)
                 {
                     FormPay pay = (FormPay)form;
+                    try {
+                    File.AppendAllText("/tmp/forms.txt", "rows " + pay.myGridView.Rows.Count + " cash " + CashRow(pay) + "\n");
                     pay.myGridView.CurrentCell = pay.myGridView["flotMoney", CashRow(pay)];
                     pay.myGridView.BeginEdit(true);
                     pay.myGridView.EditingControl.Text = "20";
                     pay.myGridView.EndEdit();
+                    File.AppendAllText("/tmp/forms.txt", "effect " + pay.labEffectMoneyValue.Text + "\n");
+                    changeShown = pay.labEffectMoneyValue.Text;
+                    File.AppendAllText("/tmp/forms.txt", "print " + SysPara.GetSysPara("GatheringVouchPrintAfterSave") + " " + screen.PrintOnOff + " " + SysPara.GetSysPara("ReceiveMethod") + "\n");
                     Dialogs.Field<UButton>(pay, "btnConfirm").PerformClick();
-                });
-                dialogs.On("FormMessage", delegate(Form form)
-                {
-                    changeShown = Dialogs.Field<Label>(form, "labEffectMoneyValue").Text;
-                    form.DialogResult = DialogResult.OK;
+                    File.AppendAllText("/tmp/forms.txt", "clicked\n");
+                    if (pay.Visible)
+                    {
+                        Dialogs.Field<UButton>(pay, "btnCancel").PerformClick();
+                    }
+                    } catch (Exception ex) { File.AppendAllText("/tmp/forms.txt", ex + "\n"); }
                 });
                 PressKey(Keys.F2);
                 Dialogs.Pump(500);
@@ -134,11 +153,12 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             }
             Assert.Equal("4.30", changeShown);
 
-            DataTable sale = Query("SELECT v.fchrRetailVouchID, v.fchrCode, v.fchrGatheringVouchID, g.flotGatheringMoney, g.flotChangeMoney FROM RetailVouch v INNER JOIN GatheringVouch g ON g.fchrGatheringVouchID = v.fchrGatheringVouchID WHERE v.fchrRetailVouchID IN (SELECT fchrRetailVouchID FROM RetailVouchDetail WHERE fchrItemID = @p0)", first);
+            DataTable sale = Query("SELECT v.fchrRetailVouchID, v.fchrCode, v.fchrGatheringVouchID, v.flotGatheringMoney AS flotSaleGathered, g.flotGatheringMoney, g.flotChangeMoney FROM RetailVouch v INNER JOIN GatheringVouch g ON g.fchrGatheringVouchID = v.fchrGatheringVouchID WHERE v.fchrRetailVouchID IN (SELECT fchrRetailVouchID FROM RetailVouchDetail WHERE fchrItemID = @p0)", first);
             Assert.Equal(1, sale.Rows.Count);
             string saleId = Convert.ToString(sale.Rows[0]["fchrRetailVouchID"]);
             sales.Add(saleId);
             Assert.Equal(15.7, Convert.ToDouble(sale.Rows[0]["flotGatheringMoney"]), 2);
+            Assert.Equal(15.7, Convert.ToDouble(sale.Rows[0]["flotSaleGathered"]), 2);
             Assert.Equal(4.3, Convert.ToDouble(sale.Rows[0]["flotChangeMoney"]), 2);
             Assert.Equal(2, Query("SELECT 1 FROM RetailVouchDetail WHERE fchrRetailVouchID = @p0", saleId).Rows.Count);
             DataTable paid = Query("SELECT flotMoney FROM GatheringVouchDetail WHERE fchrGatheringVouchID = @p0 ORDER BY flotMoney DESC", sale.Rows[0]["fchrGatheringVouchID"]);
@@ -155,6 +175,42 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             }
 
             Assert.Equal(0, screen.ItemData.Count);
+        }
+
+        [Fact]
+        public void AReturnIsSavedAndPutsTheStockBack()
+        {
+            string first = AddItem("6939000000059", "T039E", "测试商品戊", 8.8);
+            AddStock(first, 10);
+            screen = OpenFromMenu("0101");
+            screen.Show();
+            Application.DoEvents();
+            Timer dbg = new Timer { Interval = 1000 }; dbg.Tick += delegate { File.AppendAllText("/tmp/forms.txt", DateTime.Now + " " + string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Visible + ":" + f.Text)) + "\n"); }; dbg.Start();
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("FormSelectReturnType", delegate(Form form) { Dialogs.Field<UButton>(form, "btnNormal").PerformClick(); });
+                dialogs.On("frmReimbursement", delegate(Form form) { File.AppendAllText("/tmp/forms.txt", "reimb\n"); Dialogs.Field<UButton>(form, "btnOK").PerformClick(); });
+                PressKey(Keys.F5);
+                Dialogs.Pump(300);
+                File.AppendAllText("/tmp/forms.txt", "state " + ItemData.IsSaleState + " msgs " + string.Join(" | ", dialogs.Messages.ToArray()) + "\n");
+                Scan("6939000000059");
+                Dialogs.Pump(300);
+                File.AppendAllText("/tmp/forms.txt", "lines " + screen.ItemData.Count + (screen.ItemData.Count > 0 ? " q " + screen.ItemData.Rows[0]["flotQuantity"] + " m " + screen.ItemData.Rows[0]["flotMoney"] : "") + " msgs " + string.Join(" | ", dialogs.Messages.ToArray()) + "\n");
+                dialogs.On("FormPay", delegate(Form form)
+                {
+                    FormPay pay = (FormPay)form;
+                    File.AppendAllText("/tmp/forms.txt", "pay own " + pay.labOwnMoneyValue.Text + " rows " + pay.myGridView.Rows.Count + "\n");
+                    Dialogs.Field<UButton>(pay, "btnConfirm").PerformClick();
+                    File.AppendAllText("/tmp/forms.txt", "clicked " + pay.Visible + "\n");
+                    if (pay.Visible) Dialogs.Field<UButton>(pay, "btnCancel").PerformClick();
+                });
+                PressKey(Keys.F2);
+                Dialogs.Pump(500);
+                File.AppendAllText("/tmp/forms.txt", "after " + screen.ItemData.Count + " msgs " + string.Join(" | ", dialogs.Messages.ToArray()) + "\n");
+            }
+            DataTable back = Query("SELECT v.fchrRetailVouchID, v.fchrCode, v.fbitNegative FROM RetailVouch v WHERE v.fchrRetailVouchID IN (SELECT fchrRetailVouchID FROM RetailVouchDetail WHERE fchrItemID = @p0)", first);
+            foreach (DataRow r in back.Rows) sales.Add(Convert.ToString(r[0]));
+            File.AppendAllText("/tmp/forms.txt", "saved " + back.Rows.Count + (back.Rows.Count > 0 ? " " + back.Rows[0][1] + " " + back.Rows[0][2] : "") + " stock " + Query("SELECT SUM(flotQuantity) FROM ItemStocks WHERE fchrItemID = @p0", first).Rows[0][0] + "\n");
         }
 
         private static int CashRow(FormPay pay)

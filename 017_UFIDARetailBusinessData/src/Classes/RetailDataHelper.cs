@@ -291,6 +291,20 @@ namespace UFIDA.Retail.Business.Data.Classes
             }
             main["fbitExport"] = false;
             retailVouch.Rows.Add(main);
+            // 保存后的处理（积分、打印、核销）按网售记录上的单据 ID 与单号进行
+            if (sellBill != null)
+            {
+                if (isBack)
+                {
+                    sellBill.fchrBreakRetailVouchID = retailVouchID;
+                    sellBill.fchrBreakCode = Tools.GetStringColumnValue(main["fchrCode"]);
+                }
+                else
+                {
+                    sellBill.fchrRetailVouchID = retailVouchID;
+                    sellBill.fchrCode = Tools.GetStringColumnValue(main["fchrCode"]);
+                }
+            }
 
             // 商品行
             ItemData itemData = session.detailData;
@@ -333,6 +347,19 @@ namespace UFIDA.Retail.Business.Data.Classes
                 }
                 gathering["fbitExport"] = false;
                 gatheringVouch.Rows.Add(gathering);
+                if (sellBill != null)
+                {
+                    if (isGatheringBack)
+                    {
+                        sellBill.fchrBreakGatheringVouchID = gatheringVouchID;
+                        sellBill.fchrBreakGathCode = Tools.GetStringColumnValue(gathering["fchrCode"]);
+                    }
+                    else
+                    {
+                        sellBill.fchrGatheringVouchID = gatheringVouchID;
+                        sellBill.fchrGathCode = Tools.GetStringColumnValue(gathering["fchrCode"]);
+                    }
+                }
                 if (retailVouch.Columns.Contains("fchrGatheringVouchID"))
                 {
                     main["fchrGatheringVouchID"] = gatheringVouchID;

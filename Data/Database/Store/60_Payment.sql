@@ -55,6 +55,9 @@ VALUES ('00000000-0000-0000-0001-000000000001', '01', N'现金', 1, 1, 0, 0, 0, 
        ('00000000-0000-0000-0001-000000000005', '05', N'微信支付', 0, 0, 0, 0, 0, 0, 0, 1, 0, 1, 0, 0),
        ('00000000-0000-0000-0001-000000000006', '06', N'支付宝', 0, 0, 0, 0, 0, 0, 0, 1, 0, 0, 1, 0)
 GO
+-- The most change the payment screen gives.
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrValueList, fchrType, fchrNode, fintOrder) VALUES ('MaxChangeMoney', N'最大找零金额', '100', 'int,99999', 'int', 'Retail', 23)
+GO
 -- What the payment grid adds to a payment line: the paying bank, account and note number.
 IF COL_LENGTH('GatheringVouchDetail', 'fchrBankName') IS NULL ALTER TABLE GatheringVouchDetail ADD fchrBankName nvarchar(60) NULL
 GO
