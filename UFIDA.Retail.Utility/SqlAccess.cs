@@ -376,7 +376,14 @@ namespace UFIDA.Retail.Utility
         public static DataTable ExecuteDataTable(string connectionString, string commandText)
         {
             DataSet dataSet = ExecuteDataset(connectionString, CommandType.Text, commandText);
-            return dataSet.Tables.Count > 0 ? dataSet.Tables[0] : null;
+            if (dataSet.Tables.Count == 0)
+            {
+                return null;
+            }
+            // The table belongs to no data set, so callers can add it to their own.
+            DataTable table = dataSet.Tables[0];
+            dataSet.Tables.Remove(table);
+            return table;
         }
 
         public static void FillDataset(string connectionString, CommandType commandType, string commandText, DataSet dataSet, string[] tableNames, params SqlParameter[] commandParameters)

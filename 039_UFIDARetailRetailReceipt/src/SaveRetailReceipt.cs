@@ -1,5 +1,6 @@
 using System;
 using System.Data;
+using System.Linq;
 using System.Data.SqlClient;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.DataAccess;
@@ -52,7 +53,8 @@ namespace UFIDA.Retail.RetailReceipt
                 if (string.IsNullOrEmpty(code))
                 {
                     string error = "";
-                    code = ReceiptNoRule.SetNewReceiptNoWithTran(transaction, "挂单", objMdlRetailVouch.Date, ref error);
+                    // 挂单取零售单（整单退货取退货单）的单号，调出保存时沿用
+                    code = ReceiptNoRule.SetNewReceiptNoWithTran(transaction, objItemData.IsAllBackItem ? "退货单" : "零售单", objMdlRetailVouch.Date, ref error);
                     if (error.Length > 0 || string.IsNullOrEmpty(code))
                     {
                         code = "GD" + DateTime.Now.ToString("yyyyMMddHHmmss");
@@ -86,6 +88,17 @@ namespace UFIDA.Retail.RetailReceipt
                         row["ftinOrder"] = detail.Rows.Count + 1;
                     }
                     detail.Rows.Add(row);
+                }
+                // 各行都为空的列不写入，按表的缺省值保存
+                foreach (DataTable table in bulk.Tables)
+                {
+                    for (int i = table.Columns.Count - 1; i >= 0; i--)
+                    {
+                        if (table.Rows.Cast<DataRow>().All(r => r.IsNull(i)))
+                        {
+                            table.Columns.RemoveAt(i);
+                        }
+                    }
                 }
                 SqlAccess.ExecuteSqlBulkCopy(transaction, SysPara.ConnectionString, bulk);
                 transaction.Commit();
@@ -134,6 +147,11 @@ namespace UFIDA.Retail.RetailReceipt
                     if (value == null || value == DBNull.Value || (value is string && ((string)value).Length == 0 && column.DataType != typeof(string)))
                     {
                         continue;
+                    }
+                    // 单据中的标志列是文字：参与折扣、VIP、OTC、可改价为“是”/“否”，读过电子秤为“1”
+                    if (column.DataType == typeof(bool) && value is string)
+                    {
+                        value = Equals(value, "是") || (!Equals(value, "否") && Tools.GetBoolColumnValue(value));
                     }
                     try
                     {

@@ -129,7 +129,9 @@ namespace UFIDA.Retail.ControlPanel.Tests
             {
                 case "MessageBoxForm":
                     Note("box: " + Field(form, "msgbox_text"));
-                    if (HasButton(form, DialogResult.No) && !closing && Environment.StackTrace.Contains("MainWindow_Closing"))
+                    MessageBoxButtons buttons = (MessageBoxButtons)Field(form, "msgbox_buttons");
+                    bool question = buttons == MessageBoxButtons.YesNo || buttons == MessageBoxButtons.YesNoCancel;
+                    if (question && !closing && Environment.StackTrace.Contains("MainWindow_Closing"))
                     {
                         // The program is being ended by something else than the user (Mono ends
                         // the application when a window's Load fails): the user stays.
@@ -137,7 +139,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
                         form.DialogResult = DialogResult.No;
                         break;
                     }
-                    form.DialogResult = HasButton(form, DialogResult.Yes) ? DialogResult.Yes : DialogResult.OK;
+                    form.DialogResult = question ? DialogResult.Yes : DialogResult.OK;
                     break;
                 case "ThreadExceptionDialog":
                     // An exception a screen did not handle: noted, and the program goes on.
@@ -223,19 +225,6 @@ namespace UFIDA.Retail.ControlPanel.Tests
             }
             closing = true;
             mainWindow.Close();
-        }
-
-        private static bool HasButton(Form form, DialogResult result)
-        {
-            foreach (Control control in form.Controls)
-            {
-                Button button = control as Button;
-                if (button != null && button.DialogResult == result)
-                {
-                    return true;
-                }
-            }
-            return false;
         }
 
         private static object Field(object target, string name)

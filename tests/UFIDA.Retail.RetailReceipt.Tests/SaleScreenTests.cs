@@ -19,7 +19,8 @@ namespace UFIDA.Retail.RetailReceipt.Tests
 {
     /// <summary>
     /// The cashier's sale screen: opened from its menu row as the control panel opens a business window,
-    /// items scanned into the item box, a line's quantity changed with the quantity key.
+    /// items scanned into the item box, a line's quantity changed with the quantity key; a sale paid in the
+    /// payment screen, a return, a sale held and resumed, each saved and printed as the program does.
     /// </summary>
     public sealed class SaleScreenTests : IDisposable
     {
@@ -41,13 +42,8 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             // The store and its settings as the program loads them at its start, then the login's values.
             SysPara.LoadStoreDefine();
             SysPara.LoadSetting();
-            // The shipped settings (the control panel's .exe.config): the receipt printer, the head office on this machine.
+            // The receipt printer of the settings (the control panel's .exe.config): the CUPS PDF queue.
             SysPara.AddSysPara("PosPrintName", Printers.Pdf);
-            SysPara.AddSysPara("WebServerAddress", "127.0.0.1");
-            SysPara.AddSysPara("WebServerPort", "8080");
-            SysPara.AddSysPara("EnableProxy", false);
-            AppConfig.Instance.WebServerAddress = "127.0.0.1";
-            AppConfig.Instance.WebServerPort = 8080;
             // The administrator's rights, as the login keeps them.
             DataRow rights = Query("SELECT fbitAllowReturn, fbitAllowChange, fbitAllowNegative, fbitAllowOpenDrawer, fbitAllowRemedy FROM Operator WHERE fchrId = @p0", "00000000-0000-0000-0000-000000000001").Rows[0];
             SysPara.AddSysPara("fbitAllowReturn", rights["fbitAllowReturn"]);
@@ -74,9 +70,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         {
             AddItem("6939000000011", "T039A", "测试商品甲", 12.5);
             AddItem("6939000000028", "T039B", "测试商品乙", 3.2);
-            screen = OpenFromMenu("0101");
-            screen.Show();
-            Application.DoEvents();
+            OpenScreen();
 
             Scan("6939000000011");
             Scan("6939000000028");
@@ -115,102 +109,169 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             string second = AddItem("6939000000042", "T039D", "测试商品丁", 3.2);
             AddStock(first, 10);
             AddStock(second, 10);
-            screen = OpenFromMenu("0101");
-            screen.Show();
-            Application.DoEvents();
+            OpenScreen();
             Scan("6939000000035");
             Scan("6939000000042");
             Assert.Equal(2, screen.ItemData.Count);
 
             DateTime since = Printers.Now();
-            string changeShown = null;
-            Timer dbg = new Timer { Interval = 2000 }; dbg.Tick += delegate { File.AppendAllText("/tmp/forms.txt", DateTime.Now + " " + string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Visible + ":" + f.Text)) + "\n"); }; dbg.Start();
-            using (Dialogs dialogs = new Dialogs())
-            {
-                dialogs.On("FormPay", delegate(Form form)
-                {
-                    FormPay pay = (FormPay)form;
-                    try {
-                    File.AppendAllText("/tmp/forms.txt", "rows " + pay.myGridView.Rows.Count + " cash " + CashRow(pay) + "\n");
-                    pay.myGridView.CurrentCell = pay.myGridView["flotMoney", CashRow(pay)];
-                    pay.myGridView.BeginEdit(true);
-                    pay.myGridView.EditingControl.Text = "20";
-                    pay.myGridView.EndEdit();
-                    File.AppendAllText("/tmp/forms.txt", "effect " + pay.labEffectMoneyValue.Text + "\n");
-                    changeShown = pay.labEffectMoneyValue.Text;
-                    File.AppendAllText("/tmp/forms.txt", "print " + SysPara.GetSysPara("GatheringVouchPrintAfterSave") + " " + screen.PrintOnOff + " " + SysPara.GetSysPara("ReceiveMethod") + "\n");
-                    Dialogs.Field<UButton>(pay, "btnConfirm").PerformClick();
-                    File.AppendAllText("/tmp/forms.txt", "clicked\n");
-                    if (pay.Visible)
-                    {
-                        Dialogs.Field<UButton>(pay, "btnCancel").PerformClick();
-                    }
-                    } catch (Exception ex) { File.AppendAllText("/tmp/forms.txt", ex + "\n"); }
-                });
-                PressKey(Keys.F2);
-                Dialogs.Pump(500);
-                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
-            }
-            Assert.Equal("4.30", changeShown);
+            string change = Pay(Keys.F2, "20");
+            Assert.Equal("4.30", change);
 
-            DataTable sale = Query("SELECT v.fchrRetailVouchID, v.fchrCode, v.fchrGatheringVouchID, v.flotGatheringMoney AS flotSaleGathered, g.flotGatheringMoney, g.flotChangeMoney FROM RetailVouch v INNER JOIN GatheringVouch g ON g.fchrGatheringVouchID = v.fchrGatheringVouchID WHERE v.fchrRetailVouchID IN (SELECT fchrRetailVouchID FROM RetailVouchDetail WHERE fchrItemID = @p0)", first);
-            Assert.Equal(1, sale.Rows.Count);
-            string saleId = Convert.ToString(sale.Rows[0]["fchrRetailVouchID"]);
-            sales.Add(saleId);
-            Assert.Equal(15.7, Convert.ToDouble(sale.Rows[0]["flotGatheringMoney"]), 2);
-            Assert.Equal(15.7, Convert.ToDouble(sale.Rows[0]["flotSaleGathered"]), 2);
-            Assert.Equal(4.3, Convert.ToDouble(sale.Rows[0]["flotChangeMoney"]), 2);
-            Assert.Equal(2, Query("SELECT 1 FROM RetailVouchDetail WHERE fchrRetailVouchID = @p0", saleId).Rows.Count);
-            DataTable paid = Query("SELECT flotMoney FROM GatheringVouchDetail WHERE fchrGatheringVouchID = @p0 ORDER BY flotMoney DESC", sale.Rows[0]["fchrGatheringVouchID"]);
+            DataRow sale = SaleOf(first);
+            Assert.StartsWith("LS", Convert.ToString(sale["fchrCode"]));
+            Assert.Equal(0, Convert.ToInt32(sale["fbitNegative"]));
+            Assert.Equal(15.7, Convert.ToDouble(sale["flotSaleGathered"]), 2);
+            Assert.StartsWith("SK", Convert.ToString(sale["fchrGathCode"]));
+            Assert.Equal(15.7, Convert.ToDouble(sale["flotGatheringMoney"]), 2);
+            Assert.Equal(4.3, Convert.ToDouble(sale["flotChangeMoney"]), 2);
+            Assert.Equal(2, Query("SELECT 1 FROM RetailVouchDetail WHERE fchrRetailVouchID = @p0", sale["fchrRetailVouchID"]).Rows.Count);
+            DataTable paid = Query("SELECT flotMoney FROM GatheringVouchDetail WHERE fchrGatheringVouchID = @p0 ORDER BY flotMoney DESC", sale["fchrGatheringVouchID"]);
             Assert.Equal(new[] { 20.0, -4.3 }, paid.Rows.Cast<DataRow>().Select(r => Math.Round(Convert.ToDouble(r["flotMoney"]), 2)).ToArray());
-            Assert.Equal(9d, Convert.ToDouble(Query("SELECT SUM(flotQuantity) FROM ItemStocks WHERE fchrItemID = @p0", first).Rows[0][0]));
-            Assert.Equal(9d, Convert.ToDouble(Query("SELECT SUM(flotQuantity) FROM ItemStocks WHERE fchrItemID = @p0", second).Rows[0][0]));
+            Assert.Equal(9d, Stock(first));
+            Assert.Equal(9d, Stock(second));
 
-            string code = Convert.ToString(sale.Rows[0]["fchrCode"]);
-            List<string> receipts = Printers.WaitForPrints(since, code, 1);
+            List<string> receipts = Printers.WaitForPrints(since, Convert.ToString(sale["fchrCode"]), 1);
             Assert.Single(receipts);
-            foreach (string expected in new[] { "测试商品丙", "测试商品丁", "12.50", "3.20", "15.70", "20.00", "4.30" })
+            foreach (string expected in new[] { "销售小票", "测试商品丙", "测试商品丁", "12.50", "3.20", "15.70", "20.00", "4.30" })
             {
                 Assert.Contains(expected, receipts[0]);
             }
-
             Assert.Equal(0, screen.ItemData.Count);
         }
 
+        /// <summary>
+        /// A return without the original receipt: the return key and its mode, the item scanned as a
+        /// returned line, the save key refunds it in cash. It is saved as a return slip (negative, TH)
+        /// with its refund (TK), the stock comes back and the return receipt prints.
+        /// </summary>
         [Fact]
-        public void AReturnIsSavedAndPutsTheStockBack()
+        public void AReturnIsRefundedSavedAsAReturnSlipAndPutsTheStockBack()
         {
-            string first = AddItem("6939000000059", "T039E", "测试商品戊", 8.8);
-            AddStock(first, 10);
-            screen = OpenFromMenu("0101");
-            screen.Show();
-            Application.DoEvents();
-            Timer dbg = new Timer { Interval = 1000 }; dbg.Tick += delegate { File.AppendAllText("/tmp/forms.txt", DateTime.Now + " " + string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Visible + ":" + f.Text)) + "\n"); }; dbg.Start();
+            string item = AddItem("6939000000059", "T039E", "测试商品戊", 8.8);
+            AddStock(item, 10);
+            OpenScreen();
             using (Dialogs dialogs = new Dialogs())
             {
                 dialogs.On("FormSelectReturnType", delegate(Form form) { Dialogs.Field<UButton>(form, "btnNormal").PerformClick(); });
-                dialogs.On("frmReimbursement", delegate(Form form) { File.AppendAllText("/tmp/forms.txt", "reimb\n"); Dialogs.Field<UButton>(form, "btnOK").PerformClick(); });
+                dialogs.On("frmReimbursement", delegate(Form form) { Dialogs.Field<UButton>(form, "btnOK").PerformClick(); });
                 PressKey(Keys.F5);
-                Dialogs.Pump(300);
-                File.AppendAllText("/tmp/forms.txt", "state " + ItemData.IsSaleState + " msgs " + string.Join(" | ", dialogs.Messages.ToArray()) + "\n");
                 Scan("6939000000059");
                 Dialogs.Pump(300);
-                File.AppendAllText("/tmp/forms.txt", "lines " + screen.ItemData.Count + (screen.ItemData.Count > 0 ? " q " + screen.ItemData.Rows[0]["flotQuantity"] + " m " + screen.ItemData.Rows[0]["flotMoney"] : "") + " msgs " + string.Join(" | ", dialogs.Messages.ToArray()) + "\n");
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+            }
+            Assert.Equal(-8.8, Convert.ToDouble(screen.ItemData.Rows[0]["flotMoney"]), 2);
+
+            DateTime since = Printers.Now();
+            Pay(Keys.F2, "-8.8");
+
+            DataRow back = SaleOf(item);
+            Assert.StartsWith("TH", Convert.ToString(back["fchrCode"]));
+            Assert.Equal(1, Convert.ToInt32(back["fbitNegative"]));
+            Assert.StartsWith("TK", Convert.ToString(back["fchrGathCode"]));
+            Assert.Equal(8.8, Convert.ToDouble(back["flotGatheringMoney"]), 2);
+            Assert.Equal(11d, Stock(item));
+            List<string> receipts = Printers.WaitForPrints(since, Convert.ToString(back["fchrCode"]), 1);
+            Assert.Single(receipts);
+            Assert.Contains("退货小票", receipts[0]);
+        }
+
+        /// <summary>
+        /// A sale put on hold with the hold key (it keeps a sale number), the screen cleared, then the
+        /// same key with an empty screen lists the held sales; the one picked comes back, and paying it
+        /// saves it under its number in the held one's place.
+        /// </summary>
+        [Fact]
+        public void AHeldSaleIsResumedAndSavedInItsPlace()
+        {
+            string item = AddItem("6939000000066", "T039F", "测试商品己", 6.6);
+            AddStock(item, 10);
+            OpenScreen();
+            string heldID;
+            string heldCode;
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("FormSuspend", delegate(Form form) { Dialogs.Field<UButton>(form, "btnOK1").PerformClick(); });
+                Scan("6939000000066");
+                PressKey(Keys.F6);
+                Assert.Equal(0, screen.ItemData.Count);
+                DataRow held = SaleOf(item);
+                heldID = Convert.ToString(held["fchrRetailVouchID"]);
+                heldCode = Convert.ToString(held["fchrCode"]);
+                Assert.Equal(2, Convert.ToInt32(held["fbitNegative"]));
+                Assert.StartsWith("LS", heldCode);
+
+                dialogs.On("frmSelect", delegate(Form form)
+                {
+                    TextBox filter = Dialogs.Field<TextBox>(form, "txtFilter");
+                    filter.Text = heldCode;
+                    Dialogs.Key(filter, Keys.Enter);
+                    Dialogs.Field<Button>(form, "btnOK").PerformClick();
+                });
+                PressKey(Keys.F6);
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+            }
+            Assert.Equal(1, screen.ItemData.Count);
+            Assert.Equal("T039F", screen.ItemData.Rows[0]["fchrItemCode"]);
+
+            Pay(Keys.F2, "10");
+            DataRow sale = SaleOf(item);
+            Assert.NotEqual(heldID, Convert.ToString(sale["fchrRetailVouchID"]));
+            Assert.Equal(heldCode, Convert.ToString(sale["fchrCode"]));
+            Assert.Equal(0, Convert.ToInt32(sale["fbitNegative"]));
+            Assert.Equal(9d, Stock(item));
+        }
+
+        private void OpenScreen()
+        {
+            screen = OpenFromMenu("0101");
+            screen.Show();
+            Application.DoEvents();
+        }
+
+        /// <summary>Presses the key that opens the payment screen, takes the money in cash and confirms; returns the change shown.</summary>
+        private string Pay(Keys key, string cash)
+        {
+            string change = null;
+            using (Dialogs dialogs = new Dialogs())
+            {
                 dialogs.On("FormPay", delegate(Form form)
                 {
                     FormPay pay = (FormPay)form;
-                    File.AppendAllText("/tmp/forms.txt", "pay own " + pay.labOwnMoneyValue.Text + " rows " + pay.myGridView.Rows.Count + "\n");
+                    pay.myGridView.CurrentCell = pay.myGridView["flotMoney", CashRow(pay)];
+                    pay.myGridView.BeginEdit(true);
+                    pay.myGridView.EditingControl.Text = cash;
+                    pay.myGridView.EndEdit();
+                    change = pay.labEffectMoneyValue.Text;
                     Dialogs.Field<UButton>(pay, "btnConfirm").PerformClick();
-                    File.AppendAllText("/tmp/forms.txt", "clicked " + pay.Visible + "\n");
-                    if (pay.Visible) Dialogs.Field<UButton>(pay, "btnCancel").PerformClick();
+                    if (pay.Visible)
+                    {
+                        // Not saved: the payment is cancelled so that the test ends.
+                        Dialogs.Field<UButton>(pay, "btnCancel").PerformClick();
+                    }
                 });
-                PressKey(Keys.F2);
-                Dialogs.Pump(500);
-                File.AppendAllText("/tmp/forms.txt", "after " + screen.ItemData.Count + " msgs " + string.Join(" | ", dialogs.Messages.ToArray()) + "\n");
+                PressKey(key);
+                Dialogs.Pump(300);
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
             }
-            DataTable back = Query("SELECT v.fchrRetailVouchID, v.fchrCode, v.fbitNegative FROM RetailVouch v WHERE v.fchrRetailVouchID IN (SELECT fchrRetailVouchID FROM RetailVouchDetail WHERE fchrItemID = @p0)", first);
-            foreach (DataRow r in back.Rows) sales.Add(Convert.ToString(r[0]));
-            File.AppendAllText("/tmp/forms.txt", "saved " + back.Rows.Count + (back.Rows.Count > 0 ? " " + back.Rows[0][1] + " " + back.Rows[0][2] : "") + " stock " + Query("SELECT SUM(flotQuantity) FROM ItemStocks WHERE fchrItemID = @p0", first).Rows[0][0] + "\n");
+            return change;
+        }
+
+        /// <summary>The saved sale (or held sale) holding the item, with its payment.</summary>
+        private DataRow SaleOf(string item)
+        {
+            DataTable sale = Query("SELECT v.fchrRetailVouchID, v.fchrCode, v.fbitNegative, v.fchrGatheringVouchID, v.flotGatheringMoney AS flotSaleGathered, g.fchrCode AS fchrGathCode, g.flotGatheringMoney, g.flotChangeMoney FROM RetailVouch v LEFT JOIN GatheringVouch g ON g.fchrGatheringVouchID = v.fchrGatheringVouchID WHERE v.fchrRetailVouchID IN (SELECT fchrRetailVouchID FROM RetailVouchDetail WHERE fchrItemID = @p0)", item);
+            foreach (DataRow row in sale.Rows)
+            {
+                sales.Add(Convert.ToString(row["fchrRetailVouchID"]));
+            }
+            Assert.Equal(1, sale.Rows.Count);
+            return sale.Rows[0];
+        }
+
+        private static double Stock(string item)
+        {
+            return Convert.ToDouble(Query("SELECT SUM(flotQuantity) FROM ItemStocks WHERE fchrItemID = @p0", item).Rows[0][0]);
         }
 
         private static int CashRow(FormPay pay)

@@ -217,6 +217,13 @@ namespace UFIDA.Retail.Business.Data.Classes
                     }
                 }
             }
+            // 由挂单调出的销售：挂起的单据（fbitNegative=2）随销售一并删除
+            if (!string.IsNullOrEmpty(session.DealSuspendID))
+            {
+                SqlAccess.ExecuteNonQuery(transaction, CommandType.Text,
+                    "DELETE RetailVouchDetail WHERE fchrRetailVouchID IN (SELECT fchrRetailVouchID FROM RetailVouch WHERE fchrRetailVouchID=@id AND fbitNegative=2); DELETE RetailVouch WHERE fchrRetailVouchID=@id AND fbitNegative=2",
+                    new SqlParameter("@id", session.DealSuspendID));
+            }
             // Columns left empty on every row are not written, so the table's defaults apply.
             DataSet ds = new DataSet();
             foreach (string name in BulkTables)
@@ -283,7 +290,9 @@ namespace UFIDA.Retail.Business.Data.Classes
                 main["fchrRetailVouchID"] = Guid.NewGuid().ToString();
             }
             string retailVouchID = Tools.GetStringColumnValue(main["fchrRetailVouchID"]);
-            bool isBack = Tools.GetBoolColumnValue(main["fbitNegative"]);
+            // 整单退货存为退货单（负单）
+            bool isBack = Tools.GetBoolColumnValue(main["fbitNegative"]) || (sellBill != null && sellBill.IsAllBackItem);
+            main["fbitNegative"] = isBack ? 1 : 0;
             if (Tools.GetStringColumnValue(main["fchrCode"]).Length == 0)
             {
                 main["fchrCode"] = NewCode(transaction, sellBill == null ? "" : (isBack ? sellBill.fchrBreakCode : sellBill.fchrCode),
@@ -335,6 +344,12 @@ namespace UFIDA.Retail.Business.Data.Classes
                 }
                 string gatheringVouchID = Tools.GetStringColumnValue(gathering["fchrGatheringVouchID"]);
                 bool isGatheringBack = Tools.GetBoolColumnValue(gathering["fbitNegative"]);
+                if (isGatheringBack)
+                {
+                    // 退款单的金额记正数（负单标志表示退款）
+                    gathering["flotGatheringMoney"] = Math.Abs(Tools.GetDblColumnValue(gathering["flotGatheringMoney"]));
+                    gathering["flotChangeMoney"] = Math.Abs(Tools.GetDblColumnValue(gathering["flotChangeMoney"]));
+                }
                 if (Tools.GetStringColumnValue(gathering["fchrCode"]).Length == 0)
                 {
                     gathering["fchrCode"] = NewCode(transaction, sellBill == null ? "" : (isGatheringBack ? sellBill.fchrBreakGathCode : sellBill.fchrGathCode),
@@ -374,6 +389,10 @@ namespace UFIDA.Retail.Business.Data.Classes
                             detail["fchrGatheringVouchDetailID"] = Guid.NewGuid().ToString();
                         }
                         detail["fchrGatheringVouchID"] = gatheringVouchID;
+                        if (isGatheringBack)
+                        {
+                            detail["flotMoney"] = Math.Abs(Tools.GetDblColumnValue(detail["flotMoney"]));
+                        }
                         gatheringDetail.Rows.Add(detail);
                     }
                 }
@@ -415,10 +434,10 @@ namespace UFIDA.Retail.Business.Data.Classes
                     {
                         continue;
                     }
-                    // 零售单明细的标志列（参与折扣、VIP、OTC、可改价）在单据中是“是”/“否”文字
-                    if (column.DataType == typeof(bool) && (Equals(value, "是") || Equals(value, "否")))
+                    // 单据中的标志列是文字：参与折扣、VIP、OTC、可改价为“是”/“否”，读过电子秤为“1”
+                    if (column.DataType == typeof(bool) && value is string)
                     {
-                        value = Equals(value, "是");
+                        value = Equals(value, "是") || (!Equals(value, "否") && Tools.GetBoolColumnValue(value));
                     }
                     try
                     {

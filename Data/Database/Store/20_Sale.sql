@@ -330,6 +330,17 @@ CREATE TABLE OnLineFailedRecord (
     ftinState int NULL
 )
 GO
+-- The options and add-ons of a sale line (food options; priced ones are extra lines), kept with a held sale.
+CREATE TABLE RetailVouchIngredient (
+    fchrRetailVouchIngredientID varchar(40) NOT NULL PRIMARY KEY,
+    fchrRetailVouchID varchar(40) NULL,
+    fchrRVDetailParentID varchar(40) NULL,
+    fchrRetailVouchDetailID varchar(40) NULL,
+    fchrIngredientName nvarchar(100) NULL,
+    flotQuantity float NULL,
+    flotPrice float NULL
+)
+GO
 IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'ItemStocks')
 CREATE TABLE ItemStocks (
     fchrItemStocksID varchar(40) NOT NULL PRIMARY KEY
@@ -457,4 +468,29 @@ BEGIN
             flotGatheringMoney = @GatheringMoney, fdtmshipmentdate = @fdtmShipmentDate
         WHERE fchrRetailVouchID = @fchrRetailVouchID
 END
+GO
+-- The sales a cashier has put on hold (fbitNegative 2), for the sale screen's resume key (refer template
+-- ref_零售单解挂); its member is read back with the sale.
+IF NOT EXISTS (SELECT 1 FROM ReferSet WHERE fchrReferName = N'ref_零售单解挂')
+INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
+VALUES (N'ref_零售单解挂', 'RetailVouch', 'fbitNegative=2', '', 'fchrCode', 2, 0, 'fchrRetailVouchID')
+GO
+IF NOT EXISTS (SELECT 1 FROM ReferSets WHERE fchrReferName = N'ref_零售单解挂')
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+VALUES (N'ref_零售单解挂', 'fchrRetailVouchID', 'fchrRetailVouchID', 0, '=', '''', '''', 1),
+       (N'ref_零售单解挂', 'fchrCode', 'fchrCode', 1, 'LIKE', '''', '''', 2),
+       (N'ref_零售单解挂', 'fdtmDate', N'单据日期', 0, '=', '''', '''', 3),
+       (N'ref_零售单解挂', 'fchrMaker', 'fchrMaker', 1, 'LIKE', '''', '''', 4),
+       (N'ref_零售单解挂', 'ISNULL(fchrVipConsumerID,'''')', 'fchrVipConsumerID', 0, '=', '''', '''', 5)
+GO
+-- A held sale read back whole when it is resumed (SQLSource.GetOneVoucherData, voucher 'retailvouch'), with its
+-- serial numbers, stored-value card numbers and gift token numbers.
+IF NOT EXISTS (SELECT 1 FROM VoucherSet WHERE fchrVoucherName = 'retailvouch')
+INSERT INTO VoucherSet (fchrVoucherName, fchrMainTableName, fchrDetailTableName, fchrMainViewName, fchrDetailViewName,
+    fchrMainPrimaryKey, fchrDetailPrimaryKey, fchrDetailForeignKey, fchrDetailOrderFieldName, fchrSerialNoTableName, fchrSavingCardNoTableName, fchrGiftTokenNOTableName)
+VALUES ('retailvouch', 'RetailVouch', 'RetailVouchDetail', 'RetailVouch', 'RetailVouchDetail',
+    'fchrRetailVouchID', 'fchrRetailVouchDetailID', 'fchrRetailVouchID', 'ftinOrder', 'RetailSerialNo', 'ReceiptSavingCardNO', 'ReceiptGiftTokenNO')
+GO
+IF NOT EXISTS (SELECT 1 FROM VoucherSets WHERE fchrVoucherName = 'retailvouch')
+INSERT INTO VoucherSets (fchrVoucherName, fchrFieldName, fbitMainVouch) VALUES ('retailvouch', '*', 1), ('retailvouch', '*', 0)
 GO

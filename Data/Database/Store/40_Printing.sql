@@ -51,5 +51,6 @@ CREATE TABLE GatheringVouchDetail (
 GO
 -- Which receipt printing the sale screens use: 1 the receipt printer's ActiveX control, 2 the print templates
 -- of Data/XML/Template (PosPrint).
+IF OBJECT_ID('Setting') IS NOT NULL AND NOT EXISTS (SELECT 1 FROM Setting WHERE fchrCode = 'PosPrintDesignVersion')
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrValueList, fchrType, fchrNode, fintOrder) VALUES ('PosPrintDesignVersion', N'小票打印方式', '2', N'1:打印控件;2:打印模板', 'string', 'Retail', 30)
 GO
