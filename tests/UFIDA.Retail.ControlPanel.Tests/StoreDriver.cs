@@ -30,6 +30,8 @@ namespace UFIDA.Retail.ControlPanel.Tests
         private volatile bool stopped;
         private volatile bool pending;
         private bool closing;
+        private Form main;
+        private readonly List<object> seenTabs = new List<object>();
 
         public bool Exited { get; private set; }
 
@@ -129,6 +131,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
             {
                 case "MessageBoxForm":
                     Note("box: " + Field(form, "msgbox_text"));
+                    NoteNewTabs();
                     MessageBoxButtons buttons = (MessageBoxButtons)Field(form, "msgbox_buttons");
                     bool question = buttons == MessageBoxButtons.YesNo || buttons == MessageBoxButtons.YesNoCancel;
                     if (question && !closing && Environment.StackTrace.Contains("MainWindow_Closing"))
@@ -206,25 +209,37 @@ namespace UFIDA.Retail.ControlPanel.Tests
             {
                 menu.AddRange((string[])mainWindow.GetType().GetMethod("GetAllMenuNameList").Invoke(mainWindow, null));
             }
-            object tabs = Field(mainWindow, "mainTabControl");
-            List<object> seen = new List<object>();
+            main = mainWindow;
             foreach (string screen in screens)
             {
                 Note("menu " + screen);
                 mainWindow.GetType().GetMethod("RunMenu").Invoke(mainWindow, new object[] { screen });
-                // The tabs the screen opened (a data exchange tab may close itself again later).
-                foreach (object page in (IEnumerable)tabs.GetType().GetProperty("TabPages").GetValue(tabs, null))
-                {
-                    if (!seen.Contains(page))
-                    {
-                        seen.Add(page);
-                        object control = page.GetType().GetProperty("Control").GetValue(page, null);
-                        Note("tab " + page.GetType().GetProperty("Title").GetValue(page, null) + " " + (control == null ? "" : control.GetType().FullName));
-                    }
-                }
+                NoteNewTabs();
             }
             closing = true;
             mainWindow.Close();
+        }
+
+        /// <summary>
+        /// Notes the tabs the main window opened since the last call, with their screens' classes
+        /// (also while a screen shows a message: a data exchange tab closes itself after one).
+        /// </summary>
+        private void NoteNewTabs()
+        {
+            if (main == null)
+            {
+                return;
+            }
+            object tabs = Field(main, "mainTabControl");
+            foreach (object page in (IEnumerable)tabs.GetType().GetProperty("TabPages").GetValue(tabs, null))
+            {
+                if (!seenTabs.Contains(page))
+                {
+                    seenTabs.Add(page);
+                    object control = page.GetType().GetProperty("Control").GetValue(page, null);
+                    Note("tab " + page.GetType().GetProperty("Title").GetValue(page, null) + " " + (control == null ? "" : control.GetType().FullName));
+                }
+            }
         }
 
         private static object Field(object target, string name)

@@ -194,6 +194,16 @@ CREATE TABLE UserDefine (
     fchrItemName nvarchar(60) NULL
 )
 GO
+-- The store's own items of the documents (the start reads the used ones and their decimal digits).
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'RMUserDefBase')
+CREATE TABLE RMUserDefBase (
+    fchrUID varchar(40) NOT NULL PRIMARY KEY
+)
+GO
+IF COL_LENGTH('RMUserDefBase', 'fchrDicDbName') IS NULL ALTER TABLE RMUserDefBase ADD fchrDicDbName varchar(60) NULL
+IF COL_LENGTH('RMUserDefBase', 'fbitUsed') IS NULL ALTER TABLE RMUserDefBase ADD fbitUsed bit NOT NULL DEFAULT 0
+IF COL_LENGTH('RMUserDefBase', 'ftinDecimalDigits') IS NULL ALTER TABLE RMUserDefBase ADD ftinDecimalDigits tinyint NULL
+GO
 -- Reminder settings of the desk page.
 CREATE TABLE NoticeConfig (
     fchrParamterCode nvarchar(60) NOT NULL PRIMARY KEY,

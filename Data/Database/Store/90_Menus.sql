@@ -27,6 +27,8 @@ INSERT INTO Menu (fchrMenuName, fchrTitle, fchrSuperName, fintGrade, fbitEnd, fi
 INSERT INTO Menu (fchrMenuName, fchrTitle, fchrSuperName, fintGrade, fbitEnd, fintIndex, fchrType, fchrAssembly, fchrClassType, fchrUIType, fchrHelpLink) VALUES (N'0602', N'参数设置', N'06', 1, 1, 2, 'item', N'UFIDA.Retail.Management', N'UFIDA.Retail.Management.FrmParameter', N'LIST', NULL)
 INSERT INTO Menu (fchrMenuName, fchrTitle, fchrSuperName, fintGrade, fbitEnd, fintIndex, fchrType, fchrAssembly, fchrClassType, fchrUIType, fchrHelpLink) VALUES (N'0603', N'数据清理及初始化', N'06', 1, 1, 3, 'item', N'UFIDA.Retail.Management', N'UFIDA.Retail.Management.frmDataMgmt', N'DIALOG', NULL)
 INSERT INTO Menu (fchrMenuName, fchrTitle, fchrSuperName, fintGrade, fbitEnd, fintIndex, fchrType, fchrAssembly, fchrClassType, fchrUIType, fchrHelpLink) VALUES (N'0604', N'配置向导', N'06', 1, 1, 4, 'item', N'UFIDA.Retail.Configuration', N'UFIDA.Retail.Configuration.FrmConfigurationWizzard', N'DIALOG', NULL)
+INSERT INTO Menu (fchrMenuName, fchrTitle, fchrSuperName, fintGrade, fbitEnd, fintIndex, fchrType, fchrAssembly, fchrClassType, fchrUIType, fchrHelpLink) VALUES (N'0605', N'设置管理', N'06', 1, 1, 5, 'item', N'UFIDA.Retail.Management', N'UFIDA.Retail.Management.FrmSettingManagement', N'DIALOG', NULL)
+INSERT INTO Menu (fchrMenuName, fchrTitle, fchrSuperName, fintGrade, fbitEnd, fintIndex, fchrType, fchrAssembly, fchrClassType, fchrUIType, fchrHelpLink) VALUES (N'0606', N'系统日志', N'06', 1, 1, 6, 'item', N'UFIDA.Retail.Management', N'UFIDA.Retail.Management.frmLogging', N'LIST', NULL)
 GO
 INSERT INTO SubMenu (fchrMenuName, fchrTemplate, fchrExpr) VALUES (N'01', NULL, NULL)
 INSERT INTO SubMenu (fchrMenuName, fchrTemplate, fchrExpr) VALUES (N'0101', N'单据_零售单模板', NULL)
@@ -53,6 +55,8 @@ INSERT INTO SubMenu (fchrMenuName, fchrTemplate, fchrExpr) VALUES (N'0601', NULL
 INSERT INTO SubMenu (fchrMenuName, fchrTemplate, fchrExpr) VALUES (N'0602', NULL, NULL)
 INSERT INTO SubMenu (fchrMenuName, fchrTemplate, fchrExpr) VALUES (N'0603', NULL, NULL)
 INSERT INTO SubMenu (fchrMenuName, fchrTemplate, fchrExpr) VALUES (N'0604', NULL, NULL)
+INSERT INTO SubMenu (fchrMenuName, fchrTemplate, fchrExpr) VALUES (N'0605', NULL, NULL)
+INSERT INTO SubMenu (fchrMenuName, fchrTemplate, fchrExpr) VALUES (N'0606', NULL, NULL)
 GO
 INSERT INTO Authority (fchrId, fchrMenuName) SELECT o.fchrId, m.fchrMenuName FROM Operator o, Menu m WHERE o.fchrLoginName = 'SYSTEM'
 GO
