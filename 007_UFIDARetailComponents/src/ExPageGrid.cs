@@ -1149,15 +1149,15 @@ namespace UFIDA.Retail.Components
             // page 1, all four buttons show gray.
             if (pageNum <= 1)
             {
-                pictureBoxPrevious.Image = System.Drawing.Image.FromFile(string.Format("{0}\\{1}\\{2}.ico", AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, PreviousPictureName));
-                pictureBoxFirst.Image = System.Drawing.Image.FromFile(string.Format("{0}\\{1}\\{2}.ico", AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, FirstPictureName));
+                pictureBoxPrevious.Image = System.Drawing.Image.FromFile(System.IO.Path.Combine(AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, PreviousPictureName + ".ico"));
+                pictureBoxFirst.Image = System.Drawing.Image.FromFile(System.IO.Path.Combine(AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, FirstPictureName + ".ico"));
             }
             // totalPage 0 also counts as being on the last page, so Next and Last turn gray when
             // there is no data.
             if (pageNum == totalPage || totalPage == 0)
             {
-                pictureBoxNext.Image = System.Drawing.Image.FromFile(string.Format("{0}\\{1}\\{2}.ico", AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, NextPictureName));
-                pictureBoxLast.Image = System.Drawing.Image.FromFile(string.Format("{0}\\{1}\\{2}.ico", AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, LastPictureName));
+                pictureBoxNext.Image = System.Drawing.Image.FromFile(System.IO.Path.Combine(AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, NextPictureName + ".ico"));
+                pictureBoxLast.Image = System.Drawing.Image.FromFile(System.IO.Path.Combine(AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, LastPictureName + ".ico"));
             }
 
             if (pageNum > 1 && pageNum < totalPage)

@@ -1634,8 +1634,8 @@ namespace UFIDA.Retail.Components
             // (ICO_FILE_DAKAI) is the selected-node image, matching ImageIndex and
             // SelectedImageIndex below.
             tvTree.ImageList = new ImageList();
-            tvTree.ImageList.Images.Add(Image.FromFile(string.Format(@"{0}\{1}\{2}.ico", UFIDA.Retail.Common.AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, ICO_FILE_FENZU)));
-            tvTree.ImageList.Images.Add(Image.FromFile(string.Format(@"{0}\{1}\{2}.ico", UFIDA.Retail.Common.AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, ICO_FILE_DAKAI)));
+            tvTree.ImageList.Images.Add(Image.FromFile(System.IO.Path.Combine(UFIDA.Retail.Common.AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, ICO_FILE_FENZU + ".ico")));
+            tvTree.ImageList.Images.Add(Image.FromFile(System.IO.Path.Combine(UFIDA.Retail.Common.AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, ICO_FILE_DAKAI + ".ico")));
 
 
             this.tvTree.ImageIndex = 0;

@@ -56,14 +56,6 @@ namespace UFIDA.Retail.Discount
         EntirePaperBill = 19,
         /// <summary>零售</summary>
         Sell = 20,
-        /// <summary>退货类型</summary>
-        rtType = 21,
-        /// <summary>预售类型</summary>
-        ptType = 22,
-        /// <summary>普通类型</summary>
-        ntType = 23,
-        /// <summary>换货类型</summary>
-        ctType = 24,
         /// <summary>定金退回</summary>
         rtDepositReturn = 25
     }

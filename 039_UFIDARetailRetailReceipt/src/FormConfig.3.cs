@@ -116,8 +116,9 @@ namespace UFIDA.Retail.RetailReceipt
                 // Image index 0 is the closed-folder icon ("分组"), used for nodes that are not
                 // selected. Index 1 is the open-folder icon, used for the selected node. The order
                 // of these two Add calls must match ImageIndex and SelectedImageIndex.
-                imageList.Images.Add(Image.FromFile(string.Format("{0}\\{1}\\{2}.ico", AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, strCloseText)));
-                imageList.Images.Add(Image.FromFile(string.Format("{0}\\{1}\\{2}.ico", AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, strOpenText)));
+                // Path.Combine: the native image loader under Mono does not map backslashes.
+                imageList.Images.Add(Image.FromFile(System.IO.Path.Combine(AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, strCloseText + ".ico")));
+                imageList.Images.Add(Image.FromFile(System.IO.Path.Combine(AppConfig.Instance.RootDirectory, ApplicationConstraints.ImageDirectory, strOpenText + ".ico")));
                 tvTree.ImageList = imageList;
                 tvTree.ImageIndex = 0;
                 tvTree.SelectedImageIndex = 1;

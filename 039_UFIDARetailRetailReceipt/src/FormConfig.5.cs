@@ -169,6 +169,8 @@ namespace UFIDA.Retail.RetailReceipt
             this.cmbDock = Combo(groupBox8, "cmbDock", 110, 82, 120);
             this.cmbDock.SelectedIndexChanged += new EventHandler(this.cmbDock_SelectedIndexChanged);
             this.label34 = Lbl(groupBox8, "label34", 250, 84); this.cmbPercentage = Combo(groupBox8, "cmbPercentage", 350, 82, 80);
+            // The item picker's share of the sale screen, as the sale screen reads it (InitItemPercentage).
+            this.cmbPercentage.Items.AddRange(new object[] { "30", "50", "60", "80" });
             this.label35 = Lbl(groupBox8, "label35", 12, 114); this.cbIsDisplayItemDetail = Chk(groupBox8, "cbIsDisplayItemDetail", 110, 112);
             this.label36 = Lbl(groupBox8, "label36", 190, 114); this.cbIsDisplayPrice = Chk(groupBox8, "cbIsDisplayPrice", 290, 112);
             this.cbIsDisplayPrice.CheckedChanged += new EventHandler(this.cbIsDisplayPrice_CheckedChanged);

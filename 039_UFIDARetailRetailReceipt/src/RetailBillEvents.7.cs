@@ -507,7 +507,7 @@ namespace UFIDA.Retail.RetailReceipt
 
                 bool allowReturn = Tools.GetBoolSysPara("fbitAllowReturn");
                 bool returnMustRefer = Tools.GetBoolSysPara("fbitReturnMustRefer");
-                if (ItemData.CurReturnType == ReturnType.rtType)
+                if (ItemData.CurReturnType == ReturnType.MustRefer)
                 {
                     // When returns are not allowed and no override was granted in this session, a
                     // supervisor must approve. The approval writes the return parameters for the
@@ -532,7 +532,7 @@ namespace UFIDA.Retail.RetailReceipt
                         }
                     }
                 }
-                else if (ItemData.CurReturnType == ReturnType.ptType)
+                else if (ItemData.CurReturnType == ReturnType.NoneBack)
                 {
                     // A normal return is locked against editing the return bill. Approval is
                     // needed when returns are disallowed or when returns must refer to an earlier
@@ -563,16 +563,16 @@ namespace UFIDA.Retail.RetailReceipt
                 }
             }
             // The mode flips only after every check above has passed. Switching back to selling
-            // resets the return type to ntType.
+            // resets the return type to Normal.
             ItemData.IsSaleState = !ItemData.IsSaleState;
             if (ItemData.IsSaleState)
             {//restore default return type.
-                ItemData.CurReturnType = ReturnType.ntType;
+                ItemData.CurReturnType = ReturnType.Normal;
             }
             objFormRetail.SetState();
             // A referenced return opens the list of earlier sales. The bill template is loaded
             // from DataPath first, so a missing file stops the switch at this point.
-            if (this.objFormRetail.CurReturnType == ReturnType.rtType && !ItemData.IsSaleState)
+            if (this.objFormRetail.CurReturnType == ReturnType.MustRefer && !ItemData.IsSaleState)
             {
                 frmList frmListDlg = new frmList(objFormRetail, "列表_退货商品_W");
                 string strXmlFile = SysPara.GetSysPara("DataPath") + @"\xml\Receipt\单据_零售退货_原单.xml";
@@ -624,7 +624,7 @@ namespace UFIDA.Retail.RetailReceipt
             }
             // A pick-up return needs an empty bill. After PickUpSelf, every row, including the
             // last, is marked as already read from the scale.
-            if (objFormRetail.CurReturnType == ReturnType.ctType)
+            if (objFormRetail.CurReturnType == ReturnType.ECOrder)
             {
                 if(objFormRetail.ItemData.Count > 0)
                 {

@@ -150,10 +150,12 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         {
             string item = AddItem("6939000000059", "T039E", "测试商品戊", 8.8);
             AddStock(item, 10);
+            // A cashier whose returns need not refer to a sale (the operator's 退货必须参照原单 off).
+            SysPara.AddSysPara("fbitReturnMustRefer", 0);
             OpenScreen();
             using (Dialogs dialogs = new Dialogs())
             {
-                dialogs.On("FormSelectReturnType", delegate(Form form) { Dialogs.Field<UButton>(form, "btnNormal").PerformClick(); });
+                dialogs.On("FormSelectReturnType", delegate(Form form) { Dialogs.Field<UButton>(form, "btnMustRefer").PerformClick(); });
                 dialogs.On("frmReimbursement", delegate(Form form) { Dialogs.Field<UButton>(form, "btnOK").PerformClick(); });
                 PressKey(Keys.F5);
                 Scan("6939000000059");
@@ -174,6 +176,96 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             List<string> receipts = Printers.WaitForPrints(since, Convert.ToString(back["fchrCode"]), 1);
             Assert.Single(receipts);
             Assert.Contains("退货小票", receipts[0]);
+        }
+
+        /// <summary>
+        /// A return against the sale: two items sold, then the return key's 选单退货 lists what that sale
+        /// (found by its number) can still give back; one line is picked and refunded. The return slip
+        /// refers to the sale and to its line, its stock comes back, and the same line is not offered again.
+        /// </summary>
+        [Fact]
+        public void ALineReturnedAgainstItsSaleIsRefundedOnceAndRefersToTheSale()
+        {
+            string first = AddItem("6939000000073", "T039G", "测试商品庚", 12.5);
+            string second = AddItem("6939000000080", "T039H", "测试商品辛", 3.2);
+            AddStock(first, 10);
+            AddStock(second, 10);
+            OpenScreen();
+            Scan("6939000000073");
+            Scan("6939000000080");
+            Pay(Keys.F2, "20");
+            DataRow sale = Query("SELECT v.fchrRetailVouchID, v.fchrCode, d.fchrRetailVouchDetailID FROM RetailVouch v INNER JOIN RetailVouchDetail d ON d.fchrRetailVouchID = v.fchrRetailVouchID WHERE d.fchrItemID = @p0", first).Rows[0];
+            sales.Add(Convert.ToString(sale["fchrRetailVouchID"]));
+
+            List<string> offered = ReturnAgainst(Convert.ToString(sale["fchrCode"]), "T039G");
+            Assert.Equal(new[] { "T039G", "T039H" }, offered.ToArray());
+            Assert.Equal(1, screen.ItemData.Count);
+            Assert.Equal(-1d, Convert.ToDouble(screen.ItemData.Rows[0]["flotQuantity"]));
+            Assert.Equal(-12.5, Convert.ToDouble(screen.ItemData.Rows[0]["flotMoney"]), 2);
+            Pay(Keys.F2, "-12.5");
+
+            DataTable back = Query("SELECT v.fchrRetailVouchID, v.fchrCode, v.fbitNegative, v.fchrCoRetailVouchID, d.fchrCoRetailDetailID, d.flotQuantity, g.fchrCode AS fchrGathCode, g.flotGatheringMoney FROM RetailVouch v INNER JOIN RetailVouchDetail d ON d.fchrRetailVouchID = v.fchrRetailVouchID LEFT JOIN GatheringVouch g ON g.fchrGatheringVouchID = v.fchrGatheringVouchID WHERE d.fchrItemID = @p0 AND v.fchrRetailVouchID <> @p1", first, sale["fchrRetailVouchID"]);
+            Assert.Equal(1, back.Rows.Count);
+            sales.Add(Convert.ToString(back.Rows[0]["fchrRetailVouchID"]));
+            Assert.StartsWith("TH", Convert.ToString(back.Rows[0]["fchrCode"]));
+            Assert.Equal(1, Convert.ToInt32(back.Rows[0]["fbitNegative"]));
+            Assert.Equal(sale["fchrRetailVouchID"], back.Rows[0]["fchrCoRetailVouchID"]);
+            Assert.Equal(sale["fchrRetailVouchDetailID"], back.Rows[0]["fchrCoRetailDetailID"]);
+            Assert.Equal(-1d, Convert.ToDouble(back.Rows[0]["flotQuantity"]));
+            Assert.StartsWith("TK", Convert.ToString(back.Rows[0]["fchrGathCode"]));
+            Assert.Equal(12.5, Convert.ToDouble(back.Rows[0]["flotGatheringMoney"]), 2);
+            Assert.Equal(10d, Stock(first));
+            Assert.Equal(9d, Stock(second));
+
+            // The returned line is not offered a second time; only the other one is left to return.
+            offered = ReturnAgainst(Convert.ToString(sale["fchrCode"]), null);
+            Assert.Equal(new[] { "T039H" }, offered.ToArray());
+            Assert.Equal(0, screen.ItemData.Count);
+        }
+
+        /// <summary>
+        /// The return key's 选单退货: the list of the sale's returnable lines is queried by the sale's number
+        /// and the line of the item code given is ticked and taken onto the screen (none: the list is left).
+        /// Returns the item codes the list offered.
+        /// </summary>
+        private List<string> ReturnAgainst(string saleCode, string itemCode)
+        {
+            List<string> offered = new List<string>();
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("FormSelectReturnType", delegate(Form form) { Dialogs.Field<UButton>(form, "btnNormal").PerformClick(); });
+                dialogs.On("frmQuery", delegate(Form form)
+                {
+                    Dialogs.InnerBox(form.Controls.Find("fchrCode", true)[0]).Text = saleCode;
+                    Dialogs.Field<Button>(form, "btnOk").PerformClick();
+                });
+                dialogs.On("frmList", delegate(Form form)
+                {
+                    ((Button)form.Controls.Find("btnQuery", true)[0]).PerformClick();
+                    ExUltraGrid grid = ((ExPageGrid)((frmList)form).Init.ListGrid).DataGrid;
+                    DataTable lines = ((DataSet)grid.DataSource).Tables[ApplicationConstraints.DetailTableName];
+                    foreach (DataRow line in lines.Rows)
+                    {
+                        offered.Add(Convert.ToString(line["fchrItemCode"]));
+                        if (Convert.ToString(line["fchrItemCode"]) == itemCode)
+                        {
+                            // The cashier clicks the line: it is ticked.
+                            grid.CurrentRowIndex = lines.Rows.IndexOf(line);
+                            typeof(Control).GetMethod("OnClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(grid, new object[] { EventArgs.Empty });
+                        }
+                    }
+                    if (itemCode == null)
+                    {
+                        form.Close();
+                        return;
+                    }
+                    ((Button)form.Controls.Find("btnOK", true)[0]).PerformClick();
+                });
+                PressKey(Keys.F5);
+                Dialogs.Pump(300);
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+            }
+            return offered;
         }
 
         /// <summary>

@@ -1,6 +1,6 @@
 -- Sales of the sale screen (039) as the store saves them (part 017: RetailDataHelper, GatheringDataHelper,
 -- OweGatheringDataHelper): the sale (RetailVouch, RetailVouchDetail), its payment (GatheringVouch,
--- GatheringVouchDetail, gift tokens taken), stored-card numbers sold (ReceiptSavingCardNO), stored-card use
+-- GatheringVouchDetail, gift tokens and change numbers taken), stored-card numbers sold (ReceiptSavingCardNO), stored-card use
 -- (SavingCardConsumeNote), payments written off against sales (PaymentWrite), records still to upload to the
 -- head office (OnLineFailedRecord), the journal of a sale being saved (VouchSession: an interrupted save is
 -- repaired from it) and the stock a sale takes (ItemStocks, sp_ModifyItemStocks). A table that an earlier
@@ -253,6 +253,8 @@ CREATE TABLE GatheringVouch (
     ftinPresellTypeEnum int NULL,
     ftinOffLine int NULL,
     fbitExport bit NULL,
+    fbitHaveGiftToken bit NULL,
+    fbitHaveStoredCard bit NULL,
     fchrMemo nvarchar(200) NULL
 )
 GO
@@ -283,9 +285,21 @@ GO
 CREATE TABLE GatheringVouchGiftTokenDetail (
     fchrGatheringVouchGiftTokenDetailID varchar(40) NOT NULL PRIMARY KEY,
     fchrGatheringVouchGiftTokenID varchar(40) NULL,
+    fchrItemID varchar(40) NULL,
     fchrGiftTokenID varchar(40) NULL,
     fchrGiftTokenCode nvarchar(60) NULL,
     ftinOrder int NULL
+)
+GO
+-- The change (pickup) numbers a payment used; the data exchange reports those of offline payments to the head office.
+CREATE TABLE GatheringVouchChangeNo (
+    fchrGatheringVouchID varchar(40) NOT NULL,
+    fchrChangeNo nvarchar(60) NULL,
+    fchrAccountID varchar(40) NULL,
+    fchrGroupID varchar(40) NULL,
+    fdtmUsedDate datetime NULL,
+    fchrStoreDefineID varchar(40) NULL,
+    fchrInOutVouchID varchar(40) NULL
 )
 GO
 CREATE TABLE ReceiptSavingCardNO (

@@ -9,7 +9,16 @@ IF COL_LENGTH('Item', 'fbitUse') IS NULL ALTER TABLE Item ADD fbitUse bit NOT NU
 IF COL_LENGTH('Item', 'fintProcess') IS NULL ALTER TABLE Item ADD fintProcess int NULL
 IF COL_LENGTH('Item', 'fintSaleType') IS NULL ALTER TABLE Item ADD fintSaleType int NULL
 IF COL_LENGTH('RMUserDefBase', 'fbitInput') IS NULL ALTER TABLE RMUserDefBase ADD fbitInput bit NOT NULL DEFAULT 0
+IF COL_LENGTH('RMUserDefBase', 'fchrItem') IS NULL ALTER TABLE RMUserDefBase ADD fchrItem nvarchar(60) NULL
 IF COL_LENGTH('ItemType', 'fchrItemTypeName') IS NULL ALTER TABLE ItemType ADD fchrItemTypeName nvarchar(60) NULL
+-- The category tree of the sale settings (FormConfig): a category's level (1 is the top), whether it is a leaf.
+IF COL_LENGTH('ItemType', 'fintLevel') IS NULL ALTER TABLE ItemType ADD fintLevel int NOT NULL DEFAULT 1
+IF COL_LENGTH('ItemType', 'fbitEnd') IS NULL ALTER TABLE ItemType ADD fbitEnd bit NOT NULL DEFAULT 1
+IF COL_LENGTH('ItemType', 'fbitIngredient') IS NULL ALTER TABLE ItemType ADD fbitIngredient bit NOT NULL DEFAULT 0
+IF COL_LENGTH('ItemType', 'fintSaleType') IS NULL ALTER TABLE ItemType ADD fintSaleType int NULL
+-- The dates the save of a return compares when it sums what earlier returns took back of a sold line.
+IF COL_LENGTH('RetailVouch', 'fchrRetailDate') IS NULL ALTER TABLE RetailVouch ADD fchrRetailDate datetime NULL
+IF COL_LENGTH('RetailVouch', 'fdtmModifyTime') IS NULL ALTER TABLE RetailVouch ADD fdtmModifyTime datetime NULL
 GO
 -- Special-price level of an item as the sale lines show it: 0 否, 1..6 一级..六级.
 IF OBJECT_ID('f_SetSpecialLevels') IS NOT NULL DROP FUNCTION f_SetSpecialLevels
@@ -163,4 +172,33 @@ CREATE TABLE VipConsumerNote (
     fdtmNoteDate datetime NULL,
     fchrNote nvarchar(500) NULL
 )
+GO
+-- The lines of earlier sales that can still be returned against them (the sale screen's 原单退货, list
+-- template 列表_退货商品_W): each sold line with what is left of it, its quantity less what the saved returns
+-- that refer to it (fchrCoRetailDetailID) took back, and the sale's header fields the return takes over.
+IF OBJECT_ID('viewRetailVouchForBack') IS NOT NULL DROP VIEW viewRetailVouchForBack
+GO
+CREATE VIEW viewRetailVouchForBack AS
+SELECT d.fchrRetailVouchDetailID AS id, d.fchrRetailVouchID, d.fchrCoRetailDetailID, d.ftinOrder, v.fchrCode, v.fdtmDate AS 单据日期,
+    d.fchrItemID, d.fchrItemCode, d.fchrItemName, d.fchrUnitName, d.flotQuotePrice, d.flotPrice,
+    d.flotQuantity + ISNULL((SELECT SUM(b.flotQuantity) FROM RetailVouchDetail b INNER JOIN RetailVouch r ON r.fchrRetailVouchID = b.fchrRetailVouchID
+        WHERE b.fchrCoRetailDetailID = d.fchrRetailVouchDetailID AND r.fbitNegative <> 2), 0) AS flotQuantity,
+    d.ftinItemModel, d.fbitDiscount, d.fbitVIP, d.fchrPromotionID, d.ftinPresentType, d.fchrChangeNo, d.fintBackRule,
+    v.fbitChangeNo, v.fchrChangeNoItemID, v.fchrVipConsumerID, v.fchrVIPCardClassID, v.fnarvipcardcode AS VIP卡号, v.flotPointBalance,
+    v.fchrYLStoredCardCode, v.fchrSaleTypeID, v.fchrSaleTypeCode, v.fchrOpenID, v.fintWechatID, v.fchrOweCustID,
+    v.fchrUH1, v.fchrUH2, v.fchrUH3, v.fdtmUH4, v.fintUH5, v.fdtmUH6, v.flotUH7, v.fchrUH8, v.fchrUH9, v.fchrUH10, v.fchrUH11,
+    v.fchrUH12, v.fchrUH13, v.fchrUH14, v.fintUH15, v.flotUH16, v.fchrdeliveradd, v.fchrcusperson
+FROM RetailVouchDetail d
+INNER JOIN RetailVouch v ON v.fchrRetailVouchID = d.fchrRetailVouchID
+WHERE v.fbitNegative = 0 AND d.flotQuantity > 0
+GO
+DELETE FROM ReferSet WHERE fchrReferName = N'列表_退货商品_W'
+DELETE FROM ReferSets WHERE fchrReferName = N'列表_退货商品_W'
+GO
+INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
+VALUES (N'列表_退货商品_W', 'viewRetailVouchForBack', 'flotQuantity>0', '', 'fchrCode,ftinOrder', 0, 0, 'id')
+GO
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+SELECT N'列表_退货商品_W', name, name, 0, '=', '''', '''', colid FROM syscolumns
+WHERE id = OBJECT_ID('viewRetailVouchForBack')
 GO

@@ -18,7 +18,7 @@ using Infragistics.Win.UltraWinToolTip;
 
 namespace Infragistics.Win.UltraWinGrid
 {
-    public class UltraGridBase : Control
+    public class UltraGridBase : Control, ISupportInitialize
     {
         private readonly DataGridView _view;
         private readonly SummaryFooter _footer;
@@ -68,6 +68,11 @@ namespace Infragistics.Win.UltraWinGrid
         }
 
         internal DataGridView View { get { return _view; } }
+
+        /// <summary>Designer code brackets the grid's settings with these; the settings apply as they are made.</summary>
+        public void BeginInit() { }
+
+        public void EndInit() { }
 
         /// <summary>The list shown: a DataSet (with DataMember, else its first table), a DataTable, a DataView or any list.</summary>
         [DefaultValue(null)]
