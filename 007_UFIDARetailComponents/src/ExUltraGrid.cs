@@ -375,6 +375,7 @@ namespace UFIDA.Retail.Components
                 column.MaxLength = field.MaxLength;
                 column.Style = field.Style;
                 column.SupportMultiLanguage = field.SupportMultiLanguage;
+                column.Tag = field.Controls.Length > 0 ? field.Controls + ":" + field.Properties + ":" + field.MappingName : null;
                 column.CellActivation = field.AllowEdit ? Activation.AllowEdit : Activation.NoEdit;
                 column.CellAppearance.TextHAlign = field.Align == "1" ? HAlign.Center : field.Align == "2" ? HAlign.Right : HAlign.Left;
                 if (field.ShowSummary)

@@ -322,8 +322,8 @@ namespace UFIDA.Retail.GatheringReceipt
         /// </summary>
         private bool OpenPayShow(string strRetailVouchID, BusinesOperate oprerator, ref string fchrGatheringVouchID)
         {
-            string initXml = string.Format("<Root 单据类型=\"零售单\" 收款类型=\"充值收款\" OwnMoney=\"{0}\" IsAllowStoreCard=\"0\" IsAllowGiftToken=\"0\"/>",
-                dcmSettlementAmountTotal);
+            string initXml = string.Format("<Root 单据类型=\"零售单\" 收款类型=\"充值收款\" 单据ID=\"{1}\" OwnMoney=\"{0}\" IsAllowStoreCard=\"0\" IsAllowGiftToken=\"0\"/>",
+                dcmSettlementAmountTotal, strRetailVouchID);
             FormPay formPay = new FormPay(this, initXml);
             formPay.VipConsumerID = vipConsumerID;
             if (!formPay.CanOpen())

@@ -32,6 +32,13 @@ namespace UFIDA.Retail.Management
 
             this.Load += new EventHandler(FrmParameter_Load);
             btnRefresh.Click += new EventHandler(btnRefresh_Click);
+            // 保存：可修改参数的新值写回 Setting
+            btnSave = new Button();
+            btnSave.AutoSize = true;
+            btnSave.FlatStyle = FlatStyle.Flat;
+            btnSave.Text = UFIDA_Retail_Management.RES_STR_CONTROL_frmSysMgmt_btn_SaveParam_Text;
+            btnSave.Click += new EventHandler(btnSave_Click);
+            flowLayoutPanel5.Controls.Add(btnSave);
             // 填充数据集
             FillDataSet();
         }
@@ -46,6 +53,22 @@ namespace UFIDA.Retail.Management
             tab.TabPages.Clear();
             FillDataSet();
             FrmParameter_Load(this, e);
+        }
+
+        void btnSave_Click(object sender, EventArgs e)
+        {
+            foreach (TabPage page in tab.TabPages)
+            {
+                IteratorControls(page.Controls["controlFlowLayoutPanel"] as FlowLayoutPanel);
+            }
+            foreach (DataRow row in paramDS.Tables["param"].Rows)
+            {
+                if (row.RowState == DataRowState.Modified && row["fchrValue"].ToString() != row["fchrValue", DataRowVersion.Original].ToString())
+                {
+                    Tools.UpdateSetting(row["fchrCode"].ToString(), row["fchrValue"].ToString());
+                }
+            }
+            paramDS.AcceptChanges();
         }
 
         #region 窗口加载
@@ -171,6 +194,7 @@ namespace UFIDA.Retail.Management
         private FlowLayoutPanel flowLayoutPanel4;
         private FlowLayoutPanel flowLayoutPanel5;
         private Button btnRefresh;
+        private Button btnSave;
         private TabControl tab;
         private ComboBox comboBox1;
         public String Title

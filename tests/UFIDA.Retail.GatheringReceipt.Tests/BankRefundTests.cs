@@ -57,7 +57,7 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             FormPayTests.PayBy(pay, "银行卡");
             Dialogs.Field<UButton>(pay, "btnConfirm").PerformClick();
             Dialogs.Pump(500);
-            pay.Close();
+            pay.btnClose.PerformClick();
         }
 
         /// <summary>True when the terminal still holds an approval (it was not asked); takes it.</summary>

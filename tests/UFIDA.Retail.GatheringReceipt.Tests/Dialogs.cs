@@ -16,6 +16,8 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
         private readonly Dictionary<string, Action<Form>> handlers = new Dictionary<string, Action<Form>>();
         private readonly List<Form> handled = new List<Form>();
         public readonly List<string> Messages = new List<string>();
+        /// <summary>What the message boxes get: OK (a question takes it as No) unless a test answers Yes.</summary>
+        public DialogResult Answer = DialogResult.OK;
 
         public Dialogs()
         {
@@ -33,7 +35,7 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
                         FieldInfo text = form.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic);
                         Messages.Add(text == null ? form.Text : Convert.ToString(text.GetValue(form)));
                         handled.Add(form);
-                        form.DialogResult = DialogResult.OK;
+                        form.DialogResult = Answer;
                         form.Close();
                         continue;
                     }

@@ -119,7 +119,7 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
                 Assert.Equal("12.50", pay.labEffectMoneyValue.Text);
 
                 Confirm(pay, dialogs);
-                pay.Close();
+                pay.btnClose.PerformClick();
                 Assert.Equal("12.50", changeShown);
             }
 
@@ -162,7 +162,7 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
                 Assert.True(paid == "87.50" && pay.ObjSavingCardForm.Count == 1, paid + " | " + string.Join(" | ", dialogs.Messages.ToArray()));
 
                 Confirm(pay, dialogs);
-                pay.Close();
+                pay.btnClose.PerformClick();
             }
 
             DataRow gathering = Gathering();

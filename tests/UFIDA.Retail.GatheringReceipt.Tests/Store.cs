@@ -44,6 +44,8 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             // The cashier takes the money at the till (1; 2 is a separate payment desk writing gathering
             // slips only): the bank terminal and the card checks run at the save.
             SysPara.AddSysPara("ReceiveMethod", "1");
+            // The receipt printer of the settings: the CUPS PDF queue.
+            SysPara.AddSysPara("PosPrintName", "PDF");
             // The head office on this machine, without a proxy.
             AppConfig.Instance.WebServerAddress = "127.0.0.1";
             AppConfig.Instance.WebServerPort = 8080;

@@ -20,7 +20,8 @@ namespace UFIDA.Retail.RetailReceipt.Tests
     /// <summary>
     /// The cashier's sale screen: opened from its menu row as the control panel opens a business window,
     /// items scanned into the item box, a line's quantity changed with the quantity key; a sale paid in the
-    /// payment screen, a return, a sale held and resumed, each saved and printed as the program does.
+    /// payment screen, a return, a sale held and resumed, each saved and printed as the program does; the menu's
+    /// sale settings and day-end close dialogs.
     /// </summary>
     public sealed class SaleScreenTests : IDisposable
     {
@@ -33,6 +34,8 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         private readonly byte[] template = File.ReadAllBytes(Template);
         private readonly Form mainWindow = new Form();
         private FormRetail screen;
+        private DataTable closeSettings;
+        private List<string> reportsBefore;
 
         public SaleScreenTests()
         {
@@ -314,9 +317,71 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(9d, Stock(item));
         }
 
+        /// <summary>
+        /// The sale settings (零售单设置, a dialog of the menu): the item picker's share of the screen set to 80
+        /// and saved with OK into the sale template; the sale screen opened next gives the picker that width.
+        /// </summary>
+        [Fact]
+        public void TheSaleSettingsSavedWithOKShapeTheSaleScreen()
+        {
+            using (Form config = OpenFromMenu("0102"))
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("FormConfig", delegate(Form form)
+                {
+                    Dialogs.Field<ComboBox>(form, "cmbPercentage").SelectedItem = "80";
+                    Dialogs.Field<Button>(form, "btOK").PerformClick();
+                });
+                config.ShowDialog(mainWindow);
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+            }
+            OpenScreen();
+            Assert.Equal(700, Dialogs.Field<Panel>(screen, "GroupItemPick").Width);
+        }
+
+        /// <summary>
+        /// The day-end close (零售日报, a dialog of the menu), keeping held and unpaid sales: a paid sale is
+        /// summed into a report (the sale keeps its ID) whose line for the item holds the sale's quantity and money.
+        /// </summary>
+        [Fact]
+        public void TheDayEndCloseSumsThePaidSalesIntoAReport()
+        {
+            string item = AddItem("6939000000097", "T039I", "测试商品壬", 4.5);
+            AddStock(item, 10);
+            OpenScreen();
+            Scan("6939000000097");
+            Scan("6939000000097");
+            Pay(Keys.F2, "10");
+            string sale = Convert.ToString(SaleOf(item)["fchrRetailVouchID"]);
+            screen.Dispose();
+            screen = null;
+            // The close sums every sale not yet closed and saves its settings: both are put back afterwards.
+            closeSettings = Query("SELECT fchrID, fchrValue FROM BaseParameterData");
+            reportsBefore = Query("SELECT fchrRetailReportID FROM RetailReport").Rows.Cast<DataRow>().Select(r => Convert.ToString(r[0])).ToList();
+
+            using (Form close = OpenFromMenu("0103"))
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("frmRetailReport", delegate(Form form)
+                {
+                    Dialogs.Field<CheckBox>(form, "chkSuspend").Checked = false;
+                    Dialogs.Field<CheckBox>(form, "chkNoPay").Checked = false;
+                    Dialogs.Field<Button>(form, "btnOK").PerformClick();
+                    form.Close();
+                });
+                close.ShowDialog(mainWindow);
+                Assert.Contains("日结完成！", dialogs.Messages);
+            }
+
+            DataTable report = Query("SELECT d.flotQuantity, d.flotMoney FROM RetailVouch v INNER JOIN RetailReportDetail d ON d.fchrRetailReportID = v.fchrRetailReportID WHERE v.fchrRetailVouchID = @p0 AND d.fchrItemID = @p1", sale, item);
+            Assert.Equal(1, report.Rows.Count);
+            Assert.Equal(2d, Convert.ToDouble(report.Rows[0]["flotQuantity"]));
+            Assert.Equal(9.0, Convert.ToDouble(report.Rows[0]["flotMoney"]), 2);
+        }
+
         private void OpenScreen()
         {
-            screen = OpenFromMenu("0101");
+            screen = (FormRetail)OpenFromMenu("0101");
             screen.Show();
             Application.DoEvents();
         }
@@ -379,13 +444,14 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         }
 
         /// <summary>The business window of a menu row, created as the control panel creates it: the
-        /// row's assembly and class with (the main window, the row's template).</summary>
-        private FormRetail OpenFromMenu(string menuName)
+        /// row's assembly and class with (the main window, the row's template), or with none when the row has no template.</summary>
+        private Form OpenFromMenu(string menuName)
         {
             DataTable menu = Query("SELECT m.fchrAssembly, m.fchrClassType, s.fchrTemplate FROM Menu m INNER JOIN SubMenu s ON s.fchrMenuName = m.fchrMenuName WHERE m.fchrMenuName = @p0", menuName);
             DataRow row = menu.Rows[0];
-            object[] args = new object[] { mainWindow, Convert.ToString(row["fchrTemplate"]) };
-            return (FormRetail)Activator.CreateInstance(Convert.ToString(row["fchrAssembly"]), Convert.ToString(row["fchrClassType"]), true,
+            string template = Convert.ToString(row["fchrTemplate"]);
+            object[] args = template.Length > 0 ? new object[] { mainWindow, template } : null;
+            return (Form)Activator.CreateInstance(Convert.ToString(row["fchrAssembly"]), Convert.ToString(row["fchrClassType"]), true,
                 BindingFlags.Default, null, args, CultureInfo.CurrentCulture, null).Unwrap();
         }
 
@@ -461,6 +527,22 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             mainWindow.Dispose();
             // The screen writes its settings (and the folder it read them from) back into its template.
             File.WriteAllBytes(Template, template);
+            if (closeSettings != null)
+            {
+                foreach (DataRow setting in closeSettings.Rows)
+                {
+                    Execute("UPDATE BaseParameterData SET fchrValue = @p1 WHERE fchrID = @p0", setting["fchrID"], setting["fchrValue"]);
+                }
+                foreach (DataRow report in Query("SELECT fchrRetailReportID FROM RetailReport").Rows)
+                {
+                    if (!reportsBefore.Contains(Convert.ToString(report[0])))
+                    {
+                        Execute("UPDATE RetailVouch SET fchrRetailReportID = NULL WHERE fchrRetailReportID = @p0", report[0]);
+                        Execute("DELETE FROM RetailReportDetail WHERE fchrRetailReportID = @p0", report[0]);
+                        Execute("DELETE FROM RetailReport WHERE fchrRetailReportID = @p0", report[0]);
+                    }
+                }
+            }
             foreach (string id in sales)
             {
                 Execute("DELETE FROM GatheringVouchDetail WHERE fchrGatheringVouchID IN (SELECT fchrGatheringVouchID FROM RetailVouch WHERE fchrRetailVouchID = @p0)", id);

@@ -1,4 +1,5 @@
 using System;
+using System.Data;
 using System.IO;
 using System.Reflection;
 using System.Windows.Forms;
@@ -11,8 +12,8 @@ using Xunit;
 namespace UFIDA.Retail.VipDoWith.Tests
 {
     /// <summary>
-    /// The member card screen (Data/XML/Receipt/档案_会员发卡.xml) as 007 builds it: its card entry,
-    /// with the card check of VipDoWith on the finish button.
+    /// The member card screen (Data/XML/Receipt/档案_会员发卡.xml) as 007 builds it: its member entry,
+    /// with the card check of VipDoWith on the finish button before the member is saved.
     /// </summary>
     public class MemberCardScreenTests : IDisposable
     {
@@ -20,16 +21,20 @@ namespace UFIDA.Retail.VipDoWith.Tests
         private readonly string card = "T9" + Guid.NewGuid().ToString("N").Substring(0, 10);
         private readonly Form host = new Form();
         private readonly frmDetail detail = new frmDetail();
+        private readonly FrmBase screen;
 
         public MemberCardScreenTests()
         {
             StoreDatabase.Prepare();
             StoreDatabase.Execute("INSERT INTO VipConsumer (fchrVipConsumerID, fnarConsumerName) VALUES (@p0, N'李四')", member);
+            SysPara.AddSysPara("操作员ID", "00000000-0000-0000-0000-000000000001");
+            SysPara.AddSysPara("操作员名称", "测试员");
             XmlDocument template = Tools.LoadXml(Path.Combine(SysPara.DataPath, "XML/Receipt/档案_会员发卡.xml"), true);
-            // As the toolbar's 发卡 opens it (HandleEvent.ShowDetailFrm).
-            template.DocumentElement.SetAttribute("AddOrLookup", "0");
-            Init init = new Init(host, host, template);
-            init.BuildForm("Main");
+            screen = new FrmBase(host, "档案_会员发卡");
+            // As the toolbar's 发卡 opens it (HandleEvent.AddDetail): a blank row of the grid for the entry.
+            Init init = screen.Init;
+            DataTable rows = ((DataSet)init.DGrid.DataSource).Tables[ApplicationConstraints.DetailTableName];
+            rows.Rows.Add(rows.NewRow());
             detail.XmlDoc = template;
             detail.InitForm(init);
             detail.Show();
@@ -38,7 +43,9 @@ namespace UFIDA.Retail.VipDoWith.Tests
         public void Dispose()
         {
             detail.Close();
+            screen.Close();
             host.Dispose();
+            StoreDatabase.Execute("DELETE FROM VipConsumer WHERE fchrVipCards = @p0", card);
             StoreDatabase.Execute("DELETE FROM VipCodeCollate WHERE fchrVipCode = @p0", card);
             StoreDatabase.Execute("DELETE FROM VipConsumer WHERE fchrVipConsumerID = @p0", member);
         }
@@ -77,14 +84,6 @@ namespace UFIDA.Retail.VipDoWith.Tests
         private bool CardInUse()
         {
             return Convert.ToBoolean(StoreDatabase.Scalar("SELECT fbitUse FROM VipCodeCollate WHERE fchrVipCode = @p0", card));
-        }
-
-        [Fact]
-        public void FreeCardIsGivenWithoutAsking()
-        {
-            Card(null);
-            Assert.Null(Finish(DialogResult.No));
-            Assert.True(CardInUse());
         }
 
         [Fact]

@@ -430,7 +430,7 @@ namespace UFIDA.Retail.Business.Data.Classes
                 if (source.Table.Columns.Contains(column.ColumnName))
                 {
                     object value = source[column.ColumnName];
-                    if (value == null || value == DBNull.Value || (value is string && ((string)value).Length == 0 && column.DataType != typeof(string)))
+                    if (value == null || value == DBNull.Value || (value is string && ((string)value).Length == 0))
                     {
                         continue;
                     }

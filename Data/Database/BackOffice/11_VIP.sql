@@ -83,3 +83,70 @@ BEGIN
     SELECT * FROM VIPPointRecord WHERE fchrVIPPointRecordID = @id
 END
 GO
+
+-- A member saved at a store (new-member entry): the member as the head office holds it, looked up
+-- before the save (no row: a new member, synced on) and read back for the sync.
+CREATE PROCEDURE procGetInsertU8VipConsumer @fchrVIPConsumerID varchar(50)
+AS
+BEGIN
+    SELECT fchrVIPConsumerID AS retailguid, fnarConsumerCode AS ccode, fnarConsumerName AS cname, fnarMobilePhone AS cmobilephone,
+        fnarVIPCardCode AS cvipcode, fchrVIPCardClassID AS cgradecode, fchrDigStore AS cretailstorecode
+    FROM VIPConsumer WHERE fchrVIPConsumerID = @fchrVIPConsumerID
+END
+GO
+-- Writes a store's member into VIPConsumer: a new member is added, a known one updated. The
+-- parameters the table holds no column for are taken and left.
+CREATE PROCEDURE dt_RM_InsertVIPConsumer_Store
+    @fchrvipconsumerid varchar(50), @fnarconsumername nvarchar(100), @fnarconsumercode nvarchar(50),
+    @fchrVIPCardClassID varchar(50), @fdtmApplyTime varchar(30), @fchrDigStore varchar(50), @fchrVIPCode varchar(50),
+    @fchrElectVipID varchar(50), @fchrWXCode varchar(50),
+    @fchrVIPCusDefine1 varchar(120), @fchrVIPCusDefine2 varchar(120), @fchrVIPCusDefine3 varchar(120),
+    @fchrVIPCusDefine4 varchar(120), @fchrVIPCusDefine5 varchar(120), @fchrVIPCusDefine6 varchar(120),
+    @fchrVIPCusDefine7 varchar(120), @fchrVIPCusDefine8 varchar(120), @fchrVIPCusDefine9 varchar(120),
+    @fchrVIPCusDefine10 varchar(120), @fchrVIPCusDefine11 varchar(120), @fchrVIPCusDefine12 varchar(120),
+    @fchrVIPCusDefine13 varchar(120), @fchrVIPCusDefine14 varchar(120), @fchrVIPCusDefine15 varchar(120),
+    @fchrVIPCusDefine16 varchar(120), @fchrVIPCusDefine17 varchar(120), @fchrVIPCusDefine18 varchar(120),
+    @fchrVIPCusDefine19 varchar(120), @fchrVIPCusDefine20 varchar(120), @fchrVIPCusDefine21 varchar(120),
+    @fchrVIPCusDefine22 varchar(120), @fchrVIPCusDefine23 varchar(120), @fchrVIPCusDefine24 varchar(120),
+    @fchrVIPCusDefine25 varchar(120), @fchrVIPCusDefine26 varchar(120), @fchrVIPCusDefine27 varchar(120),
+    @fchrVIPCusDefine28 varchar(120), @fchrVIPCusDefine29 varchar(120), @fchrVIPCusDefine30 varchar(120),
+    @fchrVIPCusDefine31 varchar(120), @fchrVIPCusDefine32 varchar(120), @fchrVIPCusDefine33 varchar(120),
+    @fchrVIPCusDefine34 varchar(120), @fchrVIPCusDefine35 varchar(120), @fchrVIPCusDefine36 varchar(120),
+    @fchrVIPCusDefine37 varchar(120), @fchrVIPCusDefine38 varchar(120), @fchrVIPCusDefine39 varchar(120),
+    @fchrVIPCusDefine40 varchar(120), @fchrVIPCusDefine41 varchar(120), @fchrVIPCusDefine42 varchar(120),
+    @fchrVIPCusDefine43 varchar(120), @fchrVIPCusDefine44 varchar(120), @fchrVIPCusDefine45 varchar(120),
+    @fchrVIPCusDefine46 varchar(120), @fchrVIPCusDefine47 varchar(120), @fchrVIPCusDefine48 varchar(120),
+    @fchrVIPCusDefine49 varchar(120), @fchrVIPCusDefine50 varchar(120), @fchrVIPCusDefine51 varchar(120),
+    @fchrVIPCusDefine52 varchar(120), @fchrVIPCusDefine53 varchar(120), @fchrVIPCusDefine54 varchar(120),
+    @fchrVIPCusDefine55 varchar(120), @fchrVIPCusDefine56 varchar(120), @fchrVIPCusDefine57 varchar(120),
+    @fchrVIPCusDefine58 varchar(120), @fchrVIPCusDefine59 varchar(120), @fchrVIPCusDefine60 varchar(120),
+    @fdtmStop varchar(30), @fchrElectVipName varchar(100), @fdtmElectCount varchar(30), @fnarsex varchar(10),
+    @fintBirthdayYear varchar(10), @fintBirthdayMonth varchar(10), @fintBirthdayDay varchar(10),
+    @fnarcertificatetype varchar(20), @fnarcertificatecode varchar(50), @fnarphone varchar(50),
+    @fnarmobilephone varchar(50), @fnaremail varchar(100), @fnaraddress varchar(200), @fnarpostalcode varchar(20),
+    @fchrTransactor varchar(50)
+AS
+BEGIN
+    IF EXISTS (SELECT 1 FROM VIPConsumer WHERE fchrVIPConsumerID = @fchrvipconsumerid)
+        UPDATE VIPConsumer SET fnarConsumerCode = @fnarconsumercode, fnarConsumerName = @fnarconsumername,
+            fnarMobilePhone = @fnarmobilephone, fnarVIPCardCode = @fchrVIPCode, fchrVIPCardClassID = @fchrVIPCardClassID,
+            fchrDigStore = @fchrDigStore
+        WHERE fchrVIPConsumerID = @fchrvipconsumerid
+    ELSE
+        INSERT INTO VIPConsumer (fchrVIPConsumerID, fnarConsumerCode, fnarConsumerName, fnarMobilePhone, fnarVIPCardCode,
+            fchrVIPCardClassID, fchrDigStore)
+        VALUES (@fchrvipconsumerid, @fnarconsumercode, @fnarconsumername, @fnarmobilephone, @fchrVIPCode,
+            @fchrVIPCardClassID, @fchrDigStore)
+END
+GO
+-- The enterprise settings database beside the head office's (the handlers read
+-- U8DRP_EntData..sys_UserPara): no UEServer row keeps members and points on the head office alone.
+IF DB_ID('U8DRP_EntData') IS NULL
+    CREATE DATABASE U8DRP_EntData
+GO
+IF OBJECT_ID('U8DRP_EntData..sys_UserPara') IS NULL
+    CREATE TABLE U8DRP_EntData..sys_UserPara (
+        fchrItem varchar(50) NOT NULL PRIMARY KEY,
+        fchrValue nvarchar(200) NULL
+    )
+GO

@@ -95,7 +95,12 @@ CREATE TABLE VoucherSet (
     fchrDetailOrderFieldName varchar(60) NULL,
     fchrSerialNoTableName varchar(60) NULL,
     fchrSavingCardNoTableName varchar(60) NULL,
-    fchrGiftTokenNOTableName varchar(60) NULL
+    fchrGiftTokenNOTableName varchar(60) NULL,
+    fchrVoucherDecription nvarchar(100) NULL,
+    fbitDatasClear bit NULL,
+    fintClearOrder int NULL,
+    fchrDefaultWhere nvarchar(500) NULL,
+    fchrClearWhere nvarchar(500) NULL
 )
 GO
 IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'VoucherSets')
@@ -181,4 +186,26 @@ INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter
 VALUES ('商品', 'fchrItemID', 'fchrItemID', 0, '=', '''', '''', 1),
        ('商品', 'fchrItemCode', 'fchrItemCode', 1, 'LIKE', '''', '''', 2),
        ('商品', 'fchrItemName', 'fchrItemName', 1, 'LIKE', '''', '''', 3)
+GO
+-- Data clearing (系统管理 › 数据清理及初始化): the voucher types that may be cleared up to a date, in their
+-- order (SQLDest.ClearDatas deletes a type's vouchers dated before the cutoff), and the sales target
+-- periods that ended by the cutoff.
+IF EXISTS (SELECT 1 FROM sysobjects WHERE name = 'viewVoucherset')
+DROP VIEW viewVoucherset
+GO
+CREATE VIEW viewVoucherset AS
+SELECT fchrVoucherName, fchrVoucherDecription, fbitDatasClear, fintClearOrder FROM VoucherSet
+GO
+IF NOT EXISTS (SELECT 1 FROM VoucherSet WHERE fchrVoucherName = 'inoutvouch')
+INSERT INTO VoucherSet (fchrVoucherName, fchrMainTableName, fchrDetailTableName, fchrMainPrimaryKey, fchrDetailPrimaryKey, fchrDetailForeignKey,
+    fchrVoucherDecription, fbitDatasClear, fintClearOrder)
+VALUES ('inoutvouch', 'InOutVouch', 'InOutVouchDetail', 'fchrInOutVouchID', 'fchrInOutVouchDetailID', 'fchrInOutVouchID', N'其他出入库单', 1, 1)
+GO
+IF OBJECT_ID('procSalesTargetClear') IS NOT NULL DROP PROCEDURE procSalesTargetClear
+GO
+CREATE PROCEDURE procSalesTargetClear @EndDate datetime
+AS
+BEGIN
+    DELETE FROM SalesTargetPeriod WHERE fdtmEndDate <= @EndDate
+END
 GO

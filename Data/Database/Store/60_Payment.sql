@@ -315,3 +315,15 @@ CREATE TABLE RetailVouchElecGiftToken (
     fdtmGiftInvalidate datetime NULL
 )
 GO
+-- A stored-value card's item: the batch check reads whether the store keeps batches (Setting.fbitLocal).
+IF COL_LENGTH('Setting', 'fbitLocal') IS NULL ALTER TABLE Setting ADD fbitLocal bit NULL
+GO
+-- A cashier's limits on a stored-value card's top-up (amount and discount rate, low and high).
+IF COL_LENGTH('Operator', 'flotDepositDM') IS NULL ALTER TABLE Operator ADD flotDepositDM decimal(18, 2) NULL
+IF COL_LENGTH('Operator', 'flotDepositUM') IS NULL ALTER TABLE Operator ADD flotDepositUM decimal(18, 2) NULL
+IF COL_LENGTH('Operator', 'flotCardDiscountDM') IS NULL ALTER TABLE Operator ADD flotCardDiscountDM decimal(18, 2) NULL
+IF COL_LENGTH('Operator', 'flotCardDiscountUM') IS NULL ALTER TABLE Operator ADD flotCardDiscountUM decimal(18, 2) NULL
+GO
+-- A top-up's sale of the card's item keeps the cashier's note.
+IF COL_LENGTH('RetailVouch', 'fchrMemo') IS NULL ALTER TABLE RetailVouch ADD fchrMemo nvarchar(255) NULL
+GO

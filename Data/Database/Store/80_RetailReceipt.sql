@@ -180,7 +180,7 @@ IF OBJECT_ID('viewRetailVouchForBack') IS NOT NULL DROP VIEW viewRetailVouchForB
 GO
 CREATE VIEW viewRetailVouchForBack AS
 SELECT d.fchrRetailVouchDetailID AS id, d.fchrRetailVouchID, d.fchrCoRetailDetailID, d.ftinOrder, v.fchrCode, v.fdtmDate AS 单据日期,
-    d.fchrItemID, d.fchrItemCode, d.fchrItemName, d.fchrUnitName, d.flotQuotePrice, d.flotPrice,
+    d.fchrItemID, d.fchrItemCode, i.fchrItemName, i.fchrUnitName, d.flotQuotePrice, d.flotPrice,
     d.flotQuantity + ISNULL((SELECT SUM(b.flotQuantity) FROM RetailVouchDetail b INNER JOIN RetailVouch r ON r.fchrRetailVouchID = b.fchrRetailVouchID
         WHERE b.fchrCoRetailDetailID = d.fchrRetailVouchDetailID AND r.fbitNegative <> 2), 0) AS flotQuantity,
     d.ftinItemModel, d.fbitDiscount, d.fbitVIP, d.fchrPromotionID, d.ftinPresentType, d.fchrChangeNo, d.fintBackRule,
@@ -190,6 +190,7 @@ SELECT d.fchrRetailVouchDetailID AS id, d.fchrRetailVouchID, d.fchrCoRetailDetai
     v.fchrUH12, v.fchrUH13, v.fchrUH14, v.fintUH15, v.flotUH16, v.fchrdeliveradd, v.fchrcusperson
 FROM RetailVouchDetail d
 INNER JOIN RetailVouch v ON v.fchrRetailVouchID = d.fchrRetailVouchID
+INNER JOIN Item i ON i.fchrItemID = d.fchrItemID
 WHERE v.fbitNegative = 0 AND d.flotQuantity > 0
 GO
 DELETE FROM ReferSet WHERE fchrReferName = N'列表_退货商品_W'
@@ -201,4 +202,69 @@ GO
 INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
 SELECT N'列表_退货商品_W', name, name, 0, '=', '''', '''', colid FROM syscolumns
 WHERE id = OBJECT_ID('viewRetailVouchForBack')
+GO
+-- The day-end close (零售日报, frmRetailReport): its three settings (delete held sales, delete unpaid sales
+-- and returns, how many sales one report sums), the reports it makes and their lines, one per item.
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'BaseParameterData')
+CREATE TABLE BaseParameterData (
+    fchrID varchar(40) NOT NULL PRIMARY KEY,
+    fchrValue nvarchar(200) NULL
+)
+GO
+IF NOT EXISTS (SELECT 1 FROM BaseParameterData WHERE fchrID = 'A57809D0-7AA8-49E0-8328-782EAF196302')
+INSERT INTO BaseParameterData (fchrID, fchrValue) VALUES ('A57809D0-7AA8-49E0-8328-782EAF196302', '1'),
+    ('BBB93BCF-670D-44E2-A420-032363038743', '1'), ('BBC52D43-71EE-493F-BA8D-3D0E8DDB3603', '50')
+GO
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'RetailReport')
+CREATE TABLE RetailReport (
+    fchrRetailReportID varchar(40) NOT NULL PRIMARY KEY,
+    fchrCode nvarchar(40) NULL,
+    fdtmDate datetime NULL,
+    fdtmRetailVouchDate datetime NULL,
+    ftinSource int NULL,
+    ftinState int NULL,
+    fintPresellStyle int NULL
+)
+GO
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'RetailReportDetail')
+CREATE TABLE RetailReportDetail (
+    fchrRetailReportDetailID varchar(40) NOT NULL PRIMARY KEY,
+    fchrRetailReportID varchar(40) NOT NULL,
+    fchrItemID varchar(40) NULL,
+    flotQuantity float NULL,
+    flotMoney float NULL
+)
+GO
+-- Deletes the held sales (@fbitSuspend 1) and the unpaid sales and returns (@fbitNoPay 1), then sums the paid
+-- sales not yet closed into reports of at most @fintMax sales each; each sale keeps its report's ID.
+IF OBJECT_ID('procDoWithRetailReport') IS NOT NULL DROP PROCEDURE procDoWithRetailReport
+GO
+CREATE PROCEDURE procDoWithRetailReport
+    @fintMax int,
+    @fbitNoPay int,
+    @fbitSuspend int
+AS
+BEGIN
+    DECLARE @id varchar(40)
+    IF @fbitSuspend = 1
+    BEGIN
+        DELETE FROM RetailVouchDetail WHERE fchrRetailVouchID IN (SELECT fchrRetailVouchID FROM RetailVouch WHERE fbitNegative = 2)
+        DELETE FROM RetailVouch WHERE fbitNegative = 2
+    END
+    IF @fbitNoPay = 1
+    BEGIN
+        DELETE FROM RetailVouchDetail WHERE fchrRetailVouchID IN (SELECT fchrRetailVouchID FROM RetailVouch WHERE fchrGatheringVouchID IS NULL AND fbitNegative <> 2)
+        DELETE FROM RetailVouch WHERE fchrGatheringVouchID IS NULL AND fbitNegative <> 2
+    END
+    WHILE EXISTS (SELECT 1 FROM RetailVouch WHERE ISNULL(fbitExport, 0) = 0 AND fchrGatheringVouchID IS NOT NULL AND fchrRetailReportID IS NULL)
+    BEGIN
+        SET @id = NEWID()
+        INSERT INTO RetailReport (fchrRetailReportID, fdtmDate, fdtmRetailVouchDate) VALUES (@id, GETDATE(), CONVERT(datetime, CONVERT(varchar(10), GETDATE(), 120)))
+        UPDATE RetailVouch SET fchrRetailReportID = @id WHERE fchrRetailVouchID IN (SELECT TOP (@fintMax) fchrRetailVouchID FROM RetailVouch
+            WHERE ISNULL(fbitExport, 0) = 0 AND fchrGatheringVouchID IS NOT NULL AND fchrRetailReportID IS NULL ORDER BY fdtmDate)
+        INSERT INTO RetailReportDetail (fchrRetailReportDetailID, fchrRetailReportID, fchrItemID, flotQuantity, flotMoney)
+        SELECT NEWID(), @id, d.fchrItemID, SUM(d.flotQuantity), SUM(d.flotMoney) FROM RetailVouchDetail d
+            INNER JOIN RetailVouch v ON v.fchrRetailVouchID = d.fchrRetailVouchID WHERE v.fchrRetailReportID = @id GROUP BY d.fchrItemID
+    END
+END
 GO
