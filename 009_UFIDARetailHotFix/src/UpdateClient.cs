@@ -377,6 +377,8 @@ namespace UFIDA.Retail.HotFix
                     written = File.GetLastWriteTime(source);
                 }
                 Report(string.Format(HotFix.RES_STR_INFO_0056, file), progress, false);
+                // FormMain runs the returned text with ExeSqlString in the exchange database's transaction, so the
+                // values go in as escaped literals and not as parameters.
                 return string.Format("DELETE FROM HotFixItemList WHERE fchrHotFixItemName={0} AND fchrTarget={2} AND ftinAction={1}\r\n"
                     + "INSERT INTO HotFixItemList(fchrHotFixItemID,fchrHotFixItemName,fchrMainVersion,ftinAction,fchrTarget,fbitOverride,fchrCondition,fdtmLastModifyTime) "
                     + "VALUES(NEWID(),{0},{3},{1},{2},{4},'',{5})",

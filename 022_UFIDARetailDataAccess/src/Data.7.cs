@@ -119,6 +119,8 @@ namespace UFIDA.Retail.DataAccess
         /// <summary>
         /// 商品、自由项、批号、生产日期的附加条件（值为空的不加）
         /// </summary>
+        // Data.6's serial-number queries put this into their SQL text with string.Format, so the values go in as
+        // escaped literals (AppendSQLText) and not as parameters.
         private string GetSQLText(string fchrItemID, string fchrFree1, string fchrFree2, string fchrFree3, string fchrFree4, string fchrFree5, string fchrFree6, string fchrFree7,
             string fchrFree8, string fchrFree9, string fchrFree10, string fchrbatchcode, string fdtmProduceDate)
         {

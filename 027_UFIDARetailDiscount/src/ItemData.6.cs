@@ -8,7 +8,6 @@ using System.Data.SqlClient;
 using UFIDA.Retail.Promotion;
 using UFIDA.Retail.Utility;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.DataAccess;
 
 namespace UFIDA.Retail.Discount
 {
@@ -117,7 +116,7 @@ namespace UFIDA.Retail.Discount
                                                         // capitalised fchrFree names below reach the same
                                                         // columns, because DataRow column lookup ignores
                                                         // case when there is no exact match.
-                                                        if (!new Data().SNIsExistsByPosID(fchrSN, objNewMdlItem.PosID, objNewMdlItem.ItemID,
+                                                        if (!SNIsExistsByPosID(fchrSN, objNewMdlItem.PosID, objNewMdlItem.ItemID,
                                                             objNewMdlItem.ItemRow["fchrfree1"].ToString(), objNewMdlItem.ItemRow["fchrfree2"].ToString(),
                                                             objNewMdlItem.ItemRow["fchrfree3"].ToString(), objNewMdlItem.ItemRow["fchrfree4"].ToString(),
                                                             objNewMdlItem.ItemRow["fchrfree5"].ToString(), objNewMdlItem.ItemRow["fchrfree6"].ToString(),
@@ -135,7 +134,7 @@ namespace UFIDA.Retail.Discount
                                                     }
                                                     else
                                                     {
-                                                        if (!new Data().SNIsExists(fchrSN,
+                                                        if (!SNIsExists(fchrSN,
                                                             objNewMdlItem.ItemID, objNewMdlItem.ItemRow["fchrFree1"].ToString(), objNewMdlItem.ItemRow["fchrFree2"].ToString(),
                                                             objNewMdlItem.ItemRow["fchrFree3"].ToString(), objNewMdlItem.ItemRow["fchrFree4"].ToString(), objNewMdlItem.ItemRow["fchrFree5"].ToString(),
                                                             objNewMdlItem.ItemRow["fchrFree6"].ToString(), objNewMdlItem.ItemRow["fchrFree7"].ToString(), objNewMdlItem.ItemRow["fchrFree8"].ToString(),
@@ -450,6 +449,171 @@ namespace UFIDA.Retail.Discount
         }
 
         /// <summary>
+        /// 检查序列号表
+        /// </summary>
+        private bool SNIsExists(string fchrSN, string fchrItemID, string fchrFree1, string fchrFree2, string fchrFree3, string fchrFree4, string fchrFree5, string fchrFree6, string fchrFree7, string fchrFree8, string fchrFree9, string fchrFree10,
+                                    string fchrbatchcode, string fdtmProduceDate)
+        {
+            bool isReturn = false;
+            StringBuilder rSql = new StringBuilder();
+            List<SqlParameter> parameters = new List<SqlParameter>();
+            rSql.Append("select * from viewSerialNoInVouch where fchrSN = @fchrSN ");
+            parameters.Add(CreateParameter("@fchrSN", fchrSN));
+            // Every non-empty attribute and batch code is filtered on, without looking at the
+            // item's fbitfree flags. That is stricter than SNIsExistsByPosID when an attribute
+            // holds a value the item does not use.
+            AppendFilter(rSql, parameters, "fchrItemID", fchrItemID);
+            if (fchrFree1 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree1", fchrFree1);
+            if (fchrFree2 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree2", fchrFree2);
+            if (fchrFree3 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree3", fchrFree3);
+            if (fchrFree4 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree4", fchrFree4);
+            if (fchrFree5 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree5", fchrFree5);
+            if (fchrFree6 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree6", fchrFree6);
+            if (fchrFree7 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree7", fchrFree7);
+            if (fchrFree8 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree8", fchrFree8);
+            if (fchrFree9 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree9", fchrFree9);
+            if (fchrFree10 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree10", fchrFree10);
+            if (fchrbatchcode != string.Empty)
+                AppendFilter(rSql, parameters, "fchrbatchcode", fchrbatchcode);
+            // Under the same back-system rule, a given produce date is compared by day as
+            // yyyyMMdd. An empty date requires a null fdtmProduceDate. Convert.ToDateTime throws
+            // on text it cannot parse.
+            if (Tools.GetStringSysPara("BackSystem") != "NC5X"
+                && Tools.GetStringSysPara("BackSystem") != "U8SCM")
+            {
+                if (fdtmProduceDate != string.Empty)
+                    rSql.Append(string.Format(" and ISNULL(CONVERT(nvarchar(50),fdtmProduceDate,112),'')='{0}' ", Convert.ToDateTime(fdtmProduceDate).ToString("yyyyMMdd")));
+                else
+                    if (fdtmProduceDate == null || fdtmProduceDate == string.Empty)
+                        rSql.Append(" and fdtmProduceDate is null");
+            }
+
+            DataTable dataTable = ExecuteQuery(SysPara.ConnectionString, rSql.ToString(), parameters.ToArray());
+            if (dataTable != null && dataTable.Rows.Count > 0)
+            {
+                isReturn = true;
+            }
+            return isReturn;
+        }
+
+        /// <summary>
+        ///  检查序列号表
+        /// </summary>
+        /// <param name="fchrSN">序列号</param>
+        /// <param name="fchrPosID">终端号码</param>
+        /// <param name="fchrItemID">商品名称</param>
+        /// <param name="fchrFree1">商品自由项1</param>
+        /// <param name="fchrFree2">商品自由项2</param>
+        /// <param name="fchrFree3">商品自由项3</param>
+        /// <param name="fchrFree4">商品自由项4</param>
+        /// <param name="fchrFree5">商品自由项5</param>
+        /// <param name="fchrFree6">商品自由项6</param>
+        /// <param name="fchrFree7">商品自由项7</param>
+        /// <param name="fchrFree8">商品自由项8</param>
+        /// <param name="fchrFree9">商品自由项9</param>
+        /// <param name="fchrFree10">商品自由项10</param>
+        /// <param name="fchrbatchcode">商品批号</param>
+        /// <param name="fdtmProduceDate">生产日期</param>
+        private bool SNIsExistsByPosID(string fchrSN, string fchrPosID, string fchrItemID, string fchrFree1, string fchrFree2, string fchrFree3, string fchrFree4, string fchrFree5, string fchrFree6, string fchrFree7, string fchrFree8, string fchrFree9, string fchrFree10,
+                    string fchrbatchcode, string fdtmProduceDate)
+        {
+            // The item's flags from GetItemBitFree decide which attributes join the filter. When
+            // the item is not found, row is null, every CheckItemBitFree call returns false, and
+            // only the serial number, terminal and item ID are matched.
+            bool isReturn = false;
+            DataRow row = GetItemBitFree(fchrItemID);
+            StringBuilder rSql = new StringBuilder();
+            List<SqlParameter> parameters = new List<SqlParameter>();
+            parameters.Add(CreateParameter("@fchrSN", fchrSN));
+            // An empty terminal matches only serial numbers stored with a null fchrPosID. A
+            // terminal that is given adds an equality filter on it.
+            if (fchrPosID != string.Empty)
+            {
+                rSql.Append("select * from viewSerialNoInVouch where fchrSN = @fchrSN ");
+                AppendFilter(rSql, parameters, "fchrPosID", fchrPosID);
+            }
+            else
+                rSql.Append("select * from viewSerialNoInVouch where fchrSN = @fchrSN and fchrPosID is null ");
+            if (fchrItemID != string.Empty)
+                AppendFilter(rSql, parameters, "fchrItemID", fchrItemID);
+            if (CheckItemBitFree(row, "fbitfree1") && fchrFree1 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree1", fchrFree1);
+            if (CheckItemBitFree(row, "fbitfree2") && fchrFree2 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree2", fchrFree2);
+            if (CheckItemBitFree(row, "fbitfree3") && fchrFree3 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree3", fchrFree3);
+            if (CheckItemBitFree(row, "fbitfree4") && fchrFree4 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree4", fchrFree4);
+            if (CheckItemBitFree(row, "fbitfree5") && fchrFree5 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree5", fchrFree5);
+            if (CheckItemBitFree(row, "fbitfree6") && fchrFree6 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree6", fchrFree6);
+            if (CheckItemBitFree(row, "fbitfree7") && fchrFree7 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree7", fchrFree7);
+            if (CheckItemBitFree(row, "fbitfree8") && fchrFree8 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree8", fchrFree8);
+            if (CheckItemBitFree(row, "fbitfree9") && fchrFree9 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree9", fchrFree9);
+            if (CheckItemBitFree(row, "fbitfree10") && fchrFree10 != string.Empty)
+                AppendFilter(rSql, parameters, "fchrfree10", fchrFree10);
+            if (CheckItemBitFree(row, "fbitBatch") && fchrbatchcode != string.Empty)
+                AppendFilter(rSql, parameters, "fchrbatchcode", fchrbatchcode);
+            // The produce date is matched only when the back system is neither NC5X nor U8SCM and
+            // the item has fbitValidDay set. Dates are compared as yyyyMMdd, so 2023-05-07 14:30
+            // and 2023-05-07 both give 20230507. An empty date requires a null fdtmProduceDate.
+            if (Tools.GetStringSysPara("BackSystem") != "NC5X"
+                && Tools.GetStringSysPara("BackSystem") != "U8SCM"
+                && CheckItemBitFree(row, "fbitValidDay"))
+            {
+                if (fdtmProduceDate != string.Empty)
+                    rSql.Append(string.Format(" and ISNULL(CONVERT(nvarchar(50),fdtmProduceDate,112),'')='{0}' ", Convert.ToDateTime(fdtmProduceDate).ToString("yyyyMMdd")));
+                else
+                    rSql.Append(" and fdtmProduceDate is null ");
+            }
+            DataTable dataTable = ExecuteQuery(SysPara.ConnectionString, rSql.ToString(), parameters.ToArray());
+            if (dataTable != null && dataTable.Rows.Count > 0)
+            {
+                isReturn = true;
+            }
+            return isReturn;
+        }
+
+        /// <summary>
+        /// 获取商品自由项状态
+        /// </summary>
+        /// <param name="strItemID">商品ID</param>
+        /// <returns>商品自由项状态信息</returns>
+        private DataRow GetItemBitFree(string strItemID)
+        {
+            string SelectCommHead = string.Empty;
+            try
+            {
+                SelectCommHead = "select fbitBatch,fbitValidDay,fbitfree1,fbitfree2,fbitfree3,fbitfree4,fbitfree5,fbitfree6,fbitfree7,fbitfree8,fbitfree9,fbitfree10  from Item WHERE fchrItemID=@fchrItemID";
+                // Reads from the SysConn connection, not SysPara.ConnectionString, like the other
+                // Item lookups here. A SqlException gives null, which makes every flag read as
+                // unset.
+                DataTable tempDataTable = ExecuteQuery(SysPara.GetSysPara("SysConn").ToString(), SelectCommHead, CreateParameter("@fchrItemID", strItemID));
+                if (tempDataTable.Rows.Count > 0)
+                    return tempDataTable.Rows[0];
+            }
+            catch (SqlException)
+            {
+
+            }
+            return null;
+        }
+
+        /// <summary>
         /// 检查商品批号、生产日期、自由项的使用情况
         /// </summary>
         /// <param name="strItemID">商品ID</param>
@@ -490,6 +654,35 @@ namespace UFIDA.Retail.Discount
         }
 
         /// <summary>
+        /// 检查商品批号、生产日期、自由项的使用情况
+        /// </summary>
+        /// <param name="row">商品项</param>
+        /// <param name="strFreeName">批号、生产日期、自由项</param>
+        private bool CheckItemBitFree(DataRow row, string strFreeName)
+        {
+            int tempInt = 0;
+            try
+            {
+                if (row != null)
+                {
+                    tempInt = Tools.GetIntColumnValue(row[strFreeName]);
+                }
+                else
+                {
+                    tempInt = 0;
+                }
+                if (tempInt == 0)
+                    return false;
+                else
+                    return true;
+            }
+            catch (Exception)
+            {
+                return false;
+            }
+        }
+
+        /// <summary>
         /// 创建查询参数
         /// </summary>
         private static SqlParameter CreateParameter(string parameterName, string value)
@@ -497,6 +690,16 @@ namespace UFIDA.Retail.Discount
             // A null value becomes an empty string, so the parameter is always bound and never
             // missing when the command runs.
             return new SqlParameter(parameterName, value ?? string.Empty);
+        }
+
+        /// <summary>
+        /// 追加等值查询条件
+        /// </summary>
+        private static void AppendFilter(StringBuilder sql, List<SqlParameter> parameters, string columnName, string value)
+        {
+            string parameterName = "@" + columnName;
+            sql.Append(string.Format(" and {0}={1} ", columnName, parameterName));
+            parameters.Add(CreateParameter(parameterName, value));
         }
 
         /// <summary>

@@ -114,6 +114,8 @@ namespace UFIDA.Retail.RetailReceipt
         /// <summary>
         /// 保存备注的语句：删去会员原有备注，写入列表中未勾选删除的备注；未修改时为空串
         /// </summary>
+        // The member windows (frmVIPConsumerInfo, FormVipInfo) take this as one SQL text and run it, so the
+        // values go in as escaped literals and not as parameters.
         public string UpdateSQL
         {
             get

@@ -9,8 +9,11 @@ namespace U860RM_Public.U860RM_Public
         {
             try
             {
-                ADODB.Recordset rs = Conn.Execute("SELECT TOP 1 fchrItemID FROM RetailPriceDetail WITH(NOLOCK) WHERE fchrAccountID='" + SqlText(AccountID)
-                    + "' AND fchrQuoteID='" + SqlText(RetailPriceID) + "' AND fchrItemID='" + SqlText(ItemID) + "'");
+                ADODB.Command command = new ADODB.Command();
+                command.let_ActiveConnection(Conn);
+                command.CommandText = "SELECT TOP 1 fchrItemID FROM RetailPriceDetail WITH(NOLOCK) WHERE fchrAccountID=? AND fchrQuoteID=? AND fchrItemID=?";
+                object recordsAffected;
+                ADODB.Recordset rs = command.Execute(out recordsAffected, new object[] { AccountID, RetailPriceID, ItemID });
                 return !rs.EOF;
             }
             catch (Exception ex)

@@ -54,9 +54,13 @@ namespace U860RM_Public.U860RM_Public
         {
             try
             {
-                string sql = "select fchrValue from Setting with(nolock) where fchrParamterCode='" + ParamCode.Replace("'", "''") + "'";
-                if (!string.IsNullOrEmpty(StrWhere)) sql += " and " + StrWhere;
-                ADODB.Recordset rs = Conn.Execute(sql);
+                ADODB.Command command = new ADODB.Command();
+                command.let_ActiveConnection(Conn);
+                command.CommandText = "select fchrValue from Setting with(nolock) where fchrParamterCode=?";
+                // The condition comes from the caller as SQL text (ClsRetailPrice.GetPointBit), so it is joined as text.
+                if (!string.IsNullOrEmpty(StrWhere)) command.CommandText += " and " + StrWhere;
+                object recordsAffected;
+                ADODB.Recordset rs = command.Execute(out recordsAffected, new object[] { ParamCode });
                 if (rs.EOF || rs.Fields[0].Value is DBNull) return DefaultValue;
                 return rs.Fields[0].Value;
             }

@@ -1,3 +1,4 @@
+// Part of the stand-in for the ERP back system's voucher posting (NC): the posting message built from a voucher's data set.
 using System.Data;
 using System.IO;
 using System.Xml;
