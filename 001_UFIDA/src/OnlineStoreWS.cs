@@ -25,12 +25,3 @@ public class OnlineStoreWS : WebService
         }
     }
 }
-
-/// <summary>
-/// The same service under WsCore.asmx, which the store's card and gift-token screens test for.
-/// </summary>
-[WebService(Namespace = "http://tempuri.org/")]
-[WebServiceBinding(ConformsTo = WsiProfiles.BasicProfile1_1)]
-public class WsCore : OnlineStoreWS
-{
-}

@@ -172,9 +172,9 @@ namespace UFIDA.Retail.DataExchange.Front
 			}
 			catch (Exception ex)
 			{
-				Logger.WriteLine("PreDataExchange: " + ex.Message);
+				Logger.WriteLine("PreDataExchange: " + AnswerText(ex));
 				isContinue = false;
-				ShowMessageBox(string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0002, config.RemoteServer, ex.Message));
+				ShowMessageBox(string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0002, config.RemoteServer, AnswerText(ex)));
 				return false;
 			}
 			OutPut(null, UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0003, ImageStatus.Successed);
@@ -220,7 +220,7 @@ namespace UFIDA.Retail.DataExchange.Front
 			catch (Exception ex)
 			{
 				isContinue = false;
-				ShowMessageBox(string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0049, ex.Message));
+				ShowMessageBox(string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0049, AnswerText(ex)));
 				return false;
 			}
 		}
@@ -236,7 +236,7 @@ namespace UFIDA.Retail.DataExchange.Front
 			}
 			catch (Exception ex)
 			{
-				Logger.WriteLine("SyncDateTime: " + ex.Message);
+				Logger.WriteLine("SyncDateTime: " + AnswerText(ex));
 			}
 		}
 
@@ -286,9 +286,9 @@ namespace UFIDA.Retail.DataExchange.Front
 			}
 			catch (Exception ex)
 			{
-				Logger.WriteLine("GetAllDataItemList: " + ex.Message);
+				Logger.WriteLine("GetAllDataItemList: " + AnswerText(ex));
 				if (showMsg)
-					ShowMessageBox(string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0049, ex.Message));
+					ShowMessageBox(string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0049, AnswerText(ex)));
 				return null;
 			}
 			return items;
@@ -387,9 +387,9 @@ namespace UFIDA.Retail.DataExchange.Front
 			catch (Exception ex)
 			{
 				isContinue = false;
-				item.Message = ex.Message;
+				item.Message = AnswerText(ex);
 				SaveItemStatus(item, DataItemStatusType.Server_Download_Failed);
-				OutPut(item, string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0049, ex.Message), ImageStatus.Exclamation);
+				OutPut(item, string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0049, AnswerText(ex)), ImageStatus.Exclamation);
 				return;
 			}
 			if (data == null || data.Length == 0)
@@ -429,7 +429,7 @@ namespace UFIDA.Retail.DataExchange.Front
 			}
 			catch (Exception ex)
 			{
-				OutPut(item, ex.Message, ImageStatus.Exclamation);
+				OutPut(item, AnswerText(ex), ImageStatus.Exclamation);
 			}
 		}
 
@@ -438,7 +438,7 @@ namespace UFIDA.Retail.DataExchange.Front
 		/// replaces the table, an incremental one replaces the rows with the same key (first
 		/// column).
 		/// </summary>
-		private void ImportData(DataItemInfo item, byte[] data)
+		public void ImportData(DataItemInfo item, byte[] data)
 		{
 			SqlConnection conn = new SqlConnection(SysPara.ConnectionString);
 			SqlTransaction tran = null;
@@ -485,9 +485,9 @@ namespace UFIDA.Retail.DataExchange.Front
 					try { tran.Rollback(); } catch { }
 				}
 				Logger.WriteLine("ImportData " + item.Name + ": " + ex.ToString());
-				item.Message = ex.Message;
+				item.Message = AnswerText(ex);
 				SaveItemStatus(item, DataItemStatusType.DataItemErrorOfDataImport);
-				OutPut(item, string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0009, ex.Message), ImageStatus.Exclamation);
+				OutPut(item, string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0009, AnswerText(ex)), ImageStatus.Exclamation);
 			}
 			finally
 			{
@@ -518,7 +518,7 @@ namespace UFIDA.Retail.DataExchange.Front
 			}
 			catch (Exception ex)
 			{
-				sErr = ex.Message;
+				sErr = AnswerText(ex);
 				return 0;
 			}
 		}
@@ -538,11 +538,7 @@ namespace UFIDA.Retail.DataExchange.Front
 			try
 			{
 				OutPut(item, UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0010, ImageStatus.Information);
-				DataSet ds = new DataSet("NewDataSet");
-				if (!string.IsNullOrEmpty(item.Format))
-				{
-					SqlAccess.FillDataset(SysPara.ConnectionString, CommandType.Text, item.Format, ds, item.Name);
-				}
+				DataSet ds = ReadUploadData(item);
 				MemoryStream ms = new MemoryStream();
 				ds.WriteXml(ms, XmlWriteMode.WriteSchema);
 				byte[] data = ms.ToArray();
@@ -558,10 +554,21 @@ namespace UFIDA.Retail.DataExchange.Front
 			catch (Exception ex)
 			{
 				isContinue = false;
-				item.Message = ex.Message;
+				item.Message = AnswerText(ex);
 				SaveItemStatus(item, DataItemStatusType.DataItemErrorOfDataFile);
-				OutPut(item, string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0049, ex.Message), ImageStatus.Exclamation);
+				OutPut(item, string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0049, AnswerText(ex)), ImageStatus.Exclamation);
 			}
+		}
+
+		/// <summary>The rows of an upload item: those its query (Format) gives on the store database.</summary>
+		public DataSet ReadUploadData(DataItemInfo item)
+		{
+			DataSet ds = new DataSet("NewDataSet");
+			if (!string.IsNullOrEmpty(item.Format))
+			{
+				SqlAccess.FillDataset(SysPara.ConnectionString, CommandType.Text, item.Format, ds, item.Name);
+			}
+			return ds;
 		}
 
 		/// <summary>Asks whether the head office has taken an uploaded item ("OK" when it has).</summary>
@@ -590,7 +597,7 @@ namespace UFIDA.Retail.DataExchange.Front
 			{
 				waitList.Remove(item);
 				isContinue = false;
-				OutPut(item, string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0049, ex.Message), ImageStatus.Exclamation);
+				OutPut(item, string.Format(UFIDA_Retail_DataExchange_Front.RES_STR_INFO_0049, AnswerText(ex)), ImageStatus.Exclamation);
 			}
 		}
 
@@ -612,6 +619,21 @@ namespace UFIDA.Retail.DataExchange.Front
 		}
 
 		#endregion
+
+		/// <summary>
+		/// The text of the head office's answer: of a SOAP fault, its message without the
+		/// server's exception type and stack trace.
+		/// </summary>
+		public static string AnswerText(Exception ex)
+		{
+			if (!(ex is System.Web.Services.Protocols.SoapException))
+				return ex.Message;
+			string text = System.Text.RegularExpressions.Regex.Split(ex.Message, @"\r?\n\s+at ")[0];
+			int inner = text.LastIndexOf("---> ");
+			if (inner >= 0)
+				text = text.Substring(inner + 5);
+			return System.Text.RegularExpressions.Regex.Replace(text, @"^[\w.]+Exception: ", "").Trim();
+		}
 
 		private static byte[] Compress(byte[] data)
 		{

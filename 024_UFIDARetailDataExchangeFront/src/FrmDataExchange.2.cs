@@ -1601,6 +1601,7 @@ namespace UFIDA.Retail.DataExchange.Front
             // The tab is found by the window title.
             if (this.ParentForm is IMainWindow)
                 ((IMainWindow)this.ParentForm).CloseTabPage(this.Text);
+            this.Close();
         }
 
         private void btnAuto_EnabledChanged(object sender, EventArgs e)
