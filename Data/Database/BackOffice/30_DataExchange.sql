@@ -80,6 +80,12 @@ CREATE TABLE SettleStyle (
 GO
 IF COL_LENGTH('Item', 'fchrItemTypeID') IS NULL ALTER TABLE Item ADD fchrItemTypeID varchar(50) NULL
 GO
+IF COL_LENGTH('Item', 'fchrBarCode') IS NULL ALTER TABLE Item ADD fchrBarCode varchar(40) NULL
+GO
+IF COL_LENGTH('Item', 'fchrUnitName') IS NULL ALTER TABLE Item ADD fchrUnitName nvarchar(20) NULL
+GO
+IF COL_LENGTH('Item', 'fchrSpec') IS NULL ALTER TABLE Item ADD fchrSpec nvarchar(100) NULL
+GO
 IF COL_LENGTH('Item', 'flotQuotePrice') IS NULL ALTER TABLE Item ADD flotQuotePrice float NOT NULL DEFAULT 0
 GO
 IF COL_LENGTH('Item', 'fbitNoUsed') IS NULL ALTER TABLE Item ADD fbitNoUsed bit NOT NULL DEFAULT 0
@@ -149,9 +155,9 @@ INSERT INTO DataItemSchema (id, name, title, accessmode, tablename, keycolumn, c
 ('6D0B2C1E-3A51-4C7E-9B0A-1F2E3D4C5B01', 'StoreDefineInfo', N'门店信息', 'Download', 'StoreDefine', NULL, 'false',
  'SELECT fchrStoreDefineID, fchrStoreCode, fchrStoreName, fchrWarehouseID FROM StoreDefine WHERE fchrStoreDefineID = @StoreID', 1),
 ('6D0B2C1E-3A51-4C7E-9B0A-1F2E3D4C5B02', 'ItemType', N'商品分类', 'Download', 'ItemType', NULL, 'false',
- 'SELECT fchrItemTypeID, fchrItemType AS fchrItemTypeCode, fchrItemTypeName AS fchrItemType FROM ItemType WHERE fchrAccountID = @AccountID', 2),
+ 'SELECT fchrItemTypeID, fchrItemType AS fchrItemTypeCode, fchrItemType, fchrItemTypeName FROM ItemType WHERE fchrAccountID = @AccountID', 2),
 ('6D0B2C1E-3A51-4C7E-9B0A-1F2E3D4C5B03', 'Item', N'商品档案', 'Download', 'Item', NULL, 'false',
- 'SELECT fchrItemID, fchrItemCode, fchrItemName, fchrItemTypeID, flotQuotePrice, fbitNoUsed FROM Item WHERE fchrAccountID = @AccountID', 3),
+ 'SELECT fchrItemID, fchrItemCode, fchrItemName, fchrBarCode, fchrUnitName, fchrSpec, fchrItemTypeID, flotQuotePrice, fbitNoUsed FROM Item WHERE fchrAccountID = @AccountID', 3),
 ('6D0B2C1E-3A51-4C7E-9B0A-1F2E3D4C5B04', 'Employee', N'职员档案', 'Download', 'Employee', NULL, 'false',
  'SELECT fchrEmployeeID, fchrEmployeeCode, fchrEmployeeName, fchrDepartmentID, fbitNoUsed FROM Employee WHERE fchrAccountID = @AccountID AND (fchrStoreDefineID IS NULL OR fchrStoreDefineID = @StoreID)', 4),
 ('6D0B2C1E-3A51-4C7E-9B0A-1F2E3D4C5B05', 'SettleStyle', N'结算方式', 'Download', 'SettleStyle', NULL, 'false',
