@@ -81,6 +81,49 @@ namespace UFIDA.Retail.ControlPanel.Tests
             }
         }
 
+        // The registration of the web server page (the stores of the account at the head office) reaches the
+        // head office's exchange server, whose licence read refuses it: the wizard shows that refusal.
+        [Fact]
+        public void StoreRegistrationEndsInTheLicenceRefusal()
+        {
+            List<string> boxes = new List<string>();
+            FrmConfigurationWizzard wizard = new FrmConfigurationWizzard();
+            Timer timer = new Timer();
+            timer.Interval = 50;
+            timer.Tick += delegate
+            {
+                foreach (Form form in Application.OpenForms)
+                {
+                    if (form.GetType().Name == "MessageBoxForm")
+                    {
+                        boxes.Add((string)form.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(form));
+                        form.DialogResult = DialogResult.OK;
+                        return;
+                    }
+                }
+            };
+            wizard.Shown += delegate
+            {
+                Next(wizard);
+                ((CheckBox)Find(wizard, "checkBoxSSPI")).Checked = false;
+                Set(wizard, "txtDatabaseServer", "127.0.0.1,1433");
+                Set(wizard, "txtDatabaseName", "RetailStore");
+                Set(wizard, "txtDatabaseUserName", "sa");
+                Set(wizard, "txtDatabasePassword", "RetailPos1");
+                Next(wizard);
+                Set(wizard, "txtWebServerAddress", "127.0.0.1");
+                Set(wizard, "txtWebServerPort", "8080");
+                Set(wizard, "txtSysUserName", "demo");
+                Set(wizard, "txtSysPasword", "demo");
+                ((Button)Find(wizard, "btnSelStore")).PerformClick();
+                wizard.Close();
+            };
+            timer.Start();
+            wizard.ShowDialog();
+            timer.Dispose();
+            Assert.Equal(new[] { "未找到加密狗监听服务。" }, boxes.ToArray());
+        }
+
         private static Control Find(Form wizard, string name)
         {
             return wizard.Controls.Find(name, true)[0];
