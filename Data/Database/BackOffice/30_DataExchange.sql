@@ -175,3 +175,17 @@ INSERT INTO DataItemSchema (id, name, title, accessmode, tablename, keycolumn, c
 ('6D0B2C1E-3A51-4C7E-9B0A-1F2E3D4C5B15', 'StoreStocks', N'门店库存上传', 'Upload', 'StoreStocks', NULL, 'false',
  'SELECT fchrItemID, fchrFree1, fchrFree2, fchrPosID AS fchrPosition, flotQuantity FROM ItemStocks', 15)
 GO
+-- The template database beside the head office's, which the exchange server's settings name
+-- (ServerConfig.GetDataBaseConnectionString): the stores' own back-office databases.
+IF DB_ID('U8DRP_DataBase') IS NULL
+    CREATE DATABASE U8DRP_DataBase
+GO
+IF OBJECT_ID('U8DRP_DataBase..Sys_StoreDataBase') IS NULL
+    CREATE TABLE U8DRP_DataBase..Sys_StoreDataBase (
+        fchrStoreDefineID varchar(50) NOT NULL,
+        fchrServerName varchar(100) NULL,
+        fchrDatabaseName varchar(100) NULL,
+        fchrDBuserName varchar(100) NULL,
+        fchrDBpassword varchar(100) NULL
+    )
+GO
