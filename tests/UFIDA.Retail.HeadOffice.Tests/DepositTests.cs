@@ -10,6 +10,12 @@ namespace UFIDA.Retail.HeadOffice.Tests
     {
         private readonly string depositID = Guid.NewGuid().ToString();
 
+        /// <summary>The store's settings (HeadOffice's) are in place before the first call, whichever class runs first.</summary>
+        public DepositTests()
+        {
+            System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(typeof(HeadOffice).TypeHandle);
+        }
+
         public void Dispose()
         {
             HeadOffice.Execute("DELETE FROM DepositVouchDetail WHERE fchrDepositID = @id", "@id", depositID);
