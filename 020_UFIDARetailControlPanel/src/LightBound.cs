@@ -82,8 +82,11 @@ namespace UFIDA.Retail.ControlPanel
             rowBorderPicture.TabStop = false;
             rowBorderPicture.Visible = true;
             form.Controls.Add(rowBorderPicture);
-            // Brings the frame above the row controls so the border is drawn on top.
+            // The frame goes above the other controls and the row above the frame: under Mono a
+            // control's Region clips only its painting, not its window, so a frame on top would
+            // hide the row through its cut-out middle and take the row's clicks.
             rowBorderPicture.BringToFront();
+            row.BringToFront();
             row.RowLogoHight();
         }
 

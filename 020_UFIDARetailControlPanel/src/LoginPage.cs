@@ -245,7 +245,7 @@ namespace UFIDA.Retail.ControlPanel
                 //密码已经过期，或者密码为空需要先修改密码
                 if (_bExpired || _bFirst)
                 {
-                    string strError = _bExpired ? UFIDA_Retail_ControlPanel.RES_STR_INFO_0053 : UFIDA_Retail_ControlPanel.RES_STR_INFO_0054;
+                    string strError = _bExpired ? UFIDA_Retail_ControlPanel.RES_STR_INFO_0053 : UFIDA_Retail_ControlPanel.RES_STR_INFO_0053;
                     RetailMessageBox.ShowWarningOld(strError);
                     ChangePwd(true);
                     _bExpired = false;
@@ -369,7 +369,7 @@ namespace UFIDA.Retail.ControlPanel
             }
             else
             {
-                sError = UFIDA_Retail_ControlPanel.RES_STR_INFO_0005;
+                sError = UFIDA_Retail_ControlPanel.RES_STR_INFO_0060;
                 RowPassword.SetText(string.Empty);
                 return false;
             }

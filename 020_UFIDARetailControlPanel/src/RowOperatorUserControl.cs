@@ -54,6 +54,10 @@ namespace UFIDA.Retail.ControlPanel {
 
     public  override void LoadRow(RowTypeState state, LanguageType language) {
       base.LoadRow(state, language);
+      // LoadRow gives the row its size. Where the font scales the designer layout (under Mono),
+      // that size shrinks the anchored name field but not the tick box's position, so the width
+      // the constructor set is set again.
+      SetRowNameWidth(RowCheck.Location.X - 12 - RowName.Location.X);
       // Each call adds another handler. Loading the row twice would toggle the box twice per click
       // and leave it unchanged.
       RowCheck.MouseClick += new MouseEventHandler(RowCheck_MouseClick);

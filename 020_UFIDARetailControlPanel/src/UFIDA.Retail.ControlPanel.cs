@@ -1097,7 +1097,7 @@ namespace UFIDA.Retail.ControlPanel
 			StatusBarManager.ShowOperator(Tools.GetStringSysPara("操作员名称"));
 			StatusBarManager.ShowSquad(Tools.GetStringSysPara("班次名称"));
 			tmr_Clock.Enabled = true;
-			aboutToolStripMenuItem.Text = string.Format(UFIDA_Retail_ControlPanel.RES_STR_INFO_0030, ProductInformation.Title);
+			aboutToolStripMenuItem.Text = string.Format(UFIDA_Retail_ControlPanel.RES_STR_INFO_0020, ProductInformation.Title);
 		}
 
 		private bool ExitSystem()
@@ -2125,7 +2125,7 @@ namespace UFIDA.Retail.ControlPanel
 				e.Cancel = true;
 				return;
 			}
-			if (DialogResult.No == RetailMessageBox.ShowQuestion(UFIDA_Retail_ControlPanel.RES_STR_INFO_0039))
+			if (DialogResult.No == RetailMessageBox.ShowQuestion(UFIDA_Retail_ControlPanel.RES_STR_INFO_0019))
 			{
 				e.Cancel = true;
 				return;
@@ -2354,7 +2354,16 @@ namespace UFIDA.Retail.ControlPanel
 
 		private void databaseRestoreToolStripMenuItem_Click(object sender, System.EventArgs e)
 		{
-			new FrmDatabaseRestore(this).ShowDialog();
+			// The restored database takes effect at a restart, made once the dialog is closed and disposed.
+			DialogResult result;
+			using (FrmDatabaseRestore restore = new FrmDatabaseRestore())
+			{
+				result = restore.ShowDialog();
+			}
+			if (result == DialogResult.OK)
+			{
+				Restart();
+			}
 		}
 
 		private void toolStripButton1_Click(object sender, System.EventArgs e)

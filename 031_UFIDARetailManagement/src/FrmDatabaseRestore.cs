@@ -5,18 +5,16 @@ using System.IO;
 using System.Windows.Forms;
 using System.Xml;
 using UFIDA.Retail.Common;
-using UFIDA.Retail.Interfaces;
 using UFIDA.Retail.Utility;
 
 namespace UFIDA.Retail.Management
 {
     /// <summary>
-    /// 数据库恢复：从备份索引中的一个备份（或选定的备份文件）恢复门店数据库，然后重新启动程序。
+    /// 数据库恢复：从备份索引中的一个备份（或选定的备份文件）恢复门店数据库；恢复成功时对话框返回 OK，
+    /// 由打开它的主窗口在对话框关闭后重新启动程序。
     /// </summary>
     public class FrmDatabaseRestore : Form
     {
-        private readonly IMainWindow mainWindow;
-
         private Label label1;
         private ListView listViewBackup;
         private ColumnHeader columnHeaderBackupName;
@@ -29,9 +27,8 @@ namespace UFIDA.Retail.Management
         private Button btnCancel;
         private OpenFileDialog openFileDialogRestore;
 
-        public FrmDatabaseRestore(IMainWindow mainWindow)
+        public FrmDatabaseRestore()
         {
-            this.mainWindow = mainWindow;
             InitializeComponent();
             ApplyUIText();
             LoadBackups();
@@ -245,10 +242,6 @@ namespace UFIDA.Retail.Management
             RetailMessageBox.ShowInformation(UFIDA_Retail_Management.RES_STR_INFO_0009);
             this.DialogResult = DialogResult.OK;
             this.Close();
-            if (this.mainWindow != null)
-            {
-                this.mainWindow.Restart();
-            }
         }
     }
 }

@@ -253,7 +253,7 @@ namespace UFIDA.Retail.Management
         private static void AddCheck(GroupBox box, CheckBox check, string text, int left, int top)
         {
             check.Location = new Point(left, top);
-            check.Size = new Size(140, 20);
+            check.AutoSize = true;
             check.Text = text;
             box.Controls.Add(check);
         }

@@ -53,7 +53,7 @@ namespace UFIDA.Retail.Management.Tests
                     Dialogs.Field<ListView>(form, "listViewBackup").Items[0].Selected = true;
                     Dialogs.Field<Button>(form, "btnRestore").PerformClick();
                 });
-                new FrmDatabaseRestore(null).ShowDialog();
+                new FrmDatabaseRestore().ShowDialog();
 
                 Assert.True(1 == Convert.ToInt32(Store.ScalarIn(Database, "SELECT COUNT(*) FROM Kept")), string.Join(" | ", dialogs.Messages.ToArray()));
             }

@@ -326,6 +326,10 @@ namespace SqlServerStandIn.Engine
                     return TypeOf(c.DataType);
                 case FunctionCall f when f.FunctionName.Value.Equals("ISNULL", StringComparison.OrdinalIgnoreCase) && f.Parameters.Count > 0:
                     return TypeHint(f.Parameters[0]);
+                case SearchedCaseExpression c:
+                    return CaseHint(c.WhenClauses.Select(w => w.ThenExpression), c.ElseExpression);
+                case SimpleCaseExpression c:
+                    return CaseHint(c.WhenClauses.Select(w => w.ThenExpression), c.ElseExpression);
                 case ColumnReferenceExpression c when c.MultiPartIdentifier != null && fromTables != null && c.ColumnType == ColumnType.Regular:
                     {
                         var ids = c.MultiPartIdentifier.Identifiers;
@@ -338,6 +342,13 @@ namespace SqlServerStandIn.Engine
                 default:
                     return null;
             }
+        }
+
+        /// <summary>A CASE has the type of its results where they all have one (a NULL result takes any type).</summary>
+        private SqlType CaseHint(IEnumerable<ScalarExpression> results, ScalarExpression otherwise)
+        {
+            var hints = results.Concat(new[] { otherwise }).Where(r => r != null && !(r is NullLiteral)).Select(TypeHint).ToList();
+            return hints.Count > 0 && hints.All(h => h != null && h.ToString() == hints[0].ToString()) ? hints[0] : null;
         }
 
         private static bool IsLengthlessString(DataTypeReference d)
