@@ -62,8 +62,18 @@ namespace UFIDA.Retail.ControlPanel.Tests
             });
             program.SetApartmentState(ApartmentState.STA);
             program.IsBackground = true;
-            program.Start();
-            program.Join(timeout);
+            // The program runs in bin/, as the README starts it and as its own restart starts it again.
+            string folder = Environment.CurrentDirectory;
+            Environment.CurrentDirectory = bin;
+            try
+            {
+                program.Start();
+                program.Join(timeout);
+            }
+            finally
+            {
+                Environment.CurrentDirectory = folder;
+            }
             driver.Stop();
             return driver;
         }

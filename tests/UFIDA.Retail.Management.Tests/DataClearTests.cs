@@ -60,3 +60,56 @@ namespace UFIDA.Retail.Management.Tests
         }
     }
 }
+
+namespace UFIDA.Retail.Management.Tests
+{
+    /// <summary>
+    /// 数据清理及初始化 › 系统初始化 (frmDataMgmt, without the backup before it): the tables that the shipped
+    /// BaseTableConfig.xml names keep their rows, every other table is emptied and the data status is reset.
+    /// It runs on a database of its own, so that the store's database stays as it is for other tests.
+    /// </summary>
+    public class SystemInitializationTests : IDisposable
+    {
+        private const string Database = "MgmtInitTest";
+
+        public SystemInitializationTests()
+        {
+            Store.ExecuteIn("master", "IF DB_ID('" + Database + "') IS NOT NULL DROP DATABASE " + Database);
+            Store.ExecuteIn("master", "CREATE DATABASE " + Database);
+            Store.ExecuteIn(Database, "CREATE TABLE Setting (fchrCode varchar(40) NOT NULL PRIMARY KEY, fchrValue nvarchar(200) NULL)");
+            Store.ExecuteIn(Database, "INSERT INTO Setting (fchrCode, fchrValue) VALUES ('DataStatus', '1'), ('LastSysInitDateTime', NULL)");
+            Store.ExecuteIn(Database, "CREATE TABLE Operator (fchrLoginName varchar(40) NOT NULL PRIMARY KEY)");
+            Store.ExecuteIn(Database, "INSERT INTO Operator (fchrLoginName) VALUES ('SYSTEM')");
+            Store.ExecuteIn(Database, "CREATE TABLE InOutVouch (fchrInOutVouchID varchar(40) NOT NULL PRIMARY KEY)");
+            Store.ExecuteIn(Database, "INSERT INTO InOutVouch (fchrInOutVouchID) VALUES ('voucher')");
+            Store.Use(Database);
+        }
+
+        public void Dispose()
+        {
+            System.Data.SqlClient.SqlConnection.ClearAllPools();
+            Store.ExecuteIn("master", "IF DB_ID('" + Database + "') IS NOT NULL DROP DATABASE " + Database);
+            Store.Use("RetailStore");
+        }
+
+        [Fact]
+        public void InitializationKeepsTheBaseTablesAndEmptiesTheOthers()
+        {
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("frmDataMgmt", delegate(Form form)
+                {
+                    Dialogs.Field<CheckBox>(form, "checkBoxAutoBackupDatabase").Checked = false;
+                    Dialogs.Field<Button>(form, "btn_SysInit").PerformClick();
+                    form.Close();
+                });
+                new frmDataMgmt().ShowDialog();
+
+                string messages = string.Join(" | ", dialogs.Messages.ToArray());
+                Assert.True(0 == Convert.ToInt32(Store.ScalarIn(Database, "SELECT COUNT(*) FROM InOutVouch")), messages);
+                Assert.Equal(1, Convert.ToInt32(Store.ScalarIn(Database, "SELECT COUNT(*) FROM Operator")));
+                Assert.Equal("0", Store.ScalarIn(Database, "SELECT fchrValue FROM Setting WHERE fchrCode = 'DataStatus'"));
+            }
+        }
+    }
+}

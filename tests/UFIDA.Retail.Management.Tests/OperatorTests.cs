@@ -7,8 +7,8 @@ using Xunit;
 namespace UFIDA.Retail.Management.Tests
 {
     /// <summary>
-    /// 操作员管理 (frmOperators): an operator added through frmEditOperator is listed, and is stored
-    /// enabled with its password encrypted by its own salt, as the login reads it back.
+    /// 操作员管理 (frmOperators): an operator added through frmEditOperator is listed as enabled, and is
+    /// stored enabled with its password encrypted by its own salt, as the login reads it back.
     /// </summary>
     public class OperatorTests : IDisposable
     {
@@ -42,7 +42,10 @@ namespace UFIDA.Retail.Management.Tests
                 Dialogs.Field<Button>(list, "btnAdd").PerformClick();
 
                 DataTable shown = Dialogs.Field<DataTable>(list, "dtOperator");
-                Assert.True(shown.Select("fchrLoginName = '" + login + "'").Length == 1, string.Join(" | ", dialogs.Messages.ToArray()));
+                DataRow[] rows = shown.Select("fchrLoginName = '" + login + "'");
+                Assert.True(rows.Length == 1, string.Join(" | ", dialogs.Messages.ToArray()));
+                // The list's 是否启用 column is a CASE of bits, which its check box column shows as a bool.
+                Assert.Equal(true, rows[0]["fbitEnableOper"]);
             }
             list.Close();
 
