@@ -78,6 +78,18 @@ namespace UFIDA.Retail.Management
             }
             //加载数据
             LoadData();
+            // Mono's check box column draws the first row from an edit state that it sets only when the
+            // current cell has entered the column, so the shown list's current cell passes once through
+            // both check box columns.
+            this.Load += delegate
+            {
+                if (this.dtOperator != null && this.dtOperator.Rows.Count > 0)
+                {
+                    this.dgData.CurrentCell = new DataGridCell(0, 2);
+                    this.dgData.CurrentCell = new DataGridCell(0, 3);
+                    this.dgData.CurrentCell = new DataGridCell(0, 0);
+                }
+            };
         }
 
         /// <summary>
