@@ -813,23 +813,26 @@ namespace UFIDA.Retail.RetailReceipt
                     // The weight is rounded to the quantity format first, so the row and uc3 show
                     // the same value.
                     item.ItemRow["flotQuantity"] = Tools.GetDblColumnValue((0 - Tools.ConvertToDouble(e.Net)).ToString(SysPara.FormatQuantity()));
-                    uc3.ControlValue = Tools.GetDblColumnValue((0 - Tools.ConvertToDouble(e.Net)).ToString(SysPara.FormatQuantity())).ToString(SysPara.FormatQuantity());
+                    if (uc3 != null)
+                    {
+                        uc3.ControlValue = Tools.GetDblColumnValue((0 - Tools.ConvertToDouble(e.Net)).ToString(SysPara.FormatQuantity())).ToString(SysPara.FormatQuantity());
+                    }
                 }
                 else
                 {
                     item.ItemRow["flotQuantity"] = Tools.GetDblColumnValue(Tools.ConvertToDouble(e.Net).ToString(SysPara.FormatQuantity()));
-                    uc3.ControlValue = Tools.GetDblColumnValue(Tools.ConvertToDouble(e.Net).ToString(SysPara.FormatQuantity())).ToString(SysPara.FormatQuantity());
+                    if (uc3 != null)
+                    {
+                        uc3.ControlValue = Tools.GetDblColumnValue(Tools.ConvertToDouble(e.Net).ToString(SysPara.FormatQuantity())).ToString(SysPara.FormatQuantity());
+                    }
                 }
                 if (SysPara.GetBoolean("weighAutoChangeRow") && ItemData.Columns.Contains("fbitReadDigitalScale"))
                 {
                     item.ItemRow["fbitReadDigitalScale"] = "1";
                 }
-                // Amount is quantity times the discounted unit price before item discounts are
-                // applied again, e.g. 1.250 x 8.00 = 10.00.
-                item.FactSellMoney = item.Quantity * item.DisUnitPrice;
-                ItemData.Update(item, RowIndex);
-                EffaceMoney effaceMoney = new EffaceMoney();
-                effaceMoney.ItemDiscountFor(ref item);
+                // The line is recomputed as the quantity key does: amount is quantity times the
+                // discounted unit price (1.250 x 8.00 = 10.00), then the discounts and rounding.
+                new ModifyQuantity().ModifyQuantityDirectly(ref item, ref objMdlDisInfo, item.Quantity, item.Quantity);
                 SetStateDiplayTotal();
                 ShowDisplay(0);
                 //焦点定在最后一行上

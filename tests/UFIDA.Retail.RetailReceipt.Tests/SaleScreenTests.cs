@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
+using System.Diagnostics;
 using System.Globalization;
 using System.Linq;
 using System.IO;
@@ -98,6 +99,48 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             UControlShowTextNew totals = (UControlShowTextNew)screen.Controls.Find("ucRetailInfo", true)[0];
             Assert.Equal(4d, totals.Quantity);
             Assert.Equal(22.1, Math.Round(totals.Money, 2));
+        }
+
+        /// <summary>
+        /// A weighed item with 1.25 kg on the stand-in scale: the screen, on a page of the main window's tab
+        /// control, connects to the scale when its page is shown; the line takes the weight and its amount
+        /// (1.25 x 8.00), and the sale is saved so.
+        /// </summary>
+        [Fact]
+        public void AWeighedItemIsSoldByTheScalesWeight()
+        {
+            string item = AddItem("6939000000103", "T039W", "测试称重品", 8);
+            AddStock(item, 10);
+            string port = Path.Combine(Environment.CurrentDirectory, "COM1");
+            Process scale = Process.Start(new ProcessStartInfo("bash", string.Format("\"{0}\" \"{1}\" 1.25", Path.Combine(Root, "stubs", "SerialScale", "scale"), port)) { UseShellExecute = false });
+            try
+            {
+                for (int i = 0; i < 50 && !File.Exists(port); i++)
+                {
+                    System.Threading.Thread.Sleep(100);
+                }
+                screen = (FormRetail)OpenFromMenu("0101");
+                Crownwood.DotNetMagic.Controls.TabControl tabs = new Crownwood.DotNetMagic.Controls.TabControl { Dock = DockStyle.Fill };
+                mainWindow.Controls.Add(tabs);
+                mainWindow.Show();
+                tabs.TabPages.Add(new Crownwood.DotNetMagic.Controls.TabPage("零售单", screen, false));
+                Scan("6939000000103");
+                for (int i = 0; i < 50 && Convert.ToDouble(screen.ItemData.Rows[0]["flotQuantity"]) != 1.25; i++)
+                {
+                    Dialogs.Pump(100);
+                }
+                Assert.Equal(1.25, Convert.ToDouble(screen.ItemData.Rows[0]["flotQuantity"]));
+                Assert.Equal(10.0, Convert.ToDouble(screen.ItemData.Rows[0]["flotMoney"]), 2);
+            }
+            finally
+            {
+                Process.Start("kill", scale.Id.ToString()).WaitForExit();
+                scale.WaitForExit();
+            }
+            Pay(Keys.F2, "10");
+            DataRow line = Query("SELECT flotQuantity, flotMoney FROM RetailVouchDetail WHERE fchrRetailVouchID = @p0", SaleOf(item)["fchrRetailVouchID"]).Rows[0];
+            Assert.Equal(1.25, Convert.ToDouble(line["flotQuantity"]));
+            Assert.Equal(10.0, Convert.ToDouble(line["flotMoney"]), 2);
         }
 
         /// <summary>

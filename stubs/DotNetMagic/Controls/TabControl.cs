@@ -6,6 +6,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
+using System.Reflection;
 using System.Windows.Forms;
 using Crownwood.DotNetMagic.Common;
 
@@ -115,10 +116,23 @@ namespace Crownwood.DotNetMagic.Controls
                 _selected.BringToFront();
                 EnsureTabVisible(_pages.IndexOf(value));
                 Invalidate();
+                // A form on a page is deactivated when its page is left and activated when its
+                // page is shown, as a top-level form is when its window loses or gains the focus.
+                RaiseOnForm(old, "OnDeactivate");
+                RaiseOnForm(_selected, "OnActivated");
                 if (SelectionChanged != null)
                 {
                     SelectionChanged(this, old, _selected);
                 }
+            }
+        }
+
+        private static void RaiseOnForm(TabPage page, string method)
+        {
+            Form form = page == null ? null : page.Control as Form;
+            if (form != null)
+            {
+                typeof(Form).GetMethod(method, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(form, new object[] { EventArgs.Empty });
             }
         }
 
