@@ -9,8 +9,11 @@
 // message to the window's WndProc on the window's thread, and answers once it is handled, as
 // SendMessage does.
 //
-// Global input hooks and SendInput have nothing to attach to here: SetWindowsHookEx returns a handle
-// that never calls back, and SendInput accepts the input without typing it anywhere.
+// Global input hooks have nothing to attach to here: SetWindowsHookEx returns a handle that never
+// calls back. SendInput types its keys under X with the XTest extension (Debian's libXtst), into the
+// window that has the X input focus. Clicking the touch keyboard gives its own window that focus,
+// which a keyboard on Windows never takes; so this process watches the focus, and its keys go to the
+// window of another process that held the focus last.
 using System;
 using System.Collections;
 using System.Diagnostics;
@@ -74,9 +77,34 @@ namespace User32StandIn
             return true;
         }
 
-        public static uint SendInput(uint nInputs)
+        /// <summary>
+        /// Types the keys (Windows virtual-key codes, each pressed or released) into the focused
+        /// window; returns how many were typed, 0 when there is no X display.
+        /// </summary>
+        public static uint SendInput(short[] virtualKeys, bool[] keyUps)
         {
-            return nInputs;
+            lock (xLock)
+            {
+                if (!OpenDisplay())
+                {
+                    return 0;
+                }
+                if (IsOwnWindow(FocusedWindow()) && lastForeignFocus != IntPtr.Zero)
+                {
+                    XSetInputFocus(display, lastForeignFocus, RevertToParent, IntPtr.Zero);
+                }
+                uint typed = 0;
+                for (int i = 0; i < virtualKeys.Length; i++)
+                {
+                    byte keycode = XKeysymToKeycode(display, new IntPtr(KeySym(virtualKeys[i])));
+                    if (keycode != 0 && XTestFakeKeyEvent(display, keycode, keyUps[i] ? 0 : 1, IntPtr.Zero) != 0)
+                    {
+                        typed++;
+                    }
+                }
+                XFlush(display);
+                return typed;
+            }
         }
 
         /// <summary>
@@ -96,6 +124,173 @@ namespace User32StandIn
             Form form = Control.FromHandle(hWnd) as Form;
             return form == null || form.Owner == null ? IntPtr.Zero : form.Owner.Handle;
         }
+
+        #region X 键盘输入
+        private const int RevertToParent = 2;
+        private const long PointerRoot = 1;
+        private static readonly object xLock = new object();
+        private static IntPtr display;
+        private static IntPtr lastForeignFocus;
+
+        [DllImport("libX11.so.6")]
+        private static extern IntPtr XOpenDisplay(string name);
+
+        [DllImport("libX11.so.6")]
+        private static extern int XGetInputFocus(IntPtr display, out IntPtr focus, out int revertTo);
+
+        [DllImport("libX11.so.6")]
+        private static extern int XSetInputFocus(IntPtr display, IntPtr focus, int revertTo, IntPtr time);
+
+        [DllImport("libX11.so.6")]
+        private static extern IntPtr XDefaultRootWindow(IntPtr display);
+
+        [DllImport("libX11.so.6")]
+        private static extern bool XQueryPointer(IntPtr display, IntPtr window, out IntPtr root, out IntPtr child, out int rootX, out int rootY, out int x, out int y, out uint mask);
+
+        [DllImport("libX11.so.6")]
+        private static extern byte XKeysymToKeycode(IntPtr display, IntPtr keysym);
+
+        [DllImport("libX11.so.6")]
+        private static extern int XFlush(IntPtr display);
+
+        [DllImport("libXtst.so.6")]
+        private static extern int XTestFakeKeyEvent(IntPtr display, uint keycode, int isPress, IntPtr delay);
+
+        /// <summary>
+        /// Opens this process's own connection to the display once, and starts watching which window
+        /// of another process has the input focus.
+        /// </summary>
+        private static bool OpenDisplay()
+        {
+            if (display != IntPtr.Zero)
+            {
+                return true;
+            }
+            try
+            {
+                display = XOpenDisplay(null);
+            }
+            catch (DllNotFoundException)
+            {
+                return false;
+            }
+            if (display == IntPtr.Zero)
+            {
+                return false;
+            }
+            Thread watcher = new Thread(WatchFocus);
+            watcher.IsBackground = true;
+            watcher.Name = "user32 stand-in focus";
+            watcher.Start();
+            return true;
+        }
+
+        private static void WatchFocus()
+        {
+            while (true)
+            {
+                lock (xLock)
+                {
+                    IntPtr focus = FocusedWindow();
+                    if (focus != IntPtr.Zero && !IsOwnWindow(focus))
+                    {
+                        lastForeignFocus = focus;
+                    }
+                }
+                Thread.Sleep(50);
+            }
+        }
+
+        /// <summary>
+        /// The window that keys go to: the focus window, or with the focus following the pointer
+        /// (no window manager sets one) the top-level window under the pointer; zero when none.
+        /// </summary>
+        private static IntPtr FocusedWindow()
+        {
+            IntPtr focus;
+            int revert;
+            XGetInputFocus(display, out focus, out revert);
+            if ((long)focus == PointerRoot)
+            {
+                IntPtr root, child;
+                int rootX, rootY, x, y;
+                uint mask;
+                XQueryPointer(display, XDefaultRootWindow(display), out root, out child, out rootX, out rootY, out x, out y, out mask);
+                focus = child;
+            }
+            return (long)focus > PointerRoot ? focus : IntPtr.Zero;
+        }
+
+        /// <summary>A window of this process (Mono's handles are its X windows).</summary>
+        private static bool IsOwnWindow(IntPtr window)
+        {
+            return (long)window > 1 && Control.FromChildHandle(window) != null;
+        }
+
+        /// <summary>
+        /// The X keysym of a Windows virtual-key code. Letters and top-row digits are their own
+        /// characters; the keypad's digits and signs type the same characters as the main keys.
+        /// </summary>
+        private static int KeySym(short vk)
+        {
+            if ((vk >= 0x30 && vk <= 0x39) || (vk >= 0x41 && vk <= 0x5A) || vk == 0x20)
+            {
+                return vk;
+            }
+            if (vk >= 0x60 && vk <= 0x69)
+            {
+                return '0' + vk - 0x60;
+            }
+            if (vk >= 0x70 && vk <= 0x7B)
+            {
+                return 0xFFBE + vk - 0x70;
+            }
+            switch (vk)
+            {
+                case 0x08: return 0xFF08;   // Back
+                case 0x09: return 0xFF09;   // Tab
+                case 0x0D: return 0xFF0D;   // Return
+                case 0x10: return 0xFFE1;   // Shift
+                case 0x11: return 0xFFE3;   // Control
+                case 0x12: return 0xFFE9;   // Alt
+                case 0x13: return 0xFF13;   // Pause
+                case 0x14: return 0xFFE5;   // Caps Lock
+                case 0x1B: return 0xFF1B;   // Escape
+                case 0x21: return 0xFF55;   // Page Up
+                case 0x22: return 0xFF56;   // Page Down
+                case 0x23: return 0xFF57;   // End
+                case 0x24: return 0xFF50;   // Home
+                case 0x25: return 0xFF51;   // Left
+                case 0x26: return 0xFF52;   // Up
+                case 0x27: return 0xFF53;   // Right
+                case 0x28: return 0xFF54;   // Down
+                case 0x2C: return 0xFF61;   // Print Screen
+                case 0x2D: return 0xFF63;   // Insert
+                case 0x2E: return 0xFFFF;   // Delete
+                case 0x5B: return 0xFFEB;   // Windows key
+                case 0x5D: return 0xFF67;   // Menu
+                case 0x6A: return '*';
+                case 0x6B: return '+';
+                case 0x6D: return '-';
+                case 0x6E: return '.';
+                case 0x6F: return '/';
+                case 0x90: return 0xFF7F;   // Num Lock
+                case 0x91: return 0xFF14;   // Scroll Lock
+                case 0xBA: return ';';
+                case 0xBB: return '=';
+                case 0xBC: return ',';
+                case 0xBD: return '-';
+                case 0xBE: return '.';
+                case 0xBF: return '/';
+                case 0xC0: return '`';
+                case 0xDB: return '[';
+                case 0xDC: return '\\';
+                case 0xDD: return ']';
+                case 0xDE: return '\'';
+                default: return 0;
+            }
+        }
+        #endregion
 
         #region 本进程的窗口
         private static string FindLocal(string caption)

@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Runtime.InteropServices;
 using System.Threading;
 using System.Windows.Forms;
 using Xunit;
@@ -71,6 +72,45 @@ namespace UFIDA.Retail.TouchKeys.Tests
             }
         }
 
+        // Keys pressed on the keyboard type into the focused field of the window in front (under X, through XTest).
+        [Fact]
+        public void KeysTypeIntoTheFocusedField()
+        {
+            using (Form host = new Form())
+            using (UFormKeyboard keyboard = new UFormKeyboard())
+            {
+                TextBox field = new TextBox();
+                host.Controls.Add(field);
+                host.StartPosition = FormStartPosition.Manual;
+                host.Bounds = new System.Drawing.Rectangle(0, 0, 300, 100);
+                host.Show();
+                keyboard.Show();
+                KeyboardControl.SetLocation(0, 150);
+                Application.DoEvents();
+                // The cashier clicks into the field (the pointer and the button through XTest, as a mouse would).
+                IntPtr display = XOpenDisplay(null);
+                System.Drawing.Point point = field.PointToScreen(new System.Drawing.Point(5, 5));
+                XTestFakeMotionEvent(display, -1, point.X, point.Y, IntPtr.Zero);
+                XTestFakeButtonEvent(display, 1, 1, IntPtr.Zero);
+                XTestFakeButtonEvent(display, 1, 0, IntPtr.Zero);
+                XFlush(display);
+                for (int i = 0; i < 100 && !field.Focused; i++)
+                {
+                    Application.DoEvents();
+                    Thread.Sleep(20);
+                }
+                KeyboardControl.SetInputMode(InputMode.Numeric);
+                ((Button)keyboard.Controls.Find("btnNum1", true)[0]).PerformClick();
+                ((Button)keyboard.Controls.Find("btnNum2", true)[0]).PerformClick();
+                for (int i = 0; i < 100 && field.Text != "12"; i++)
+                {
+                    Application.DoEvents();
+                    Thread.Sleep(20);
+                }
+                Assert.Equal("12", field.Text);
+            }
+        }
+
         // The mode key of the numeric pad goes back to the letters, at the full width.
         [Fact]
         public void ModeKeySwitchesBetweenDigitsAndLetters()
@@ -88,6 +128,18 @@ namespace UFIDA.Retail.TouchKeys.Tests
                 Assert.False(keyboard.Controls.Find("palNum", true)[0].Visible);
             }
         }
+
+        [DllImport("libX11.so.6")]
+        private static extern IntPtr XOpenDisplay(string name);
+
+        [DllImport("libX11.so.6")]
+        private static extern int XFlush(IntPtr display);
+
+        [DllImport("libXtst.so.6")]
+        private static extern int XTestFakeMotionEvent(IntPtr display, int screen, int x, int y, IntPtr delay);
+
+        [DllImport("libXtst.so.6")]
+        private static extern int XTestFakeButtonEvent(IntPtr display, uint button, int isPress, IntPtr delay);
 
         private static void RunWithin(int seconds, ThreadStart action)
         {

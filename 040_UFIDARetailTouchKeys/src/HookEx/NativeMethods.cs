@@ -31,7 +31,7 @@ namespace UFIDA.Retail.HookEx
 
     /// <summary>
     /// 键盘钩子、模拟按键、窗口样式所用的 Windows API。
-    /// 不在 Windows 上运行时（Mono），钩子与 SendInput 由 User32StandIn 的替身承接，其余调用返回 0。
+    /// 不在 Windows 上运行时（Mono），钩子与 SendInput 由 User32StandIn 的替身承接（按键经 X 的 XTest 送往焦点窗口），其余调用返回 0。
     /// </summary>
     public static class NativeMethods
     {
@@ -41,7 +41,18 @@ namespace UFIDA.Retail.HookEx
 
         public static uint SendInput(uint nInputs, Input[] pInputs, int cbSize)
         {
-            return IsWindows ? Win32.SendInput(nInputs, pInputs, cbSize) : User32.SendInput(nInputs);
+            if (IsWindows)
+            {
+                return Win32.SendInput(nInputs, pInputs, cbSize);
+            }
+            short[] keys = new short[nInputs];
+            bool[] keyUps = new bool[nInputs];
+            for (int i = 0; i < nInputs; i++)
+            {
+                keys[i] = pInputs[i].ki.wVk;
+                keyUps[i] = (pInputs[i].ki.dwFlags & KeyboardConstaint.KEYEVENTF_KEYUP) != 0;
+            }
+            return User32.SendInput(keys, keyUps);
         }
 
         public static uint GetTickCount()
