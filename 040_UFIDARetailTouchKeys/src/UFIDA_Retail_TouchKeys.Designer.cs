@@ -1164,7 +1164,7 @@ namespace UFIDA.Retail.TouchKeys
         }
         
         /// <summary>
-        ///   查找类似“触屏键盘文件({0})不存在”的本地化字符串。
+        ///   查找类似“中文”的本地化字符串。
         /// </summary>
         internal static string RES_STR_INFO_0001 {
             get {
@@ -1173,7 +1173,7 @@ namespace UFIDA.Retail.TouchKeys
         }
         
         /// <summary>
-        ///   查找类似“读取{0}文件异常：{1}”的本地化字符串。
+        ///   查找类似“数字”的本地化字符串。
         /// </summary>
         internal static string RES_STR_INFO_0002 {
             get {
@@ -1182,7 +1182,7 @@ namespace UFIDA.Retail.TouchKeys
         }
         
         /// <summary>
-        ///   查找类似“加载{0}插件异常：{1}”的本地化字符串。
+        ///   查找类似“英文”的本地化字符串。
         /// </summary>
         internal static string RES_STR_INFO_0003 {
             get {
@@ -1200,7 +1200,7 @@ namespace UFIDA.Retail.TouchKeys
         }
         
         /// <summary>
-        ///   查找类似“已经加载{0}个语言包”的本地化字符串。
+        ///   查找类似“虚拟键盘”的本地化字符串。
         /// </summary>
         internal static string RES_STR_INFO_0005 {
             get {
@@ -1209,7 +1209,7 @@ namespace UFIDA.Retail.TouchKeys
         }
         
         /// <summary>
-        ///   查找类似“加载语言包({0})异常：{1}”的本地化字符串。
+        ///   查找类似“键盘”的本地化字符串。
         /// </summary>
         internal static string RES_STR_INFO_0006 {
             get {

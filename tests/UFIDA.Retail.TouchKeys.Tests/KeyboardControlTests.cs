@@ -111,7 +111,7 @@ namespace UFIDA.Retail.TouchKeys.Tests
             }
         }
 
-        // The mode key of the numeric pad goes back to the letters, at the full width.
+        // The mode key of the numeric pad goes back to the letters, at the full width, and names that mode.
         [Fact]
         public void ModeKeySwitchesBetweenDigitsAndLetters()
         {
@@ -126,6 +126,8 @@ namespace UFIDA.Retail.TouchKeys.Tests
                 Assert.Equal(InputMode.English, keyboard.InputMode);
                 Assert.Equal(UFormKeyboard.FORM_WIDTH, keyboard.Width);
                 Assert.False(keyboard.Controls.Find("palNum", true)[0].Visible);
+                // The mode key names the letters' mode it is in.
+                Assert.Equal("英文", keyboard.Controls.Find("btnMode", true)[0].Text);
             }
         }
 

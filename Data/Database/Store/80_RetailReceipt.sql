@@ -268,3 +268,43 @@ BEGIN
     END
 END
 GO
+-- The item picker of the sale screen (touch mode, UFrmItemPicker): the categories as a tree by code (a child's
+-- code starts with its parent's), with each item's pinyin initials for the search box.
+IF OBJECT_ID('procGetItemType') IS NOT NULL DROP PROCEDURE procGetItemType
+GO
+CREATE PROCEDURE procGetItemType
+AS
+SELECT fchrItemTypeID, fchrItemType, fchrItemTypeName, fintLevel, fbitEnd FROM ItemType ORDER BY fchrItemType
+GO
+-- Pinyin initials of a text: each Chinese character by the first character of its initial in the Chinese
+-- collation's pinyin order, other characters upper-cased as they are.
+IF OBJECT_ID('f_GetPy') IS NOT NULL DROP FUNCTION f_GetPy
+GO
+CREATE FUNCTION f_GetPy (@str nvarchar(4000))
+RETURNS nvarchar(4000)
+AS
+BEGIN
+    DECLARE @i int, @c nchar(1), @re nvarchar(4000)
+    SET @i = 1
+    SET @re = N''
+    WHILE @i <= LEN(@str)
+    BEGIN
+        SET @c = SUBSTRING(@str, @i, 1)
+        SET @re = @re + CASE WHEN UNICODE(@c) < 19968 OR UNICODE(@c) > 40869 THEN UPPER(@c)
+            WHEN @c >= N'帀' COLLATE Chinese_PRC_CI_AS THEN N'Z' WHEN @c >= N'丫' COLLATE Chinese_PRC_CI_AS THEN N'Y'
+            WHEN @c >= N'夕' COLLATE Chinese_PRC_CI_AS THEN N'X' WHEN @c >= N'屲' COLLATE Chinese_PRC_CI_AS THEN N'W'
+            WHEN @c >= N'他' COLLATE Chinese_PRC_CI_AS THEN N'T' WHEN @c >= N'仨' COLLATE Chinese_PRC_CI_AS THEN N'S'
+            WHEN @c >= N'呥' COLLATE Chinese_PRC_CI_AS THEN N'R' WHEN @c >= N'七' COLLATE Chinese_PRC_CI_AS THEN N'Q'
+            WHEN @c >= N'妑' COLLATE Chinese_PRC_CI_AS THEN N'P' WHEN @c >= N'噢' COLLATE Chinese_PRC_CI_AS THEN N'O'
+            WHEN @c >= N'拏' COLLATE Chinese_PRC_CI_AS THEN N'N' WHEN @c >= N'嘸' COLLATE Chinese_PRC_CI_AS THEN N'M'
+            WHEN @c >= N'垃' COLLATE Chinese_PRC_CI_AS THEN N'L' WHEN @c >= N'咔' COLLATE Chinese_PRC_CI_AS THEN N'K'
+            WHEN @c >= N'丌' COLLATE Chinese_PRC_CI_AS THEN N'J' WHEN @c >= N'铪' COLLATE Chinese_PRC_CI_AS THEN N'H'
+            WHEN @c >= N'旮' COLLATE Chinese_PRC_CI_AS THEN N'G' WHEN @c >= N'发' COLLATE Chinese_PRC_CI_AS THEN N'F'
+            WHEN @c >= N'妸' COLLATE Chinese_PRC_CI_AS THEN N'E' WHEN @c >= N'咑' COLLATE Chinese_PRC_CI_AS THEN N'D'
+            WHEN @c >= N'嚓' COLLATE Chinese_PRC_CI_AS THEN N'C' WHEN @c >= N'八' COLLATE Chinese_PRC_CI_AS THEN N'B'
+            ELSE N'A' END
+        SET @i = @i + 1
+    END
+    RETURN @re
+END
+GO
