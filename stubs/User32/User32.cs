@@ -66,9 +66,17 @@ namespace User32StandIn
             return result == null ? 0 : (int)long.Parse(result);
         }
 
+        /// <summary>
+        /// The keyboard's global hooks: nothing calls them back here. Their start also starts the
+        /// watch of the focus that SendInput types into.
+        /// </summary>
         public static IntPtr SetWindowsHookEx(int idHook)
         {
             Start();
+            lock (xLock)
+            {
+                OpenDisplay();
+            }
             return new IntPtr(idHook);
         }
 
@@ -148,6 +156,9 @@ namespace User32StandIn
         private static extern bool XQueryPointer(IntPtr display, IntPtr window, out IntPtr root, out IntPtr child, out int rootX, out int rootY, out int x, out int y, out uint mask);
 
         [DllImport("libX11.so.6")]
+        private static extern int XQueryTree(IntPtr display, IntPtr window, out IntPtr root, out IntPtr parent, out IntPtr children, out uint count);
+
+        [DllImport("libX11.so.6")]
         private static extern byte XKeysymToKeycode(IntPtr display, IntPtr keysym);
 
         [DllImport("libX11.so.6")]
@@ -221,10 +232,30 @@ namespace User32StandIn
             return (long)focus > PointerRoot ? focus : IntPtr.Zero;
         }
 
-        /// <summary>A window of this process (Mono's handles are its X windows).</summary>
+        /// <summary>
+        /// A top-level window of this process: a form's handle (Mono's handles are X windows) or
+        /// the frame window that holds it.
+        /// </summary>
         private static bool IsOwnWindow(IntPtr window)
         {
-            return (long)window > 1 && Control.FromChildHandle(window) != null;
+            if ((long)window <= PointerRoot)
+            {
+                return false;
+            }
+            foreach (Form form in OpenForms())
+            {
+                if (form != null && form.IsHandleCreated)
+                {
+                    IntPtr handle = form.Handle;
+                    IntPtr root, parent, children;
+                    uint count;
+                    if (handle == window || (XQueryTree(display, handle, out root, out parent, out children, out count) != 0 && parent == window))
+                    {
+                        return true;
+                    }
+                }
+            }
+            return false;
         }
 
         /// <summary>
@@ -293,19 +324,23 @@ namespace User32StandIn
         #endregion
 
         #region 本进程的窗口
-        private static string FindLocal(string caption)
+        private static Form[] OpenForms()
         {
-            Form[] forms;
             try
             {
-                forms = new Form[Application.OpenForms.Count];
+                Form[] forms = new Form[Application.OpenForms.Count];
                 ((ICollection)Application.OpenForms).CopyTo(forms, 0);
+                return forms;
             }
             catch (ArgumentException)
             {
-                return null;
+                return new Form[0];
             }
-            foreach (Form form in forms)
+        }
+
+        private static string FindLocal(string caption)
+        {
+            foreach (Form form in OpenForms())
             {
                 if (form != null && form.IsHandleCreated)
                 {
