@@ -269,7 +269,37 @@ BEGIN
 END
 GO
 -- The item picker of the sale screen (touch mode, UFrmItemPicker): the categories as a tree by code (a child's
--- code starts with its parent's), with each item's pinyin initials for the search box.
+-- code starts with its parent's), with each item's pinyin initials for the search box; its ingredient bar (the
+-- groups and the ingredients in rows and columns: an ingredient of its own name, ftinSource 0, or an item)
+-- and the price adjustments that give an item its current price.
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'Ingredient')
+CREATE TABLE Ingredient (
+    fchrIngredientID varchar(40) NOT NULL PRIMARY KEY,
+    fchrGroupName nvarchar(60) NULL,
+    ftinSource int NOT NULL DEFAULT 0,
+    fchrIngredientName nvarchar(100) NULL,
+    fchrItemID varchar(40) NULL,
+    fintRow int NOT NULL DEFAULT 0,
+    fintColumn int NOT NULL DEFAULT 0,
+    fbitNoUsed bit NOT NULL DEFAULT 0
+)
+GO
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'PriceAdjust')
+CREATE TABLE PriceAdjust (
+    fchrPriceAdjustID varchar(40) NOT NULL PRIMARY KEY,
+    fdtmStartDate datetime NULL,
+    fdtmEndDate datetime NULL,
+    fbitNoUsed bit NOT NULL DEFAULT 0
+)
+GO
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'PriceAdjustDetail')
+CREATE TABLE PriceAdjustDetail (
+    fchrPriceAdjustDetailID varchar(40) NOT NULL PRIMARY KEY,
+    fchrPriceAdjustID varchar(40) NOT NULL,
+    fchrItemID varchar(40) NOT NULL,
+    flotQuotePrice decimal(18, 4) NULL
+)
+GO
 IF OBJECT_ID('procGetItemType') IS NOT NULL DROP PROCEDURE procGetItemType
 GO
 CREATE PROCEDURE procGetItemType
