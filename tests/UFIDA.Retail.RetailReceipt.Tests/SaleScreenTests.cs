@@ -144,6 +144,46 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         }
 
         /// <summary>
+        /// The touch screen's sale screen (IsTouchPanel): its item picker opens with the store's item categories.
+        /// </summary>
+        [Fact]
+        public void TheTouchSaleScreenOpensWithItsItemCategories()
+        {
+            string type = Guid.NewGuid().ToString();
+            Execute("INSERT INTO ItemType (fchrItemTypeID, fchrItemTypeCode, fchrItemType, fchrItemTypeName, fintLevel, fbitEnd) VALUES (@p0, N'T39', N'T39', N'测试类别', 1, 1)", type);
+            SysPara.AddSysPara("IsTouchPanel", true);
+            try
+            {
+                OpenScreen();
+                Control category = null;
+                for (int i = 0; i < 100 && category == null; i++)
+                {
+                    Dialogs.Pump(50);
+                    category = Find(screen, "测试类别");
+                }
+                Assert.NotNull(category);
+            }
+            finally
+            {
+                SysPara.AddSysPara("IsTouchPanel", false);
+                Execute("DELETE FROM ItemType WHERE fchrItemTypeID = @p0", type);
+            }
+        }
+
+        private static Control Find(Control parent, string text)
+        {
+            foreach (Control child in parent.Controls)
+            {
+                Control found = child.Text == text ? child : Find(child, text);
+                if (found != null)
+                {
+                    return found;
+                }
+            }
+            return null;
+        }
+
+        /// <summary>
         /// The cashier's sale: two items scanned, the save key opens the payment screen, 20 in cash is
         /// taken for 15.70 and the change shown; the sale and its payment are saved, the stock taken, the
         /// receipt printed on the receipt printer, and the screen is empty for the next customer.
