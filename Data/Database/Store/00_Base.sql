@@ -262,6 +262,7 @@ INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrde
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('ReLoginAutoUpload', N'重新登录时上传数据', '0', 'bool', 'Exchange', 2)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('CheckAutoDownload', N'盘点前自动下载库存', '0', 'bool', 'Exchange', 3)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrValueList, fchrType, fchrNode, fintOrder) VALUES ('MoneyDecimalDigits', N'金额小数位数', '2', '0:0;1:1;2:2;3:3;4:4', 'string', 'Retail', 1)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrValueList, fchrType, fchrNode, fintOrder) VALUES ('QuantityDecimalDigits', N'数量小数位数', '2', '0:0;1:1;2:2;3:3;4:4', 'string', 'Retail', 1)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsCheckItemStocks', N'销售时检查库存', '0', 'bool', 'Retail', 2)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('RetailSuspendAllowPrint', N'挂单允许打印', '0', 'bool', 'Retail', 3)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsStoredCard', N'使用储值卡', '0', 'bool', 'Retail', 4)
