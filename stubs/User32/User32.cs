@@ -159,6 +159,9 @@ namespace User32StandIn
         private static extern int XQueryTree(IntPtr display, IntPtr window, out IntPtr root, out IntPtr parent, out IntPtr children, out uint count);
 
         [DllImport("libX11.so.6")]
+        private static extern int XFree(IntPtr data);
+
+        [DllImport("libX11.so.6")]
         private static extern byte XKeysymToKeycode(IntPtr display, IntPtr keysym);
 
         [DllImport("libX11.so.6")]
@@ -249,9 +252,20 @@ namespace User32StandIn
                     IntPtr handle = form.Handle;
                     IntPtr root, parent, children;
                     uint count;
-                    if (handle == window || (XQueryTree(display, handle, out root, out parent, out children, out count) != 0 && parent == window))
+                    if (handle == window)
                     {
                         return true;
+                    }
+                    if (XQueryTree(display, handle, out root, out parent, out children, out count) != 0)
+                    {
+                        if (children != IntPtr.Zero)
+                        {
+                            XFree(children);
+                        }
+                        if (parent == window)
+                        {
+                            return true;
+                        }
                     }
                 }
             }
