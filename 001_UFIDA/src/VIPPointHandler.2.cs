@@ -831,6 +831,7 @@ public partial class VIPPointHandler : WebServiceHandlerBase
                                             new SqlParameter("@fnaraddress", SqlDbType.VarChar),
                                             new SqlParameter("@fnarpostalcode", SqlDbType.VarChar),
                                             new SqlParameter("@fchrTransactor", SqlDbType.VarChar),
+                                            new SqlParameter("@fchrAccountID", SqlDbType.VarChar),
                                             };
             // The values are bound by array position, not by parameter name. Each index must match
             // the order of the declaration above; for example, index 9 is @fchrVIPCusDefine1 and
@@ -921,6 +922,7 @@ public partial class VIPPointHandler : WebServiceHandlerBase
             sqlparam[81].Value = fnaraddress;
             sqlparam[82].Value = fnarpostalcode;
             sqlparam[83].Value = fchrTransactor;
+            sqlparam[84].Value = fchrAccountID;
             // The local insert runs whether or not the member already existed. The existence
             // result only decides the sync below, not this write.
             DatabaseUtility.RunProc("dt_RM_InsertVIPConsumer_Store", sqlparam);

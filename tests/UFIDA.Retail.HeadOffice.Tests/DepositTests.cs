@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using UFIDA.Retail.Business.Common;
+using UFIDA.Retail.Common;
 using Xunit;
 
 namespace UFIDA.Retail.HeadOffice.Tests
@@ -10,14 +11,19 @@ namespace UFIDA.Retail.HeadOffice.Tests
     {
         private readonly string depositID = Guid.NewGuid().ToString();
 
+        public DepositTests()
+        {
+            // The store's settings (HeadOffice's static constructor) before the operator's first call.
+            System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(typeof(HeadOffice).TypeHandle);
+        }
+
         public void Dispose()
         {
             HeadOffice.Execute("DELETE FROM DepositVouchDetail WHERE fchrDepositID = @id", "@id", depositID);
             HeadOffice.Execute("DELETE FROM DepositVouch WHERE fchrDepositID = @id", "@id", depositID);
         }
 
-        [Fact]
-        public void ADepositVoucherIsSavedWithItsLines()
+        private DataSet Save(DepositInfo deposit, ref string error)
         {
             DataTable lines = new DataTable();
             foreach (string column in new[] { "fchrItemID", "fchrBatchCode", "fdtmProduceDate", "fchrSelectedUnitID", "fchrSelectedUnitName", "flotQuantity", "fchrDepositUnitID",
@@ -33,7 +39,6 @@ namespace UFIDA.Retail.HeadOffice.Tests
             line["flotDepositQuantity"] = "6";
             line["flotPrice"] = "12.5";
             lines.Rows.Add(line);
-            DepositInfo deposit = new DepositInfo();
             deposit.DepositID = depositID;
             deposit.AccountID = Guid.NewGuid().ToString();
             deposit.StoreDefineID = Guid.NewGuid().ToString();
@@ -43,13 +48,39 @@ namespace UFIDA.Retail.HeadOffice.Tests
             deposit.VouchType = "0";
             deposit.VipConsumerID = Guid.NewGuid().ToString();
             deposit.DetailData = lines;
+            return DepositOnlineOperator.SaveDepositVouch(deposit, ref error);
+        }
 
+        [Fact]
+        public void ADepositVoucherIsSavedWithItsLines()
+        {
             string error = "";
-            DataSet saved = DepositOnlineOperator.SaveDepositVouch(deposit, ref error);
+            DataSet saved = Save(new DepositInfo(), ref error);
 
             Assert.Equal("", error);
             Assert.Equal(6m, Convert.ToDecimal(saved.Tables[0].Rows[0]["flotDepositQuantity"]));
             Assert.Equal("D0001", HeadOffice.Scalar("SELECT fchrCode FROM DepositVouch WHERE fchrDepositID = @id", "@id", depositID));
+        }
+
+        [Fact]
+        public void TheStoresDepositVouchersAreListedByItem()
+        {
+            string error = "";
+            DepositInfo deposit = new DepositInfo();
+            Save(deposit, ref error);
+            SysPara.AddSysPara("StoreId", deposit.StoreDefineID);
+            QueryVouchListFilter filter = new QueryVouchListFilter();
+            filter.OperatorType = DepositOnlineOperatorType.QueryVouchLixt;
+            filter.VouchType = "0";
+            filter.PageSize = 20;
+            filter.PageIndex = 1;
+
+            DataSet list = DepositOnlineOperator.GetVouchList(filter, ref error);
+            Assert.Equal("", error);
+            Assert.Equal("D0001", Assert.Single(list.Tables[0].Select())["fchrCode"]);
+
+            filter.ItemIDs = Guid.NewGuid().ToString();
+            Assert.Empty(DepositOnlineOperator.GetVouchList(filter, ref error).Tables[0].Rows);
         }
     }
 }

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using UFIDA.Retail.Business.Common;
+using UFIDA.Retail.Common;
 using Xunit;
 
 namespace UFIDA.Retail.HeadOffice.Tests
@@ -59,6 +60,24 @@ namespace UFIDA.Retail.HeadOffice.Tests
 
             Assert.Equal(135d, QueryPoints());
             Assert.Equal(15m, Convert.ToDecimal(HeadOffice.Scalar("SELECT fintPoint FROM VIPPointRecord WHERE fchrVIPConsumerID = @id AND fchrID = @sale", "@id", vipID, "@sale", saleID)));
+        }
+
+        [Fact]
+        public void TheSaleScreensLookupFindsTheMemberByCardOrRefusesAnUnknownCard()
+        {
+            string card = "C" + vipID.Substring(0, 8);
+            HeadOffice.Execute("UPDATE VIPConsumer SET fnarVIPCardCode = @card, fnarConsumerName = 'Li Lei' WHERE fchrVIPConsumerID = @id", "@card", card, "@id", vipID);
+            SysPara.AddSysPara("StoreId", storeID);
+
+            string error = "";
+            DataSet member = new DataSet();
+            Assert.Equal(0, VIPOnlineOperater.QueryVIPConsumer("", card, "", ref error, ref member));
+            Assert.Equal(vipID, member.Tables[0].Rows[0]["fchrvipconsumerid"]);
+            Assert.Equal("Li Lei", member.Tables[0].Rows[0]["fnarconsumername"]);
+            Assert.Equal(120m, Convert.ToDecimal(member.Tables[0].Rows[0]["flotPointBalance"]));
+
+            Assert.Equal(-1, VIPOnlineOperater.QueryVIPConsumer("", card + "X", "", ref error, ref member));
+            Assert.Equal("服务器上没有找到符合适用机构、品牌、有效期和已启用的会员！", error);
         }
 
         [Fact]

@@ -90,6 +90,7 @@ namespace UFIDA.Retail.VipDoWith.Tests
             Assert.NotNull(member);
             Assert.Equal(member, StoreDatabase.Scalar("SELECT fchrVipConsumerID FROM VipCodeCollate WHERE fchrVipCode = @p0 AND fbitUse = 1", card));
             Assert.Equal("王五", BackOffice("SELECT fnarConsumerName FROM VIPConsumer WHERE fchrVIPConsumerID = @p0 AND fnarVIPCardCode = @p1", member, card));
+            Assert.Equal("001", BackOffice("SELECT fchrAccountID FROM VIPConsumer WHERE fchrVIPConsumerID = @p0", member));
         }
 
         /// <summary>A query on the head office's database.</summary>

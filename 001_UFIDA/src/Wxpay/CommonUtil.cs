@@ -54,9 +54,15 @@ namespace Wxpay
                 { "appid", appid }, { "mch_id", mch_id }, { "sub_mch_id", sub_mch_id }, { "transaction_id", transaction_id }, { "out_trade_no", out_trade_no } });
         }
 
-        /// <summary>Posts the request; with useCertificate the merchant certificate file (password: the merchant ID) goes along.</summary>
+        /// <summary>Posts the request; with useCertificate the merchant certificate file (password: the merchant ID) goes along.
+        /// The setting WxPayServer, where set, takes the place of the gateway's address.</summary>
         public string OpenReadWithHttps(string url, string xml, string certificatePassword, string certificateFile, bool useCertificate)
         {
+            string server = System.Configuration.ConfigurationManager.AppSettings["WxPayServer"];
+            if (!string.IsNullOrEmpty(server))
+            {
+                url = server.TrimEnd('/') + new Uri(url).AbsolutePath;
+            }
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(url);
             request.Method = "POST";
             request.ContentType = "text/xml";

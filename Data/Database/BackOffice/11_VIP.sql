@@ -84,6 +84,33 @@ BEGIN
 END
 GO
 
+-- The member lookup (handler VIPPoint, fintType 5; the sale screen's member entry): the members whose
+-- card (@VipCode), code, mobile phone or card (@DecryptValue), ID (@CsmID) or member platform ID
+-- (@wechatmemberid) is given, each given value narrowing, with the point balance and the columns the
+-- store reads; what the head office keeps no column for comes back empty.
+CREATE PROCEDURE procGetVipArch
+    @StoreID varchar(50), @VipCode nvarchar(50) = NULL, @DecryptValue nvarchar(50) = NULL, @CsmID varchar(50) = NULL,
+    @wechatmemberid varchar(50) = NULL, @fbitUEFliter varchar(10) = '0', @fintquery varchar(10) = '0'
+AS
+BEGIN
+    SELECT v.fchrVIPConsumerID AS fchrvipconsumerid, v.fchrAccountID, v.fnarConsumerCode AS fnarconsumercode,
+        v.fnarConsumerName AS fnarconsumername, v.fnarMobilePhone AS fnarmobilephone, v.fnarVIPCardCode AS fchrVipCards,
+        v.fchrVIPCardClassID, CAST(NULL AS nvarchar(50)) AS fchrVIPCardClassName, CAST(NULL AS varchar(50)) AS fchrVIPCardTypeID,
+        CAST(NULL AS decimal(18, 4)) AS fdecvipdiscountrate, CAST(NULL AS varchar(50)) AS fchrVIPPointPayRuleID,
+        CAST(NULL AS varchar(50)) AS fchrAddPointRuleID, 0 AS fintCard, 0 AS fbitNoUsed, CAST(NULL AS datetime) AS fdtmEnd,
+        CAST(NULL AS datetime) AS fdtmStop, CAST(NULL AS int) AS fintBirthdayYear, CAST(NULL AS int) AS fintBirthdayMonth,
+        CAST(NULL AS int) AS fintBirthdayDay, CAST(NULL AS varchar(50)) AS fchrSource, v.fintWechatID, CAST(NULL AS varchar(50)) AS fchrOpenID,
+        v.fchrBrandID, v.fchrDigStore, v.flotInitialTotal, v.fintMinusTotal, v.fintPointPayTotal, v.fintTotal, v.fintReturnTotal, v.fintInitTotal,
+        ISNULL(v.flotInitialTotal, 0) + ISNULL(v.fintMinusTotal, 0) + ISNULL(v.fintPointPayTotal, 0) + ISNULL(v.fintTotal, 0)
+            + ISNULL(v.fintReturnTotal, 0) + ISNULL(v.fintInitTotal, 0) AS flotPointBalance
+    FROM VIPConsumer v
+    WHERE (ISNULL(@VipCode, '') = '' OR v.fnarVIPCardCode = @VipCode)
+        AND (ISNULL(@DecryptValue, '') = '' OR v.fnarConsumerCode = @DecryptValue OR v.fnarMobilePhone = @DecryptValue OR v.fnarVIPCardCode = @DecryptValue)
+        AND (ISNULL(@CsmID, '') = '' OR v.fchrVIPConsumerID = @CsmID)
+        AND (ISNULL(@wechatmemberid, '') = '' OR CONVERT(varchar(50), v.fintWechatID) = @wechatmemberid)
+    ORDER BY v.fnarConsumerCode
+END
+GO
 -- A member saved at a store (new-member entry): the member as the head office holds it, looked up
 -- before the save (no row: a new member, synced on) and read back for the sync.
 CREATE PROCEDURE procGetInsertU8VipConsumer @fchrVIPConsumerID varchar(50)
@@ -124,18 +151,18 @@ CREATE PROCEDURE dt_RM_InsertVIPConsumer_Store
     @fintBirthdayYear varchar(10), @fintBirthdayMonth varchar(10), @fintBirthdayDay varchar(10),
     @fnarcertificatetype varchar(20), @fnarcertificatecode varchar(50), @fnarphone varchar(50),
     @fnarmobilephone varchar(50), @fnaremail varchar(100), @fnaraddress varchar(200), @fnarpostalcode varchar(20),
-    @fchrTransactor varchar(50)
+    @fchrTransactor varchar(50), @fchrAccountID varchar(50) = NULL
 AS
 BEGIN
     IF EXISTS (SELECT 1 FROM VIPConsumer WHERE fchrVIPConsumerID = @fchrvipconsumerid)
-        UPDATE VIPConsumer SET fnarConsumerCode = @fnarconsumercode, fnarConsumerName = @fnarconsumername,
+        UPDATE VIPConsumer SET fchrAccountID = ISNULL(@fchrAccountID, fchrAccountID), fnarConsumerCode = @fnarconsumercode, fnarConsumerName = @fnarconsumername,
             fnarMobilePhone = @fnarmobilephone, fnarVIPCardCode = @fchrVIPCode, fchrVIPCardClassID = @fchrVIPCardClassID,
             fchrDigStore = @fchrDigStore
         WHERE fchrVIPConsumerID = @fchrvipconsumerid
     ELSE
-        INSERT INTO VIPConsumer (fchrVIPConsumerID, fnarConsumerCode, fnarConsumerName, fnarMobilePhone, fnarVIPCardCode,
+        INSERT INTO VIPConsumer (fchrVIPConsumerID, fchrAccountID, fnarConsumerCode, fnarConsumerName, fnarMobilePhone, fnarVIPCardCode,
             fchrVIPCardClassID, fchrDigStore)
-        VALUES (@fchrvipconsumerid, @fnarconsumercode, @fnarconsumername, @fnarmobilephone, @fchrVIPCode,
+        VALUES (@fchrvipconsumerid, @fchrAccountID, @fnarconsumercode, @fnarconsumername, @fnarmobilephone, @fchrVIPCode,
             @fchrVIPCardClassID, @fchrDigStore)
 END
 GO

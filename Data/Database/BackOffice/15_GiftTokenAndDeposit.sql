@@ -119,3 +119,39 @@ BEGIN
     SELECT * FROM DepositAdjustDetail WHERE fchrDepositAdjustID = @fchrDepositAdjustID ORDER BY ftinOrder
 END
 GO
+-- The deposit vouchers of a store (handler Deposit, list): by type, member IDs (a comma list), item, code,
+-- date range, member name and mobile phone, each given value narrowing; one page of @PageSize rows (all
+-- when 0), with the page count and the number of vouchers found.
+CREATE PROCEDURE dt_RM_DepositVouch
+    @ftinVouchType varchar(10), @fchrStoreDefineID varchar(50), @fchrVipConsumerIDs varchar(4000), @fchrItemID varchar(50),
+    @fchrCode nvarchar(50), @fchrBegin varchar(30), @fchrEnd varchar(30), @fnarConsumerName nvarchar(100),
+    @fnarMobilePhone nvarchar(50), @PageSize float, @PageIndex float, @PageCount float OUTPUT, @TotalRecord float OUTPUT
+AS
+BEGIN
+    SELECT ROW_NUMBER() OVER (ORDER BY d.fdtmDate DESC, d.fchrCode DESC) AS fintRowNo, d.*, v.fnarConsumerCode, v.fnarConsumerName, v.fnarMobilePhone
+    INTO #found
+    FROM DepositVouch d LEFT JOIN VIPConsumer v ON v.fchrVIPConsumerID = d.fchrVipConsumerID
+    WHERE (ISNULL(@ftinVouchType, '') = '' OR d.ftinType = CONVERT(int, @ftinVouchType))
+        AND (ISNULL(@fchrStoreDefineID, '') = '' OR d.fchrStoreDefineID = @fchrStoreDefineID)
+        AND (ISNULL(@fchrVipConsumerIDs, '') = '' OR ',' + @fchrVipConsumerIDs + ',' LIKE '%,' + d.fchrVipConsumerID + ',%')
+        AND (ISNULL(@fchrItemID, '') = '' OR EXISTS (SELECT 1 FROM DepositVouchDetail l WHERE l.fchrDepositID = d.fchrDepositID AND l.fchrItemID = @fchrItemID))
+        AND (ISNULL(@fchrCode, '') = '' OR d.fchrCode = @fchrCode)
+        AND (ISNULL(@fchrBegin, '') = '' OR d.fdtmDate >= CONVERT(datetime, @fchrBegin))
+        AND (ISNULL(@fchrEnd, '') = '' OR d.fdtmDate < DATEADD(day, 1, CONVERT(datetime, @fchrEnd)))
+        AND (ISNULL(@fnarConsumerName, '') = '' OR v.fnarConsumerName LIKE '%' + @fnarConsumerName + '%')
+        AND (ISNULL(@fnarMobilePhone, '') = '' OR v.fnarMobilePhone = @fnarMobilePhone)
+    SELECT @TotalRecord = COUNT(*) FROM #found
+    IF ISNULL(@PageSize, 0) <= 0
+    BEGIN
+        SET @PageCount = 1
+        SELECT * FROM #found ORDER BY fintRowNo
+    END
+    ELSE
+    BEGIN
+        SET @PageCount = CEILING(@TotalRecord / @PageSize)
+        SELECT * FROM #found WHERE fintRowNo > (CASE WHEN @PageIndex > 1 THEN @PageIndex - 1 ELSE 0 END) * @PageSize
+            AND fintRowNo <= (CASE WHEN @PageIndex > 1 THEN @PageIndex ELSE 1 END) * @PageSize ORDER BY fintRowNo
+    END
+    DROP TABLE #found
+END
+GO

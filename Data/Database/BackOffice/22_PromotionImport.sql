@@ -41,3 +41,29 @@ CREATE TABLE ItemAllotAnalysis (
     fchrValueID varchar(50) NULL,
     fchrAccountID varchar(50) NULL
 );
+-- The price lists and their items (part 011 ItemPriceSet adds an item to price lists).
+CREATE TABLE RetailPrice (
+    fchrQuoteID uniqueidentifier NOT NULL PRIMARY KEY,
+    fchrAccountID varchar(50) NULL,
+    fchrQuoteCode nvarchar(50) NULL,
+    fchrQuoteName nvarchar(100) NULL
+);
+
+CREATE TABLE RetailPriceDetail (
+    fchrdetailID uniqueidentifier NOT NULL PRIMARY KEY,
+    fchrQuoteID uniqueidentifier NOT NULL,
+    fchrItemID varchar(50) NOT NULL,
+    fchrAccountID varchar(50) NULL,
+    flotRetailPrice decimal(18, 4) NULL,
+    fbitSpecial bit NULL,
+    flotVipPrice1 decimal(18, 4) NULL,
+    flotVipPrice2 decimal(18, 4) NULL,
+    flotVipPrice3 decimal(18, 4) NULL,
+    flotVipPrice4 decimal(18, 4) NULL,
+    flotVipPrice5 decimal(18, 4) NULL,
+    flotVipPrice6 decimal(18, 4) NULL,
+    fbitExport bit NULL,
+    fdtmTimeStamp datetime NULL,
+    fdtmLastModifyTime datetime NULL
+);
+GO
