@@ -23,6 +23,8 @@ namespace UFIDA.Retail.HeadOffice.Tests
         {
             HeadOffice.Execute("DELETE FROM VIPPointRecord WHERE fchrVIPConsumerID = @id", "@id", vipID);
             HeadOffice.Execute("DELETE FROM VIPConsumer WHERE fchrVIPConsumerID = @id", "@id", vipID);
+            HeadOffice.Execute("DELETE FROM VIPCardClass WHERE fchrVIPCardClassID = @id", "@id", vipID);
+            HeadOffice.Execute("DELETE FROM VIPCardType WHERE fchrVipCardTypeID = @id", "@id", vipID);
         }
 
         private double QueryPoints()
@@ -66,7 +68,9 @@ namespace UFIDA.Retail.HeadOffice.Tests
         public void TheSaleScreensLookupFindsTheMemberByCardOrRefusesAnUnknownCard()
         {
             string card = "C" + vipID.Substring(0, 8);
-            HeadOffice.Execute("UPDATE VIPConsumer SET fnarVIPCardCode = @card, fnarConsumerName = 'Li Lei' WHERE fchrVIPConsumerID = @id", "@card", card, "@id", vipID);
+            HeadOffice.Execute("INSERT INTO VIPCardType (fchrVipCardTypeID, fdecvipdiscountrate) VALUES (@id, 0.95)", "@id", vipID);
+            HeadOffice.Execute("INSERT INTO VIPCardClass (fchrVIPCardClassID, fchrVIPCardClassName, fchrVIPCardTypeID) VALUES (@id, 'Gold', @id)", "@id", vipID);
+            HeadOffice.Execute("UPDATE VIPConsumer SET fnarVIPCardCode = @card, fnarConsumerName = 'Li Lei', fchrVIPCardClassID = @id WHERE fchrVIPConsumerID = @id", "@card", card, "@id", vipID);
             SysPara.AddSysPara("StoreId", storeID);
 
             string error = "";
@@ -75,6 +79,8 @@ namespace UFIDA.Retail.HeadOffice.Tests
             Assert.Equal(vipID, member.Tables[0].Rows[0]["fchrvipconsumerid"]);
             Assert.Equal("Li Lei", member.Tables[0].Rows[0]["fnarconsumername"]);
             Assert.Equal(120m, Convert.ToDecimal(member.Tables[0].Rows[0]["flotPointBalance"]));
+            Assert.Equal("Gold", member.Tables[0].Rows[0]["fchrVIPCardClassName"]);
+            Assert.Equal(0.95m, Convert.ToDecimal(member.Tables[0].Rows[0]["fdecvipdiscountrate"]));
 
             Assert.Equal(-1, VIPOnlineOperater.QueryVIPConsumer("", card + "X", "", ref error, ref member));
             Assert.Equal("服务器上没有找到符合适用机构、品牌、有效期和已启用的会员！", error);

@@ -39,6 +39,26 @@ CREATE TABLE VIPPointRecord (
     fdtmDate datetime NULL
 );
 
+-- The members' card classes and their discount levels (card types), which a member lookup answers with.
+CREATE TABLE VIPCardType (
+    fchrVipCardTypeID varchar(50) NOT NULL PRIMARY KEY,
+    fchrAccountID varchar(50) NULL,
+    fchrCardTypeCode nvarchar(40) NULL,
+    fnarcardtypename nvarchar(60) NULL,
+    fdecvipdiscountrate decimal(18, 4) NULL
+);
+
+CREATE TABLE VIPCardClass (
+    fchrVIPCardClassID varchar(50) NOT NULL PRIMARY KEY,
+    fchrAccountID varchar(50) NULL,
+    fchrVIPCardClassCode nvarchar(40) NULL,
+    fchrVIPCardClassName nvarchar(60) NULL,
+    fchrVIPCardTypeID varchar(50) NULL,
+    fchrAddPointRuleID varchar(50) NULL,
+    fchrVIPPointPayRuleID varchar(50) NULL,
+    fintCard int NOT NULL DEFAULT 0
+);
+
 CREATE TABLE TaldaVelTokenInfo (
     fchrID varchar(50) NOT NULL PRIMARY KEY,
     fchrBrandID varchar(50) NULL,
@@ -86,8 +106,9 @@ GO
 
 -- The member lookup (handler VIPPoint, fintType 5; the sale screen's member entry): the members whose
 -- card (@VipCode), code, mobile phone or card (@DecryptValue), ID (@CsmID) or member platform ID
--- (@wechatmemberid) is given, each given value narrowing, with the point balance and the columns the
--- store reads; what the head office keeps no column for comes back empty.
+-- (@wechatmemberid) is given, each given value narrowing, with the point balance, the card class and
+-- its discount level, and the columns the store reads; what the head office keeps no column for comes
+-- back empty.
 CREATE PROCEDURE procGetVipArch
     @StoreID varchar(50), @VipCode nvarchar(50) = NULL, @DecryptValue nvarchar(50) = NULL, @CsmID varchar(50) = NULL,
     @wechatmemberid varchar(50) = NULL, @fbitUEFliter varchar(10) = '0', @fintquery varchar(10) = '0'
@@ -95,15 +116,15 @@ AS
 BEGIN
     SELECT v.fchrVIPConsumerID AS fchrvipconsumerid, v.fchrAccountID, v.fnarConsumerCode AS fnarconsumercode,
         v.fnarConsumerName AS fnarconsumername, v.fnarMobilePhone AS fnarmobilephone, v.fnarVIPCardCode AS fchrVipCards,
-        v.fchrVIPCardClassID, CAST(NULL AS nvarchar(50)) AS fchrVIPCardClassName, CAST(NULL AS varchar(50)) AS fchrVIPCardTypeID,
-        CAST(NULL AS decimal(18, 4)) AS fdecvipdiscountrate, CAST(NULL AS varchar(50)) AS fchrVIPPointPayRuleID,
-        CAST(NULL AS varchar(50)) AS fchrAddPointRuleID, 0 AS fintCard, 0 AS fbitNoUsed, CAST(NULL AS datetime) AS fdtmEnd,
+        v.fchrVIPCardClassID, c.fchrVIPCardClassName, c.fchrVIPCardTypeID, t.fdecvipdiscountrate, t.fnarcardtypename,
+        c.fchrVIPPointPayRuleID, c.fchrAddPointRuleID, ISNULL(c.fintCard, 0) AS fintCard, 0 AS fbitNoUsed, CAST(NULL AS datetime) AS fdtmEnd,
         CAST(NULL AS datetime) AS fdtmStop, CAST(NULL AS int) AS fintBirthdayYear, CAST(NULL AS int) AS fintBirthdayMonth,
         CAST(NULL AS int) AS fintBirthdayDay, CAST(NULL AS varchar(50)) AS fchrSource, v.fintWechatID, CAST(NULL AS varchar(50)) AS fchrOpenID,
         v.fchrBrandID, v.fchrDigStore, v.flotInitialTotal, v.fintMinusTotal, v.fintPointPayTotal, v.fintTotal, v.fintReturnTotal, v.fintInitTotal,
         ISNULL(v.flotInitialTotal, 0) + ISNULL(v.fintMinusTotal, 0) + ISNULL(v.fintPointPayTotal, 0) + ISNULL(v.fintTotal, 0)
             + ISNULL(v.fintReturnTotal, 0) + ISNULL(v.fintInitTotal, 0) AS flotPointBalance
-    FROM VIPConsumer v
+    FROM VIPConsumer v LEFT JOIN VIPCardClass c ON c.fchrVIPCardClassID = v.fchrVIPCardClassID
+        LEFT JOIN VIPCardType t ON t.fchrVipCardTypeID = c.fchrVIPCardTypeID
     WHERE (ISNULL(@VipCode, '') = '' OR v.fnarVIPCardCode = @VipCode)
         AND (ISNULL(@DecryptValue, '') = '' OR v.fnarConsumerCode = @DecryptValue OR v.fnarMobilePhone = @DecryptValue OR v.fnarVIPCardCode = @DecryptValue)
         AND (ISNULL(@CsmID, '') = '' OR v.fchrVIPConsumerID = @CsmID)

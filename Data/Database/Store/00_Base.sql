@@ -268,6 +268,7 @@ INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrde
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsGiftToken', N'使用赠品券', '0', 'bool', 'Retail', 5)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsSerialNO', N'使用序列号', '0', 'bool', 'Retail', 6)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsOweSale', N'允许赊销', '0', 'bool', 'Retail', 7)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('VipPointOnLine', N'会员积分在线', '0', 'bool', 'Retail', 8)
 -- Kept by the program itself: how many data exchanges run, the last one, the data status.
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fbitCanBeModified) VALUES ('DataExchangeRunning', N'正在数据交换', '0', 0)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fbitCanBeModified) VALUES ('LastDataExchangeDate', N'最后数据交换时间', NULL, 0)
