@@ -501,3 +501,27 @@ VALUES ('Ref_VipCode', 'fchrVipCode', 'fchrVipCode', 1, 'LIKE', '''', '''', 1),
        ('Ref_VipCode', 'fchrVipConsumerID', 'fchrVipConsumerID', 0, '=', '''', '''', 2),
        ('Ref_VipCode', 'fnarConsumerName', 'fnarConsumerName', 1, 'LIKE', '''', '''', 3)
 GO
+-- The sale screen's member entry (frmVipCardCode) before a member is known: the store's members holding the
+-- typed card (@VipCode, one of fchrVipCards) or whose name, phone, mobile phone or certificate number is the
+-- typed text (@DecryptValue, or as kept encrypted, @EncryptValue), with the columns that the screen and its
+-- member choice (frmSelectVip) read. No row: the screen asks the head office when points are kept online.
+CREATE PROCEDURE procQueryVipInfo @BillDate varchar(30), @EncryptValue nvarchar(200), @DecryptValue nvarchar(200), @VipCode nvarchar(100)
+AS
+BEGIN
+    DECLARE @StoreID varchar(40)
+    SELECT @StoreID = fchrStoreDefineID FROM StoreDefine
+    SELECT c.fchrVIPCardClassName, v.fchrVipConsumerID AS fchrvipconsumerid, v.fchrVIPCardClassID, v.fnarConsumerName AS fnarconsumername,
+        v.fnarPhone AS fnarphone, v.fnarMobilePhone AS fnarmobilephone, v.fdtmApplyTime, v.fchrVipCards AS fchrVipCode, v.fchrVipCards AS fchrvipcards,
+        ISNULL(v.fintMinusTotal, 0) + ISNULL(v.fintReturnTotal, 0) + ISNULL(v.flotInitialTotal, 0) + ISNULL(v.fintTotal, 0)
+            + ISNULL(v.fintInitTotal, 0) + ISNULL(v.fintPointPayTotal, 0) AS flotPointBalance,
+        c.fchrVIPCardTypeID, t.fdecvipdiscountrate, t.fnarcardtypename, v.fdtmEnd, v.fdtmStop, v.fbitNoUsed, c.fintCard,
+        CASE WHEN ISNULL(v.fchrStoreID, '') <> @StoreID THEN N'否' ELSE N'是' END AS fbitOneStore,
+        v.fintBirthdayYear, v.fintBirthdayMonth, v.fintBirthdayDay, c.fchrVIPPointPayRuleID, c.fchrAddPointRuleID, v.fintWechatID, v.fchrSource, v.fchrOpenID
+    FROM VipConsumer v INNER JOIN VIPCardClass c ON c.fchrVIPCardClassID = v.fchrVIPCardClassID
+        INNER JOIN vipcardtype t ON t.fchrVipCardTypeID = c.fchrVIPCardTypeID
+    WHERE (ISNULL(@VipCode, '') <> '' AND ',' + v.fchrVipCards + ',' LIKE '%,' + @VipCode + ',%')
+        OR (ISNULL(@DecryptValue, '') <> '' AND (v.fnarConsumerName IN (@EncryptValue, @DecryptValue) OR v.fnarPhone IN (@EncryptValue, @DecryptValue)
+            OR v.fnarMobilePhone IN (@EncryptValue, @DecryptValue) OR v.fnarCertificateCode IN (@EncryptValue, @DecryptValue)))
+    ORDER BY v.fdtmApplyTime
+END
+GO
