@@ -505,6 +505,8 @@ GO
 -- typed card (@VipCode, one of fchrVipCards) or whose name, phone, mobile phone or certificate number is the
 -- typed text (@DecryptValue, or as kept encrypted, @EncryptValue), with the columns that the screen and its
 -- member choice (frmSelectVip) read. No row: the screen asks the head office when points are kept online.
+IF OBJECT_ID('procQueryVipInfo') IS NOT NULL DROP PROCEDURE procQueryVipInfo
+GO
 CREATE PROCEDURE procQueryVipInfo @BillDate varchar(30), @EncryptValue nvarchar(200), @DecryptValue nvarchar(200), @VipCode nvarchar(100)
 AS
 BEGIN
