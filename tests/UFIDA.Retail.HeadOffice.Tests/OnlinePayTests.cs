@@ -48,7 +48,7 @@ namespace UFIDA.Retail.HeadOffice.Tests
         }
 
         [Fact]
-        public void AnAlipayPaymentIsAnsweredUnpaid()
+        public void AnAlipayPaymentReachesTheGatewayAndIsAnsweredUnpaid()
         {
             AliPayParameter pay = new AliPayParameter();
             pay.operateType = AliPayOperateType.Pay;
@@ -58,7 +58,7 @@ namespace UFIDA.Retail.HeadOffice.Tests
             pay.totalFee = "12.50";
             string message = "";
             Assert.Equal(1, AliPayOnLineHelper.AliPay(pay, ref message));
-            Assert.DoesNotContain("没有设置本门店的信息", message);
+            Assert.StartsWith("unpaid", message);
         }
     }
 }
