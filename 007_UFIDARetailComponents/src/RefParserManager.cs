@@ -235,7 +235,7 @@ namespace UFIDA.Retail.Components
 		{
 			RefParser p = new RefParser();
 			p.ParserType = xe.GetAttribute("Type").Trim().ToLower();
-			p.Target = xe.GetAttribute("Target").Trim().ToLower();
+			p.Target = xe.GetAttribute("Target").Trim();
 			p.Name = xe.GetAttribute("Name").Trim();
 			p.TypeName = xe.GetAttribute("TypeName").Trim();
 			// Substring test: "true", "1", "是", any fragment such as "ru", and an empty attribute

@@ -25,6 +25,7 @@ namespace UFIDA.Retail.Components
         private static bool isQueryNoData = true;
 
         private XmlDocument templateDocument;
+        private RefParserManager refParsers = new RefParserManager();
         private DataSet dsDataSource = new DataSet();
         private DataSet selectedDataSet;
         private int totalRecord;
@@ -372,6 +373,8 @@ namespace UFIDA.Retail.Components
                 templateDocument = null;
                 return;
             }
+            refParsers = new RefParserManager();
+            refParsers.LoadParsers(templateDocument);
             referTemplate = templateDocument.DocumentElement.GetAttribute("DataSourceLink");
             this.Text = templateDocument.DocumentElement.GetAttribute("Caption");
             XmlElement grid = templateDocument.DocumentElement.SelectSingleNode("Grid") as XmlElement;
@@ -403,7 +406,11 @@ namespace UFIDA.Retail.Components
             string errMessage = string.Empty;
             try
             {
-                if (customSQL.Length == 0)
+                if (customSQL.Length == 0 && Parse(result))
+                {
+                    totalRecord = Tools.GetIntColumnValue(result.ExtendedProperties["TotalRecord"]);
+                }
+                else if (customSQL.Length == 0)
                 {
                     XmlDocument query = new XmlDocument();
                     query.LoadXml("<Data/>");
@@ -461,6 +468,29 @@ namespace UFIDA.Retail.Components
             this.dataGrid.DataBind(dsDataSource, ApplicationConstraints.DetailTableName);
             int pages = Math.Max(1, (totalRecord + pageSize - 1) / pageSize);
             this.lblPage.Text = string.Format("{0}/{1}", pageNumber, pages);
+            return true;
+        }
+
+        /// <summary>
+        /// 模板定义了解析器（<Parsers>）时先按解析器解析过滤文字（如条码、电子秤标签），解析成功的数据代替查询结果
+        /// </summary>
+        private bool Parse(DataSet result)
+        {
+            if (!refParsers.IsParserDefined || pageNumber != 1 || KeyValue.Length == 0)
+            {
+                return false;
+            }
+            refParsers.ConnectString = SysPara.GetSysPara("SysConn").ToString();
+            refParsers.TemplateID = this.TemplateID;
+            refParsers.ParentCondition = parserParentCondition.Length == 0 ? parentCondition : parserParentCondition;
+            DataSet parsed;
+            string message;
+            if (!refParsers.Parse(KeyValue, out parsed, out message))
+            {
+                return false;
+            }
+            result.Merge(parsed);
+            result.ExtendedProperties["TotalRecord"] = parsed.ExtendedProperties["TotalRecord"];
             return true;
         }
 

@@ -1361,7 +1361,7 @@ namespace UFIDA.Retail.Business.Common
             {
                 return 0;
             }
-            if (!dr.Table.Columns.Contains("flotUseQuantity"))
+            if (!dr.Table.Columns.Contains("flotStockQuantity"))
             {
                 return 0;
             }

@@ -1,5 +1,8 @@
 using System;
 using System.Data;
+using System.IO;
+using System.Windows.Forms;
+using UFIDA.Retail.GatheringReceipt.Tests;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.DataAccess;
@@ -93,6 +96,68 @@ namespace UFIDA.Retail.InputData.Tests
                 Assert.Equal(10.0, Stock());
                 Assert.Equal(0, Store.Query("SELECT 1 FROM InOutVouch WHERE fchrMemo = @p0", memo).Rows.Count);
             }
+        }
+
+        /// <summary>
+        /// The in voucher's commands: two lines saved (the stock grows), the saved voucher browsed to by its number
+        /// (it opens in its own window), exported to a file, printed on the report printer, and deleted there (the
+        /// stock is as before).
+        /// </summary>
+        [Fact]
+        public void AnInVoucherIsSavedBrowsedExportedPrintedAndDeleted()
+        {
+            string file = Path.Combine(Path.GetTempPath(), "in-" + Guid.NewGuid().ToString("N") + ".xls");
+            AppConfig.Instance.ReportPrinter = "PDF";
+            using (Screen screen = new Screen("单据_其他入库单"))
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.Answer = DialogResult.Yes;
+                screen.Find<ExTextBox>("fchrMemo").ControlValue = memo;
+                AddLine(screen, new object[] { "fchrItemID", item, "fchrItemCode", itemCode, "fchrItemName", "盘点测试商品", "flotQuantity", 3m, "flotPrice", 2m });
+                AddLine(screen, new object[] { "fchrItemID", item, "fchrItemCode", itemCode, "fchrItemName", "盘点测试商品", "flotQuantity", 2m, "flotPrice", 2m });
+                screen.Click("btnSave");
+
+                DataTable head = Store.Query("SELECT fchrInOutVouchID, fchrCode, fchrVouchType FROM InOutVouch WHERE fchrMemo = @p0", memo);
+                Assert.Equal(1, head.Rows.Count);
+                Assert.Equal("C18", head.Rows[0]["fchrVouchType"]);
+                string code = head.Rows[0]["fchrCode"].ToString();
+                Assert.Equal(2, Store.Query("SELECT 1 FROM InOutVouchDetail WHERE fchrInOutVouchID = @p0", head.Rows[0]["fchrInOutVouchID"]).Rows.Count);
+                Assert.Equal(15.0, Stock());
+
+
+                string shownCode = null;
+                int shownLines = 0;
+                dialogs.On("DialogForm", delegate(Form form)
+                {
+                    FileDialog save = Dialogs.Field<FileDialog>(form, "owner");
+                    Dialogs.Field<ComboBox>(save, "fileNameComboBox").Text = file;
+                    Dialogs.Field<Button>(save, "openSaveButton").PerformClick();
+                });
+                dialogs.On("frmMain", delegate(Form form)
+                {
+                    frmMain voucher = (frmMain)form;
+                    shownCode = ((ExLabel)voucher.Controls.Find("fchrCode", true)[0]).ControlValue;
+                    shownLines = ((DataSet)voucher.init.DGrid.DataSource).Tables[ApplicationConstraints.DetailTableName].Rows.Count;
+                    ((ExButton)voucher.Controls.Find("btnExport", true)[0]).PerformClick();
+                    ((ExButton)voucher.Controls.Find("btnPrint", true)[0]).PerformClick();
+                    voucher.init.DGrid.CurrentRowIndex = 0;
+                    ((ExButton)voucher.Controls.Find("btnDelete", true)[0]).PerformClick();
+                    voucher.Close();
+                });
+                Dialogs.Enter(screen.Find<RefControl>("refBrowse"), code);
+                Application.DoEvents();
+
+                Assert.Equal(code, shownCode);
+                Assert.Equal(2, shownLines);
+                // Both timers answer message boxes; together they saw the export and the delete confirmed.
+                dialogs.Messages.AddRange(screen.Messages);
+                Assert.Contains("导出完成！", dialogs.Messages);
+                Assert.Contains("删除成功！", dialogs.Messages);
+                Assert.True(new FileInfo(file).Length > 0);
+                Assert.Equal(0, Store.Query("SELECT 1 FROM InOutVouch WHERE fchrMemo = @p0", memo).Rows.Count);
+                Assert.Equal(10.0, Stock());
+            }
+            File.Delete(file);
         }
 
         [Fact]

@@ -187,6 +187,44 @@ VALUES ('Ref_ReceiveSendType', 'fchrRSTypeID', 'fchrRSTypeID', 0, '=', '''', '''
        ('Ref_ReceiveSendType', 'fchrRSTypeCode', 'fchrRSTypeCode', 1, 'LIKE', '''', '''', 2),
        ('Ref_ReceiveSendType', 'fchrRSTypeName', 'fchrRSTypeName', 1, 'LIKE', '''', '''', 3)
 GO
+-- The browse picker of the in voucher (Refer/Ref_OtherInVouch.xml): the saved other-in vouchers, newest first; the
+-- picked one opens through VoucherSet 'OtherInVouch' (head InOutVouch, lines with their items' codes and names).
+IF NOT EXISTS (SELECT 1 FROM ReferSet WHERE fchrReferName = 'Ref_OtherInVouch')
+INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
+VALUES ('Ref_OtherInVouch', 'InOutVouch', 'fchrVouchType = ''C18''', '', 'fchrCode DESC', 2, 0, 'fchrInOutVouchID')
+GO
+IF NOT EXISTS (SELECT 1 FROM ReferSets WHERE fchrReferName = 'Ref_OtherInVouch')
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+VALUES ('Ref_OtherInVouch', 'fchrInOutVouchID', 'fchrInOutVouchID', 0, '=', '''', '''', 1),
+       ('Ref_OtherInVouch', 'fchrCode', 'fchrCode', 1, 'LIKE', '''', '''', 2),
+       ('Ref_OtherInVouch', 'fdtmDate', 'fdtmDate', 0, '=', '''', '''', 3),
+       ('Ref_OtherInVouch', 'fchrMemo', 'fchrMemo', 1, 'LIKE', '''', '''', 4)
+GO
+IF OBJECT_ID('viewInOutVouchDetail') IS NOT NULL DROP VIEW viewInOutVouchDetail
+GO
+CREATE VIEW viewInOutVouchDetail AS
+SELECT d.fchrInOutVouchDetailID, d.fchrInOutVouchID, d.fchrItemID, i.fchrItemCode, i.fchrItemName, d.flotQuantity, d.flotPrice, d.flotMoney
+FROM InOutVouchDetail d LEFT JOIN Item i ON i.fchrItemID = d.fchrItemID
+GO
+IF NOT EXISTS (SELECT 1 FROM VoucherSet WHERE fchrVoucherName = 'OtherInVouch')
+INSERT INTO VoucherSet (fchrVoucherName, fchrMainTableName, fchrDetailTableName, fchrMainViewName, fchrDetailViewName,
+    fchrMainPrimaryKey, fchrDetailPrimaryKey, fchrDetailForeignKey)
+VALUES ('OtherInVouch', 'InOutVouch', 'InOutVouchDetail', 'InOutVouch', 'viewInOutVouchDetail', 'fchrInOutVouchID', 'fchrInOutVouchDetailID', 'fchrInOutVouchID')
+GO
+IF NOT EXISTS (SELECT 1 FROM VoucherSets WHERE fchrVoucherName = 'OtherInVouch')
+INSERT INTO VoucherSets (fchrVoucherName, fchrFieldName, fbitMainVouch) VALUES ('OtherInVouch', '*', 1), ('OtherInVouch', '*', 0)
+GO
+-- The position picker of the position adjustment (Refer/Ref_Position.xml).
+IF NOT EXISTS (SELECT 1 FROM ReferSet WHERE fchrReferName = 'Ref_Position')
+INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
+VALUES ('Ref_Position', 'Position', '', '', 'fchrPosCode', 2, 0, 'fchrPosID')
+GO
+IF NOT EXISTS (SELECT 1 FROM ReferSets WHERE fchrReferName = 'Ref_Position')
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+VALUES ('Ref_Position', 'fchrPosID', 'fchrPosID', 0, '=', '''', '''', 1),
+       ('Ref_Position', 'fchrPosCode', 'fchrPosCode', 1, 'LIKE', '''', '''', 2),
+       ('Ref_Position', 'fchrPosName', 'fchrPosName', 1, 'LIKE', '''', '''', 3)
+GO
 -- Requisitions to the head office: the items wanted and when (RequireVouch).
 IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'RequireVouch')
 CREATE TABLE RequireVouch (
