@@ -161,16 +161,19 @@ namespace UFIDA.Retail.InputData.Tests
         }
 
         [Fact]
-        public void AStockOutLineWithoutAQuantityIsRefusedAndNothingIsSaved()
+        public void AStockOutVoucherWithoutATypeOrAQuantityIsRefusedAndNothingIsSaved()
         {
             using (Screen screen = new Screen("单据_其他出库单"))
             {
                 screen.Find<ExTextBox>("fchrMemo").ControlValue = memo;
                 AddLine(screen, new object[] { "fchrItemID", item, "fchrItemCode", itemCode, "flotQuantity", 0m, "flotQuotePrice", 2.5m });
 
+                // The receive/send type is asked for first, then the quantity.
+                screen.Click("btnSave");
+                screen.Find<RefControl>("fchrRSTypeID").ControlValue = rsType;
                 screen.Click("btnSave");
 
-                Assert.Equal(new[] { "数量必须大于零！" }, screen.Messages.ToArray());
+                Assert.Equal(new[] { "收发类别不能为空！", "数量必须大于零！" }, screen.Messages.ToArray());
                 Assert.Equal(0, Store.Query("SELECT 1 FROM InOutVouch WHERE fchrMemo = @p0", memo).Rows.Count);
                 Assert.Equal(10.0, Stock());
             }
