@@ -77,12 +77,12 @@ namespace UFIDA.Retail.Components.Tests
                 Assert.Equal(Template, form.GetTemplateID);
                 Assert.Equal("fchrInOutVouchID", form.MainPrimaryKey);
                 Assert.Equal("C18", ((IValueControl)Find(form, "fchrVouchType")).ControlValue);
-                // 单据号由保存时的编号规则生成，不可录入。
-                Assert.Equal("False", ((ExTextBox)Find(form, "fchrCode")).EnableControl);
+                // 单据号由保存时的编号规则生成，只作显示。
+                Assert.IsType<ExLabel>(Find(form, "fchrCode"));
                 Assert.Equal(DateTime.Today, DateTime.Parse(((IValueControl)Find(form, "fdtmDate")).ControlValue).Date);
 
                 ExUltraGrid grid = form.init.DGrid;
-                Assert.Equal("MainGrid", grid.Name);
+                Assert.Equal("NAME382", grid.Name);
                 Assert.Equal(0, Detail(grid).Rows.Count);
                 UltraGridBand band = grid.DisplayLayout.Bands[0];
                 Assert.True(band.Columns["fchrItemID"].Hidden);

@@ -101,6 +101,34 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         }
 
         /// <summary>
+        /// A scale label (a barcode rule: 22, five digits of item code, five of the amount it was weighed for, a check
+        /// digit) typed into the item box gives its item for that amount, and the quantity the amount buys at its price.
+        /// </summary>
+        [Fact]
+        public void AScaleLabelGivesItsItemWithTheAmountAndQuantity()
+        {
+            AddItem("6939000000110", "81234", "称重苹果", 10);
+            string rule = Guid.NewGuid().ToString();
+            Execute("INSERT INTO barCodeRule (fchrRuleID, fchrRuleCode, fintType, fintLen, fbitUsed, ftinBulkCargo) VALUES (@p0, 'T039SCALE', 0, 13, 1, 1)", rule);
+            Execute("INSERT INTO barcoderuledetail (fchrRuleDetailID, fchrRuleID, fchrItemCode, fintStartPosition, fintLen, fintFormatType) VALUES (@p0, @p1, '1', 3, 5, 0), (@p2, @p1, '110', 8, 5, 0)",
+                Guid.NewGuid().ToString(), rule, Guid.NewGuid().ToString());
+            try
+            {
+                OpenScreen();
+                Scan("2281234012505");
+                Assert.Equal(1, screen.ItemData.Count);
+                Assert.Equal("81234", screen.ItemData.Rows[0]["fchrItemCode"]);
+                Assert.Equal(1.25, Convert.ToDouble(screen.ItemData.Rows[0]["flotQuantity"]), 6);
+                Assert.Equal(12.5, Math.Round(screen.ItemData.FactSellMoneyTotal, 2));
+            }
+            finally
+            {
+                Execute("DELETE FROM barcoderuledetail WHERE fchrRuleID = @p0", rule);
+                Execute("DELETE FROM barCodeRule WHERE fchrRuleID = @p0", rule);
+            }
+        }
+
+        /// <summary>
         /// The cashier's sale: two items scanned, the save key opens the payment screen, 20 in cash is
         /// taken for 15.70 and the change shown; the sale and its payment are saved, the stock taken, the
         /// receipt printed on the receipt printer, and the screen is empty for the next customer.
