@@ -99,6 +99,38 @@ namespace UFIDA.Retail.InputData.Tests
         }
 
         /// <summary>
+        /// Lines scanned into the out voucher (its scan window: the quantity box, then the code and Enter) show the
+        /// stock of their item and take the quantity typed for each scan.
+        /// </summary>
+        [Fact]
+        public void ScannedOutLinesShowTheStockAndTheQuantityTypedForEachScan()
+        {
+            using (Screen screen = new Screen("单据_其他出库单"))
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("frmBarcodeInput", delegate(Form form)
+                {
+                    TextBox number = Dialogs.Field<TextBox>(form, "txtNumber");
+                    TextBox code = Dialogs.Field<TextBox>(form, "txtBarCode");
+                    foreach (string quantity in new[] { "3", "2" })
+                    {
+                        number.Text = quantity;
+                        code.Text = itemCode;
+                        Dialogs.Key(code, Keys.Enter);
+                    }
+                    form.Close();
+                });
+                screen.Click("btnBarCode");
+                Application.DoEvents();
+
+                Assert.Equal(2, screen.Detail.Rows.Count);
+                Assert.Equal(3.0, Convert.ToDouble(screen.Detail.Rows[0]["flotQuantity"]));
+                Assert.Equal(2.0, Convert.ToDouble(screen.Detail.Rows[1]["flotQuantity"]));
+                Assert.Equal(10.0, Convert.ToDouble(screen.Detail.Rows[1]["flotStockQuantity"]));
+            }
+        }
+
+        /// <summary>
         /// The in voucher's commands: two lines saved (the stock grows), the saved voucher browsed to by its number
         /// (it opens in its own window), exported to a file, printed on the report printer, and deleted there (the
         /// stock is as before).
