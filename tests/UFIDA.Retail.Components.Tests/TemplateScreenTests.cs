@@ -13,7 +13,7 @@ namespace UFIDA.Retail.Components.Tests
     /// <summary>
     /// The voucher screen of template Data/XML/Receipt/单据_其他入库单.xml as the program opens it (frmMain):
     /// its head controls and detail grid built by Init, the grid's DataGridModified rule (计算 flotMoney =
-    /// flotQuantity*flotPrice) run by HandleEvent, and the save through the data source template Save_OtherIn
+    /// flotQuantity*flotQuotePrice) run by HandleEvent, and the save through the data source template Save_OtherIn
     /// (UFIDA.Retail.DataAccess.Data) with a number from the rule "其他入库单" (QR + yyyyMMdd + 4 digits).
     /// </summary>
     public class TemplateScreenTests
@@ -48,7 +48,7 @@ namespace UFIDA.Retail.Components.Tests
             grid.CurrentRowIndex = line;
             DataGridView view = (DataGridView)grid.Controls[0];
             Type(view, "flotQuantity", quantity);
-            Type(view, "flotPrice", price);
+            Type(view, "flotQuotePrice", price);
             Keys move = line + 1 < grid.Rows.Count ? Keys.Down : Keys.Up;
             Message key = Message.Create(view.EditingControl.Handle, 0x100 /* WM_KEYDOWN */, (IntPtr)move, IntPtr.Zero);
             typeof(Control).GetMethod("WndProc", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(view.EditingControl, new object[] { key });

@@ -145,8 +145,8 @@ namespace UFIDA.Retail.InputData.Tests
             {
                 dialogs.Answer = DialogResult.Yes;
                 screen.Find<ExTextBox>("fchrMemo").ControlValue = memo;
-                AddLine(screen, new object[] { "fchrItemID", item, "fchrItemCode", itemCode, "fchrItemName", "盘点测试商品", "flotQuantity", 3m, "flotPrice", 2m });
-                AddLine(screen, new object[] { "fchrItemID", item, "fchrItemCode", itemCode, "fchrItemName", "盘点测试商品", "flotQuantity", 2m, "flotPrice", 2m });
+                AddLine(screen, new object[] { "fchrItemID", item, "fchrItemCode", itemCode, "fchrItemName", "盘点测试商品", "flotQuantity", 3m, "flotQuotePrice", 2m });
+                AddLine(screen, new object[] { "fchrItemID", item, "fchrItemCode", itemCode, "fchrItemName", "盘点测试商品", "flotQuantity", 2m, "flotQuotePrice", 2m });
                 screen.Click("btnSave");
 
                 DataTable head = Store.Query("SELECT fchrInOutVouchID, fchrCode, fchrVouchType FROM InOutVouch WHERE fchrMemo = @p0", memo);

@@ -203,7 +203,7 @@ GO
 IF OBJECT_ID('viewInOutVouchDetail') IS NOT NULL DROP VIEW viewInOutVouchDetail
 GO
 CREATE VIEW viewInOutVouchDetail AS
-SELECT d.fchrInOutVouchDetailID, d.fchrInOutVouchID, d.fchrItemID, i.fchrItemCode, i.fchrItemName, d.flotQuantity, d.flotPrice, d.flotMoney
+SELECT d.fchrInOutVouchDetailID, d.fchrInOutVouchID, d.fchrItemID, i.fchrItemCode, i.fchrItemName, d.flotQuantity, d.flotPrice AS flotQuotePrice, d.flotMoney
 FROM InOutVouchDetail d LEFT JOIN Item i ON i.fchrItemID = d.fchrItemID
 GO
 IF NOT EXISTS (SELECT 1 FROM VoucherSet WHERE fchrVoucherName = 'OtherInVouch')
