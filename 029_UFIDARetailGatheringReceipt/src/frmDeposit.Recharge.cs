@@ -18,7 +18,7 @@ namespace UFIDA.Retail.GatheringReceipt
     {
         #region 成员变量
 
-        /// <summary>上次校验通过的卡号</summary>
+        /// <summary>上次校验的卡号（isok 表示校验通过）</summary>
         private string cardcode = string.Empty;
         /// <summary>读卡器读到的卡芯片号</summary>
         private string strSCID = string.Empty;
@@ -118,10 +118,10 @@ namespace UFIDA.Retail.GatheringReceipt
 
         private void TextBox_Leave(object sender, EventArgs e)
         {
-            // A typed card is checked when the cashier leaves the box; a card from the reader is
-            // checked as soon as it is read.
+            // A typed card is checked when the cashier leaves the box (again after a failed check);
+            // a card from the reader is checked as soon as it is read.
             string code = txt_cardcode.TextBox.Text.Trim();
-            if (code.Length > 0 && code != cardcode)
+            if (code.Length > 0 && (code != cardcode || !isok))
             {
                 isRead = false;
                 CardTextLeaveMethod();

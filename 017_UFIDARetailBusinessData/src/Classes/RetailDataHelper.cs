@@ -203,7 +203,7 @@ namespace UFIDA.Retail.Business.Data.Classes
 
         #region 保存
         /// <summary>
-        /// 写入 bulkDataSet 的各表并调整库存（退预订不调整）
+        /// 写入 bulkDataSet 的各表并调整库存（退预订和待收款的不调整）
         /// </summary>
         private bool WriteBulkData(RetailSession session, IDbTransaction transaction, ref bool isContinue, ref string message)
         {
@@ -250,10 +250,13 @@ namespace UFIDA.Retail.Business.Data.Classes
             SqlAccess.ExecuteSqlBulkCopy(transaction, SysPara.ConnectionString, ds);
             isContinue = true;
 
+            // 不开收款单（ReceiveMethod 1）时未收款、未挂账的单据在收款或退款时才调整库存
+            bool gatheredLater = Tools.GetIntSysPara("ReceiveMethod") == 1 && session.bulkDataSet.Tables["GatheringVouch"].Rows.Count == 0
+                && (session.oweCustomer == null || string.IsNullOrEmpty(session.oweCustomer.OweCustID));
             foreach (DataRow row in session.bulkDataSet.Tables["RetailVouch"].Rows)
             {
                 int presellState = Tools.GetIntColumnValue(row["fintPresellState"]);
-                if (presellState == (int)PresellStatus.Back || presellState == (int)PresellStatus.DeterminedBack
+                if (gatheredLater || presellState == (int)PresellStatus.Back || presellState == (int)PresellStatus.DeterminedBack
                     || presellState == (int)PresellStatus.BackVirtualStocks || presellState == (int)PresellStatus.DeterminedBackVirtualStocks)
                 {
                     continue;
@@ -261,7 +264,28 @@ namespace UFIDA.Retail.Business.Data.Classes
                 SqlAccess.ExecuteNonQuery(transaction, CommandType.Text, "Exec [sp_ModifyItemStocks] @ReceiptID=@id, @ReceiptType='RetailVouch'",
                     new SqlParameter("@id", Tools.GetStringColumnValue(row["fchrRetailVouchID"])));
             }
-            return true;
+            return SaveSavingCards(session, transaction, ref isContinue, ref message);
+        }
+
+        /// <summary>
+        /// 付款用的储值卡：记入消费记录，并在总部扣款（退款时退回卡中）；全部挂账时不用卡
+        /// </summary>
+        private bool SaveSavingCards(RetailSession session, IDbTransaction transaction, ref bool isContinue, ref string message)
+        {
+            DataTable gathering = session.bulkDataSet.Tables["GatheringVouch"];
+            if (session.savingCard == null || session.savingCard.Count == 0 || gathering.Rows.Count == 0
+                || (session.totalRealMoney == 0 && session.oweCustomer != null && !string.IsNullOrEmpty(session.oweCustomer.OweCustID)))
+            {
+                return true;
+            }
+            string gatheringVouchID = Tools.GetStringColumnValue(gathering.Rows[0]["fchrGatheringVouchID"]);
+            bool isBack = Tools.GetBoolColumnValue(gathering.Rows[0]["fbitNegative"]);
+            DataRow[] cardRows = session.bulkDataSet.Tables["GatheringVouchDetail"].Select("fbitIsStoredCard=1");
+            string gatheringDetailID = cardRows.Length > 0 ? Tools.GetStringColumnValue(cardRows[0]["fchrGatheringVouchDetailID"]) : "";
+            SavingCardOperator savingCardOperator = new SavingCardOperator();
+            return savingCardOperator.InsertSavingCardConsumeNote(transaction, gatheringVouchID, session.savingCard, isBack, ref isContinue, ref message)
+                && (isRepair || savingCardOperator.ConsumeOperator(isBack ? SavingCardOperator.OperateType.退货 : SavingCardOperator.OperateType.消费,
+                    session.savingCard, gatheringVouchID, gatheringDetailID, ref message));
         }
 
         /// <summary>

@@ -175,6 +175,7 @@ CREATE TABLE SubMenu (
 GO
 -- The menus an operator may use.
 CREATE TABLE Authority (
+    fintAutoid int IDENTITY(1,1) NOT NULL,
     fchrId varchar(40) NOT NULL,
     fchrMenuName varchar(40) NOT NULL,
     PRIMARY KEY (fchrId, fchrMenuName)
@@ -268,6 +269,28 @@ INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrde
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsGiftToken', N'使用赠品券', '0', 'bool', 'Retail', 5)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsSerialNO', N'使用序列号', '0', 'bool', 'Retail', 6)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsOweSale', N'允许赊销', '0', 'bool', 'Retail', 7)
+-- Switches that the sale, payment and member screens read (SysPara), at the value the code takes when none is set.
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsPreSale', N'启用预订销售', '0', 'bool', 'Retail', 8)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrValueList, fchrType, fchrNode, fintOrder) VALUES ('IsPreSaleMode', N'预订模式', '0', N'0:本店;1:跨门店;2:跨账套', 'string', 'Retail', 9)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsProcessInShop', N'门店加工', '0', 'bool', 'Retail', 10)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('CenterDelivery', N'总部配送', '0', 'bool', 'Retail', 11)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('StoredCardConsumeNeedPwd', N'储值卡消费需要密码', '0', 'bool', 'Retail', 12)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('UsePwdToStoredCard', N'储值卡使用密码', '0', 'bool', 'Retail', 13)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('VipPointOnLine', N'会员积分联网', '0', 'bool', 'Retail', 14)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('VIPMinusAllowInsertItem', N'VIP减账允许录入商品', '0', 'bool', 'Retail', 15)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsCreditManage', N'启用信用额度', '0', 'bool', 'Retail', 16)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('QuantityWithFraction', N'数量允许小数', '0', 'bool', 'Retail', 17)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IseInvoice', N'开电子发票', '1', 'bool', 'Retail', 18)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('ShowOTC', N'启用OTC', '0', 'bool', 'Retail', 19)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrValueList, fchrType, fchrNode, fintOrder) VALUES ('IsPhysic', N'行业', '0', N'0:标准版;1:医药食品版;2:三级组织版', 'string', 'System', 4)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrValueList, fchrType, fchrNode, fintOrder) VALUES ('DateFromat', N'日期格式', 'yyyy-MM-dd', 'text,yyyy-MM-dd', 'text', 'System', 5)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrValueList, fchrType, fchrNode, fintOrder) VALUES ('DateTimeFromat', N'日期时间格式', 'yyyy-MM-dd HH:mm:ss', 'text,yyyy-MM-dd HH:mm:ss', 'text', 'System', 6)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('ShowBatchProductDate', N'显示生产日期', '0', 'bool', 'System', 7)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('PurchaseDirectDeliver', N'采购直流', '0', 'bool', 'System', 8)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsPlanCount', N'器材管理', '0', 'bool', 'System', 9)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('InOutVouchCtrlSN_Status', N'出入库单控制序列号状态', '0', 'bool', 'System', 13)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('InOutVouchCtrlSN_Quantity', N'出入库单控制序列号数量', '0', 'bool', 'System', 14)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('DownloadRequireBackProcessState', N'下载要货申请的处理状态', '0', 'bool', 'Exchange', 4)
 -- Kept by the program itself: how many data exchanges run, the last one, the data status.
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fbitCanBeModified) VALUES ('DataExchangeRunning', N'正在数据交换', '0', 0)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fbitCanBeModified) VALUES ('LastDataExchangeDate', N'最后数据交换时间', NULL, 0)

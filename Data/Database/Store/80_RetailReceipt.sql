@@ -268,3 +268,27 @@ BEGIN
     END
 END
 GO
+-- The operator reference of the supervisor authorization (frmInputOperator): the fields its handler reads.
+DELETE FROM ReferSet WHERE fchrReferName = 'ref_Operator'
+DELETE FROM ReferSets WHERE fchrReferName = 'ref_Operator'
+GO
+INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
+VALUES ('ref_Operator', 'Operator', 'fbitEnabled=1', '', 'fchrLoginName', 2, 0, 'fchrId')
+GO
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+VALUES ('ref_Operator', 'fchrId', 'fchrId', 0, '=', '''', '''', 1),
+       ('ref_Operator', 'fchrLoginName', 'fchrLoginName', 1, 'LIKE', '''', '''', 2),
+       ('ref_Operator', 'fchrName', 'fchrName', 1, 'LIKE', '''', '''', 3),
+       ('ref_Operator', 'fchrPassword', 'fchrPassword', 0, '=', '''', '''', 4),
+       ('ref_Operator', 'fchrSalt', 'fchrSalt', 0, '=', '''', '''', 5),
+       ('ref_Operator', 'fintExpired', 'fintExpired', 0, '=', '', '', 6),
+       ('ref_Operator', 'fdtmLastUpdated', 'fdtmLastUpdated', 0, '=', '''', '''', 7),
+       ('ref_Operator', 'fbitAllowOpenDrawer', 'fbitAllowOpenDrawer', 0, '=', '', '', 8),
+       ('ref_Operator', 'fbitAllowReturn', 'fbitAllowReturn', 0, '=', '', '', 9),
+       ('ref_Operator', 'fbitAllowNegative', 'fbitAllowNegative', 0, '=', '', '', 10),
+       ('ref_Operator', 'fbitAllowChange', 'fbitAllowChange', 0, '=', '', '', 11),
+       ('ref_Operator', 'fintDiscountType', 'fintDiscountType', 0, '=', '', '', 12),
+       ('ref_Operator', 'fintDiscountRatio', 'fintDiscountRatio', 0, '=', '', '', 13),
+       ('ref_Operator', 'fintDiscountRatioHighLimit', 'fintDiscountRatioHighLimit', 0, '=', '', '', 14),
+       ('ref_Operator', 'fintDiscountSum', 'fintDiscountSum', 0, '=', '', '', 15)
+GO

@@ -15,6 +15,13 @@ INSERT INTO SubMenu (fchrMenuName, fchrTemplate, fchrExpr) VALUES (N'0205', NULL
 GO
 INSERT INTO Authority (fchrId, fchrMenuName) SELECT o.fchrId, m.fchrMenuName FROM Operator o, Menu m WHERE o.fchrLoginName = 'SYSTEM' AND m.fchrMenuName IN (N'0104', N'0105', N'0106', N'0205')
 GO
+-- Rights that the sale screen and the member screens check, with no screen of their own (no SubMenu row):
+-- RM0200 adding and editing a member, RM0316 changing a member's data in the member's information.
+INSERT INTO Menu (fchrMenuName, fchrTitle, fchrSuperName, fintGrade, fbitEnd, fintIndex, fchrType, fchrAssembly, fchrClassType, fchrUIType, fchrHelpLink) VALUES (N'RM0200', N'会员新增修改', N'03', 1, 1, 20, 'item', NULL, NULL, NULL, NULL)
+INSERT INTO Menu (fchrMenuName, fchrTitle, fchrSuperName, fintGrade, fbitEnd, fintIndex, fchrType, fchrAssembly, fchrClassType, fchrUIType, fchrHelpLink) VALUES (N'RM0316', N'会员信息修改', N'03', 1, 1, 21, 'item', NULL, NULL, NULL, NULL)
+GO
+INSERT INTO Authority (fchrId, fchrMenuName) SELECT o.fchrId, m.fchrMenuName FROM Operator o, Menu m WHERE o.fchrLoginName = 'SYSTEM' AND m.fchrMenuName IN (N'RM0200', N'RM0316')
+GO
 DELETE FROM ReferSet WHERE fchrReferName = N'档案_VIP客户管理_R'
 DELETE FROM ReferSets WHERE fchrReferName = N'档案_VIP客户管理_R'
 GO
