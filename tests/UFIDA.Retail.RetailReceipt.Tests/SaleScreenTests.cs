@@ -23,7 +23,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
     /// payment screen, a return, a sale held and resumed, each saved and printed as the program does; the menu's
     /// sale settings and day-end close dialogs.
     /// </summary>
-    public sealed class SaleScreenTests : IDisposable
+    public sealed partial class SaleScreenTests : IDisposable
     {
         private const string ConnectionString = "Data Source=127.0.0.1,1433;Initial Catalog=RetailStore;User ID=sa;Password=RetailPos1;Connect Timeout=30";
         private static readonly string Root = Path.GetFullPath(Path.Combine(Application.StartupPath, ".."));

@@ -299,7 +299,8 @@ namespace U860RM_Public.U860RM_Public
 
         /// <summary>
         /// Checks a card before use: it exists, is not stopped, may be used in the store and, unless
-        /// it is a new card (fchrType 2), the password given (encrypted as the card keeps it) is its own.
+        /// it is a new card or a query (fchrType 2) given no password, the password given (encrypted as the
+        /// card keeps it) is its own.
         /// </summary>
         public object CheckCardPW(string connstring, object strInxml, ref object ErrDesc)
         {
@@ -312,7 +313,7 @@ namespace U860RM_Public.U860RM_Public
                 if (card == null) error = "储值卡" + code + "不存在！";
                 else if (Conversions.ToBoolean(card["fbitIsStop"])) error = "储值卡" + code + "已停用！";
                 else if (Field(param, "fchrStoreDefineID") != "" && !CheckOrg(cnn, code, Field(param, "fchrStoreDefineID"))) error = "储值卡" + code + "不能在本门店使用！";
-                else if (Field(param, "fchrType") != "2" && card["fchrPassword"].ToString() != "" && card["fchrPassword"].ToString() != Field(param, "fchrPassword")) error = "储值卡密码错误！";
+                else if ((Field(param, "fchrType") != "2" || Field(param, "fchrPassword") != "") && card["fchrPassword"].ToString() != "" && card["fchrPassword"].ToString() != Field(param, "fchrPassword")) error = "储值卡密码错误！";
                 return "";
             });
             ErrDesc = error;

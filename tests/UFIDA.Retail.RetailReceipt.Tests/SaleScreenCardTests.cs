@@ -1,0 +1,196 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Data.SqlClient;
+using System.Windows.Forms;
+using UFIDA.Retail.Common;
+using UFIDA.Retail.Components;
+using UFIDA.Retail.GatheringReceipt;
+using UFIDA.Retail.GatheringReceipt.Tests;
+using UFIDA.Retail.PosPrint.Tests;
+using UFIDA.Retail.Utility;
+using Xunit;
+
+namespace UFIDA.Retail.RetailReceipt.Tests
+{
+    /// <summary>
+    /// The sale screen with the store's stored-value cards (the head office on this machine holds the card)
+    /// and with payment taken apart from the sale (收款方式 1: the sale is saved unpaid, 收款/退款 take the money).
+    /// </summary>
+    public sealed partial class SaleScreenTests
+    {
+        private const string BackOffice = "Data Source=127.0.0.1,1433;Initial Catalog=RetailBackOffice;User ID=sa;Password=RetailPos1;Connect Timeout=30";
+
+        /// <summary>
+        /// 15.70 of goods: 5.70 taken in cash, the rest by a card with 200 on it, whose password is asked as
+        /// the store's settings want. The head office takes 10.00 off the card and
+        /// the store keeps the card's use with the payment.
+        /// </summary>
+        [Fact]
+        public void ASalePaidPartlyByAStoredValueCardLowersTheCardAtTheHeadOffice()
+        {
+            string first = AddItem("6939000000103", "T039K", "测试商品壬", 12.5);
+            string second = AddItem("6939000000110", "T039L", "测试商品癸", 3.2);
+            string card = Guid.NewGuid().ToString();
+            string cardCode = "C039" + Guid.NewGuid().ToString("N").Substring(0, 10);
+            string account = SysPara.GetString("AccountId");
+            bool storeKnown = Convert.ToInt32(Run(BackOffice, "SELECT COUNT(*) FROM StoreDefine WHERE fchrStoreDefineID = @p0", SysPara.GetString("StoreId"))) > 0;
+            if (!storeKnown)
+            {
+                Run(BackOffice, "INSERT INTO StoreDefine (fchrStoreDefineID, fchrAccountID, fchrStoreCode, fchrStoreName, fbitUsed) VALUES (@p0, @p1, '0001', N'门店', 1)", SysPara.GetString("StoreId"), account);
+            }
+            Run(BackOffice, "INSERT INTO Item (fchrItemID, fchrAccountID, fchrItemCode, fchrItemName) VALUES (@p0, @p1, @p2, N'储值卡')", card, account, cardCode);
+            Run(BackOffice, "INSERT INTO StoredCard (fchrStoredCardID, fchrAccountID, fchrStoredCardCode, fchrItemID, flotAmount, flotDiscount, fintState, fbitIsStop, fbitNoused, fbitUE, fchrPassword) VALUES (@p0, @p1, @p2, @p0, 200, 0, 1, 0, 0, 0, @p3)",
+                card, account, cardCode, DESCryptoServiceHelper.EncryptCardPassword("1357"));
+            Run(BackOffice, "INSERT INTO StoredCardOrg (fchrStoredCardID, fchrAccountID) VALUES (@p0, @p1)", card, account);
+            // The store's parameters as 参数设置 switches them on, and the head office of the settings.
+            SysPara.AddSysPara("IsStoredCard", "1");
+            SysPara.AddSysPara("StoredCardConsumeNeedPwd", "1");
+            SysPara.AddSysPara("UsePwdToStoredCard", "1");
+            AppConfig.Instance.WebServerAddress = "127.0.0.1";
+            AppConfig.Instance.WebServerPort = 8080;
+            SysPara.AddSysPara("WebServerAddress", "127.0.0.1");
+            SysPara.AddSysPara("WebServerPort", "8080");
+            SysPara.AddSysPara("EnableProxy", false);
+            try
+            {
+                AddStock(first, 10);
+                AddStock(second, 10);
+                OpenScreen();
+                Scan("6939000000103");
+                Scan("6939000000110");
+                Queue<string> passwords = new Queue<string>(new[] { "1357" });
+                List<string> messages;
+                using (Dialogs dialogs = new Dialogs())
+                {
+                    dialogs.On("FormPwdInput", delegate(Form form)
+                    {
+                        Dialogs.Field<UTextInfo>(form, "txtPwd").TextBox.TextBox.Text = passwords.Dequeue();
+                        ((UFormBase)form).btnOK.PerformClick();
+                    });
+                    // The card's number and Enter: its password is asked.
+                    dialogs.On("frmConsumeBySavingCard", delegate(Form form)
+                    {
+                        GatheringReceipt.UserControls.UTextBox cardBox = Dialogs.Field<GatheringReceipt.UserControls.UTextBox>(form, "txt_cardcode");
+                        cardBox.Text = cardCode;
+                        Dialogs.Press(cardBox.TextBox, '\r');
+                        Dialogs.Field<UButton>(form, "btnOK").PerformClick();
+                    });
+                    dialogs.On("FormMessage", delegate(Form form) { form.DialogResult = DialogResult.OK; });
+                    dialogs.On("FormPay", delegate(Form form)
+                    {
+                        FormPay pay = (FormPay)form;
+                        pay.myGridView.CurrentCell = pay.myGridView["flotMoney", CashRow(pay)];
+                        pay.myGridView.BeginEdit(true);
+                        pay.myGridView.EditingControl.Text = "5.7";
+                        pay.myGridView.EndEdit();
+                        foreach (Control button in pay.SettleLayoutPanel.Controls)
+                        {
+                            if (button.Text.StartsWith("储值卡"))
+                            {
+                                ((UButton)button).PerformClick();
+                            }
+                        }
+                        Dialogs.Pump(500);
+                        Dialogs.Field<UButton>(pay, "btnConfirm").PerformClick();
+                        if (pay.Visible)
+                        {
+                            Dialogs.Field<UButton>(pay, "btnCancel").PerformClick();
+                        }
+                    });
+                    PressKey(Keys.F2);
+                    Dialogs.Pump(300);
+                    messages = dialogs.Messages;
+                }
+                Assert.True(passwords.Count == 0 && messages.Count == 0, passwords.Count + " | " + string.Join(" | ", messages.ToArray()));
+
+                DataRow sale = SaleOf(first);
+                Assert.Equal(190m, Convert.ToDecimal(Run(BackOffice, "SELECT flotAmount FROM StoredCard WHERE fchrStoredCardID = @p0", card)));
+                DataTable used = Query("SELECT cardcode, ConsumeMoney, balanceMoney FROM SavingCardConsumeNote WHERE fchrGatheringVouchID = @p0", sale["fchrGatheringVouchID"]);
+                Assert.Equal(1, used.Rows.Count);
+                Assert.Equal(cardCode, Convert.ToString(used.Rows[0]["cardcode"]));
+                Assert.Equal(10.0, Convert.ToDouble(used.Rows[0]["ConsumeMoney"]), 2);
+                Assert.Equal(190.0, Convert.ToDouble(used.Rows[0]["balanceMoney"]), 2);
+                Execute("DELETE FROM SavingCardConsumeNote WHERE fchrGatheringVouchID = @p0", sale["fchrGatheringVouchID"]);
+                Execute("DELETE FROM OnLineFailedRecord WHERE fchrMainID = @p0", sale["fchrGatheringVouchID"]);
+            }
+            finally
+            {
+                Run(BackOffice, "DELETE FROM StoredCardOperatingLog WHERE fchrStoredCardID = @p0", card);
+                Run(BackOffice, "DELETE FROM StoredCardRecord WHERE fchrStoredCardID = @p0", card);
+                Run(BackOffice, "DELETE FROM StoredCardOrg WHERE fchrStoredCardID = @p0", card);
+                Run(BackOffice, "DELETE FROM StoredCard WHERE fchrStoredCardID = @p0", card);
+                Run(BackOffice, "DELETE FROM Item WHERE fchrItemID = @p0", card);
+                if (!storeKnown)
+                {
+                    Run(BackOffice, "DELETE FROM StoreDefine WHERE fchrStoreDefineID = @p0", SysPara.GetString("StoreId"));
+                }
+            }
+        }
+
+        /// <summary>
+        /// With the money taken apart from the sale, a return is saved unrefunded: its stock waits. 退款 then
+        /// refunds it in cash: the stock comes back once and the refund slip prints.
+        /// </summary>
+        [Fact]
+        public void AReturnSavedUnpaidAndRefundedMovesTheStockOnceAndPrintsItsSlip()
+        {
+            string item = AddItem("6939000000127", "T039M", "测试商品子", 8.8);
+            AddStock(item, 10);
+            SysPara.AddSysPara("ReceiveMethod", "1");
+            SysPara.AddSysPara("fbitReturnMustRefer", 0);
+            OpenScreen();
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("FormSelectReturnType", delegate(Form form) { Dialogs.Field<UButton>(form, "btnMustRefer").PerformClick(); });
+                dialogs.On("frmReimbursement", delegate(Form form) { Dialogs.Field<UButton>(form, "btnOK").PerformClick(); });
+                dialogs.On("FormMessage", delegate(Form form) { form.DialogResult = DialogResult.OK; });
+                PressKey(Keys.F5);
+                Scan("6939000000127");
+                PressKey(Keys.F2);
+                Dialogs.Pump(300);
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+            }
+            DataRow back = SaleOf(item);
+            Assert.StartsWith("TH", Convert.ToString(back["fchrCode"]));
+            Assert.Equal(DBNull.Value, back["fchrGatheringVouchID"]);
+            Assert.Equal(10d, Stock(item));
+
+            DateTime since = Printers.Now();
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("FormMessage", delegate(Form form) { form.DialogResult = DialogResult.OK; });
+                FormPay refund = (FormPay)OpenFromMenu("0106");
+                refund.Show();
+                Dialogs.Pump(300);
+                Dialogs.Enter(refund.refRetailVouch.TextBox, Convert.ToString(back["fchrCode"]));
+                Dialogs.Pump(300);
+                refund.myGridView.CurrentCell = refund.myGridView["flotMoney", CashRow(refund)];
+                refund.myGridView.BeginEdit(true);
+                refund.myGridView.EditingControl.Text = "-8.8";
+                refund.myGridView.EndEdit();
+                Dialogs.Field<UButton>(refund, "btnConfirm").PerformClick();
+                Dialogs.Pump(500);
+                refund.btnClose.PerformClick();
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+            }
+            back = SaleOf(item);
+            Assert.StartsWith("TK", Convert.ToString(back["fchrGathCode"]));
+            Assert.Equal(11d, Stock(item));
+            List<string> slips = Printers.WaitForPrints(since, Convert.ToString(back["fchrGathCode"]), 1);
+            Assert.Single(slips);
+            Assert.Contains("退款小票", slips[0]);
+            Assert.Contains("8.80", slips[0]);
+        }
+
+        private static object Run(string connectionString, string sql, params object[] values)
+        {
+            using (SqlConnection connection = new SqlConnection(connectionString))
+            using (SqlCommand command = Command(connection, sql, values))
+            {
+                connection.Open();
+                return command.ExecuteScalar();
+            }
+        }
+    }
+}
