@@ -215,7 +215,7 @@ namespace UFIDA.Retail.Components
 
             System.Type formType = InitFormClass.MainForm.GetType();
             string formName = formType.Name;
-            dataGrid = InitFormClass.DGrid;//当前的DGrid
+            dataGrid = GetDataGrid();//当前的DGrid（列表窗口为列表中的表格）
 
             //从Init类中取出DataGrid  
             DataSet tmpDS = (DataSet)dataGrid.DataSource;

@@ -12,7 +12,8 @@ namespace UFIDA.Retail.ControlPanel.Tests
 {
     /// <summary>
     /// The menu's member list (会员资料: frmList with Data/XML/Receipt/档案_VIP客户管理_R.xml): it lists
-    /// the store's members on opening, and its 消费查询 opens the purchases of the member picked.
+    /// the store's members on opening, its 消费查询 opens the purchases of the member picked, its 新增 and
+    /// 修改 the member entry.
     /// </summary>
     public class MemberListTests : IDisposable
     {
@@ -32,7 +33,89 @@ namespace UFIDA.Retail.ControlPanel.Tests
         public void Dispose()
         {
             host.Dispose();
-            Execute("DELETE FROM VipConsumer WHERE fchrVipConsumerID = @p0");
+            Execute("DELETE FROM VipConsumer WHERE fchrVipConsumerID = @p0 OR fnarConsumerName LIKE N'会员列表新增%'");
+        }
+
+        /// <summary>
+        /// 新增 opens the member entry: a name and a mobile, finished, make a new member of the store, shown in
+        /// the list; 修改 on it opens the entry with its data, and the name changed there is saved.
+        /// </summary>
+        [Fact]
+        public void AMemberIsAddedAndChangedFromTheList()
+        {
+            SysPara.AddSysPara("StoreId", "S0000000-0000-0000-0000-000000000001");
+            SysPara.AddSysPara("WebServerAddress", "127.0.0.1");
+            SysPara.AddSysPara("WebServerPort", "8080");
+            SysPara.AddSysPara("EnableProxy", false);
+            AppConfig.Instance.WebServerAddress = "127.0.0.1";
+            AppConfig.Instance.WebServerPort = 8080;
+            frmList list = new frmList(host, "档案_VIP客户管理_R");
+            list.Show();
+            Enter(list, "btnAdd", "会员列表新增甲", "13912345678");
+            Assert.Equal("13912345678", Convert.ToString(Scalar("SELECT fnarMobilePhone FROM VipConsumer WHERE fnarConsumerName = N'会员列表新增甲'")));
+
+            ExUltraGrid grid = ((ExPageGrid)list.init.ListGrid).DataGrid;
+            DataTable members = ((DataSet)grid.DataSource).Tables[ApplicationConstraints.DetailTableName];
+            DataRow added = Array.Find(members.Select(), r => "会员列表新增甲".Equals(r["fnarConsumerName"]));
+            Assert.NotNull(added);
+            grid.CurrentRowIndex = members.Rows.IndexOf(added);
+            Enter(list, "btnEdit", "会员列表新增乙", null);
+            list.Close();
+            Assert.Equal("13912345678", Convert.ToString(Scalar("SELECT fnarMobilePhone FROM VipConsumer WHERE fnarConsumerName = N'会员列表新增乙'")));
+            Assert.Null(Scalar("SELECT fchrVipConsumerID FROM VipConsumer WHERE fnarConsumerName = N'会员列表新增甲'"));
+        }
+
+        /// <summary>Clicks the list's button and, in the member entry it opens, types the name (and the mobile) and finishes.</summary>
+        private static void Enter(frmList list, string button, string name, string mobile)
+        {
+            bool entered = false;
+            Timer timer = new Timer();
+            timer.Interval = 50;
+            timer.Tick += delegate
+            {
+                foreach (Form form in Application.OpenForms)
+                {
+                    if (form.GetType().Name == "MessageBoxForm")
+                    {
+                        form.DialogResult = DialogResult.OK;
+                        return;
+                    }
+                }
+                foreach (Form form in Application.OpenForms)
+                {
+                    frmDetail detail = form as frmDetail;
+                    if (detail == null || !detail.Visible) continue;
+                    if (entered)
+                    {
+                        detail.Close();
+                        return;
+                    }
+                    entered = true;
+                    ((IValueControl)HandleEventHelper.FindControl("fnarConsumerName", detail)).ControlValue = name;
+                    if (mobile != null)
+                    {
+                        ((IValueControl)HandleEventHelper.FindControl("fnarmobilephone", detail)).ControlValue = mobile;
+                    }
+                    CommandButton command = (CommandButton)HandleEventHelper.FindControl("cmdVipConsumer", detail);
+                    detail.BeginInvoke((MethodInvoker)delegate { ((Button)command.GetButton(DetailCommand.Finish)).PerformClick(); });
+                    return;
+                }
+            };
+            timer.Start();
+            ((Button)HandleEventHelper.FindControl(button, list)).PerformClick();
+            timer.Stop();
+            Assert.True(entered);
+        }
+
+        private static object Scalar(string sql)
+        {
+            using (SqlConnection connection = new SqlConnection(ConnectionString))
+            using (SqlCommand command = new SqlCommand(sql, connection))
+            {
+                connection.Open();
+                object value = command.ExecuteScalar();
+                return value == DBNull.Value ? null : value;
+            }
         }
 
         [Fact]

@@ -47,6 +47,9 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             SysPara.AddSysPara("IsStoredCard", "1");
             SysPara.AddSysPara("StoredCardConsumeNeedPwd", "1");
             SysPara.AddSysPara("UsePwdToStoredCard", "1");
+            // No receipt: its number comes again after the test (the sale is removed), and a receipt's test reads it.
+            SysPara.AddSysPara("RetailVouchPrintAfterSave", "0");
+            SysPara.AddSysPara("GatheringVouchPrintAfterSave", "0");
             AppConfig.Instance.WebServerAddress = "127.0.0.1";
             AppConfig.Instance.WebServerPort = 8080;
             SysPara.AddSysPara("WebServerAddress", "127.0.0.1");

@@ -17,8 +17,8 @@ INSERT INTO Authority (fchrId, fchrMenuName) SELECT o.fchrId, m.fchrMenuName FRO
 GO
 -- Rights that the sale screen and the member screens check, with no screen of their own (no SubMenu row):
 -- RM0200 adding and editing a member, RM0316 changing a member's data in the member's information.
-INSERT INTO Menu (fchrMenuName, fchrTitle, fchrSuperName, fintGrade, fbitEnd, fintIndex, fchrType, fchrAssembly, fchrClassType, fchrUIType, fchrHelpLink) VALUES (N'RM0200', N'会员新增修改', N'03', 1, 1, 20, 'item', NULL, NULL, NULL, NULL)
-INSERT INTO Menu (fchrMenuName, fchrTitle, fchrSuperName, fintGrade, fbitEnd, fintIndex, fchrType, fchrAssembly, fchrClassType, fchrUIType, fchrHelpLink) VALUES (N'RM0316', N'会员信息修改', N'03', 1, 1, 21, 'item', NULL, NULL, NULL, NULL)
+INSERT INTO Menu (fchrMenuName, fchrTitle, fchrSuperName, fintGrade, fbitEnd, fintIndex, fchrType, fchrAssembly, fchrClassType, fchrUIType, fchrHelpLink) VALUES (N'RM0200', N'会员新增修改', N'03', 1, 0, 20, NULL, NULL, NULL, NULL, NULL)
+INSERT INTO Menu (fchrMenuName, fchrTitle, fchrSuperName, fintGrade, fbitEnd, fintIndex, fchrType, fchrAssembly, fchrClassType, fchrUIType, fchrHelpLink) VALUES (N'RM0316', N'会员信息修改', N'03', 1, 0, 21, NULL, NULL, NULL, NULL, NULL)
 GO
 INSERT INTO Authority (fchrId, fchrMenuName) SELECT o.fchrId, m.fchrMenuName FROM Operator o, Menu m WHERE o.fchrLoginName = 'SYSTEM' AND m.fchrMenuName IN (N'RM0200', N'RM0316')
 GO
@@ -30,7 +30,7 @@ VALUES (N'档案_VIP客户管理_R', 'VipConsumer', '', '', 'fnarConsumerName', 
 GO
 INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
 VALUES (N'档案_VIP客户管理_R', 'fchrVipConsumerID', 'fchrVipConsumerID', 0, '=', '''', '''', 1),
-       (N'档案_VIP客户管理_R', 'fchrVipCards', 'fchrVipCards', 0, '=', '''', '''', 2),
+       (N'档案_VIP客户管理_R', 'fchrVipCards', 'fchrVipCode', 0, '=', '''', '''', 2),
        (N'档案_VIP客户管理_R', 'fnarConsumerName', 'fnarConsumerName', 0, 'LIKE', '''%', '%''', 3),
        (N'档案_VIP客户管理_R', 'fnarSex', 'fnarSex', 0, '=', '''', '''', 4),
        (N'档案_VIP客户管理_R', 'fnarMobilePhone', 'fnarmobilephone', 0, '=', '''', '''', 5),
