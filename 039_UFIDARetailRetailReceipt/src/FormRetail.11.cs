@@ -405,6 +405,7 @@ namespace UFIDA.Retail.RetailReceipt
                 frmPromotionPicker.FormBorderStyle = FormBorderStyle.None;
                 PromotionSelect.Controls.Add(frmPromotionPicker);                                         
                 frmPromotionPicker.Show();
+                UFIDA.Retail.Discount.UFrmPromotionPicker.objSelectPromotionPloy.InitPromotionList();
                 // The handlers are attached to a static object, so they are added only when the
                 // picker is first created, avoiding duplicate subscriptions.
                 UFIDA.Retail.Discount.UFrmPromotionPicker.objSelectPromotionPloy.click_PromotionCheckDelegate += new UFIDA.Retail.Discount.SelectPromotionPloy.Click_PromotionCheckDelegate(objSelectPromotionPloy_click_PromotionCheckDelegate);

@@ -105,7 +105,7 @@ namespace UFIDA.Retail.RetailReceipt
             formPay.PayHandler += new FormPay.PayDelegate(formPay_PayHandler);
             formPay.CancelHandler += new FormPay.CancelDelegate(formPay_CancelHandler);
             formPay.StartPosition = FormStartPosition.CenterScreen;
-            formPay.ShowDialog();
+            formPay.Show();
         }
 
         private void formPay_PayHandler(object sender, EventArgs e)

@@ -63,8 +63,6 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             SysPara.AddSysPara("营业员名称", "营业员甲");
             SysPara.AddSysPara("EmployeeCode", "E01");
             SysPara.AddSysPara("LoginDate", DateTime.Now);
-            SysPara.AddSysPara("PriceDecimalDigits", 2);
-            SysPara.AddSysPara("QuantityDecimalDigits", 2);
             SysPara.AddSysPara("AutoJumpNextLine", false);
         }
 
@@ -141,6 +139,43 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 Assert.Contains(expected, receipts[0]);
             }
             Assert.Equal(0, screen.ItemData.Count);
+        }
+
+        /// <summary>
+        /// Two customers in a row: after the first sale is paid the screen is empty and takes items again;
+        /// the second sale is paid and saved with its decimal price, and the reprint key prints the last
+        /// receipt once more.
+        /// </summary>
+        [Fact]
+        public void TwoSalesInARowAndTheLastReceiptReprinted()
+        {
+            string first = AddItem("6939000000103", "T039J", "测试商品癸", 3.5);
+            string second = AddItem("6939000000110", "T039K", "测试商品子", 6.8);
+            AddStock(first, 10);
+            AddStock(second, 10);
+            OpenScreen();
+            Scan("6939000000103");
+            Assert.Equal("1.50", Pay(Keys.F2, "5"));
+            Assert.Equal(0, screen.ItemData.Count);
+            Assert.True(screen.refItem.Enabled);
+
+            Scan("6939000000110");
+            Assert.Equal("3.20", Pay(Keys.F2, "10"));
+            Assert.Equal(3.5, Convert.ToDouble(SaleOf(first)["flotSaleGathered"]), 2);
+            DataRow sale = SaleOf(second);
+            Assert.Equal(6.8, Convert.ToDouble(sale["flotSaleGathered"]), 2);
+
+            DateTime since = Printers.Now();
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.Answer = DialogResult.Yes;
+                PressKey(Keys.Control | Keys.P);
+                Dialogs.Pump(300);
+            }
+            List<string> receipts = Printers.WaitForPrints(since, "重打第2次", 1);
+            Assert.Single(receipts);
+            Assert.Contains(Convert.ToString(sale["fchrCode"]), receipts[0]);
+            Assert.Contains("6.80", receipts[0]);
         }
 
         /// <summary>

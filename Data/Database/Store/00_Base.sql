@@ -262,6 +262,8 @@ INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrde
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('ReLoginAutoUpload', N'重新登录时上传数据', '0', 'bool', 'Exchange', 2)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('CheckAutoDownload', N'盘点前自动下载库存', '0', 'bool', 'Exchange', 3)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrValueList, fchrType, fchrNode, fintOrder) VALUES ('MoneyDecimalDigits', N'金额小数位数', '2', '0:0;1:1;2:2;3:3;4:4', 'string', 'Retail', 1)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrValueList, fchrType, fchrNode, fintOrder) VALUES ('PriceDecimalDigits', N'单价小数位数', '2', '0:0;1:1;2:2;3:3;4:4', 'string', 'Retail', 1)
+INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrValueList, fchrType, fchrNode, fintOrder) VALUES ('QuantityDecimalDigits', N'数量小数位数', '2', '0:0;1:1;2:2;3:3;4:4', 'string', 'Retail', 1)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsCheckItemStocks', N'销售时检查库存', '0', 'bool', 'Retail', 2)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('RetailSuspendAllowPrint', N'挂单允许打印', '0', 'bool', 'Retail', 3)
 INSERT INTO Setting (fchrCode, fchrName, fchrValue, fchrType, fchrNode, fintOrder) VALUES ('IsStoredCard', N'使用储值卡', '0', 'bool', 'Retail', 4)
@@ -279,9 +281,9 @@ GO
 INSERT INTO Department (fchrDepartmentID, fchrDepartment, fchrDepartmentName) VALUES ('D0000000-0000-0000-0000-000000000001', '01', N'门店部')
 INSERT INTO Warehouse (fchrWarehouseID, fchrWhCode, fchrWhName) VALUES ('W0000000-0000-0000-0000-000000000001', '01', N'门店仓库')
 INSERT INTO StoreDefine (fchrStoreDefineID, fchrAccountID, fchrAccountCode, fchrAccountName, fchrStoreCode, fchrStoreName, fchrStoreType,
-    fchrDepartmentID, fchrWarehouseID, flotDiscountRate, flotDiscountRateHighLimit, flotDiscount, fintIntervalTime, fchrIpAddress)
+    fchrDepartmentID, fchrWarehouseID, flotDiscountRate, flotDiscountRateHighLimit, flotDiscount, fchrUseDiscount, fintIntervalTime, fchrIpAddress)
 VALUES ('S0000000-0000-0000-0000-000000000001', 'A0000000-0000-0000-0000-000000000001', '001', N'零售账套', '0001', N'门店', N'直营店',
-    'D0000000-0000-0000-0000-000000000001', 'W0000000-0000-0000-0000-000000000001', 0, 100, 0, 0, '127.0.0.1')
+    'D0000000-0000-0000-0000-000000000001', 'W0000000-0000-0000-0000-000000000001', 0, 100, 0, 'true', 0, '127.0.0.1')
 GO
 INSERT INTO Squad (fchrSquadID, fchrSquadCode, fchrSquadName, fdtmBeginTime, fdtmEndTime) VALUES ('Q0000000-0000-0000-0000-000000000001', '01', N'早班', '00:00', '11:59')
 INSERT INTO Squad (fchrSquadID, fchrSquadCode, fchrSquadName, fdtmBeginTime, fdtmEndTime) VALUES ('Q0000000-0000-0000-0000-000000000002', '02', N'晚班', '12:00', '23:59')

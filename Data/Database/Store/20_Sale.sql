@@ -496,11 +496,12 @@ VALUES (N'ref_零售单解挂', 'fchrRetailVouchID', 'fchrRetailVouchID', 0, '='
        (N'ref_零售单解挂', 'ISNULL(fchrVipConsumerID,'''')', 'fchrVipConsumerID', 0, '=', '''', '''', 5)
 GO
 -- A held sale read back whole when it is resumed (SQLSource.GetOneVoucherData, voucher 'retailvouch'), with its
--- serial numbers, stored-value card numbers and gift token numbers.
+-- serial numbers, stored-value card numbers and gift token numbers; its lines with the item's name and unit
+-- (viewRetailVouchDetail, 80_RetailReceipt.sql).
 IF NOT EXISTS (SELECT 1 FROM VoucherSet WHERE fchrVoucherName = 'retailvouch')
 INSERT INTO VoucherSet (fchrVoucherName, fchrMainTableName, fchrDetailTableName, fchrMainViewName, fchrDetailViewName,
     fchrMainPrimaryKey, fchrDetailPrimaryKey, fchrDetailForeignKey, fchrDetailOrderFieldName, fchrSerialNoTableName, fchrSavingCardNoTableName, fchrGiftTokenNOTableName)
-VALUES ('retailvouch', 'RetailVouch', 'RetailVouchDetail', 'RetailVouch', 'RetailVouchDetail',
+VALUES ('retailvouch', 'RetailVouch', 'RetailVouchDetail', 'RetailVouch', 'viewRetailVouchDetail',
     'fchrRetailVouchID', 'fchrRetailVouchDetailID', 'fchrRetailVouchID', 'ftinOrder', 'RetailSerialNo', 'ReceiptSavingCardNO', 'ReceiptGiftTokenNO')
 GO
 IF NOT EXISTS (SELECT 1 FROM VoucherSets WHERE fchrVoucherName = 'retailvouch')

@@ -234,3 +234,25 @@ CREATE TABLE ItemAdjustPrice (
     flotVipPrice4 float NULL, flotVipPrice5 float NULL, flotVipPrice6 float NULL
 )
 GO
+-- The bundle reference (Data/XML/Refer/ref_Promotion.xml, F11 and a typed bundle code): the bundles in use,
+-- their code and name under the names the sale screen's date and code conditions use.
+IF OBJECT_ID('viewPromotion') IS NOT NULL DROP VIEW viewPromotion
+GO
+CREATE VIEW viewPromotion AS
+SELECT p.*, p.fnarPromotionCode AS fchrPromotionCode, p.fnarPromotionName AS fchrPromotionName
+FROM Promotion p
+WHERE ISNULL(p.fbitNoUsed, 0) = 0
+GO
+IF NOT EXISTS (SELECT 1 FROM ReferSet WHERE fchrReferName = 'ref_Promotion')
+INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
+VALUES ('ref_Promotion', 'viewPromotion', '', '', 'fchrPromotionCode', 2, 0, 'fchrPromotionID')
+GO
+IF NOT EXISTS (SELECT 1 FROM ReferSets WHERE fchrReferName = 'ref_Promotion')
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+VALUES ('ref_Promotion', 'fchrPromotionID', N'促销组合ID', 0, '=', '''', '''', 1),
+       ('ref_Promotion', 'fchrPromotionCode', N'促销组合编码', 1, 'LIKE', '''', '''', 2),
+       ('ref_Promotion', 'fchrPromotionName', N'促销组合名称', 1, 'LIKE', '''', '''', 3),
+       ('ref_Promotion', 'fchrAddCode', N'助记码', 1, 'LIKE', '''', '''', 4),
+       ('ref_Promotion', 'fbitIsDynamic', N'是否动态促销', 0, '=', '', '', 5),
+       ('ref_Promotion', 'ISNULL(flotPrice,0)', N'组合价', 0, '=', '', '', 6)
+GO

@@ -84,6 +84,14 @@ FROM Item i
 LEFT JOIN ItemType t ON t.fchrItemTypeID = i.fchrItemTypeID
 WHERE ISNULL(i.fbitNoUsed, 0) = 0
 GO
+-- A held sale's lines as the sale screen shows them when it is resumed: with the item's name, unit and spec.
+IF OBJECT_ID('viewRetailVouchDetail') IS NOT NULL DROP VIEW viewRetailVouchDetail
+GO
+CREATE VIEW viewRetailVouchDetail AS
+SELECT d.*, i.fchrItemName, i.fchrUnitID, i.fchrUnitName, i.fchrSpec
+FROM RetailVouchDetail d
+LEFT JOIN Item i ON i.fchrItemID = d.fchrItemID
+GO
 -- The sale screen's item reference: each field under the name the template's 录入区 reads it by.
 DELETE FROM ReferSet WHERE fchrReferName IN ('Ref_BarCodeForSale', 'ref_EmployeeEnabled')
 DELETE FROM ReferSets WHERE fchrReferName IN ('Ref_BarCodeForSale', 'ref_EmployeeEnabled')
@@ -122,7 +130,7 @@ VALUES ('Ref_BarCodeForSale', 'fchrItemID', N'存货id', 0, '=', '''', '''', 1),
        ('Ref_BarCodeForSale', 'fintValidDays', N'有效天数', 0, '=', '', '', 27),
        ('Ref_BarCodeForSale', 'fchrLevel', N'药品等级', 0, '=', '''', '''', 28),
        ('Ref_BarCodeForSale', 'fchrProducingArea', N'产地', 0, '=', '''', '''', 29),
-       ('Ref_BarCodeForSale', 'ISNULL(fbitSpecial,0)', N'特价编号', 0, '=', '', '', 30),
+       ('Ref_BarCodeForSale', 'CAST(ISNULL(fbitSpecial,0) AS int)', N'特价编号', 0, '=', '', '', 30),
        ('Ref_BarCodeForSale', 'dbo.f_SetSpecialLevels(fbitSpecial)', N'是否特殊商品', 0, '=', '', '', 31),
        ('Ref_BarCodeForSale', 'fchrItemType', N'商品类别编码', 0, '=', '''', '''', 32),
        ('Ref_BarCodeForSale', 'fchrItemTypeName', 'fchrItemTypeName', 0, '=', '''', '''', 33),
