@@ -308,7 +308,8 @@ namespace UFIDA.Retail.RetailReceipt.Tests
 
         /// <summary>
         /// A sale put on hold with the hold key (it keeps a sale number), the screen cleared, then the
-        /// same key with an empty screen lists the held sales; the one picked comes back, and paying it
+        /// same key with an empty screen lists the held sales; the one picked comes back with its item's name
+        /// and unit, and paying it
         /// saves it under its number in the held one's place.
         /// </summary>
         [Fact]
@@ -343,6 +344,8 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             }
             Assert.Equal(1, screen.ItemData.Count);
             Assert.Equal("T039F", screen.ItemData.Rows[0]["fchrItemCode"]);
+            Assert.Equal("测试商品己", screen.ItemData.Rows[0]["fchrItemName"]);
+            Assert.Equal("个", screen.ItemData.Rows[0]["fchrUnitName"]);
 
             Pay(Keys.F2, "10");
             DataRow sale = SaleOf(item);
