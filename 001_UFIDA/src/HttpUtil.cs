@@ -41,6 +41,7 @@ class HttpUtil
         var backStream = response.GetResponseStream();
         var strStream = new StreamReader(backStream, myEncoding);
         content = strStream.ReadToEnd();
+        response.Close(); // gives the connection back to the host's few
 
         return content;
     }

@@ -45,7 +45,8 @@ public class SQBpayHandler : WebServiceHandlerBase
      
     private U8RM_LanguageLib.GetMessage getms = new U8RM_LanguageLib.GetMessage();
     private string languageType = "zh-CN";
-    private string api_domain = "https://vsi-api.shouqianba.com";
+    // The setting SQBServer, where set, takes the place of the gateway's address.
+    private string api_domain = ConfigurationManager.AppSettings["SQBServer"] ?? "https://vsi-api.shouqianba.com";
     public SQBpayHandler()
     {
     }

@@ -6,8 +6,8 @@ using Xunit;
 
 namespace UFIDA.Retail.HeadOffice.Tests
 {
-    /// <summary>Online pay of the shipped store through its WXPayOnLineHelper and AliPayOnLineHelper: the head office finds the
-    /// store's pay account and the gateways' stand-ins answer unpaid, or paid once the test has paid the WeChat trade.</summary>
+    /// <summary>Online pay of the shipped store through its WXPayOnLineHelper, SQBPayOnLineHelper and AliPayOnLineHelper: the head office finds the
+    /// store's pay account and the gateways' stand-ins answer unpaid, or paid once the test has paid the WeChat or SQB trade.</summary>
     public class OnlinePayTests
     {
         private readonly string tradeNo = "T" + Guid.NewGuid().ToString("N").Substring(0, 20);
@@ -45,6 +45,26 @@ namespace UFIDA.Retail.HeadOffice.Tests
             }
             Assert.Equal(0, WeChatPay(ref message, out transactionID));
             Assert.Equal("wx" + tradeNo, transactionID);
+        }
+
+        [Fact]
+        public void AnSQBPaymentIsUnpaidUntilTheBuyerPays()
+        {
+            SQBPayParameter pay = new SQBPayParameter();
+            pay.operateType = SQBPayOperateType.Pay;
+            pay.authCode = "134512345678901234";
+            pay.outTradNO = tradeNo;
+            pay.totalFee = "1250";
+            string message = "";
+            Assert.Equal(1, SQBPayOnLineHelper.SQBPay(pay, ref message));
+            Assert.Contains("The buyer has not paid.", message);
+
+            using (WebClient client = new WebClient())
+            {
+                client.UploadString("http://127.0.0.1:8080/DataExchangeWsNew/SQBPay.ashx/paid", tradeNo);
+            }
+            Assert.Equal(0, SQBPayOnLineHelper.SQBPay(pay, ref message));
+            Assert.Equal("sqb" + tradeNo, pay.transactionID);
         }
 
         [Fact]
