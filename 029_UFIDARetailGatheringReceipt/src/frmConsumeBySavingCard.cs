@@ -764,14 +764,15 @@ namespace UFIDA.Retail.GatheringReceipt
             Modle.ReturnCardInfo returnInfo = new UFIDA.Retail.GatheringReceipt.Modle.ReturnCardInfo();
             bool FbitIntPwd = false;
             // This first online call only learns whether the card is bound (FbitBandUEL) and what
-            // its no-password limit is. The password prompt below depends on both.
+            // its no-password limit is. The password prompt below depends on both. It asks with no password,
+            // so that one wrongly typed before does not refuse the card again.
             if (!this.offLine)
             {
                 Logger.WriteLine(string.Format("在线校验卡是否校验密码：{0}", strInputCardCode));
                 this.isBackSystemRunning = true;
                 string error = "";
                 returnInfo = business.InTerfaceCartSavingOperater.CardValidateConsume(strInputCardCode, 0, refundmentflag,
-                    password, ref error, this.strSCID);
+                    "", ref error, this.strSCID);
                 this.isBackSystemRunning = false;
                 if (error != "")
                 {

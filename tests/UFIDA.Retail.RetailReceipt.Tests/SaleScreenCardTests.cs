@@ -23,7 +23,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
 
         /// <summary>
         /// 15.70 of goods: 5.70 taken in cash, the rest by a card with 200 on it, whose password is asked as
-        /// the store's settings want. The head office takes 10.00 off the card and
+        /// the store's settings want: a wrong one is refused, the right one taken. The head office takes 10.00 off the card and
         /// the store keeps the card's use with the payment.
         /// </summary>
         [Fact]
@@ -62,7 +62,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 OpenScreen();
                 Scan("6939000000103");
                 Scan("6939000000110");
-                Queue<string> passwords = new Queue<string>(new[] { "1357" });
+                Queue<string> passwords = new Queue<string>(new[] { "0000", "1357" });
                 List<string> messages;
                 using (Dialogs dialogs = new Dialogs())
                 {
@@ -71,10 +71,13 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                         Dialogs.Field<UTextInfo>(form, "txtPwd").TextBox.TextBox.Text = passwords.Dequeue();
                         ((UFormBase)form).btnOK.PerformClick();
                     });
-                    // The card's number and Enter: its password is asked.
+                    // The card's number and Enter: its password is asked; after the wrong one, Enter again.
                     dialogs.On("frmConsumeBySavingCard", delegate(Form form)
                     {
                         GatheringReceipt.UserControls.UTextBox cardBox = Dialogs.Field<GatheringReceipt.UserControls.UTextBox>(form, "txt_cardcode");
+                        cardBox.Text = cardCode;
+                        Dialogs.Press(cardBox.TextBox, '\r');
+                        Dialogs.Pump(300);
                         cardBox.Text = cardCode;
                         Dialogs.Press(cardBox.TextBox, '\r');
                         Dialogs.Field<UButton>(form, "btnOK").PerformClick();
@@ -105,7 +108,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                     Dialogs.Pump(300);
                     messages = dialogs.Messages;
                 }
-                Assert.True(passwords.Count == 0 && messages.Count == 0, passwords.Count + " | " + string.Join(" | ", messages.ToArray()));
+                Assert.True(passwords.Count == 0 && messages.Count == 1 && messages[0].Contains("密码错误"), passwords.Count + " | " + string.Join(" | ", messages.ToArray()));
 
                 DataRow sale = SaleOf(first);
                 Assert.Equal(190m, Convert.ToDecimal(Run(BackOffice, "SELECT flotAmount FROM StoredCard WHERE fchrStoredCardID = @p0", card)));

@@ -1275,7 +1275,7 @@ namespace UFIDA.Retail.GatheringReceipt.business
                     strStoreId = SysPara.GetSysPara("StoreId").ToString();
                 }
                 string strDataXml = SpellXml(changInt(argument.OpType).ToString(), argument.CardCode, strStoreId, argument.Amount.ToString(),
-                    argument.Operater, argument.CustomerName, argument.CustomerPhone, argument.BeginDate, argument.EndDate, "", null, "", argument.SCID, "", "", "", "", argument.CheckScid,argument.ToUEL);
+                    argument.Operater, argument.CustomerName, argument.CustomerPhone, argument.BeginDate, argument.EndDate, "", argument.Passord, "", argument.SCID, "", "", "", "", argument.CheckScid,argument.ToUEL);
                 Tracer.WriteLine("调用管理端查询串：" + strDataXml);
                 strDataXml = DESCryptoServiceHelper.Encrypt(strDataXml);
                 WSOnline client = new WSOnline();
@@ -1436,7 +1436,7 @@ namespace UFIDA.Retail.GatheringReceipt.business
                     strStoreId = SysPara.GetSysPara("StoreId").ToString();
                 }
                 string strDataXml =  SpellXml(changInt(arg.OpType).ToString(), arg.CardCode, strStoreId, arg.Amount.ToString(),
-                    arg.Operater, arg.CustomerName, arg.CustomerPhone, arg.BeginDate, arg.EndDate, "", null, "", arg.SCID, "", "", "", "", arg.CheckScid,arg.ToUEL);
+                    arg.Operater, arg.CustomerName, arg.CustomerPhone, arg.BeginDate, arg.EndDate, "", arg.Passord, "", arg.SCID, "", "", "", "", arg.CheckScid,arg.ToUEL);
                 Tracer.WriteLine("调用管理端查询串：" + strDataXml);
                 strDataXml = DESCryptoServiceHelper.Encrypt(strDataXml);
                 Tracer.WriteLine("调用管理端查询串加密：" + strDataXml);
