@@ -29,3 +29,10 @@ int SetWindowPos(void *hwnd, void *after, int x, int y, int cx, int cy, unsigned
 {
     return 1;
 }
+
+/* The window with the keyboard focus: WinForms keeps the focus itself and gives it no Windows handle,
+   so there is none here, and a form that looks for its focused control by this handle finds none. */
+void *GetFocus(void)
+{
+    return 0;
+}
