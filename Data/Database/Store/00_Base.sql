@@ -94,8 +94,16 @@ CREATE TABLE Employee (
     fchrEmployeeCode nvarchar(40) NULL,
     fchrEmployeeName nvarchar(60) NULL,
     fchrDepartmentID varchar(40) NULL,
-    fbitNoUsed bit NOT NULL DEFAULT 0
+    fbitNoUsed bit NOT NULL DEFAULT 0,
+    fintSource int NOT NULL DEFAULT 0
 )
+GO
+-- Where an employee comes from (fintSource; 0 the store's own), joined by the member entry's salesperson list.
+CREATE TABLE EmployeeSource (
+    fintSource int NOT NULL PRIMARY KEY
+)
+GO
+INSERT INTO EmployeeSource (fintSource) VALUES (0)
 GO
 -- Operators: fintExpired is the password's days (-1 never expires), fchrSalt the key its
 -- password is encrypted with (an empty password asks for a new one at login); fintDiscountType

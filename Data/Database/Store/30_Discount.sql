@@ -223,6 +223,8 @@ IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('VIPCardClass') AND
 GO
 IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('VIPCardClass') AND name = 'fbitNoUsed') ALTER TABLE VIPCardClass ADD fbitNoUsed bit NULL
 GO
+IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('VIPCardClass') AND name = 'fbitDefaultClass') ALTER TABLE VIPCardClass ADD fbitDefaultClass bit NULL
+GO
 CREATE TABLE ItemAdjustPrice (
     fchrItemAdjustPriceID varchar(40) NOT NULL PRIMARY KEY,
     fchrItemID varchar(40) NOT NULL,
