@@ -142,6 +142,21 @@ namespace UFIDA.Retail.ControlPanel
             this.rowNameTextBox.PasswordChar = '*';
         }
 
+        /// <summary>
+        /// Tab, Shift+Tab and Return move between the login rows or log in: they go to the row
+        /// here, before the form's tab order or a drop-down row's own key handling takes them.
+        /// </summary>
+        protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
+        {
+            if ((keyData == Keys.Tab || keyData == (Keys.Tab | Keys.Shift) || keyData == Keys.Return)
+                && this.OnRowNameTextBoxKeyDown != null)
+            {
+                this.OnRowNameTextBoxKeyDown(keyData);
+                return true;
+            }
+            return base.ProcessCmdKey(ref msg, keyData);
+        }
+
         private void rowNameTextBox_KeyDown(object sender, KeyEventArgs e)
         {
             if (this.OnRowNameTextBoxKeyDown != null)
