@@ -206,10 +206,27 @@ namespace UFIDA.Retail.ControlPanel.Tests
                 return;
             }
             string[] attempt = tries[loginStep++];
+            // The operator is picked (its row is not typed into); Tab goes on to the password row,
+            // and Return there logs in, as a user's keys go.
             Call(Field(loginPage, "RowOperator"), "SetText", attempt[0]);
-            Call(Field(loginPage, "RowPassword"), "SetText", attempt[1]);
+            Press(Field(loginPage, "RowOperator"), Keys.Tab);
+            TextBoxOf(Field(loginPage, "RowPassword")).Text = attempt[1];
             Note("login " + attempt[0] + "/" + attempt[1]);
-            Call(loginPage, "SubmitLoginButtonClick", loginPage, EventArgs.Empty);
+            Press(Field(loginPage, "CurrentControlSelected"), Keys.Return);
+        }
+
+        private static TextBox TextBoxOf(object row)
+        {
+            object input = Field(row, "RowName");
+            return (TextBox)input.GetType().GetProperty("RowNameTextBox").GetValue(input, null);
+        }
+
+        /// <summary>A key pressed in a login row's text box, handled as the program handles a key.</summary>
+        private static void Press(object row, Keys key)
+        {
+            TextBox box = TextBoxOf(row);
+            Message message = Message.Create(box.Handle, 0x100, (IntPtr)key, IntPtr.Zero);
+            box.PreProcessMessage(ref message);
         }
 
         private void UseMainWindow(Form mainWindow)
