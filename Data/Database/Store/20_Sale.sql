@@ -204,7 +204,7 @@ CREATE TABLE RetailVouchDetail (
     flotEffaceMoney float NULL,
     flotFactSellMoneybyEfface float NULL,
     flotFirstLocaleDiscountRate float NULL,
-    flotKeyIn float NULL,
+    flotKeyIn nvarchar(20) NULL,
     flotLocaleDiscount float NULL,
     flotLocaleDiscountRate float NULL,
     flotMoney float NULL,
