@@ -254,7 +254,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
 
         /// <summary>
         /// Two customers in a row: after the first sale is paid the screen is empty and takes items again;
-        /// the second sale is paid and saved with its decimal price, and the reprint key prints the last
+        /// the second sale, its line discounted on site, is paid and saved, and the reprint key prints the last
         /// receipt once more.
         /// </summary>
         [Fact]
@@ -270,11 +270,25 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(0, screen.ItemData.Count);
             Assert.True(screen.refItem.Enabled);
 
+            // The second line discounted to 90% with F7 (an operator allowed down to 50%, as the login keeps it).
             Scan("6939000000110");
-            Assert.Equal("3.20", Pay(Keys.F2, "10"));
+            SysPara.AddSysPara("fintDiscountType", 1);
+            SysPara.AddSysPara("fintDiscountRatio", 50);
+            SysPara.AddSysPara("fintDiscountRatioHighLimit", 100);
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("frmInputDiscount", delegate(Form box)
+                {
+                    ((UFIDA.Retail.Components.UNumbericText)box.Controls.Find("txtDiscountRate", true)[0]).ControlValue = "90";
+                    ((Button)box.Controls.Find("btnOK1", true)[0]).PerformClick();
+                });
+                PressKey(Keys.F7);
+                Dialogs.Pump(300);
+            }
+            Assert.Equal("3.88", Pay(Keys.F2, "10"));
             Assert.Equal(3.5, Convert.ToDouble(SaleOf(first)["flotSaleGathered"]), 2);
             DataRow sale = SaleOf(second);
-            Assert.Equal(6.8, Convert.ToDouble(sale["flotSaleGathered"]), 2);
+            Assert.Equal(6.12, Convert.ToDouble(sale["flotSaleGathered"]), 2);
 
             DateTime since = Printers.Now();
             using (Dialogs dialogs = new Dialogs())
@@ -286,7 +300,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             List<string> receipts = Printers.WaitForPrints(since, "重打第2次", 1);
             Assert.Single(receipts);
             Assert.Contains(Convert.ToString(sale["fchrCode"]), receipts[0]);
-            Assert.Contains("6.80", receipts[0]);
+            Assert.Contains("6.12", receipts[0]);
         }
 
         /// <summary>
