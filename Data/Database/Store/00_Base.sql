@@ -319,9 +319,10 @@ GO
 INSERT INTO Squad (fchrSquadID, fchrSquadCode, fchrSquadName, fdtmBeginTime, fdtmEndTime) VALUES ('Q0000000-0000-0000-0000-000000000001', '01', N'早班', '00:00', '11:59')
 INSERT INTO Squad (fchrSquadID, fchrSquadCode, fchrSquadName, fdtmBeginTime, fdtmEndTime) VALUES ('Q0000000-0000-0000-0000-000000000002', '02', N'晚班', '12:00', '23:59')
 GO
--- The administrator: an empty password with no salt, so the first login asks for a new one.
+-- The administrator: an empty password with no salt, so the first login asks for a new one; it may give
+-- any discount rate (down to 0%).
 INSERT INTO Operator (fchrId, fchrLoginName, fchrName, fchrPassword, fchrSalt, fintExpired, fdtmLastUpdated, fbitEnabled, fbitAdmin,
-    fintDiscountType, fbitAllowReturn, fbitAllowChange, fbitAllowNegative, fbitAllowRemedy, fbitAllowOpenDrawer, fbitRetailPre, fbitRetailDeliver, fbitRetailReturn)
+    fintDiscountType, fintDiscountRatio, fbitAllowReturn, fbitAllowChange, fbitAllowNegative, fbitAllowRemedy, fbitAllowOpenDrawer, fbitRetailPre, fbitRetailDeliver, fbitRetailReturn)
 VALUES ('00000000-0000-0000-0000-000000000001', 'SYSTEM', N'系统管理员', '', '', -1, GETDATE(), 1, 1,
-    1, 1, 1, 1, 1, 1, 1, 1, 1)
+    1, 0, 1, 1, 1, 1, 1, 1, 1, 1)
 GO
