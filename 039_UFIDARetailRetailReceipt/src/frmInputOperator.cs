@@ -466,8 +466,8 @@ namespace UFIDA.Retail.RetailReceipt
                     controlVerifiCode.SetFocus();
                     return;
                 }
-                this.DialogResult = System.Windows.Forms.DialogResult.OK;
                 bCanClose = true;
+                this.DialogResult = System.Windows.Forms.DialogResult.OK;
                 this.Close();
                 return;
             }
@@ -475,8 +475,8 @@ namespace UFIDA.Retail.RetailReceipt
             CheckRight(ref strMsg);
             if (string.IsNullOrEmpty(strMsg))
             {
-                this.DialogResult = System.Windows.Forms.DialogResult.OK;
                 bCanClose = true;
+                this.DialogResult = System.Windows.Forms.DialogResult.OK;
                 this.Close();
             }
             else

@@ -301,15 +301,25 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             AddStock(item, 10);
             // A cashier whose returns need not refer to a sale (the operator's 退货必须参照原单 off).
             SysPara.AddSysPara("fbitReturnMustRefer", 0);
+            // ...who may not return: a supervisor, picked with his password, authorizes the return.
+            SysPara.AddSysPara("fbitAllowReturn", 0);
             OpenScreen();
-            using (Dialogs dialogs = new Dialogs())
+            using (Dialogs dialogs = new Dialogs { Answer = DialogResult.Yes })
             {
                 dialogs.On("FormSelectReturnType", delegate(Form form) { Dialogs.Field<UButton>(form, "btnMustRefer").PerformClick(); });
+                dialogs.On("frmInputOperator", delegate(Form form)
+                {
+                    string key = UFIDA.Retail.Common.Tools.CreateEncryptKey();
+                    string xml = "<r><fintExpired>-1</fintExpired><fdtmLastUpdated></fdtmLastUpdated><fbitAllowOpenDrawer>1</fbitAllowOpenDrawer><fbitAllowReturn>1</fbitAllowReturn><fbitAllowNegative>1</fbitAllowNegative><fbitAllowChange>0</fbitAllowChange><fchrId>S1</fchrId><fchrName>主管</fchrName><fchrSalt>" + key + "</fchrSalt><fchrPassword>" + UFIDA.Retail.Common.Tools.Encrypt("9", key) + "</fchrPassword></r>";
+                    form.GetType().GetMethod("refEmployee_FillControl", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(form, new object[] { null, new gerenalEventAgrs("", "", "", xml, null) });
+                    Dialogs.Field<UTextInfo>(form, "txtPassword1").ControlValue = "9";
+                    form.GetType().GetMethod("btnOK_Click", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(form, new object[] { null, EventArgs.Empty });
+                });
                 dialogs.On("frmReimbursement", delegate(Form form) { Dialogs.Field<UButton>(form, "btnOK").PerformClick(); });
                 PressKey(Keys.F5);
                 Scan("6939000000059");
                 Dialogs.Pump(300);
-                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+                Assert.Equal(new[] { "当前设置不允许退货，是否授权退货？" }, dialogs.Messages);
             }
             Assert.Equal(-8.8, Convert.ToDouble(screen.ItemData.Rows[0]["flotMoney"]), 2);
 
