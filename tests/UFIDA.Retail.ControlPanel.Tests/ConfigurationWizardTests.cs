@@ -40,15 +40,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
             };
             wizard.Shown += delegate
             {
-                Next(wizard);
-                ((CheckBox)Find(wizard, "checkBoxSSPI")).Checked = false;
-                Set(wizard, "txtDatabaseServer", "127.0.0.1,1433");
-                Set(wizard, "txtDatabaseName", "RetailStore");
-                Set(wizard, "txtDatabaseUserName", "sa");
-                Set(wizard, "txtDatabasePassword", "RetailPos1");
-                Next(wizard);
-                Set(wizard, "txtWebServerAddress", "127.0.0.1");
-                Set(wizard, "txtWebServerPort", "8080");
+                FillServerPages(wizard);
                 ((CheckBox)Find(wizard, "checkBoxSameServer")).Checked = true;
                 Next(wizard);
                 Next(wizard);
@@ -104,15 +96,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
             };
             wizard.Shown += delegate
             {
-                Next(wizard);
-                ((CheckBox)Find(wizard, "checkBoxSSPI")).Checked = false;
-                Set(wizard, "txtDatabaseServer", "127.0.0.1,1433");
-                Set(wizard, "txtDatabaseName", "RetailStore");
-                Set(wizard, "txtDatabaseUserName", "sa");
-                Set(wizard, "txtDatabasePassword", "RetailPos1");
-                Next(wizard);
-                Set(wizard, "txtWebServerAddress", "127.0.0.1");
-                Set(wizard, "txtWebServerPort", "8080");
+                FillServerPages(wizard);
                 Set(wizard, "txtSysUserName", "demo");
                 Set(wizard, "txtSysPasword", "demo");
                 ((Button)Find(wizard, "btnSelStore")).PerformClick();
@@ -132,6 +116,20 @@ namespace UFIDA.Retail.ControlPanel.Tests
         private static void Set(Form wizard, string name, string text)
         {
             Find(wizard, name).Text = text;
+        }
+
+        /// <summary>The database page with this machine's stand-in and its login, then the head office's address.</summary>
+        private static void FillServerPages(FrmConfigurationWizzard wizard)
+        {
+                Next(wizard);
+                ((CheckBox)Find(wizard, "checkBoxSSPI")).Checked = false;
+                Set(wizard, "txtDatabaseServer", "127.0.0.1,1433");
+                Set(wizard, "txtDatabaseName", "RetailStore");
+                Set(wizard, "txtDatabaseUserName", "sa");
+                Set(wizard, "txtDatabasePassword", "RetailPos1");
+                Next(wizard);
+                Set(wizard, "txtWebServerAddress", "127.0.0.1");
+                Set(wizard, "txtWebServerPort", "8080");
         }
 
         private static void Next(Form wizard)
