@@ -2017,6 +2017,17 @@ namespace UFIDA.Retail.ControlPanel
 			}
 			DeactivateDelegate = GetObjectEventList(controlToAdd as Form, "EVENT_DEACTIVATE");
 			mainTabControl.TabPages.Add(page);
+			// A screen that closes itself (its own 退出) takes its tab and its menu link with it, as
+			// CloseTabPage does, so the next menu click opens it anew.
+			controlToAdd.Disposed += delegate
+			{
+				MenuItemTreeNode menuNode = page.Tag as MenuItemTreeNode;
+				if (menuNode != null && menuNode.DataItem == page)
+				{
+					menuNode.DataItem = null;
+				}
+				mainTabControl.TabPages.Remove(page);
+			};
 			return page;
 		}
 
