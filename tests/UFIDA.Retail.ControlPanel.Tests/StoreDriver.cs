@@ -15,8 +15,8 @@ namespace UFIDA.Retail.ControlPanel.Tests
     /// first. Message boxes get Yes (or OK); the login is tried with SYSTEM and a wrong password,
     /// with an unknown name and no password, then with SYSTEM and the empty password, which asks
     /// for a new one, then with the new one; the main window's menu is read, a screen opened from
-    /// it (each of the given screens in turn; a screen that comes up as a window of its own is
-    /// noted and closed), and the window closed.
+    /// it (each of the given screens in turn, "Esc" pressing the open screen's exit key; a screen that
+    /// comes up as a window of its own is noted and closed), and the window closed.
     /// </summary>
     public class StoreDriver : MarshalByRefObject
     {
@@ -239,6 +239,14 @@ namespace UFIDA.Retail.ControlPanel.Tests
             main = mainWindow;
             foreach (string screen in screens)
             {
+                if (screen == "Esc")
+                {
+                    // The selected screen's own exit key (退出), as a user presses it there.
+                    Note("key Esc");
+                    Form page = (Form)mainWindow.GetType().GetMethod("GetSelectedPageForm").Invoke(mainWindow, null);
+                    typeof(Form).GetMethod("ProcessCmdKey", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(page, new object[] { new Message(), Keys.Escape });
+                    continue;
+                }
                 Note("menu " + screen);
                 mainWindow.GetType().GetMethod("RunMenu").Invoke(mainWindow, new object[] { screen });
                 NoteNewTabs();
