@@ -72,7 +72,8 @@ public class ChangeNoHandler : WebServiceHandlerBase
 
             #region  使用提货券
             //使用
-            if (actionName == "Used")
+            // A sale paid by the voucher (LQXS) uses it, its return (LQTH) frees it again.
+            if (actionName == "Used" || actionName == "LQXS")
             {
                 Result = UsedChangeNo(queryXml);
                 return Result;
@@ -81,7 +82,7 @@ public class ChangeNoHandler : WebServiceHandlerBase
 
             #region  对提货券回款
             // 取消
-            if (actionName == "UnUsed")
+            if (actionName == "UnUsed" || actionName == "LQTH")
             {
                 // Returning a voucher takes the same path as redeeming it; the fintType inside
                 // each Filter tells the downstream component which one to do.

@@ -41,9 +41,9 @@ namespace UFIDA.Retail.RetailReceipt
             WXPayOnLineHelper wxPayOnLineHelper = new WXPayOnLineHelper();
             try
             {
-                DataRow objMainRow = this.objBillData.Tables["Main"].Rows[0];
+                DataRow objMainRow = objBillData.Tables["Main"].Rows[0];
                 DataRow objMainDataRow = objMainData.Rows[0];
-                foreach (DataRow dr in this.objBillData.Tables["Detail"].Rows)
+                foreach (DataRow dr in objBillData.Tables["Detail"].Rows)
                 {
                     if (Tools.GetBoolColumnValue(dr["fbitWXPay"]))
                     {
@@ -333,9 +333,9 @@ namespace UFIDA.Retail.RetailReceipt
             AliPayOnLineHelper aliPayOnLineHelper = new AliPayOnLineHelper();
             try
             {
-                DataRow objMainRow = this.objBillData.Tables["Main"].Rows[0];
+                DataRow objMainRow = objBillData.Tables["Main"].Rows[0];
                 DataRow objMainDataRow = objMainData.Rows[0];
-                foreach (DataRow dr in this.objBillData.Tables["Detail"].Rows)
+                foreach (DataRow dr in objBillData.Tables["Detail"].Rows)
                 {
                     if (Tools.GetBoolColumnValue(dr["fbitPaypal"]))
                     {

@@ -10,9 +10,10 @@ namespace U860RM_Public.U860RM_Public
     public partial class ClsChangeNo
     {
         /// <summary>
-        /// Marks change numbers used by a till's voucher (fintType Used) or frees them again
-        /// (UnUsed). The request is &lt;Data&gt;&lt;Param fintType fdtmUsedDate fchrStoreDefineID
-        /// fchrInOutVouchID fchrChangeNo .../&gt;...&lt;/Data&gt;; either every number changes or none.
+        /// Marks change numbers used by a till's voucher (fintType Used, LQXS a sale paid by
+        /// the voucher) or frees them again (UnUsed, LQTH its return). The request is
+        /// &lt;Data&gt;&lt;Param fintType fdtmUsedDate fchrStoreDefineID fchrInOutVouchID
+        /// fchrChangeNo .../&gt;...&lt;/Data&gt;; either every number changes or none.
         /// </summary>
         public object SetChangeNoUseStatus(string connstring, object strInxml, ref object strOutXml, ref object ErrDesc)
         {
@@ -35,7 +36,8 @@ namespace U860RM_Public.U860RM_Public
                     {
                         IXMLDOMElement param = (IXMLDOMElement)node;
                         string number = Conversions.ToString(param.getAttribute("fchrChangeNo"));
-                        bool used = Conversions.ToString(param.getAttribute("fintType")) == "Used";
+                        string type = Conversions.ToString(param.getAttribute("fintType"));
+                        bool used = type == "Used" || type == "LQXS";
                         SqlCommand command = new SqlCommand("select fintState,fbitStop from ChangeNo with(nolock) where fchrChangeNo=@no", Cnn, transaction);
                         command.Parameters.AddWithValue("@no", number);
                         DataTable row = new DataTable();

@@ -300,6 +300,19 @@ CREATE TABLE GatheringVouchChangeNo (
     fchrInOutVouchID varchar(40) NULL
 )
 GO
+-- The pickup schemes downloaded from the head office and the items (and quantities) a change number of each scheme takes.
+CREATE TABLE ChangeGroup (
+    fchrGroupID varchar(40) NOT NULL PRIMARY KEY,
+    fchrGroupCode nvarchar(50) NULL,
+    fchrGroupName nvarchar(100) NULL
+)
+GO
+CREATE TABLE ChangeGroupSub (
+    fchrGroupID varchar(40) NOT NULL,
+    fchrItemID varchar(40) NOT NULL,
+    flotQuantity float NOT NULL DEFAULT 1
+)
+GO
 CREATE TABLE ReceiptSavingCardNO (
     fchrReceiptSavingCardNOID varchar(40) NOT NULL PRIMARY KEY,
     fchrReceiptID varchar(40) NULL,

@@ -158,7 +158,7 @@ IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('Item') AND name = 
 GO
 IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('Item') AND name = 'ftinItemModel') ALTER TABLE Item ADD ftinItemModel tinyint NULL
 GO
-IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('Item') AND name = 'fbitNoUsed') ALTER TABLE Item ADD fbitNoUsed bit NULL
+IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('Item') AND name = 'fbitNoUsed') ALTER TABLE Item ADD fbitNoUsed bit NOT NULL DEFAULT 0
 GO
 CREATE VIEW ViewItemForPromotion AS
 SELECT i.*, d.fchrPromotionID, d.fintTeamNum, d.fintQuantity, d.flotRealPrice, p.ftinPromotionType, p.fbitIsDynamic

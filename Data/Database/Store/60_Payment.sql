@@ -65,6 +65,11 @@ IF COL_LENGTH('GatheringVouchDetail', 'fchrBankAccNo') IS NULL ALTER TABLE Gathe
 GO
 IF COL_LENGTH('GatheringVouchDetail', 'fchrNotesNo') IS NULL ALTER TABLE GatheringVouchDetail ADD fchrNotesNo nvarchar(60) NULL
 GO
+-- Whether the line was paid by bank card and earns no member points (a pickup voucher's payment line sets both).
+IF COL_LENGTH('GatheringVouchDetail', 'fbitBank') IS NULL ALTER TABLE GatheringVouchDetail ADD fbitBank bit NULL
+GO
+IF COL_LENGTH('GatheringVouchDetail', 'fbitVipNoPoint') IS NULL ALTER TABLE GatheringVouchDetail ADD fbitVipNoPoint bit NULL
+GO
 -- A payment taken on the bank terminal or online (ftinType 0 bank card, 2 WeChat, 3 Alipay): what a refund
 -- of it needs (trade date, voucher and reference number).
 IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'GatheringVouchBankPosDetail')
