@@ -34,11 +34,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             string card = Guid.NewGuid().ToString();
             string cardCode = "C039" + Guid.NewGuid().ToString("N").Substring(0, 10);
             string account = SysPara.GetString("AccountId");
-            bool storeKnown = Convert.ToInt32(Run(BackOffice, "SELECT COUNT(*) FROM StoreDefine WHERE fchrStoreDefineID = @p0", SysPara.GetString("StoreId"))) > 0;
-            if (!storeKnown)
-            {
-                Run(BackOffice, "INSERT INTO StoreDefine (fchrStoreDefineID, fchrAccountID, fchrStoreCode, fchrStoreName, fbitUsed) VALUES (@p0, @p1, '0001', N'门店', 1)", SysPara.GetString("StoreId"), account);
-            }
+            bool storeKnown = HeadOfficeOfTheSettings();
             Run(BackOffice, "INSERT INTO Item (fchrItemID, fchrAccountID, fchrItemCode, fchrItemName) VALUES (@p0, @p1, @p2, N'储值卡')", card, account, cardCode);
             Run(BackOffice, "INSERT INTO StoredCard (fchrStoredCardID, fchrAccountID, fchrStoredCardCode, fchrItemID, flotAmount, flotDiscount, fintState, fbitIsStop, fbitNoused, fbitUE, fchrPassword) VALUES (@p0, @p1, @p2, @p0, 200, 0, 1, 0, 0, 0, @p3)",
                 card, account, cardCode, DESCryptoServiceHelper.EncryptCardPassword("1357"));
@@ -50,11 +46,6 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             // No receipt: its number comes again after the test (the sale is removed), and a receipt's test reads it.
             SysPara.AddSysPara("RetailVouchPrintAfterSave", "0");
             SysPara.AddSysPara("GatheringVouchPrintAfterSave", "0");
-            AppConfig.Instance.WebServerAddress = "127.0.0.1";
-            AppConfig.Instance.WebServerPort = 8080;
-            SysPara.AddSysPara("WebServerAddress", "127.0.0.1");
-            SysPara.AddSysPara("WebServerPort", "8080");
-            SysPara.AddSysPara("EnableProxy", false);
             try
             {
                 AddStock(first, 10);
@@ -187,6 +178,102 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Single(slips);
             Assert.Contains("退款小票", slips[0]);
             Assert.Contains("8.80", slips[0]);
+        }
+
+        /// <summary>
+        /// A pickup voucher of 50 whose scheme gives two items: 提货券 (Alt+C) finds it at the head office and
+        /// takes the scheme's items at the voucher's price; the save pays them with the voucher's settle style,
+        /// and the head office marks the voucher used by that sale, so it is refused the next time.
+        /// </summary>
+        [Fact]
+        public void APickupVoucherPaysForItsSchemesItemsAndIsUsedUpAtTheHeadOffice()
+        {
+            string first = AddItem("6939000000134", "T039N", "测试商品丑", 12.5);
+            string second = AddItem("6939000000141", "T039O", "测试商品寅", 3.2);
+            string token = AddItem("6939000000158", "T039T", "提货券", 50);
+            string group = Guid.NewGuid().ToString();
+            string voucher = Guid.NewGuid().ToString();
+            string number = "P" + Guid.NewGuid().ToString("N").Substring(0, 10);
+            AddStock(first, 10);
+            AddStock(second, 10);
+            Execute("INSERT INTO ChangeGroup (fchrGroupID, fchrGroupCode, fchrGroupName) VALUES (@p0, 'G039', N'提货方案')", group);
+            Execute("INSERT INTO ChangeGroupSub (fchrGroupID, fchrItemID, flotQuantity) VALUES (@p0, @p1, 2), (@p0, @p2, 1)", group, first, second);
+            Execute("INSERT INTO SettleGiftToken (fchrSettleID, fchrItemID) VALUES (@p0, @p1)", GiftTokenSettleID, token);
+            bool storeKnown = HeadOfficeOfTheSettings();
+            Run(BackOffice, "INSERT INTO ChangeGroup (fchrGroupID, fchrGroupCode, fchrGroupName) VALUES (@p0, 'G039', N'提货方案')", group);
+            Run(BackOffice, "INSERT INTO ChangeNo (fchrChangeNoID, fchrAccountID, fchrChangeNo, fchrItemID, flotPrice, fdtmStartDate, fintState, fbitStop) VALUES (@p0, @p1, @p2, @p3, 50, @p4, 0, 0)",
+                voucher, SysPara.GetString("AccountId"), number, token, DateTime.Today.AddDays(-1));
+            Run(BackOffice, "INSERT INTO ChangeNoGroup (fchrChangeNoID, fchrGroupID) VALUES (@p0, @p1)", voucher, group);
+            SysPara.AddSysPara("IsGiftToken", "1");
+            try
+            {
+                OpenScreen();
+                List<string> messages;
+                using (Dialogs dialogs = new Dialogs())
+                {
+                    dialogs.On("FrmChangeNoInput", delegate(Form form)
+                    {
+                        Dialogs.Field<UTextInfo>(form, "txtChangeNo").Text = number;
+                        Dialogs.Field<UButton>(form, "btnQuery").PerformClick();
+                        if (form.Visible)
+                        {
+                            ((UFormBase)form).btnCancel.PerformClick();
+                        }
+                    });
+                    PressKey(Keys.Alt | Keys.C);
+                    Dialogs.Pump(300);
+                    Assert.True(Math.Round(screen.ItemData.FactSellMoneyTotal, 2) == 50.0, string.Join(" | ", dialogs.Messages.ToArray()));
+                    PressKey(Keys.F2);
+                    Dialogs.Pump(300);
+                    // Used up: the voucher is refused and the screen takes nothing.
+                    PressKey(Keys.Alt | Keys.C);
+                    Dialogs.Pump(300);
+                    messages = dialogs.Messages;
+                }
+                DataRow sale = SaleOf(first);
+                Assert.True(messages.Count == 2 && messages[0].Contains(Convert.ToString(sale["fchrCode"])) && messages[1] == "该提货券已回收！", string.Join(" | ", messages.ToArray()));
+                Assert.Equal(0, screen.ItemData.Count);
+                DataRow paid = Query("SELECT fchrSettleID, flotMoney, fbitIsGiftToken FROM GatheringVouchDetail WHERE fchrGatheringVouchID = @p0", sale["fchrGatheringVouchID"]).Rows[0];
+                Assert.Equal(GiftTokenSettleID, Convert.ToString(paid["fchrSettleID"]));
+                Assert.Equal(50.0, Convert.ToDouble(paid["flotMoney"]), 2);
+                Assert.True(Convert.ToBoolean(paid["fbitIsGiftToken"]));
+                Assert.Equal(8d, Stock(first));
+                Assert.Equal(1, Convert.ToInt32(Run(BackOffice, "SELECT COUNT(*) FROM ChangeNo WHERE fchrChangeNoID = @p0 AND fintState = 1 AND fchrRetailVouchID = @p1", voucher, SaleOf(second)["fchrRetailVouchID"])));
+            }
+            finally
+            {
+                Execute("DELETE FROM SettleGiftToken WHERE fchrItemID = @p0", token);
+                Execute("DELETE FROM ChangeGroupSub WHERE fchrGroupID = @p0", group);
+                Execute("DELETE FROM ChangeGroup WHERE fchrGroupID = @p0", group);
+                Run(BackOffice, "DELETE FROM ChangeNoGroup WHERE fchrChangeNoID = @p0", voucher);
+                Run(BackOffice, "DELETE FROM ChangeNo WHERE fchrChangeNoID = @p0", voucher);
+                Run(BackOffice, "DELETE FROM ChangeGroup WHERE fchrGroupID = @p0", group);
+                if (!storeKnown)
+                {
+                    Run(BackOffice, "DELETE FROM StoreDefine WHERE fchrStoreDefineID = @p0", SysPara.GetString("StoreId"));
+                }
+            }
+        }
+
+        private const string GiftTokenSettleID = "00000000-0000-0000-0001-000000000004";
+
+        /// <summary>
+        /// The head office of the settings (this machine), knowing the store as a registered store; false when
+        /// the store was added here, to be removed after the test.
+        /// </summary>
+        private static bool HeadOfficeOfTheSettings()
+        {
+            AppConfig.Instance.WebServerAddress = "127.0.0.1";
+            AppConfig.Instance.WebServerPort = 8080;
+            SysPara.AddSysPara("WebServerAddress", "127.0.0.1");
+            SysPara.AddSysPara("WebServerPort", "8080");
+            SysPara.AddSysPara("EnableProxy", false);
+            bool storeKnown = Convert.ToInt32(Run(BackOffice, "SELECT COUNT(*) FROM StoreDefine WHERE fchrStoreDefineID = @p0", SysPara.GetString("StoreId"))) > 0;
+            if (!storeKnown)
+            {
+                Run(BackOffice, "INSERT INTO StoreDefine (fchrStoreDefineID, fchrAccountID, fchrStoreCode, fchrStoreName, fbitUsed) VALUES (@p0, @p1, '0001', N'门店', 1)", SysPara.GetString("StoreId"), SysPara.GetString("AccountId"));
+            }
+            return storeKnown;
         }
 
         private static object Run(string connectionString, string sql, params object[] values)
