@@ -1474,7 +1474,7 @@ namespace UFIDA.Retail.Business.Data
             return ret;
         }
 
-        private bool SaleByVIPPoint(IDbTransaction objITransaction, string retailVouchID, ref string message)
+        internal bool SaleByVIPPoint(IDbTransaction objITransaction, string retailVouchID, ref string message)
         {
             string strRetailVouchID = retailVouchID;
 

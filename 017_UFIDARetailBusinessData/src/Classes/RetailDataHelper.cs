@@ -57,6 +57,14 @@ namespace UFIDA.Retail.Business.Data.Classes
                 {
                     return false;
                 }
+                // 积分抵款：在总部扣减会员的积分，与收款单的保存相同
+                foreach (DataRow row in session.bulkDataSet.Tables["RetailVouch"].Rows)
+                {
+                    if (!isRepair && !new GatheringDataHelper().SaleByVIPPoint(transaction, Tools.GetStringColumnValue(row["fchrRetailVouchID"]), ref message))
+                    {
+                        return false;
+                    }
+                }
                 if (online)
                 {
                     if (!BusinessHelper.DoUpdateOweRelations(transaction, session.bulkDataSet, 2, OweRelationMode.Retail, ref message))

@@ -104,6 +104,25 @@ BEGIN
 END
 GO
 
+-- Books a point payment of a sale (积分抵款, handler VIPPoint fintType 3; @fintPoint negative): one VIPPointRecord
+-- row of source VIPPointPay with the money the points paid, and the member's point payment total; answers the record.
+CREATE PROCEDURE dt_RM_UpdateVIPConsumerPoint3
+    @fchrVIPConsumerID varchar(50), @fnarVIPCardCode varchar(50), @fchrStoreDefineID varchar(50), @fchrStoreName varchar(100),
+    @fchrID varchar(50), @fchrCode varchar(50), @fintPoint decimal(18, 2), @flotPointPayMoney decimal(18, 2),
+    @fdtmLastConsumeTime varchar(30), @fchrVIPCardClassID varchar(50), @fchrUEConnectType varchar(10)
+AS
+BEGIN
+    DECLARE @id varchar(50)
+    SET @id = CONVERT(varchar(50), NEWID())
+    INSERT INTO VIPPointRecord (fchrVIPPointRecordID, fchrVIPConsumerID, fnarVIPCardCode, fchrVIPCardClassID, fchrStoreDefineID,
+        fchrStoreName, fchrID, fchrCode, fchrSource, fintPoint, flotGatheringMoney, fbitNegative, fdtmDate)
+    VALUES (@id, @fchrVIPConsumerID, @fnarVIPCardCode, @fchrVIPCardClassID, @fchrStoreDefineID,
+        @fchrStoreName, @fchrID, @fchrCode, 'VIPPointPay', @fintPoint, @flotPointPayMoney, 0, GETDATE())
+    UPDATE VIPConsumer SET fintPointPayTotal = ISNULL(fintPointPayTotal, 0) + @fintPoint WHERE fchrVIPConsumerID = @fchrVIPConsumerID
+    SELECT * FROM VIPPointRecord WHERE fchrVIPPointRecordID = @id
+END
+GO
+
 -- The member lookup (handler VIPPoint, fintType 5; the sale screen's member entry): the members whose
 -- card (@VipCode), code, mobile phone or card (@DecryptValue), ID (@CsmID) or member platform ID
 -- (@wechatmemberid) is given, each given value narrowing, with the point balance, the card class and

@@ -192,6 +192,12 @@ IF COL_LENGTH('VIPCardClass', 'fchrAddPointRuleID') IS NULL ALTER TABLE VIPCardC
 IF COL_LENGTH('VIPCardClass', 'fchrVIPPointPayRuleID') IS NULL ALTER TABLE VIPCardClass ADD fchrVIPPointPayRuleID varchar(40) NULL
 IF COL_LENGTH('VIPCardClass', 'fintCard') IS NULL ALTER TABLE VIPCardClass ADD fintCard int NOT NULL DEFAULT 0
 GO
+-- The card class's point payment rule (积分抵款 on the sale screen): flotPoint points pay flotMoney, on the
+-- lines that fchrItemSql (a filter of the sale's lines) leaves.
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'VIPPointPayRule')
+    CREATE TABLE VIPPointPayRule (fchrVIPPointPayRuleID varchar(40) NOT NULL PRIMARY KEY, flotPoint float NOT NULL DEFAULT 0,
+        flotMoney float NOT NULL DEFAULT 0, fchrItemSql nvarchar(2000) NULL)
+GO
 IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'VIPCardAddPointRule')
     CREATE TABLE VIPCardAddPointRule (fchrAddPointRuleID varchar(40) NOT NULL PRIMARY KEY)
 GO

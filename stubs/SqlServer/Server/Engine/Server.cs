@@ -44,6 +44,7 @@ namespace SqlServerStandIn.Engine
         private readonly ConcurrentDictionary<string, string> schemas = new ConcurrentDictionary<string, string>(StringComparer.OrdinalIgnoreCase);
         private readonly ConcurrentDictionary<string, string> names = new ConcurrentDictionary<string, string>(StringComparer.OrdinalIgnoreCase);
         public readonly ConcurrentDictionary<string, Module> Modules = new ConcurrentDictionary<string, Module>(StringComparer.OrdinalIgnoreCase);
+        public readonly ConcurrentDictionary<int, Session> Sessions = new ConcurrentDictionary<int, Session>();
 
         public Server(Settings settings)
         {

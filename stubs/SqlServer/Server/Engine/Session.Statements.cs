@@ -775,7 +775,7 @@ namespace SqlServerStandIn.Engine
             {
                 names.Clear();
                 return t.Select(s, s.QueryExpression, names);
-            }, r => result = ReadResult(r, !FmtOnly), FmtOnly ? CommandBehavior.SchemaOnly : CommandBehavior.Default);
+            }, r => result = ReadResult(r, !FmtOnly), FmtOnly ? CommandBehavior.SchemaOnly : CommandBehavior.Default, true);
             int count = SendResult(result, names);
             RowCount = count;
             Reply.Done(count, 0xC1, false);

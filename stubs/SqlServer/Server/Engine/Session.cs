@@ -6,6 +6,7 @@ using System.Data;
 using System.Globalization;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using Microsoft.SqlServer.TransactSql.ScriptDom;
 using Npgsql;
 using NpgsqlTypes;
@@ -24,6 +25,8 @@ namespace SqlServerStandIn.Engine
         public string HostName;
         public string AppName;
         public readonly int Spid;
+        /// <summary>Held while the session runs a client's request.</summary>
+        public readonly object Busy = new object();
 
         public object LastIdentity;
         public int RowCount;
@@ -51,10 +54,12 @@ namespace SqlServerStandIn.Engine
             Pg.Open();
             Catalog = new Catalog(this);
             Use(database);
+            server.Sessions[spid] = this;
         }
 
         public void Dispose()
         {
+            Server.Sessions.TryRemove(Spid, out _);
             Pg.Dispose();
         }
 
@@ -211,13 +216,13 @@ namespace SqlServerStandIn.Engine
         }
 
         /// <summary>Translates and runs a statement; when PostgreSQL cannot tell an untyped string's type, runs it again with strings typed.</summary>
-        public int Execute(Scope scope, Func<Translator, string> build, Action<NpgsqlDataReader> read, CommandBehavior behavior = CommandBehavior.Default)
+        public int Execute(Scope scope, Func<Translator, string> build, Action<NpgsqlDataReader> read, CommandBehavior behavior = CommandBehavior.Default, bool dirty = false)
         {
             var t = new Translator(this, scope);
             string sql = build(t);
             try
             {
-                return Run(sql, t.Parameters, read, behavior);
+                return RunRead(t, sql, read, behavior, dirty);
             }
             catch (PgError e) when (e.Error.SqlState == "42P18" || e.Error.SqlState == "42P08" || e.Error.SqlState == "42725" || e.Error.SqlState == "42883")
             {
@@ -229,7 +234,7 @@ namespace SqlServerStandIn.Engine
                 sql = build(t);
                 try
                 {
-                    return Run(sql, t.Parameters, read, behavior);
+                    return RunRead(t, sql, read, behavior, dirty);
                 }
                 catch (PgError e2)
                 {
@@ -240,6 +245,30 @@ namespace SqlServerStandIn.Engine
             {
                 throw Map(e);
             }
+        }
+
+        /// <summary>
+        /// Runs a translated statement. A query (dirty) that reads WITH (NOLOCK) outside a transaction sees in SQL Server
+        /// the rows that another connection's open transaction has written; PostgreSQL reads no uncommitted rows, so
+        /// such a query runs on the connection of the one other session of this database that holds an open
+        /// transaction and is idle.
+        /// </summary>
+        private int RunRead(Translator t, string sql, Action<NpgsqlDataReader> read, CommandBehavior behavior, bool dirty)
+        {
+            var owners = dirty && t.NoLock && !InTransaction
+                ? Server.Sessions.Values.Where(s => s != this && s.InTransaction && s.Database == Database).Take(2).ToList() : null;
+            if (owners != null && owners.Count == 1 && Monitor.TryEnter(owners[0].Busy))
+            {
+                try
+                {
+                    return owners[0].Run(sql, t.Parameters, read, behavior);
+                }
+                finally
+                {
+                    Monitor.Exit(owners[0].Busy);
+                }
+            }
+            return Run(sql, t.Parameters, read, behavior);
         }
 
         public TsqlException Map(PgError e)

@@ -484,6 +484,7 @@ namespace SqlServerStandIn.Engine
             switch (t)
             {
                 case NamedTableReference n:
+                    NoLock |= n.TableHints.Any(h => h.HintKind == TableHintKind.NoLock);
                     return ObjectName(n.SchemaObject) + Alias(n.Alias);
                 case QualifiedJoin j:
                     {

@@ -30,6 +30,8 @@ namespace SqlServerStandIn.Engine
         public Dictionary<string, string> Substitutes;
         /// <summary>Strings go as citext instead of untyped (used when PostgreSQL cannot infer a type).</summary>
         public bool TypedStrings;
+        /// <summary>A table is read WITH (NOLOCK).</summary>
+        public bool NoLock;
         private readonly HashSet<string> cteNames = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
 
         public Translator(Session session, Scope scope)

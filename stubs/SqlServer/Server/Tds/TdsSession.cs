@@ -87,6 +87,7 @@ namespace SqlServerStandIn.Tds
             }
             errors = false;
             session.Reply = this;
+            System.Threading.Monitor.Enter(session.Busy);
             try
             {
                 if (message.ResetConnection)
@@ -129,6 +130,10 @@ namespace SqlServerStandIn.Tds
                 {
                     return false;
                 }
+            }
+            finally
+            {
+                System.Threading.Monitor.Exit(session.Busy);
             }
             return true;
         }
