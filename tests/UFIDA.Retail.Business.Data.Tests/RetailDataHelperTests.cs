@@ -22,6 +22,7 @@ namespace UFIDA.Retail.Business.Data.Tests
     public class RetailDataHelperTests : IDisposable
     {
         private const string ConnectionString = "Data Source=127.0.0.1,1433;Initial Catalog=RetailStore;User ID=sa;Password=RetailPos1;Connect Timeout=30";
+        private const string BackOffice = "Data Source=127.0.0.1,1433;Initial Catalog=RetailBackOffice;User ID=sa;Password=RetailPos1;Connect Timeout=30";
         private static readonly string Root = Path.GetFullPath(Path.Combine(Application.StartupPath, ".."));
         private readonly string itemA = Guid.NewGuid().ToString();
         private readonly string itemB = Guid.NewGuid().ToString();
@@ -157,9 +158,47 @@ namespace UFIDA.Retail.Business.Data.Tests
             Assert.True(DataHelperFactory.GetDataHelper().DealUnNormalVouch());
         }
 
+        /// <summary>
+        /// A member paying 100 of her 500 points for 10.00 of the sale (积分抵款 on the sale screen) has them taken
+        /// at the head office (stubs/Xsp4/start and its database) while the sale is saved.
+        /// </summary>
+        [Fact]
+        public void PointsPayingPartOfASaleAreTakenFromTheMemberAtTheHeadOffice()
+        {
+            string member = Guid.NewGuid().ToString();
+            SysPara.LoadStoreDefine();
+            AppConfig.Instance.WebServerAddress = "127.0.0.1";
+            AppConfig.Instance.WebServerPort = 8080;
+            SysPara.AddSysPara("WebServerAddress", "127.0.0.1");
+            SysPara.AddSysPara("WebServerPort", "8080");
+            SysPara.AddSysPara("EnableProxy", false);
+            ExecuteIn(BackOffice, "INSERT INTO VIPConsumer (fchrVIPConsumerID, fnarConsumerName, flotInitialTotal) VALUES (@p0, N'李雷', 500)", member);
+            try
+            {
+                RetailSession session = NewSale();
+                session.mainData.Rows[0]["fchrVipConsumerID"] = member;
+                session.mainData.Rows[0]["flotPointPay"] = 100;
+                session.mainData.Rows[0]["flotPointPayMoney"] = 10;
+                string message = "";
+                Assert.True(Save(session, true, ref message), message);
+
+                Assert.Equal(400m, Convert.ToDecimal(ScalarIn(BackOffice, "SELECT flotInitialTotal + fintPointPayTotal FROM VIPConsumer WHERE fchrVIPConsumerID = @p0", member)));
+            }
+            finally
+            {
+                ExecuteIn(BackOffice, "DELETE FROM VIPPointRecord WHERE fchrVIPConsumerID = @p0", member);
+                ExecuteIn(BackOffice, "DELETE FROM VIPConsumer WHERE fchrVIPConsumerID = @p0", member);
+            }
+        }
+
         private static object Scalar(string sql, params object[] values)
         {
-            using (SqlConnection connection = new SqlConnection(ConnectionString))
+            return ScalarIn(ConnectionString, sql, values);
+        }
+
+        private static object ScalarIn(string database, string sql, params object[] values)
+        {
+            using (SqlConnection connection = new SqlConnection(database))
             using (SqlCommand command = new SqlCommand(sql, connection))
             {
                 for (int i = 0; i < values.Length; i++)
@@ -174,7 +213,12 @@ namespace UFIDA.Retail.Business.Data.Tests
 
         private static void Execute(string sql, params object[] values)
         {
-            using (SqlConnection connection = new SqlConnection(ConnectionString))
+            ExecuteIn(ConnectionString, sql, values);
+        }
+
+        private static void ExecuteIn(string database, string sql, params object[] values)
+        {
+            using (SqlConnection connection = new SqlConnection(database))
             using (SqlCommand command = new SqlCommand(sql, connection))
             {
                 for (int i = 0; i < values.Length; i++)
