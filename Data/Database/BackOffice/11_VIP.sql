@@ -123,11 +123,28 @@ BEGIN
 END
 GO
 
+-- Cancels what the store booked for sales it could not save (handler VIPPoint fintType 4, the store's failed
+-- records; @fchrID one sale or several, comma separated): their point records go and the member's totals with them.
+CREATE PROCEDURE dt_RM_UpdateVIPConsumerPoint4 @fchrID varchar(8000)
+AS
+BEGIN
+    UPDATE VIPConsumer SET
+        fintPointPayTotal = ISNULL(fintPointPayTotal, 0) - ISNULL((SELECT SUM(r.fintPoint) FROM VIPPointRecord r WHERE r.fchrVIPConsumerID = VIPConsumer.fchrVIPConsumerID
+            AND r.fchrSource = 'VIPPointPay' AND CHARINDEX(',' + r.fchrID + ',', ',' + @fchrID + ',') > 0), 0),
+        fintTotal = ISNULL(fintTotal, 0) - ISNULL((SELECT SUM(r.fintPoint) FROM VIPPointRecord r WHERE r.fchrVIPConsumerID = VIPConsumer.fchrVIPConsumerID
+            AND r.fchrSource = 'RetailVouch' AND r.fbitNegative = 0 AND CHARINDEX(',' + r.fchrID + ',', ',' + @fchrID + ',') > 0), 0),
+        fintReturnTotal = ISNULL(fintReturnTotal, 0) - ISNULL((SELECT SUM(r.fintPoint) FROM VIPPointRecord r WHERE r.fchrVIPConsumerID = VIPConsumer.fchrVIPConsumerID
+            AND r.fchrSource = 'RetailVouch' AND r.fbitNegative = 1 AND CHARINDEX(',' + r.fchrID + ',', ',' + @fchrID + ',') > 0), 0)
+    WHERE fchrVIPConsumerID IN (SELECT fchrVIPConsumerID FROM VIPPointRecord WHERE CHARINDEX(',' + fchrID + ',', ',' + @fchrID + ',') > 0)
+    DELETE FROM VIPPointRecord WHERE fchrSource IN ('VIPPointPay', 'RetailVouch') AND CHARINDEX(',' + fchrID + ',', ',' + @fchrID + ',') > 0
+END
+GO
+
 -- The member lookup (handler VIPPoint, fintType 5; the sale screen's member entry): the members whose
 -- card (@VipCode), code, mobile phone or card (@DecryptValue), ID (@CsmID) or member platform ID
 -- (@wechatmemberid) is given, each given value narrowing, with the point balance, the card class and
--- its discount level, and the columns the store reads; what the head office keeps no column for comes
--- back empty.
+-- its discount level, the member's store, and the columns the store reads; what the head office keeps
+-- no column for comes back empty.
 CREATE PROCEDURE procGetVipArch
     @StoreID varchar(50), @VipCode nvarchar(50) = NULL, @DecryptValue nvarchar(50) = NULL, @CsmID varchar(50) = NULL,
     @wechatmemberid varchar(50) = NULL, @fbitUEFliter varchar(10) = '0', @fintquery varchar(10) = '0'
@@ -139,7 +156,7 @@ BEGIN
         c.fchrVIPPointPayRuleID, c.fchrAddPointRuleID, ISNULL(c.fintCard, 0) AS fintCard, 0 AS fbitNoUsed, CAST(NULL AS datetime) AS fdtmEnd,
         CAST(NULL AS datetime) AS fdtmStop, CAST(NULL AS int) AS fintBirthdayYear, CAST(NULL AS int) AS fintBirthdayMonth,
         CAST(NULL AS int) AS fintBirthdayDay, CAST(NULL AS varchar(50)) AS fchrSource, v.fintWechatID, CAST(NULL AS varchar(50)) AS fchrOpenID,
-        v.fchrBrandID, v.fchrDigStore, v.flotInitialTotal, v.fintMinusTotal, v.fintPointPayTotal, v.fintTotal, v.fintReturnTotal, v.fintInitTotal,
+        v.fchrBrandID, v.fchrDigStore, v.fchrDigStore AS fchrStoreID, v.flotInitialTotal, v.fintMinusTotal, v.fintPointPayTotal, v.fintTotal, v.fintReturnTotal, v.fintInitTotal,
         ISNULL(v.flotInitialTotal, 0) + ISNULL(v.fintMinusTotal, 0) + ISNULL(v.fintPointPayTotal, 0) + ISNULL(v.fintTotal, 0)
             + ISNULL(v.fintReturnTotal, 0) + ISNULL(v.fintInitTotal, 0) AS flotPointBalance
     FROM VIPConsumer v LEFT JOIN VIPCardClass c ON c.fchrVIPCardClassID = v.fchrVIPCardClassID

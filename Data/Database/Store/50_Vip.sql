@@ -533,3 +533,40 @@ BEGIN
     ORDER BY v.fdtmApplyTime
 END
 GO
+-- The stores that deliver (the member panel names the member's store; presale and suspended sales name the delivering
+-- store), as the head office hands them down.
+IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'ShipmentStoreDefine')
+    CREATE TABLE ShipmentStoreDefine (fchrStoreDefineID varchar(40) NOT NULL PRIMARY KEY, fchrAccountID varchar(40) NULL,
+        fchrStoreCode nvarchar(40) NULL, fchrStoreName nvarchar(100) NULL)
+GO
+-- The members with their card class, discount level and point balance, which the sale's member panel (VipOperate) and
+-- the member screens read by column name.
+IF OBJECT_ID('ViewVipConsumerList') IS NOT NULL DROP VIEW ViewVipConsumerList
+GO
+CREATE VIEW ViewVipConsumerList AS
+SELECT
+    v.fchrVipConsumerID, v.fnarConsumerName, v.fnarSex, v.fnarMobilePhone, v.fnarPhone, v.fnarEmail, v.fnarAddress,
+    v.fnarPostalCode, v.fnarCertificateType, v.fnarCertificateCode, v.fchrVIPCardClassID, v.fchrVipCards,
+    v.fchrStoreID, v.fchrEmployee, v.fchrSource, v.fchrVIPCusDefine, v.fchrOpenID, v.fchrOCTID, v.fchrElectVipID,
+    v.fintBirthdayYear, v.fintBirthdayMonth, v.fintBirthdayDay, v.fdtmBirthday, v.fdtmApplyTime, v.fdtmDate,
+    v.fdtmEnd, v.fdtmStop, v.fbitExport, v.fbitProvide, v.fbitNoUsed, v.fintWechatID, v.flotInitialTotal,
+    v.fintInitTotal, v.fintTotal, v.fintMinusTotal, v.fintPointPayTotal, v.fintReturnTotal, v.fchrVIPCusDefine1,
+    v.fchrVIPCusDefine2, v.fchrVIPCusDefine3, v.fchrVIPCusDefine4, v.fchrVIPCusDefine5, v.fchrVIPCusDefine6,
+    v.fchrVIPCusDefine7, v.fchrVIPCusDefine8, v.fchrVIPCusDefine9, v.fchrVIPCusDefine10, v.fchrVIPCusDefine11,
+    v.fchrVIPCusDefine12, v.fchrVIPCusDefine13, v.fchrVIPCusDefine14, v.fchrVIPCusDefine15, v.fchrVIPCusDefine16,
+    v.fchrVIPCusDefine17, v.fchrVIPCusDefine18, v.fchrVIPCusDefine19, v.fchrVIPCusDefine20, v.fchrVIPCusDefine21,
+    v.fchrVIPCusDefine22, v.fchrVIPCusDefine23, v.fchrVIPCusDefine24, v.fchrVIPCusDefine25, v.fchrVIPCusDefine26,
+    v.fchrVIPCusDefine27, v.fchrVIPCusDefine28, v.fchrVIPCusDefine29, v.fchrVIPCusDefine30, v.fchrVIPCusDefine31,
+    v.fchrVIPCusDefine32, v.fchrVIPCusDefine33, v.fchrVIPCusDefine34, v.fchrVIPCusDefine35, v.fchrVIPCusDefine36,
+    v.fchrVIPCusDefine37, v.fchrVIPCusDefine38, v.fchrVIPCusDefine39, v.fchrVIPCusDefine40, v.fchrVIPCusDefine41,
+    v.fchrVIPCusDefine42, v.fchrVIPCusDefine43, v.fchrVIPCusDefine44, v.fchrVIPCusDefine45, v.fchrVIPCusDefine46,
+    v.fchrVIPCusDefine47, v.fchrVIPCusDefine48, v.fchrVIPCusDefine49, v.fchrVIPCusDefine50, v.fchrVIPCusDefine51,
+    v.fchrVIPCusDefine52, v.fchrVIPCusDefine53, v.fchrVIPCusDefine54, v.fchrVIPCusDefine55, v.fchrVIPCusDefine56,
+    v.fchrVIPCusDefine57, v.fchrVIPCusDefine58, v.fchrVIPCusDefine59, v.fchrVIPCusDefine60, v.fchrWXCode,
+    v.fchrElectVipName, v.fdtmElectCount,
+    c.fchrVIPCardClassName, c.fchrVIPCardTypeID, t.fnarcardtypename, t.fdecvipdiscountrate,
+    ISNULL(v.fintMinusTotal, 0) + ISNULL(v.fintReturnTotal, 0) + ISNULL(v.flotInitialTotal, 0) + ISNULL(v.fintTotal, 0)
+        + ISNULL(v.fintInitTotal, 0) + ISNULL(v.fintPointPayTotal, 0) AS flotPointBalance
+FROM VipConsumer v LEFT JOIN VIPCardClass c ON c.fchrVIPCardClassID = v.fchrVIPCardClassID
+    LEFT JOIN vipcardtype t ON t.fchrVipCardTypeID = c.fchrVIPCardTypeID
+GO
