@@ -167,6 +167,7 @@ namespace UFIDA.Retail.Business.Data.Tests
         {
             string member = Guid.NewGuid().ToString();
             SysPara.LoadStoreDefine();
+            SysPara.AddSysPara("ReceiveMethod", "2");
             AppConfig.Instance.WebServerAddress = "127.0.0.1";
             AppConfig.Instance.WebServerPort = 8080;
             SysPara.AddSysPara("WebServerAddress", "127.0.0.1");

@@ -57,10 +57,11 @@ namespace UFIDA.Retail.Business.Data.Classes
                 {
                     return false;
                 }
-                // 积分抵款：在总部扣减会员的积分，与收款单的保存相同
+                // 积分抵款：开收款单（ReceiveMethod 2）或全额赊销时随销售在总部扣减会员的积分，否则在收款时扣减
+                bool payPoints = !isRepair && (Tools.GetIntSysPara("ReceiveMethod") == 2 || (session.sellBill != null && session.sellBill.IsAllOweSale));
                 foreach (DataRow row in session.bulkDataSet.Tables["RetailVouch"].Rows)
                 {
-                    if (!isRepair && !new GatheringDataHelper().SaleByVIPPoint(transaction, Tools.GetStringColumnValue(row["fchrRetailVouchID"]), ref message))
+                    if (payPoints && !new GatheringDataHelper().SaleByVIPPoint(transaction, Tools.GetStringColumnValue(row["fchrRetailVouchID"]), ref message))
                     {
                         return false;
                     }
