@@ -57,6 +57,15 @@ namespace UFIDA.Retail.Business.Data.Classes
                 {
                     return false;
                 }
+                // 积分抵款：开收款单（ReceiveMethod 2）或全额赊销时随销售在总部扣减会员的积分，否则在收款时扣减
+                bool payPoints = !isRepair && (Tools.GetIntSysPara("ReceiveMethod") == 2 || (session.sellBill != null && session.sellBill.IsAllOweSale));
+                foreach (DataRow row in session.bulkDataSet.Tables["RetailVouch"].Rows)
+                {
+                    if (payPoints && !new GatheringDataHelper().SaleByVIPPoint(transaction, Tools.GetStringColumnValue(row["fchrRetailVouchID"]), ref message))
+                    {
+                        return false;
+                    }
+                }
                 if (online)
                 {
                     if (!BusinessHelper.DoUpdateOweRelations(transaction, session.bulkDataSet, 2, OweRelationMode.Retail, ref message))
