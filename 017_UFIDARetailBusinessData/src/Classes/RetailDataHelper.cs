@@ -224,10 +224,16 @@ namespace UFIDA.Retail.Business.Data.Classes
                     "DELETE RetailVouchDetail WHERE fchrRetailVouchID IN (SELECT fchrRetailVouchID FROM RetailVouch WHERE fchrRetailVouchID=@id AND fbitNegative=2); DELETE RetailVouch WHERE fchrRetailVouchID=@id AND fbitNegative=2",
                     new SqlParameter("@id", session.DealSuspendID));
             }
+            // 预订发货、退订存在原预订单上（由预订单的处理过程改写），只写收款单
+            bool shipment = session.sellBill != null && session.sellBill.PresellBillState > (int)PresellStatus.Determined;
             // Columns left empty on every row are not written, so the table's defaults apply.
             DataSet ds = new DataSet();
             foreach (string name in BulkTables)
             {
+                if (shipment && name.StartsWith("RetailVouch"))
+                {
+                    continue;
+                }
                 DataTable table = session.bulkDataSet.Tables[name].Copy();
                 for (int i = table.Columns.Count - 1; i >= 0; i--)
                 {
@@ -249,6 +255,10 @@ namespace UFIDA.Retail.Business.Data.Classes
             }
             SqlAccess.ExecuteSqlBulkCopy(transaction, SysPara.ConnectionString, ds);
             isContinue = true;
+            if (shipment)
+            {
+                return SaveShipment(session, transaction, ref message) && SaveSavingCards(session, transaction, ref isContinue, ref message);
+            }
 
             // 不开收款单（ReceiveMethod 1）时未收款、未挂账的单据在收款或退款时才调整库存
             bool gatheredLater = Tools.GetIntSysPara("ReceiveMethod") == 1 && session.bulkDataSet.Tables["GatheringVouch"].Rows.Count == 0
@@ -256,7 +266,7 @@ namespace UFIDA.Retail.Business.Data.Classes
             foreach (DataRow row in session.bulkDataSet.Tables["RetailVouch"].Rows)
             {
                 int presellState = Tools.GetIntColumnValue(row["fintPresellState"]);
-                if (gatheredLater || presellState == (int)PresellStatus.Back || presellState == (int)PresellStatus.DeterminedBack
+                if (gatheredLater || presellState == (int)PresellStatus.Presell || presellState == (int)PresellStatus.Determined || presellState == (int)PresellStatus.Back || presellState == (int)PresellStatus.DeterminedBack
                     || presellState == (int)PresellStatus.BackVirtualStocks || presellState == (int)PresellStatus.DeterminedBackVirtualStocks)
                 {
                     continue;
@@ -265,6 +275,29 @@ namespace UFIDA.Retail.Business.Data.Classes
                     new SqlParameter("@id", Tools.GetStringColumnValue(row["fchrRetailVouchID"])));
             }
             return SaveSavingCards(session, transaction, ref isContinue, ref message);
+        }
+
+        /// <summary>
+        /// 预订单发货（收取余款、出库）或退订；过程返回的行是出错信息
+        /// </summary>
+        private static bool SaveShipment(RetailSession session, IDbTransaction transaction, ref string message)
+        {
+            MDLSellBill sellBill = session.sellBill;
+            bool back = sellBill.PresellBillState > (int)PresellStatus.NotPickPartial;
+            DataSet result = back
+                ? SqlAccess.ExecuteDataset(transaction, CommandType.Text, "Exec procShipmentBackForRGVouch @fchrRetailVouchID=@id",
+                    new SqlParameter("@id", sellBill.fchrRetailVouchID))
+                : SqlAccess.ExecuteDataset(transaction, CommandType.Text, "Exec procShipmentForRGVouch @fchrRetailVouchID=@id, @GatheringMoney=@money, @shipmentdate=@date",
+                    new SqlParameter("@id", sellBill.fchrRetailVouchID), new SqlParameter("@money", Math.Abs(sellBill.GatheringMoney)), new SqlParameter("@date", sellBill.BillDate));
+            foreach (DataTable table in result.Tables)
+            {
+                if (table.Rows.Count > 0)
+                {
+                    message = Tools.GetStringColumnValue(table.Rows[0][0]);
+                    return false;
+                }
+            }
+            return true;
         }
 
         /// <summary>
@@ -309,6 +342,16 @@ namespace UFIDA.Retail.Business.Data.Classes
             DataRow main = CopyRow(session.mainData.Rows[0], retailVouch);
             DateTime billDate = main["fdtmDate"] == DBNull.Value ? DateTime.Now : Convert.ToDateTime(main["fdtmDate"]);
             main["fdtmDate"] = billDate;
+            // 预订发货、退订的单据即原预订单：收款单记在预订单上
+            if (sellBill != null && sellBill.PresellBillState > (int)PresellStatus.Determined)
+            {
+                main["fchrRetailVouchID"] = sellBill.fchrRetailVouchID;
+                main["fchrCode"] = sellBill.fchrCode;
+            }
+            if (retailVouch.Columns.Contains("flotMoneySum"))
+            {
+                main["flotMoneySum"] = session.totalOweMoney;
+            }
             if (Tools.GetStringColumnValue(main["fchrRetailVouchID"]).Length == 0)
             {
                 main["fchrRetailVouchID"] = Guid.NewGuid().ToString();

@@ -59,6 +59,7 @@ CREATE TABLE StoreDefine (
     fchrStoreCode varchar(40) NULL,
     fchrStoreName nvarchar(100) NULL,
     fchrStoreType nvarchar(20) NULL,
+    fchrStoreTypeCode varchar(20) NULL,
     fchrDepartmentID varchar(40) NULL,
     fchrWarehouseID varchar(40) NULL,
     fchrSendWarehouseID varchar(40) NULL,

@@ -481,6 +481,35 @@ BEGIN
         WHERE fchrRetailVouchID = @fchrRetailVouchID
 END
 GO
+-- A paid presale (fintPresellState 2) delivered: the balance taken onto it, the stock moved, state 4; or
+-- returned: state 6 (a presale takes no stock). A row in the result is an error message.
+CREATE PROCEDURE procShipmentForRGVouch
+    @fchrRetailVouchID varchar(40),
+    @GatheringMoney float,
+    @shipmentdate datetime
+AS
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM RetailVouch WHERE fchrRetailVouchID = @fchrRetailVouchID AND fintPresellState = 2)
+        SELECT N'预订单不存在或已处理！' AS fchrMessage
+    ELSE
+    BEGIN
+        UPDATE RetailVouch SET fintPresellState = 4, fdtmShipmentDate = @shipmentdate,
+            flotGatheringMoney = ISNULL(flotGatheringMoney, 0) + @GatheringMoney
+        WHERE fchrRetailVouchID = @fchrRetailVouchID
+        EXEC sp_ModifyItemStocks @ReceiptID = @fchrRetailVouchID, @ReceiptType = 'RetailVouch'
+    END
+END
+GO
+CREATE PROCEDURE procShipmentBackForRGVouch
+    @fchrRetailVouchID varchar(40)
+AS
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM RetailVouch WHERE fchrRetailVouchID = @fchrRetailVouchID AND fintPresellState = 2)
+        SELECT N'预订单不存在或已处理！' AS fchrMessage
+    ELSE
+        UPDATE RetailVouch SET fintPresellState = 6 WHERE fchrRetailVouchID = @fchrRetailVouchID
+END
+GO
 -- The sales a cashier has put on hold (fbitNegative 2), for the sale screen's resume key (refer template
 -- ref_零售单解挂); its member is read back with the sale.
 IF NOT EXISTS (SELECT 1 FROM ReferSet WHERE fchrReferName = N'ref_零售单解挂')
@@ -494,6 +523,20 @@ VALUES (N'ref_零售单解挂', 'fchrRetailVouchID', 'fchrRetailVouchID', 0, '='
        (N'ref_零售单解挂', 'fdtmDate', N'单据日期', 0, '=', '''', '''', 3),
        (N'ref_零售单解挂', 'fchrMaker', 'fchrMaker', 1, 'LIKE', '''', '''', 4),
        (N'ref_零售单解挂', 'ISNULL(fchrVipConsumerID,'''')', 'fchrVipConsumerID', 0, '=', '''', '''', 5)
+GO
+-- The paid presales that the sale screen's delivery and presale return pick from (refer templates
+-- Ref_PresellBill and Ref_PresellBillForBack; the screen gives the state and store condition).
+IF NOT EXISTS (SELECT 1 FROM ReferSet WHERE fchrReferName = 'Ref_PresellBill')
+INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
+VALUES ('Ref_PresellBill', 'RetailVouch', 'fbitNegative=0', '', 'fchrCode', 2, 0, 'fchrRetailVouchID')
+GO
+IF NOT EXISTS (SELECT 1 FROM ReferSets WHERE fchrReferName = 'Ref_PresellBill')
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+VALUES ('Ref_PresellBill', 'fchrRetailVouchID', 'fchrRetailVouchID', 0, '=', '''', '''', 1),
+       ('Ref_PresellBill', 'fchrCode', 'fchrCode', 1, 'LIKE', '''', '''', 2),
+       ('Ref_PresellBill', 'fdtmDate', N'单据日期', 0, '=', '''', '''', 3),
+       ('Ref_PresellBill', 'fdtmPlanShipmentDate', N'发货日期', 0, '=', '''', '''', 4),
+       ('Ref_PresellBill', 'flotGatheringMoney', 'flotGatheringMoney', 0, '=', '', '', 5)
 GO
 -- A held sale read back whole when it is resumed (SQLSource.GetOneVoucherData, voucher 'retailvouch'), with its
 -- serial numbers, stored-value card numbers and gift token numbers; its lines with the item's name and unit
