@@ -203,7 +203,7 @@ namespace UFIDA.Retail.Business.Data.Classes
 
         #region 保存
         /// <summary>
-        /// 写入 bulkDataSet 的各表并调整库存（退预订和待收款的不调整）
+        /// 写入 bulkDataSet 的各表并调整库存（预订、退预订和待收款的不调整，预订单在发货时出库）
         /// </summary>
         private bool WriteBulkData(RetailSession session, IDbTransaction transaction, ref bool isContinue, ref string message)
         {

@@ -1,0 +1,63 @@
+using System;
+using System.Data;
+using System.Windows.Forms;
+using UFIDA.Retail.Common;
+using UFIDA.Retail.Components;
+using UFIDA.Retail.GatheringReceipt.Tests;
+using Xunit;
+
+namespace UFIDA.Retail.RetailReceipt.Tests
+{
+    public sealed partial class SaleScreenTests
+    {
+        /// <summary>
+        /// Presale (IsPreSale, as 参数设置 switches it on): the presale key takes the delivery details, the item is
+        /// scanned and paid in full; the presale is saved paid and takes no stock. The delivery key lists it, the
+        /// picked one comes back with its item and is saved with nothing more to pay: delivered, the stock taken.
+        /// </summary>
+        [Fact]
+        public void APresaleIsTakenPaidAndDeliveredAndTakesTheStockAtDelivery()
+        {
+            string item = AddItem("6939000000127", "T039P", "测试预售品", 50);
+            AddStock(item, 10);
+            SysPara.AddSysPara("IsPreSale", "1");
+            SysPara.AddSysPara("fbitRetailPre", true);
+            SysPara.AddSysPara("fbitRetailDeliver", true);
+            SysPara.AddSysPara("RetailVouchPrintAfterSave", "0");
+            OpenScreen();
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("FormUHSetting", delegate(Form form) { ((UFormBase)form).btnOK.PerformClick(); });
+                PressKey(Keys.Control | Keys.O);
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+            }
+            Assert.Equal(1, screen.ItemData.PresellState);
+            Scan("6939000000127");
+            Pay(Keys.F2, "50");
+            DataRow presale = Query("SELECT fchrCode, fintPresellState, flotMoneySum, flotGatheringMoney FROM RetailVouch WHERE fchrRetailVouchID = @p0", SaleOf(item)["fchrRetailVouchID"]).Rows[0];
+            Assert.Equal(2, Convert.ToInt32(presale["fintPresellState"]));
+            Assert.Equal(50d, Convert.ToDouble(presale["flotMoneySum"]));
+            Assert.Equal(50d, Convert.ToDouble(presale["flotGatheringMoney"]));
+            Assert.Equal(10d, Stock(item));
+
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("frmSelect", delegate(Form form)
+                {
+                    TextBox filter = Dialogs.Field<TextBox>(form, "txtFilter");
+                    filter.Text = Convert.ToString(presale["fchrCode"]);
+                    Dialogs.Key(filter, Keys.Enter);
+                    Dialogs.Field<Button>(form, "btnOK").PerformClick();
+                });
+                PressKey(Keys.Control | Keys.U);
+                Assert.Equal(1, screen.ItemData.Count);
+                PressKey(Keys.F2);
+                Dialogs.Pump(300);
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+            }
+            DataRow delivered = SaleOf(item);
+            Assert.Equal(4, Convert.ToInt32(Query("SELECT fintPresellState FROM RetailVouch WHERE fchrRetailVouchID = @p0", delivered["fchrRetailVouchID"]).Rows[0][0]));
+            Assert.Equal(9d, Stock(item));
+        }
+    }
+}
