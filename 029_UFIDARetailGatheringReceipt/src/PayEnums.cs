@@ -46,11 +46,11 @@ namespace UFIDA.Retail.GatheringReceipt
     }
 
     /// <summary>
-    /// 收款时允许少收（不显示负的找零）的预订单状态：1 生成预订单，3 收定金
+    /// 收款时允许少收（不显示负的找零）的预订单状态：2 生成预订单（收银界面先收款时交来的状态，可只收订金），3 收定金
     /// </summary>
     public enum PresellBillState_Enum
     {
-        Generate = 1,
+        Generate = 2,
         Receiveable = 3
     }
 

@@ -12,8 +12,8 @@ namespace UFIDA.Retail.RetailReceipt.Tests
     {
         /// <summary>
         /// Presale (IsPreSale, as 参数设置 switches it on): the presale key takes the delivery details, the item is
-        /// scanned and paid in full; the presale is saved paid and takes no stock. The delivery key lists it, the
-        /// picked one comes back with its item and is saved with nothing more to pay: delivered, the stock taken.
+        /// scanned and a deposit paid; the presale is saved with its deposit and takes no stock. The delivery key lists it,
+        /// the picked one comes back with its item and the balance is paid: delivered, the stock taken.
         /// </summary>
         [Fact]
         public void APresaleIsTakenPaidAndDeliveredAndTakesTheStockAtDelivery()
@@ -33,11 +33,11 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             }
             Assert.Equal(1, screen.ItemData.PresellState);
             Scan("6939000000127");
-            Pay(Keys.F2, "50");
+            Pay(Keys.F2, "20");
             DataRow presale = Query("SELECT fchrCode, fintPresellState, flotMoneySum, flotGatheringMoney FROM RetailVouch WHERE fchrRetailVouchID = @p0", SaleOf(item)["fchrRetailVouchID"]).Rows[0];
             Assert.Equal(2, Convert.ToInt32(presale["fintPresellState"]));
             Assert.Equal(50d, Convert.ToDouble(presale["flotMoneySum"]));
-            Assert.Equal(50d, Convert.ToDouble(presale["flotGatheringMoney"]));
+            Assert.Equal(20d, Convert.ToDouble(presale["flotGatheringMoney"]));
             Assert.Equal(10d, Stock(item));
 
             using (Dialogs dialogs = new Dialogs())
@@ -50,13 +50,13 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                     Dialogs.Field<Button>(form, "btnOK").PerformClick();
                 });
                 PressKey(Keys.Control | Keys.U);
-                Assert.Equal(1, screen.ItemData.Count);
-                PressKey(Keys.F2);
-                Dialogs.Pump(300);
                 Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
             }
-            DataRow delivered = SaleOf(item);
-            Assert.Equal(4, Convert.ToInt32(Query("SELECT fintPresellState FROM RetailVouch WHERE fchrRetailVouchID = @p0", delivered["fchrRetailVouchID"]).Rows[0][0]));
+            Assert.Equal(1, screen.ItemData.Count);
+            Pay(Keys.F2, "30");
+            DataRow delivered = Query("SELECT fintPresellState, flotGatheringMoney FROM RetailVouch WHERE fchrRetailVouchID = @p0", SaleOf(item)["fchrRetailVouchID"]).Rows[0];
+            Assert.Equal(4, Convert.ToInt32(delivered["fintPresellState"]));
+            Assert.Equal(50d, Convert.ToDouble(delivered["flotGatheringMoney"]));
             Assert.Equal(9d, Stock(item));
         }
     }
