@@ -284,9 +284,9 @@ namespace UFIDA.Retail.RetailReceipt
                     {
                         if (col.Visible)
                         {
-                            // SelectedRows[0] is the row just selected only because MultiSelect is
-                            // off.
-                            this.CurrentCell = this.SelectedRows[0].Cells[col.Index];
+                            // The row just selected: Mono's SelectedRows leaves out the new row
+                            // that a grid allowing added rows ends with.
+                            this.CurrentCell = this.Rows[this.Rows.Count - 1].Cells[col.Index];
                             break;
                         }
                     }

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
 using System.IO;
 using System.Linq;
@@ -52,6 +53,63 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             {
                 Execute("DELETE FROM Employee WHERE fchrEmployeeID = @p0", employee);
                 File.WriteAllBytes(template, kept);
+            }
+        }
+
+        /// <summary>
+        /// 会员信息 on the sale screen after its member box found a member of the head office (会员积分联网 on):
+        /// the member window opens on the member, its note list holding only the row for a new note.
+        /// </summary>
+        [Fact]
+        public void TheMemberWindowOfTheSaleShowsTheMemberFound()
+        {
+            string member = Guid.NewGuid().ToString();
+            string card = "V" + Guid.NewGuid().ToString("N").Substring(0, 10);
+            bool storeKnown = HeadOfficeOfTheSettings();
+            Run(BackOffice, "INSERT INTO VIPCardType (fchrVipCardTypeID, fdecvipdiscountrate) VALUES (@p0, 1)", member);
+            Run(BackOffice, "INSERT INTO VIPCardClass (fchrVIPCardClassID, fchrVIPCardClassName, fchrVIPCardTypeID, fchrAddPointRuleID) VALUES (@p0, N'金卡', @p0, @p0)", member);
+            Run(BackOffice, "INSERT INTO VIPConsumer (fchrVIPConsumerID, fnarConsumerCode, fnarConsumerName, fnarMobilePhone, fnarVIPCardCode, fchrVIPCardClassID, flotInitialTotal) VALUES (@p0, @p1, N'王小明', '13800000001', @p1, @p0, 150)", member, card);
+            Execute("INSERT INTO VIPCardClass (fchrVIPCardClassID, fchrVIPCardClassName, fchrAddPointRuleID) VALUES (@p0, N'金卡', @p0)", member);
+            SysPara.AddSysPara("VipPointOnLine", "1");
+            try
+            {
+                OpenScreen();
+                List<string> profile = new List<string>();
+                using (Dialogs dialogs = new Dialogs())
+                {
+                    // The card typed into the member box and Enter, which the screen takes first.
+                    Dialogs.InnerBox(screen.VipSearchTxt).Text = card;
+                    Dialogs.Key(screen, Keys.Return);
+                    Dialogs.Pump(300);
+                    Assert.True("王小明" == screen.VIPCustNameLab.Value, string.Join(" | ", dialogs.Messages.ToArray()));
+                    dialogs.On("FormVipInfo", delegate(Form form)
+                    {
+                        foreach (Control row in Dialogs.Field<Control>(form, "VipInfoPanel").Controls)
+                        {
+                            foreach (UControlLabelInfo entry in row.Controls)
+                            {
+                                profile.Add(entry.Caption + entry.Value);
+                            }
+                        }
+                        form.Close();
+                    });
+                    Button(screen, "会员信息").PerformClick();
+                    Dialogs.Pump(500);
+                    Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+                }
+                Assert.Contains("姓名王小明", profile);
+                Assert.Contains("移动电话13800000001", profile);
+            }
+            finally
+            {
+                Execute("DELETE FROM VIPCardClass WHERE fchrVIPCardClassID = @p0", member);
+                Run(BackOffice, "DELETE FROM VIPConsumer WHERE fchrVIPConsumerID = @p0", member);
+                Run(BackOffice, "DELETE FROM VIPCardClass WHERE fchrVIPCardClassID = @p0", member);
+                Run(BackOffice, "DELETE FROM VIPCardType WHERE fchrVipCardTypeID = @p0", member);
+                if (!storeKnown)
+                {
+                    Run(BackOffice, "DELETE FROM StoreDefine WHERE fchrStoreDefineID = @p0", SysPara.GetString("StoreId"));
+                }
             }
         }
 
