@@ -99,6 +99,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 }
                 Assert.Contains("姓名王小明", profile);
                 Assert.Contains("移动电话13800000001", profile);
+                Assert.Contains("会员卡类别金卡", profile);
             }
             finally
             {
