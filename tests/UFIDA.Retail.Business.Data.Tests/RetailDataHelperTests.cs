@@ -4,6 +4,7 @@ using System.Data.SqlClient;
 using System.IO;
 using System.Windows.Forms;
 using System.Xml;
+using UFIDA.Retail.Business.Common;
 using UFIDA.Retail.Business.Data.Classes;
 using UFIDA.Retail.Business.Session;
 using UFIDA.Retail.Business.Session.VouchSession;
@@ -165,15 +166,7 @@ namespace UFIDA.Retail.Business.Data.Tests
         [Fact]
         public void PointsPayingPartOfASaleAreTakenFromTheMemberAtTheHeadOffice()
         {
-            string member = Guid.NewGuid().ToString();
-            SysPara.LoadStoreDefine();
-            SysPara.AddSysPara("ReceiveMethod", "2");
-            AppConfig.Instance.WebServerAddress = "127.0.0.1";
-            AppConfig.Instance.WebServerPort = 8080;
-            SysPara.AddSysPara("WebServerAddress", "127.0.0.1");
-            SysPara.AddSysPara("WebServerPort", "8080");
-            SysPara.AddSysPara("EnableProxy", false);
-            ExecuteIn(BackOffice, "INSERT INTO VIPConsumer (fchrVIPConsumerID, fnarConsumerName, flotInitialTotal) VALUES (@p0, N'李雷', 500)", member);
+            string member = HeadOfficeMember();
             try
             {
                 RetailSession session = NewSale();
@@ -187,9 +180,70 @@ namespace UFIDA.Retail.Business.Data.Tests
             }
             finally
             {
-                ExecuteIn(BackOffice, "DELETE FROM VIPPointRecord WHERE fchrVIPConsumerID = @p0", member);
-                ExecuteIn(BackOffice, "DELETE FROM VIPConsumer WHERE fchrVIPConsumerID = @p0", member);
+                RemoveHeadOfficeMember(member);
             }
+        }
+
+        /// <summary>
+        /// The sale of 30.00 earns its member 3 points under her card class's rule (1 point for every 10.00): kept on
+        /// the sale and, with the points kept online, sent to the head office once the sale is committed, as the
+        /// sale screen's save does.
+        /// </summary>
+        [Fact]
+        public void AMemberSaleEarnsThePointsOfHerCardClassAtTheHeadOffice()
+        {
+            string member = HeadOfficeMember();
+            string rule = Guid.NewGuid().ToString();
+            string cardClass = Guid.NewGuid().ToString();
+            SysPara.AddSysPara("VipPointOnLine", "1");
+            Execute("INSERT INTO VIPCardAddPointRule (fchrAddPointRuleID, fchrAddPointRuleCode, flotMoney, flotPoint) VALUES (@p0, 'T27', 10, 1)", rule);
+            Execute("INSERT INTO VIPCardClass (fchrVIPCardClassID, fchrVIPCardClassCode, fchrVIPCardClassName, fchrAddPointRuleID) VALUES (@p0, 'T27', N'银卡', @p1)", cardClass, rule);
+            try
+            {
+                RetailSession session = NewSale();
+                session.mainData.Rows[0]["fchrVipConsumerID"] = member;
+                session.mainData.Rows[0]["fchrVIPCardClassID"] = cardClass;
+                string message = "";
+                Assert.True(Save(session, true, ref message), message);
+                Assert.True(VIPOnlineOperater.SavePointAsyncAfterSave(ref message), message);
+
+                Assert.Equal(3.0, Convert.ToDouble(Scalar("SELECT flotCurrentPoint FROM RetailVouch WHERE fchrCode = @p0", code)));
+                for (int i = 0; i < 100 && Convert.ToDecimal(ScalarIn(BackOffice, "SELECT ISNULL(fintTotal, 0) FROM VIPConsumer WHERE fchrVIPConsumerID = @p0", member)) == 0; i++)
+                {
+                    System.Threading.Thread.Sleep(100);
+                }
+                Assert.Equal(3m, Convert.ToDecimal(ScalarIn(BackOffice, "SELECT fintTotal FROM VIPConsumer WHERE fchrVIPConsumerID = @p0", member)));
+            }
+            finally
+            {
+                SysPara.AddSysPara("VipPointOnLine", "0");
+                Execute("DELETE FROM VIPCardClass WHERE fchrVIPCardClassID = @p0", cardClass);
+                Execute("DELETE FROM VIPCardAddPointRule WHERE fchrAddPointRuleID = @p0", rule);
+                RemoveHeadOfficeMember(member);
+            }
+        }
+
+        /// <summary>
+        /// A member with 500 points at the head office (stubs/Xsp4/start and its database), which the store saves with.
+        /// </summary>
+        private static string HeadOfficeMember()
+        {
+            string member = Guid.NewGuid().ToString();
+            SysPara.LoadStoreDefine();
+            SysPara.AddSysPara("ReceiveMethod", "2");
+            AppConfig.Instance.WebServerAddress = "127.0.0.1";
+            AppConfig.Instance.WebServerPort = 8080;
+            SysPara.AddSysPara("WebServerAddress", "127.0.0.1");
+            SysPara.AddSysPara("WebServerPort", "8080");
+            SysPara.AddSysPara("EnableProxy", false);
+            ExecuteIn(BackOffice, "INSERT INTO VIPConsumer (fchrVIPConsumerID, fnarConsumerName, flotInitialTotal) VALUES (@p0, N'李雷', 500)", member);
+            return member;
+        }
+
+        private static void RemoveHeadOfficeMember(string member)
+        {
+            ExecuteIn(BackOffice, "DELETE FROM VIPPointRecord WHERE fchrVIPConsumerID = @p0", member);
+            ExecuteIn(BackOffice, "DELETE FROM VIPConsumer WHERE fchrVIPConsumerID = @p0", member);
         }
 
         private static object Scalar(string sql, params object[] values)

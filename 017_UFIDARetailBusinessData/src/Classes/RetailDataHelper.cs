@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
 using UFIDA.Retail.Business.Common;
@@ -7,6 +8,7 @@ using UFIDA.Retail.Common;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.Discount;
 using UFIDA.Retail.Utility;
+using UFIDA.Retail.VipDoWith;
 using VouchSession = UFIDA.Retail.Business.Session.VouchSession;
 
 namespace UFIDA.Retail.Business.Data.Classes
@@ -65,6 +67,10 @@ namespace UFIDA.Retail.Business.Data.Classes
                     {
                         return false;
                     }
+                }
+                if (!isRepair && !SaveVIPPoints(session, transaction, ref isContinue, ref message))
+                {
+                    return false;
                 }
                 if (online)
                 {
@@ -298,6 +304,55 @@ namespace UFIDA.Retail.Business.Data.Classes
         }
 
         /// <summary>
+        /// 会员积分：按会员卡类的积分规则算出单据的积分（flotCurrentPoint）记入会员；积分在线时，退回的积分随即在总部扣减，
+        /// 得到的积分在事务提交后由保存处（VIPOnlineOperater.SavePointAsyncAfterSave）送总部
+        /// </summary>
+        private bool SaveVIPPoints(RetailSession session, IDbTransaction transaction, ref bool isContinue, ref string message)
+        {
+            if (session.sellBill != null && session.sellBill.NoNeedToComputeVipPoint)
+            {
+                return true;
+            }
+            foreach (DataRow row in session.bulkDataSet.Tables["RetailVouch"].Rows)
+            {
+                string id = Tools.GetStringColumnValue(row["fchrRetailVouchID"]);
+                VIPPointRule points = new VIPPointRule();
+                if (!points.PointDispose(id, transaction, session.sellBill == null ? 0 : session.sellBill.PresellBillState, ref isContinue, -1)
+                    || !BusinessHelper.SetVipPoint(transaction, points.VipConsumerID, points.CurrentPoint, "零售单保存后"))
+                {
+                    return false;
+                }
+                if (string.IsNullOrEmpty(points.VipConsumerID) || !VIPOnlineOperater.IsVIPOnline())
+                {
+                    continue;
+                }
+                VIPOnlineOperater.SaveData data = new VIPOnlineOperater.SaveData();
+                data.gatheringMoney = points.GatheringMoney.ToString();
+                data.storeDefineID = Tools.GetStringSysPara("StoreId");
+                data.storeName = Tools.GetStringSysPara("StoreName");
+                data.vipConsumerID = points.VipConsumerID;
+                data.vipCardCode = points.VipCardCode;
+                data.isNegative = points.IsNegative;
+                data.point = points.CurrentPoint.ToString();
+                data.id = id;
+                data.code = points.RetailVouchCode;
+                data.lastConsumerTime = points.LastConsumerTime;
+                data.vipCardClassID = points.VIPCardClassID;
+                List<VIPOnlineOperater.SaveData> datas = new List<VIPOnlineOperater.SaveData> { data };
+                bool sent = points.CurrentPoint < 0 ? VIPOnlineOperater.SavePoint(datas, ref message) : VIPOnlineOperater.SavePointAsync(datas, ref message);
+                if (sent && points.CurrentPoint < 0)
+                {
+                    SqlAccess.ExecuteNonQuery(transaction, CommandType.Text, "UPDATE RetailVouch SET fbitCalcVIP=1 WHERE fchrRetailVouchID=@id", new SqlParameter("@id", id));
+                }
+                else if (!sent && !SysPara.GetBoolean("VipAllowSaleOffLineWhenPointOnLine"))
+                {
+                    return false;
+                }
+            }
+            return true;
+        }
+
+        /// <summary>
         /// 按数据库各表的列整理要写入的单据，补上主键、单号与相互的关联
         /// </summary>
         private void CreateBulkData(RetailSession session, IDbTransaction transaction)
@@ -395,6 +450,11 @@ namespace UFIDA.Retail.Business.Data.Classes
                 }
                 gathering["fbitExport"] = false;
                 gatheringVouch.Rows.Add(gathering);
+                // 随收款保存的销售（非预订）即已完成（会员积分只算完成的单据）
+                if (Tools.GetIntColumnValue(main["fintPresellState"]) == 0)
+                {
+                    main["ftinState"] = 1;
+                }
                 if (sellBill != null)
                 {
                     if (isGatheringBack)
