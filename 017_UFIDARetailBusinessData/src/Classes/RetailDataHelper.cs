@@ -304,8 +304,8 @@ namespace UFIDA.Retail.Business.Data.Classes
         }
 
         /// <summary>
-        /// 会员积分：按会员卡类的积分规则算出单据的积分（flotCurrentPoint）记入会员；积分在线时，退回的积分随即在总部扣减，
-        /// 得到的积分在事务提交后由保存处（VIPOnlineOperater.SavePointAsyncAfterSave）送总部
+        /// 会员积分：按会员卡类的积分规则算出单据的积分（flotCurrentPoint）记入会员；积分在线时备好送总部的积分，
+        /// 在事务提交后由保存处（VIPOnlineOperater.SavePointAsyncAfterSave）送出；连不上总部时不能保存，除非允许脱机销售
         /// </summary>
         private bool SaveVIPPoints(RetailSession session, IDbTransaction transaction, ref bool isContinue, ref string message)
         {
@@ -338,13 +338,8 @@ namespace UFIDA.Retail.Business.Data.Classes
                 data.code = points.RetailVouchCode;
                 data.lastConsumerTime = points.LastConsumerTime;
                 data.vipCardClassID = points.VIPCardClassID;
-                List<VIPOnlineOperater.SaveData> datas = new List<VIPOnlineOperater.SaveData> { data };
-                bool sent = points.CurrentPoint < 0 ? VIPOnlineOperater.SavePoint(datas, ref message) : VIPOnlineOperater.SavePointAsync(datas, ref message);
-                if (sent && points.CurrentPoint < 0)
-                {
-                    SqlAccess.ExecuteNonQuery(transaction, CommandType.Text, "UPDATE RetailVouch SET fbitCalcVIP=1 WHERE fchrRetailVouchID=@id", new SqlParameter("@id", id));
-                }
-                else if (!sent && !SysPara.GetBoolean("VipAllowSaleOffLineWhenPointOnLine"))
+                if (!VIPOnlineOperater.SavePointAsync(new List<VIPOnlineOperater.SaveData> { data }, ref message)
+                    && !SysPara.GetBoolean("VipAllowSaleOffLineWhenPointOnLine"))
                 {
                     return false;
                 }
