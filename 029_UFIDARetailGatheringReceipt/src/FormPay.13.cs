@@ -35,6 +35,9 @@ namespace UFIDA.Retail.GatheringReceipt
                     myGridView.Select();
                     if (myGridView.Rows.Count > 0)
                     {
+                        // The amount cell is made current, so that entering it starts the edit
+                        // that EndEdit below commits and totals into the amount received.
+                        myGridView.CurrentCell = myGridView["flotMoney", 0];
                         myGridView["flotMoney", 0].Selected = true;
 	                    // For an owe sale, the first row starts at zero so the cashier enters what
 	                    // is actually paid now. Otherwise it is prefilled with the full amount
