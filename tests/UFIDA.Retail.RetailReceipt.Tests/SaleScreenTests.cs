@@ -252,6 +252,20 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(0, screen.ItemData.Count);
         }
 
+        /// <summary>The payment screen opens with the amount owed in its cash row; confirmed untouched, that amount is paid.</summary>
+        [Fact]
+        public void TheAmountThePaymentScreenOpensWithIsPaidWhenConfirmed()
+        {
+            string item = AddItem("6939000000165", "T029P", "测试商品丑", 12.5);
+            AddStock(item, 10);
+            OpenScreen();
+            Scan("6939000000165");
+            Assert.Equal("0.00", Pay(Keys.F2, null));
+            DataRow sale = SaleOf(item);
+            Assert.Equal(12.5, Convert.ToDouble(sale["flotGatheringMoney"]), 2);
+            Assert.Equal(0d, Convert.ToDouble(sale["flotChangeMoney"]), 2);
+        }
+
         /// <summary>
         /// Two customers in a row: after the first sale is paid the screen is empty and takes items again;
         /// the second sale, its line discounted on site, is paid and saved, and the reprint key prints the last
@@ -568,10 +582,14 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 dialogs.On("FormPay", delegate(Form form)
                 {
                     FormPay pay = (FormPay)form;
-                    pay.myGridView.CurrentCell = pay.myGridView["flotMoney", CashRow(pay)];
-                    pay.myGridView.BeginEdit(true);
-                    pay.myGridView.EditingControl.Text = cash;
-                    pay.myGridView.EndEdit();
+                    // No cash given: the amount the screen opens with is confirmed as it stands.
+                    if (cash != null)
+                    {
+                        pay.myGridView.CurrentCell = pay.myGridView["flotMoney", CashRow(pay)];
+                        pay.myGridView.BeginEdit(true);
+                        pay.myGridView.EditingControl.Text = cash;
+                        pay.myGridView.EndEdit();
+                    }
                     change = pay.labEffectMoneyValue.Text;
                     Dialogs.Field<UButton>(pay, "btnConfirm").PerformClick();
                     if (pay.Visible)
