@@ -73,6 +73,18 @@ namespace UFIDA.Retail.GatheringReceipt
         }
 
         /// <summary>
+        /// Hands a Tab, once the Return is done, to the control that had the Return, as a typed Tab
+        /// goes. SendKeys types into the active window, which Mono finds only through a window
+        /// manager or the X input focus; with neither (a bare X display) its Tab was lost.
+        /// </summary>
+        private void SendTab(IntPtr target)
+        {
+            Control control = Control.FromHandle(target) ?? this;
+            Message tab = Message.Create(control.Handle, 0x0100, (IntPtr)Keys.Tab, IntPtr.Zero); // WM_KEYDOWN
+            control.PreProcessMessage(ref tab);
+        }
+
+        /// <summary>
         /// 用方向键盘移动光标
         /// </summary>
         /// <param name="msg"></param>
@@ -284,13 +296,15 @@ namespace UFIDA.Retail.GatheringReceipt
                 if (CurrentCell == this["flotMoney", this.RowCount - 1])
                 {
                     this.AllowTab = true;
-                    System.Windows.Forms.SendKeys.Send("{TAB}");
+                    IntPtr target = msg.HWnd;
+                    this.BeginInvoke(new MethodInvoker(delegate { this.SendTab(target); }));
                     return true;
                 }
                 else if (this.Columns.Contains("flotQuantity") && CurrentCell == this["flotQuantity", this.RowCount - 1])
                 {
                     this.AllowTab = true;
-                    System.Windows.Forms.SendKeys.Send("{TAB}");
+                    IntPtr target = msg.HWnd;
+                    this.BeginInvoke(new MethodInvoker(delegate { this.SendTab(target); }));
                     return true;
                 }
                 else if (this.Columns[this.CurrentCell.ColumnIndex].Name != "flotMoney")
