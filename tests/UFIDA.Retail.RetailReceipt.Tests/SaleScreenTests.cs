@@ -266,6 +266,54 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(0d, Convert.ToDouble(sale["flotChangeMoney"]), 2);
         }
 
+        /// <summary>The cashier confirms by keyboard: Return in the cash amount moves on, a second Return confirms.</summary>
+        [Fact]
+        public void ReturnTwiceInThePaymentScreenConfirms()
+        {
+            string item = AddItem("6939000000172", "T029R", "测试商品寅", 7.5);
+            AddStock(item, 10);
+            OpenScreen();
+            Scan("6939000000172");
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("FormPay", delegate(Form form)
+                {
+                    FormPay pay = (FormPay)form;
+                    pay.myGridView.CurrentCell = pay.myGridView["flotMoney", CashRow(pay)];
+                    pay.myGridView.BeginEdit(true);
+                    pay.myGridView.EditingControl.Focus();
+                    for (int i = 0; i < 2 && pay.Visible; i++)
+                    {
+                        // A typed key goes first to the focused control's PreProcessMessage, as the message loop hands it.
+                        Control focused = Focused(pay);
+                        Message key = Message.Create(focused.Handle, 0x0100, (IntPtr)Keys.Return, IntPtr.Zero);
+                        focused.PreProcessMessage(ref key);
+                        Dialogs.Pump(200);
+                    }
+                    if (pay.Visible)
+                    {
+                        Dialogs.Field<UButton>(pay, "btnCancel").PerformClick();
+                    }
+                });
+                PressKey(Keys.F2);
+                Dialogs.Pump(300);
+            }
+            Assert.Equal(7.5, Convert.ToDouble(SaleOf(item)["flotGatheringMoney"]), 2);
+        }
+
+        private static Control Focused(Control control)
+        {
+            foreach (Control child in control.Controls)
+            {
+                Control focused = Focused(child);
+                if (focused != null)
+                {
+                    return focused;
+                }
+            }
+            return control.Focused ? control : null;
+        }
+
         /// <summary>
         /// Two customers in a row: after the first sale is paid the screen is empty and takes items again;
         /// the second sale, its line discounted on site, is paid and saved, and the reprint key prints the last
