@@ -322,8 +322,9 @@ private void tabControlRight_DrawItem(object sender, DrawItemEventArgs e)
                 }
                 return;
             }
-            string vipCode = string.Empty;
             m_CheckVipCardCode = VipSearchTxt.TextBox.TextBox.Text.Trim();
+            // A card typed that is one of the member's cards leaves no card chosen: it is the card itself.
+            string vipCode = m_CheckVipCardCode;
             if (!string.IsNullOrEmpty(fchrCodeSelected))
             {
                 vipCode = fchrCodeSelected;

@@ -82,6 +82,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                     Dialogs.Key(screen, Keys.Return);
                     Dialogs.Pump(300);
                     Assert.True("王小明" == screen.VIPCustNameLab.Value, string.Join(" | ", dialogs.Messages.ToArray()));
+                    Assert.Equal(card, screen.ModelRetailVouch.VipCardCode);
                     dialogs.On("FormVipInfo", delegate(Form form)
                     {
                         foreach (Control row in Dialogs.Field<Control>(form, "VipInfoPanel").Controls)
