@@ -130,10 +130,10 @@ namespace UFIDA.Retail.VipDoWith
                 dtRefundItems = SqlAccess.ExecuteDataTable(SysPara.ConnectionString, string.Format(sql, SqlEscape(strRetailVouchID)));
 
                 // Only totals are compared, not item by item. For example, an original of 2 + 1
-                // against returns of 3 counts as a full return.
+                // against returns of 3 (kept as -3 on the return) counts as a full return.
                 refundQuantitySum = Tools.GetDblColumnValue( dtRefundItems.Compute("SUM(flotQuantity)", ""));
 
-                if (quantitySum != refundQuantitySum)
+                if (quantitySum != Math.Abs(refundQuantitySum))
                 {
                     flag = false;
                 }

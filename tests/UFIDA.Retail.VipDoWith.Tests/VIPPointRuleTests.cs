@@ -67,7 +67,7 @@ namespace UFIDA.Retail.VipDoWith.Tests
         /// <summary>
         /// Works the points out inside a transaction, as the payment does, and commits it.
         /// </summary>
-        private VIPPointRule PointsOfTheSale()
+        private VIPPointRule PointsOfTheSale(string id = null)
         {
             VIPPointRule points = new VIPPointRule();
             using (SqlConnection connection = new SqlConnection(StoreDatabase.ConnectionString))
@@ -75,7 +75,7 @@ namespace UFIDA.Retail.VipDoWith.Tests
                 SqlAccess.Open(connection);
                 IDbTransaction transaction = SqlAccess.BeginTransaction(connection);
                 bool subsequent = false;
-                Assert.True(points.PointDispose(sale, transaction, 0, ref subsequent, -1));
+                Assert.True(points.PointDispose(id ?? sale, transaction, 0, ref subsequent, -1));
                 transaction.Commit();
             }
             return points;
@@ -100,6 +100,29 @@ namespace UFIDA.Retail.VipDoWith.Tests
             Pay(voucher, 40);
             // The 40.00 of vouchers leaves snacks 7.50 (0 points); drinks keep their 10.
             Assert.Equal(10, PointsOfTheSale().CurrentPoint);
+        }
+
+        /// <summary>
+        /// A whole return of the sale, its quantities kept negative as the sale screen saves them, takes back the
+        /// points that the sale earned.
+        /// </summary>
+        [Fact]
+        public void AWholeReturnTakesBackThePointsOfTheSale()
+        {
+            string back = Guid.NewGuid().ToString();
+            StoreDatabase.Execute("UPDATE RetailVouch SET flotCurrentPoint = 14 WHERE fchrRetailVouchID = @p0", sale);
+            StoreDatabase.Execute("INSERT INTO RetailVouch (fchrRetailVouchID, fchrCode, fdtmDate, ftinState, fbitNegative, flotMoneySum, fchrVipConsumerID, fnarVipCardCode, fchrVIPCardClassID, fchrCoRetailVouchID) VALUES (@p0, 'T9TH001', @p1, 1, 1, -105.5, @p2, 'T9CARD', @p3, @p4)",
+                back, new DateTime(2024, 5, 7), member, cardClass, sale);
+            StoreDatabase.Execute("INSERT INTO RetailVouchDetail (fchrRetailVouchDetailID, fchrRetailVouchID, ftinOrder, fchrItemID, flotQuantity, flotMoney, fchrCoRetailDetailID) VALUES (@p0, @p1, 1, @p2, -7, -105.5, @p0)", Guid.NewGuid().ToString(), back, items[0]);
+            try
+            {
+                Assert.Equal(-14, PointsOfTheSale(back).CurrentPoint);
+            }
+            finally
+            {
+                StoreDatabase.Execute("DELETE FROM RetailVouchDetail WHERE fchrRetailVouchID = @p0", back);
+                StoreDatabase.Execute("DELETE FROM RetailVouch WHERE fchrRetailVouchID = @p0", back);
+            }
         }
     }
 }
