@@ -1585,12 +1585,12 @@ namespace UFIDA.Retail.ControlPanel
           
             string englishAdd = "                ";
             string nootEnglishAddd = "                    ";
-            LoginButton.Text = (language.Equals(LanguageType.English) ? englishAdd : nootEnglishAddd) + UFIDA_Retail_ControlPanel.RES_STR_INFO_0061;
+            LoginButton.Text = (language.Equals(LanguageType.English) ? englishAdd : nootEnglishAddd) + UFIDA_Retail_ControlPanel.RES_STR_CONTROL_FormNewLogin_btnLogin_Text;
             RowOperator.LoadLanguage();
             RowPassword.LoadLanguage();
             LoginButton.Font = new Font("微软雅黑", 10.5f, FontStyle.Bold);
 
-            CopyRight.Text = UFIDA_Retail_ControlPanel.RES_STR_INFO_0062;
+            CopyRight.Text = ProductInformation.Copyright;
             CopyRight.Font = new Font("微软雅黑", 9);
 
             //变换行水印

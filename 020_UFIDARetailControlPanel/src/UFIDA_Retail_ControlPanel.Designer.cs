@@ -1265,7 +1265,7 @@ namespace UFIDA.Retail.ControlPanel {
 		}
 		
 		/// <summary>
-		///   查找类似 检测数据库相关性 的本地化字符串。
+		///   查找类似 确定要进行数据交换吗? 的本地化字符串。
 		/// </summary>
 		internal static string RES_STR_INFO_0037 {
 			get {

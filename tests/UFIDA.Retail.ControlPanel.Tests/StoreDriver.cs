@@ -1,6 +1,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Drawing;
 using System.IO;
 using System.Reflection;
 using System.Text;
@@ -162,6 +163,9 @@ namespace UFIDA.Retail.ControlPanel.Tests
                 case "LoginPage":
                     Login(form);
                     break;
+                case "FrmNewLogin":
+                    TouchLogin(form);
+                    break;
                 case "frmChangePwd":
                     Note("change password for " + Field(form, "operName"));
                     ((TextBox)Field(form, "txtNewPwd")).Text = NewPassword;
@@ -205,6 +209,10 @@ namespace UFIDA.Retail.ControlPanel.Tests
                 Stop();
                 return;
             }
+            if (loginStep == 0)
+            {
+                Note("login button " + ((Control)Field(loginPage, "LoginButton")).Text.Trim());
+            }
             string[] attempt = tries[loginStep++];
             // The operator is picked (its row is not typed into); Tab goes on to the password row,
             // and Return there logs in, as a user's keys go.
@@ -213,6 +221,61 @@ namespace UFIDA.Retail.ControlPanel.Tests
             TextBoxOf(Field(loginPage, "RowPassword")).Text = attempt[1];
             Note("login " + attempt[0] + "/" + attempt[1]);
             Press(Field(loginPage, "CurrentControlSelected"), Keys.Return);
+        }
+
+        /// <summary>
+        /// The touch login (Setting IsTouchPanel): the captions are noted with the box each stands over,
+        /// SYSTEM's button is tapped and the password typed: a wrong one, the empty one, the new one.
+        /// </summary>
+        private void TouchLogin(Form login)
+        {
+            string[] passwords = { "x", "", NewPassword };
+            if (loginStep == 0)
+            {
+                foreach (string caption in new string[] { "label3", "label4" })
+                {
+                    Note("caption " + ((Control)Field(login, caption)).Text + " over " + Below(login, (Control)Field(login, caption)));
+                }
+            }
+            else
+            {
+                Note("login SYSTEM/" + passwords[loginStep - 1] + " refused");
+            }
+            if (loginStep >= passwords.Length)
+            {
+                Stop();
+                return;
+            }
+            string password = passwords[loginStep++];
+            foreach (Button button in ((Control)Field(login, "flowLayoutPanel1")).Controls)
+            {
+                if (button.Text == "SYSTEM")
+                {
+                    button.PerformClick();
+                }
+            }
+            ((Control)Field(login, "txtPwd")).Text = password;
+            Note("login SYSTEM/" + password);
+            ((Button)Field(login, "btnLogin")).PerformClick();
+        }
+
+        /// <summary>The name of the box nearest below a caption on the form's screen.</summary>
+        private static string Below(Form form, Control caption)
+        {
+            Rectangle at = caption.RectangleToScreen(caption.ClientRectangle);
+            string nearest = null;
+            int distance = int.MaxValue;
+            foreach (string name in new string[] { "gpSquad", "flowLayoutPanel1", "txtPwd", "panelLanguage" })
+            {
+                Control box = (Control)Field(form, name);
+                Rectangle boxAt = box.RectangleToScreen(box.ClientRectangle);
+                if (boxAt.Top >= at.Top && boxAt.Top - at.Top < distance)
+                {
+                    distance = boxAt.Top - at.Top;
+                    nearest = name;
+                }
+            }
+            return nearest;
         }
 
         private static TextBox TextBoxOf(object row)

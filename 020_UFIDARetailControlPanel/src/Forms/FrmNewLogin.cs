@@ -622,7 +622,7 @@ namespace UFIDA.Retail.ControlPanel.Forms
             DataRow[] drs = dtOper.Tables[0].Select(String.Format("fchrLoginName='{0}'", sLogin));
             if (drs == null || drs.Length <= 0)
             {
-                sError = RES_STR_INFO_0005;
+                sError = RES_STR_INFO_0055;
                 return false;
             }
 
@@ -641,7 +641,7 @@ namespace UFIDA.Retail.ControlPanel.Forms
                 }
                 return true;
             }
-            sError = RES_STR_INFO_0005;
+            sError = RES_STR_INFO_0060;
 
             txtPwd.Text = string.Empty;
             return false;
@@ -738,7 +738,7 @@ namespace UFIDA.Retail.ControlPanel.Forms
             }
             if (_bExpired || _bFirst)
             {
-                string sNotify = _bExpired ? RES_STR_INFO_0053 : RES_STR_INFO_0054;
+                string sNotify = _bExpired ? RES_STR_INFO_0053 : RES_STR_INFO_0053;
                 RetailMessageBox.ShowWarningOld(sNotify);
 
                 ChangePwd(true);
@@ -911,12 +911,12 @@ namespace UFIDA.Retail.ControlPanel.Forms
             this.keyboardButton3.Text = RES_STR_CONTROL_FrmNewLogin_keyboardButton3_Text;
             this.keyboardButton4.Text = RES_STR_CONTROL_FrmNewLogin_keyboardButton4_Text;
             this.btnCancel.Text = RES_STR_CONTROL_FrmNewLogin_btnCancel_Text;
-            this.label4.Text = RES_STR_CONTROL_FrmNewLogin_label4_Text;
-            this.label3.Text = RES_STR_CONTROL_FrmNewLogin_label3_Text;
+            this.label4.Text = RES_STR_CONTROL_FrmNewLogin_label3_Text;
+            this.label3.Text = RES_STR_CONTROL_FrmNewLogin_label4_Text;
             this.label2.Text = RES_STR_CONTROL_FrmNewLogin_label2_Text;
             this.Text = RES_STR_CONTROL_FrmNewLogin_Text;
-            lblLanguage.Text = RES_STR_TITLE_LANGUAGE;
-            CopyRight.Text = RES_STR_INFO_0062;
+            lblLanguage.Text = RES_STR_LABEL_LANGUAGE;
+            CopyRight.Text = ProductInformation.Copyright;
         }
 
         /// <summary>
