@@ -44,9 +44,11 @@ namespace UFIDA.Retail.Components
             //
             // Required for Windows Form Designer support
             //
+            string caption = Text; // the template's caption, which the base constructor's InitForm set
             InitializeComponent();
             ApplyUIText();
             CustomApplyUIText();
+            Text = caption;
             this.ParentForm = parentForm;
         }
 
@@ -54,9 +56,11 @@ namespace UFIDA.Retail.Components
             //
             // Required for Windows Form Designer support
             //
+            string caption = Text; // the template's caption, which the base constructor's InitForm set
             InitializeComponent();
             ApplyUIText();
             CustomApplyUIText();
+            Text = caption;
         }
 
         /// <summary>

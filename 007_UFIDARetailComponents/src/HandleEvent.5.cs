@@ -377,6 +377,13 @@ namespace UFIDA.Retail.Components
                     // record has already been deleted through the data layer.
                     dtTemp.Rows.Remove(dr);
                     RetailMessageBox.ShowInformation(UFIDA_Retail_Components.RES_STR_INFO_0047);
+                    // On a voucher window the record deleted is the voucher shown (its key is on every line):
+                    // the window closes, as it does after the save of a saved voucher.
+                    if (srcForm is frmMain)
+                    {
+                        QuitClick(null, null);
+                        return;
+                    }
                 }
             }
             else if (strDelType == "从树中删除")

@@ -7,6 +7,7 @@ using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using UFIDA.Retail.DataAccess;
 using UFIDA.Retail.DataAccess.Tests;
+using UFIDA.Retail.PosPrint.Tests;
 using Xunit;
 
 namespace UFIDA.Retail.InputData.Tests
@@ -132,8 +133,8 @@ namespace UFIDA.Retail.InputData.Tests
 
         /// <summary>
         /// The in voucher's commands: two lines saved (the stock grows), the saved voucher browsed to by its number
-        /// (it opens in its own window), exported to a file, printed on the report printer, and deleted there (the
-        /// stock is as before).
+        /// (it opens in its own window), exported to a file, printed on the report printer with its name and date, and
+        /// deleted there (the stock is as before, the window closes).
         /// </summary>
         [Fact]
         public void AnInVoucherIsSavedBrowsedExportedPrintedAndDeleted()
@@ -159,6 +160,8 @@ namespace UFIDA.Retail.InputData.Tests
 
                 string shownCode = null;
                 int shownLines = 0;
+                bool closedByDelete = false;
+                DateTime since = Printers.Now();
                 dialogs.On("DialogForm", delegate(Form form)
                 {
                     FileDialog save = Dialogs.Field<FileDialog>(form, "owner");
@@ -174,6 +177,7 @@ namespace UFIDA.Retail.InputData.Tests
                     ((ExButton)voucher.Controls.Find("btnPrint", true)[0]).PerformClick();
                     voucher.init.DGrid.CurrentRowIndex = 0;
                     ((ExButton)voucher.Controls.Find("btnDelete", true)[0]).PerformClick();
+                    closedByDelete = !voucher.Visible;
                     voucher.Close();
                 });
                 Dialogs.Enter(screen.Find<RefControl>("refBrowse"), code);
@@ -186,6 +190,10 @@ namespace UFIDA.Retail.InputData.Tests
                 Assert.Contains("导出完成！", dialogs.Messages);
                 Assert.Contains("删除成功！", dialogs.Messages);
                 Assert.True(new FileInfo(file).Length > 0);
+                string print = Assert.Single(Printers.WaitForPrints(since, memo, 1));
+                Assert.Contains("其他入库单", print);
+                Assert.Contains("日期:" + DateTime.Today.ToString(SysPara.FormatDate()), print);
+                Assert.True(closedByDelete);
                 Assert.Equal(0, Store.Query("SELECT 1 FROM InOutVouch WHERE fchrMemo = @p0", memo).Rows.Count);
                 Assert.Equal(10.0, Stock());
             }
