@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using UFIDA.Retail.Components;
+using UFIDA.Retail.GatheringReceipt.Tests;
 using UFIDA.Retail.DataAccess.Tests;
 using Xunit;
 
@@ -35,6 +36,7 @@ namespace UFIDA.Retail.InputData.Tests
             Store.Execute("DELETE FROM RivalBrand WHERE fchrRivalBrandID = @p0", brand);
             Store.Execute("DELETE FROM ItemStocks WHERE fchrItemID = @p0", item);
             Store.Execute("DELETE FROM Item WHERE fchrItemID = @p0", item);
+            Store.Execute("DELETE FROM Position WHERE fchrPosName LIKE @p0", memo + "%");
         }
 
         private static void AddLine(Screen screen, params object[] cells)
@@ -87,6 +89,26 @@ namespace UFIDA.Retail.InputData.Tests
                 Assert.Equal(6.0, Convert.ToDouble(stock.Rows[0]["flotQuantity"]));
                 Assert.Equal("B02", stock.Rows[1]["fchrPosID"]);
                 Assert.Equal(4.0, Convert.ToDouble(stock.Rows[1]["flotQuantity"]));
+            }
+        }
+
+        /// <summary>The positions picked by their codes in 调出货位 and 调入货位 show on the line by their names.</summary>
+        [Fact]
+        public void PositionsPickedForALineShowThereByTheirNames()
+        {
+            string code = memo.Substring(memo.Length - 8);
+            Store.Execute("INSERT INTO Position (fchrPosID, fchrPosCode, fchrPosName) VALUES (@p0, @p1, @p2)", Guid.NewGuid().ToString(), "O" + code, memo + "出");
+            Store.Execute("INSERT INTO Position (fchrPosID, fchrPosCode, fchrPosName) VALUES (@p0, @p1, @p2)", Guid.NewGuid().ToString(), "I" + code, memo + "入");
+            using (Screen screen = new Screen("单据_货位调整单"))
+            {
+                AddLine(screen, "fchrItemID", item, "flotQuantity", 4m);
+                Dialogs.Enter(screen.Find<RefControl>("refOutPos"), "O" + code);
+                Dialogs.Enter(screen.Find<RefControl>("refInPos"), "I" + code);
+                System.Windows.Forms.Application.DoEvents();
+
+                Assert.Equal(memo + "出", screen.Grid.Rows[0].Cells["fchrOutPosName"].Text);
+                Assert.Equal(memo + "入", screen.Grid.Rows[0].Cells["fchrInPosName"].Text);
+                Assert.True(screen.Grid.DisplayLayout.Bands[0].Columns["fchrOutPosID"].Hidden);
             }
         }
 
