@@ -1436,7 +1436,7 @@ namespace UFIDA.Retail.ControlPanel {
 		}
 		
 		/// <summary>
-		///   查找类似 密码不匹配 的本地化字符串。
+		///   查找类似 业务菜单 的本地化字符串。
 		/// </summary>
 		internal static string RES_STR_INFO_0056 {
 			get {
