@@ -2,6 +2,7 @@ using System;
 using System.Data;
 using System.Data.SqlClient;
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
 using UFIDA.Retail.Common;
@@ -105,6 +106,34 @@ namespace UFIDA.Retail.ControlPanel.Tests
             ((Button)HandleEventHelper.FindControl(button, list)).PerformClick();
             timer.Stop();
             Assert.True(entered);
+        }
+
+        /// <summary>The member entry that 新增 opens closes with its 退出, which hands the list back.</summary>
+        [Fact]
+        public void TheMemberEntryClosesWithItsExit()
+        {
+            frmList list = new frmList(host, "档案_VIP客户管理_R");
+            list.Show();
+            int exits = 0;
+            Timer timer = new Timer();
+            timer.Interval = 50;
+            timer.Tick += delegate
+            {
+                frmDetail detail = Application.OpenForms.OfType<frmDetail>().FirstOrDefault(f => f.Visible);
+                if (detail != null && ++exits > 1)
+                {
+                    detail.DialogResult = DialogResult.Cancel; // still open after its 退出: let the test end
+                }
+                else if (detail != null)
+                {
+                    detail.BeginInvoke((MethodInvoker)delegate { ((Button)((CommandButton)HandleEventHelper.FindControl("cmdVipConsumer", detail)).GetButton(DetailCommand.Exit)).PerformClick(); });
+                }
+            };
+            timer.Start();
+            ((Button)HandleEventHelper.FindControl("btnAdd", list)).PerformClick();
+            timer.Stop();
+            list.Close();
+            Assert.Equal(1, exits);
         }
 
         private static object Scalar(string sql)
