@@ -142,13 +142,16 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         }
 
         /// <summary>
-        /// The touch screen's sale screen (IsTouchPanel): its item picker opens with the store's item categories.
+        /// The touch screen's sale screen (IsTouchPanel): its item picker opens with the store's item categories, and a
+        /// tap on a category and then on its item's button sells that item.
         /// </summary>
         [Fact]
-        public void TheTouchSaleScreenOpensWithItsItemCategories()
+        public void TheTouchSaleScreenSellsAnItemByTheButtonsOfItsCategories()
         {
             string type = Guid.NewGuid().ToString();
             Execute("INSERT INTO ItemType (fchrItemTypeID, fchrItemTypeCode, fchrItemType, fchrItemTypeName, fintLevel, fbitEnd) VALUES (@p0, N'T39', N'T39', N'测试类别', 1, 1)", type);
+            string item = AddItem("6939000000394", "T039M", "测试馒头", 1.5);
+            Execute("UPDATE Item SET fchrItemTypeID = @p0 WHERE fchrItemID = @p1", type, item);
             SysPara.AddSysPara("IsTouchPanel", true);
             try
             {
@@ -160,6 +163,13 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                     category = Find(screen, "测试类别");
                 }
                 Assert.NotNull(category);
+                ((Button)category).PerformClick();
+                Dialogs.Pump(100);
+                Panel buttons = Dialogs.Field<Panel>(screen.FrmItemPicker, "ItemPanel");
+                ((Button)buttons.Controls[0].Controls[0]).PerformClick();
+                Dialogs.Pump(100);
+                Assert.Equal(1, screen.ItemData.Count);
+                Assert.Equal("T039M", screen.ItemData.Rows[0]["fchrItemCode"]);
             }
             finally
             {

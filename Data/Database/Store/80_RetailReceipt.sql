@@ -162,6 +162,15 @@ INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter
 SELECT 'Ref_BarCodeForSale', name, name, 0, '=', '''', '''', 60 + colid FROM syscolumns
 WHERE id = OBJECT_ID('Item') AND name LIKE 'fchrItemCDef%'
 GO
+-- The item buttons of the touch sale (UFrmItemPicker, FormItemButton) and the other item look-ups by code read the
+-- same fields of the same view under the reference name ItemForSale.
+DELETE FROM ReferSet WHERE fchrReferName = 'ItemForSale'
+DELETE FROM ReferSets WHERE fchrReferName = 'ItemForSale'
+INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
+SELECT 'ItemForSale', fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey FROM ReferSet WHERE fchrReferName = 'Ref_BarCodeForSale'
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+SELECT 'ItemForSale', fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder FROM ReferSets WHERE fchrReferName = 'Ref_BarCodeForSale'
+GO
 -- Sale types the cashier may give a sale (fintModel 1 sale, 2 other; fbitDefault the one a new sale takes).
 IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'SaleType')
 CREATE TABLE SaleType (
