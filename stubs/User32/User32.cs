@@ -217,14 +217,15 @@ namespace User32StandIn
 
         /// <summary>
         /// The window that keys go to: the focus window, or with the focus following the pointer
-        /// (no window manager sets one) the top-level window under the pointer; zero when none.
+        /// (no window manager sets one) or on the root window (where it goes back when the window
+        /// that held it closes) the top-level window under the pointer; zero when none.
         /// </summary>
         private static IntPtr FocusedWindow()
         {
             IntPtr focus;
             int revert;
             XGetInputFocus(display, out focus, out revert);
-            if ((long)focus == PointerRoot)
+            if ((long)focus == PointerRoot || focus == XDefaultRootWindow(display))
             {
                 IntPtr root, child;
                 int rootX, rootY, x, y;
