@@ -111,6 +111,62 @@ namespace UFIDA.Retail.TouchKeys.Tests
             }
         }
 
+        // The keyboard program's keys, tapped, type into the field of the other program clicked last, also when the
+        // focus was left on the root window (as the touch login leaves it when it closes).
+        [Fact]
+        public void TappedKeysOfTheKeyboardProgramTypeIntoTheFieldClickedLast()
+        {
+            using (Form host = new Form())
+            using (UFormKeyboard layout = new UFormKeyboard { ShowTitle = true, InputMode = InputMode.Numeric })
+            {
+                TextBox field = new TextBox();
+                host.Controls.Add(field);
+                host.StartPosition = FormStartPosition.Manual;
+                host.Bounds = new System.Drawing.Rectangle(0, 0, 300, 100);
+                try
+                {
+                    RunWithin(60, () => KeyboardControl.OpenKeyboard(0, 150, true, InputMode.Numeric));
+                    host.Show();
+                    IntPtr display = XOpenDisplay(null);
+                    XSetInputFocus(display, XDefaultRootWindow(display), 2, IntPtr.Zero);
+                    Click(display, field.PointToScreen(new System.Drawing.Point(5, 5)));
+                    for (int i = 0; i < 100 && !field.Focused; i++)
+                    {
+                        Application.DoEvents();
+                        Thread.Sleep(20);
+                    }
+                    // A tap's pause, in which the keyboard program sees where the focus went.
+                    Thread.Sleep(300);
+                    // The key 1 where the keyboard program, laid out as this one, shows it.
+                    Control key = layout.Controls.Find("btnNum1", true)[0];
+                    System.Drawing.Point point = new System.Drawing.Point(key.Width / 2, 150 + key.Height / 2);
+                    for (Control c = key; c != layout; c = c.Parent)
+                    {
+                        point.Offset(c.Location);
+                    }
+                    Click(display, point);
+                    for (int i = 0; i < 100 && field.Text != "1"; i++)
+                    {
+                        Application.DoEvents();
+                        Thread.Sleep(20);
+                    }
+                    Assert.Equal("1", field.Text);
+                }
+                finally
+                {
+                    KeyboardControl.CloseKeyboard();
+                }
+            }
+        }
+
+        private static void Click(IntPtr display, System.Drawing.Point point)
+        {
+            XTestFakeMotionEvent(display, -1, point.X, point.Y, IntPtr.Zero);
+            XTestFakeButtonEvent(display, 1, 1, IntPtr.Zero);
+            XTestFakeButtonEvent(display, 1, 0, IntPtr.Zero);
+            XFlush(display);
+        }
+
         // The mode key of the numeric pad goes back to the letters, at the full width, and names that mode.
         [Fact]
         public void ModeKeySwitchesBetweenDigitsAndLetters()
@@ -136,6 +192,12 @@ namespace UFIDA.Retail.TouchKeys.Tests
 
         [DllImport("libX11.so.6")]
         private static extern int XFlush(IntPtr display);
+
+        [DllImport("libX11.so.6")]
+        private static extern IntPtr XDefaultRootWindow(IntPtr display);
+
+        [DllImport("libX11.so.6")]
+        private static extern int XSetInputFocus(IntPtr display, IntPtr focus, int revertTo, IntPtr time);
 
         [DllImport("libXtst.so.6")]
         private static extern int XTestFakeMotionEvent(IntPtr display, int screen, int x, int y, IntPtr delay);
