@@ -39,6 +39,7 @@ namespace UFIDA.Retail.Components
         private string refID = string.Empty;
         private string refNo = string.Empty;
         private string refName = string.Empty;
+        private bool quickQuery;
 
         private TextBox txtFilter;
         private Button btnFilter;
@@ -76,6 +77,7 @@ namespace UFIDA.Retail.Components
                 this.MustShowForm = Tools.GetBoolColumnValue(document.DocumentElement.GetAttribute("MustShowForm"));
                 this.MultiSelect = Tools.GetBoolColumnValue(document.DocumentElement.GetAttribute("MultiSelect"));
                 this.ParentCondition = Tools.GetStringAttribute(document.DocumentElement, "ParentCondition");
+                this.quickQuery = Tools.GetBoolColumnValue(document.DocumentElement.GetAttribute("IsQuikeQueryPromotionGroup"));
                 this.Init();
             }
             catch (Exception ex)
@@ -318,6 +320,11 @@ namespace UFIDA.Retail.Components
             DataTable detail = dsDataSource.Tables[ApplicationConstraints.DetailTableName];
             int count = detail == null ? 0 : detail.Rows.Count;
             this.NoData = count == 0;
+            if (count == 0 && this.quickQuery)
+            {
+                // 快捷查询没有数据：不显示窗体，DialogResult 为 None
+                return;
+            }
             if (count == 0 && (!isQueryNoData || this.CloseWhenNoData))
             {
                 this.DialogResult = DialogResult.Cancel;
