@@ -37,6 +37,13 @@ namespace UFIDA.Retail.Discount
             {
                 return false;
             }
+            // 新录入的商品（收银界面置“是新商品”）：按单据已有的会员计算，不再取会员
+            if (Tools.GetBoolColumnValue(objMdlDisInfo.GetDisNodeAttributeValue("VIP折扣", "是新商品")))
+            {
+                objMdlDisInfo.SetDisNodeAttributeValue("VIP折扣", "是新商品", "False");
+                ItemData objNewItemData = objModelItem.ItemData;
+                return ItemDiscount(ref objNewItemData, ref objMdlDisInfo);
+            }
             string strVipXml = GetVipParameter();
             if (string.IsNullOrEmpty(strVipXml))
             {
