@@ -87,6 +87,8 @@ namespace UFIDA.Retail.RetailReceipt
             root.SetAttribute("QuantityTotal", objDetailData.QuantityTotal.ToString(CultureInfo.InvariantCulture));
             root.SetAttribute("IsOweSale", objMdlRetailVouch.HasOweCustomer ? "1" : "0");
             root.SetAttribute("IsOtherStore", objSellBill.IsOtherStore ? "1" : "0");
+            root.SetAttribute("IsAllowStoreCard", objMdlRetailVouch.IsAllowStoreCard.ToString());
+            root.SetAttribute("IsAllowGiftToken", objMdlRetailVouch.IsAllowGiftToken.ToString());
             formPay.LoadInitXML(initXml.OuterXml);
 
             formPay.IsSuccess = false;

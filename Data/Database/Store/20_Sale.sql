@@ -192,7 +192,7 @@ CREATE TABLE RetailVouchDetail (
     fintProcess int NULL,
     fintSaleType int NULL,
     fintTeamNum int NULL,
-    fintVipCardCode int NULL,
+    fintVipCardCode nvarchar(40) NULL,
     fintVipLevel int NULL,
     flotAccountReceivable float NULL,
     flotBarcodeMoney float NULL,
