@@ -182,16 +182,19 @@ namespace UFIDA.Retail.Discount
         {
             isLoading = true;
             dtPlans = dt;
-            dgSelect.Columns.Clear();
             dgSelect.Rows.Clear();
-            DataGridViewCheckBoxColumn colCheck = new DataGridViewCheckBoxColumn();
-            colCheck.Name = "colCheck";
-            colCheck.HeaderText = "";
-            colCheck.FillWeight = 15;
-            dgSelect.Columns.Add(colCheck);
-            dgSelect.Columns.Add("colTitle", "活动主题");
-            dgSelect.Columns.Add("colName", "方案");
-            dgSelect.Columns.Add("colMust", "必须执行");
+            // 列只建一次：勾选方案时（列表自己的 CellContentClick 中）也会重新列出方案
+            if (dgSelect.Columns.Count == 0)
+            {
+                DataGridViewCheckBoxColumn colCheck = new DataGridViewCheckBoxColumn();
+                colCheck.Name = "colCheck";
+                colCheck.HeaderText = "";
+                colCheck.FillWeight = 15;
+                dgSelect.Columns.Add(colCheck);
+                dgSelect.Columns.Add("colTitle", "活动主题");
+                dgSelect.Columns.Add("colName", "方案");
+                dgSelect.Columns.Add("colMust", "必须执行");
+            }
             foreach (DataRow row in dt.Rows)
             {
                 string id = Tools.GetStringColumnValue(row["fchrPromotionUnitGroupID"]);
