@@ -84,6 +84,23 @@ FROM Item i
 LEFT JOIN ItemType t ON t.fchrItemTypeID = i.fchrItemTypeID
 WHERE ISNULL(i.fbitNoUsed, 0) = 0
 GO
+-- A bundle's items as the sale screen puts them into the sale (组合促销, a typed bundle code): the item with every
+-- column the items have by now, its type, its print type's template and printer, and its place in the bundle.
+IF COL_LENGTH('Item', 'floatSaleTax') IS NULL ALTER TABLE Item ADD floatSaleTax float NULL
+IF COL_LENGTH('Item', 'fbitFitWholeFavorable') IS NULL ALTER TABLE Item ADD fbitFitWholeFavorable bit NULL
+GO
+IF OBJECT_ID('ViewItemForPromotion') IS NOT NULL DROP VIEW ViewItemForPromotion
+GO
+CREATE VIEW ViewItemForPromotion AS
+SELECT i.*, t.fchrItemType, t.fchrItemTypeName, pt.fchrTemplateName, pp.fchrPrinterName,
+    d.fchrPromotionID, d.fintTeamNum, d.fintQuantity, d.flotRealPrice, p.ftinPromotionType, p.fbitIsDynamic
+FROM PromotionDetail d
+INNER JOIN Promotion p ON p.fchrPromotionID = d.fchrPromotionID
+INNER JOIN Item i ON i.fchrItemID = d.fchrItemID
+LEFT JOIN ItemType t ON t.fchrItemTypeID = i.fchrItemTypeID
+LEFT JOIN PrintType pt ON pt.fchrPrintTypeID = i.fchrPrintTypeID
+LEFT JOIN PrintTypeToPrinter pp ON pp.fchrPrintTypeID = i.fchrPrintTypeID
+GO
 -- A held sale's lines as the sale screen shows them when it is resumed: with the item's name, unit and spec.
 IF OBJECT_ID('viewRetailVouchDetail') IS NOT NULL DROP VIEW viewRetailVouchDetail
 GO
