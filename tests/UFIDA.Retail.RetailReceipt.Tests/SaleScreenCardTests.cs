@@ -22,13 +22,14 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         private const string BackOffice = "Data Source=127.0.0.1,1433;Initial Catalog=RetailBackOffice;User ID=sa;Password=RetailPos1;Connect Timeout=30";
 
         /// <summary>
-        /// 15.70 of goods: 5.70 taken in cash, the rest by a card with 200 on it, whose password is asked as
-        /// the store's settings want: a wrong one is refused, the right one taken. The head office takes 10.00 off the card and
-        /// the store keeps the card's use with the payment.
+        /// A member's sale (the member box finds her at the head office) of 15.70: 5.70 taken in cash, the rest by a
+        /// card with 200 on it, whose password is asked as the store's settings want: a wrong one is refused, the right
+        /// one taken. The head office takes 10.00 off the card and the store keeps the card's use with the payment.
         /// </summary>
         [Fact]
-        public void ASalePaidPartlyByAStoredValueCardLowersTheCardAtTheHeadOffice()
+        public void AMembersSalePaidPartlyByAStoredValueCardLowersTheCardAtTheHeadOffice()
         {
+            string member = Guid.NewGuid().ToString();
             string first = AddItem("6939000000103", "T039K", "测试商品壬", 12.5);
             string second = AddItem("6939000000110", "T039L", "测试商品癸", 3.2);
             string card = Guid.NewGuid().ToString();
@@ -50,7 +51,9 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             {
                 AddStock(first, 10);
                 AddStock(second, 10);
+                AddMember(member, "V" + cardCode);
                 OpenScreen();
+                FindMember("V" + cardCode);
                 Scan("6939000000103");
                 Scan("6939000000110");
                 Queue<string> passwords = new Queue<string>(new[] { "0000", "1357" });
@@ -118,6 +121,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 Run(BackOffice, "DELETE FROM StoredCardOrg WHERE fchrStoredCardID = @p0", card);
                 Run(BackOffice, "DELETE FROM StoredCard WHERE fchrStoredCardID = @p0", card);
                 Run(BackOffice, "DELETE FROM Item WHERE fchrItemID = @p0", card);
+                RemoveMember(member);
                 if (!storeKnown)
                 {
                     Run(BackOffice, "DELETE FROM StoreDefine WHERE fchrStoreDefineID = @p0", SysPara.GetString("StoreId"));

@@ -57,32 +57,28 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         }
 
         /// <summary>
-        /// 会员信息 on the sale screen after its member box found a member of the head office (会员积分联网 on):
-        /// the member window opens on the member, its note list holding only the row for a new note.
+        /// 会员信息 on the sale screen after its member box found a member of the head office (会员积分联网 on) and
+        /// an item was scanned after her: the member window opens on the member, its note list holding only the row
+        /// for a new note.
         /// </summary>
         [Fact]
         public void TheMemberWindowOfTheSaleShowsTheMemberFound()
         {
             string member = Guid.NewGuid().ToString();
             string card = "V" + Guid.NewGuid().ToString("N").Substring(0, 10);
+            AddItem("6939000000196", "T038M", "测试商品巳", 6);
             bool storeKnown = HeadOfficeOfTheSettings();
-            Run(BackOffice, "INSERT INTO VIPCardType (fchrVipCardTypeID, fdecvipdiscountrate) VALUES (@p0, 1)", member);
-            Run(BackOffice, "INSERT INTO VIPCardClass (fchrVIPCardClassID, fchrVIPCardClassName, fchrVIPCardTypeID, fchrAddPointRuleID) VALUES (@p0, N'金卡', @p0, @p0)", member);
-            Run(BackOffice, "INSERT INTO VIPConsumer (fchrVIPConsumerID, fnarConsumerCode, fnarConsumerName, fnarMobilePhone, fnarVIPCardCode, fchrVIPCardClassID, flotInitialTotal) VALUES (@p0, @p1, N'王小明', '13800000001', @p1, @p0, 150)", member, card);
-            Execute("INSERT INTO VIPCardClass (fchrVIPCardClassID, fchrVIPCardClassName, fchrAddPointRuleID) VALUES (@p0, N'金卡', @p0)", member);
-            SysPara.AddSysPara("VipPointOnLine", "1");
+            AddMember(member, card);
             try
             {
                 OpenScreen();
                 List<string> profile = new List<string>();
                 using (Dialogs dialogs = new Dialogs())
                 {
-                    // The card typed into the member box and Enter, which the screen takes first.
-                    Dialogs.InnerBox(screen.VipSearchTxt).Text = card;
-                    Dialogs.Key(screen, Keys.Return);
-                    Dialogs.Pump(300);
+                    FindMember(card);
                     Assert.True("王小明" == screen.VIPCustNameLab.Value, string.Join(" | ", dialogs.Messages.ToArray()));
                     Assert.Equal(card, screen.ModelRetailVouch.VipCardCode);
+                    Scan("6939000000196");
                     dialogs.On("FormVipInfo", delegate(Form form)
                     {
                         foreach (Control row in Dialogs.Field<Control>(form, "VipInfoPanel").Controls)
@@ -104,15 +100,38 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             }
             finally
             {
-                Execute("DELETE FROM VIPCardClass WHERE fchrVIPCardClassID = @p0", member);
-                Run(BackOffice, "DELETE FROM VIPConsumer WHERE fchrVIPConsumerID = @p0", member);
-                Run(BackOffice, "DELETE FROM VIPCardClass WHERE fchrVIPCardClassID = @p0", member);
-                Run(BackOffice, "DELETE FROM VIPCardType WHERE fchrVipCardTypeID = @p0", member);
+                RemoveMember(member);
                 if (!storeKnown)
                 {
                     Run(BackOffice, "DELETE FROM StoreDefine WHERE fchrStoreDefineID = @p0", SysPara.GetString("StoreId"));
                 }
             }
+        }
+
+        /// <summary>A member of the head office (王小明, card class 金卡, 150 points), which the store's member box finds online.</summary>
+        private static void AddMember(string member, string card)
+        {
+            Run(BackOffice, "INSERT INTO VIPCardType (fchrVipCardTypeID, fdecvipdiscountrate) VALUES (@p0, 1)", member);
+            Run(BackOffice, "INSERT INTO VIPCardClass (fchrVIPCardClassID, fchrVIPCardClassName, fchrVIPCardTypeID, fchrAddPointRuleID) VALUES (@p0, N'金卡', @p0, @p0)", member);
+            Run(BackOffice, "INSERT INTO VIPConsumer (fchrVIPConsumerID, fnarConsumerCode, fnarConsumerName, fnarMobilePhone, fnarVIPCardCode, fchrVIPCardClassID, flotInitialTotal) VALUES (@p0, @p1, N'王小明', '13800000001', @p1, @p0, 150)", member, card);
+            Execute("INSERT INTO VIPCardClass (fchrVIPCardClassID, fchrVIPCardClassName, fchrAddPointRuleID) VALUES (@p0, N'金卡', @p0)", member);
+            SysPara.AddSysPara("VipPointOnLine", "1");
+        }
+
+        private static void RemoveMember(string member)
+        {
+            Execute("DELETE FROM VIPCardClass WHERE fchrVIPCardClassID = @p0", member);
+            Run(BackOffice, "DELETE FROM VIPConsumer WHERE fchrVIPConsumerID = @p0", member);
+            Run(BackOffice, "DELETE FROM VIPCardClass WHERE fchrVIPCardClassID = @p0", member);
+            Run(BackOffice, "DELETE FROM VIPCardType WHERE fchrVipCardTypeID = @p0", member);
+        }
+
+        /// <summary>The card typed into the member box and Enter, which the screen takes first.</summary>
+        private void FindMember(string card)
+        {
+            Dialogs.InnerBox(screen.VipSearchTxt).Text = card;
+            Dialogs.Key(screen, Keys.Return);
+            Dialogs.Pump(300);
         }
 
         private static IButtonControl Button(Control parent, string text)

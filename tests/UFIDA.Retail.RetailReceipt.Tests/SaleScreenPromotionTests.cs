@@ -1,0 +1,92 @@
+using System;
+using System.Collections.Generic;
+using System.Reflection;
+using System.Windows.Forms;
+using UFIDA.Retail.Components;
+using UFIDA.Retail.Discount;
+using UFIDA.Retail.GatheringReceipt.Tests;
+using Xunit;
+
+namespace UFIDA.Retail.RetailReceipt.Tests
+{
+    /// <summary>
+    /// The sale screen's item box with a code that no item and no bundle has, and its promotion tab.
+    /// </summary>
+    public sealed partial class SaleScreenTests
+    {
+        /// <summary>
+        /// An unknown code and Return: the screen looks for a bundle of that code first, finds none, and opens the
+        /// item picker holding the typed text.
+        /// </summary>
+        [Fact]
+        public void AnUnknownCodeOpensTheItemPickerHoldingIt()
+        {
+            OpenScreen();
+            List<string> pickers = new List<string>();
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("frmSelect", delegate(Form form)
+                {
+                    pickers.Add(((frmSelect)form).TemplateID + " " + ((frmSelect)form).FilterText);
+                    form.Close();
+                });
+                Scan("X99");
+                Dialogs.Pump(500);
+            }
+            Assert.Single(pickers);
+            Assert.EndsWith(" X99", pickers[0]);
+            Assert.DoesNotContain("ref_Promotion", pickers[0]);
+        }
+
+        /// <summary>
+        /// A plan of today for an item that the sale does not hold, ticked in the promotion tab: the screen says that
+        /// no promotion can run, and the plan list stays as it was, the plan not ticked.
+        /// </summary>
+        [Fact]
+        public void TickingAPlanThatCannotRunLeavesThePlanList()
+        {
+            AddItem("6939000000202", "T038P", "测试商品午", 5);
+            string other = AddItem("6939000000219", "T038Q", "测试商品未", 20);
+            string ploy = Guid.NewGuid().ToString();
+            string plan = Guid.NewGuid().ToString();
+            string detail = Guid.NewGuid().ToString();
+            Execute("INSERT INTO PromotionPloy (fchrPromotionPloyID, fchrPromotionPloyCode, fchrPromotionPloyName, fchrPromotionPloyTitle, fdtmStartDate, fdtmEndDate, fchrVipPriceRule, ftinPromotionUnitOrder) VALUES (@p0, 'T038', N'满百八折', N'满百八折', @p1, @p2, N'给折后价优惠', 1)",
+                ploy, DateTime.Today.AddDays(-1), DateTime.Today.AddDays(2));
+            Execute("INSERT INTO PromotionUnitGroup (fchrPromotionUnitGroupID, fchrPromotionPloyID, fchrPromotionUnitGroupName) VALUES (@p0, @p1, N'测试方案')", plan, ploy);
+            Execute("INSERT INTO PromotionPloyDetail (fchrPPDetailID, fchrPromotionPloyID, fchrPromotionUnitGroupID, fchrPromotionUnitName, ftinPromotionUnitMode, ftinPromotionUnitCondition, fchrItemRangeSQL, fintAssignMode, ftinOrder) VALUES (@p0, @p1, @p2, N'打折', 2, 1, @p3, 1, 1)",
+                detail, ploy, plan, "fchrItemID IN ('" + other + "')");
+            Execute("INSERT INTO PromotionConditionDStep (fchrPPDStepID, fchrPPDetailID, flotMinMoney, flotDiscountRate) VALUES (@p0, @p1, 100, 80)", Guid.NewGuid().ToString(), detail);
+            try
+            {
+                OpenScreen();
+                Scan("6939000000202");
+                DataGridView plans = Dialogs.Field<DataGridView>(UFrmPromotionPicker.objSelectPromotionPloy, "dgSelect");
+                int row = -1;
+                for (int i = 0; i < plans.Rows.Count; i++)
+                {
+                    row = Convert.ToString(plans[2, i].Value) == "测试方案" ? i : row;
+                }
+                List<string> messages;
+                using (Dialogs dialogs = new Dialogs())
+                {
+                    // The click on the plan's box: the grid makes its cell the current one, then raises its content click.
+                    plans.CurrentCell = plans[0, row];
+                    typeof(DataGridView).GetMethod("OnCellContentClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(plans, new object[] { new DataGridViewCellEventArgs(0, row) });
+                    Dialogs.Pump(300);
+                    messages = dialogs.Messages;
+                }
+                Assert.Equal(new[] { "当前单据没有可执行的促销活动！" }, messages.ToArray());
+                Assert.Equal(4, plans.Columns.Count);
+                Assert.Equal("测试方案", Convert.ToString(plans[2, row].Value));
+                Assert.False(Convert.ToBoolean(plans[0, row].Value));
+            }
+            finally
+            {
+                Execute("DELETE FROM PromotionConditionDStep WHERE fchrPPDetailID = @p0", detail);
+                Execute("DELETE FROM PromotionPloyDetail WHERE fchrPPDetailID = @p0", detail);
+                Execute("DELETE FROM PromotionUnitGroup WHERE fchrPromotionUnitGroupID = @p0", plan);
+                Execute("DELETE FROM PromotionPloy WHERE fchrPromotionPloyID = @p0", ploy);
+            }
+        }
+    }
+}
