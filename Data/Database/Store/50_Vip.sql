@@ -496,10 +496,10 @@ BEGIN
     WHERE fchrRetailVouchID = @fchrRetailVouchID
 END
 GO
--- The member card picker (Refer/Ref_VipCode.xml): cards by code or member name, for member relations and new members.
+-- The member card picker (Refer/Ref_VipCode.xml) of a new member's card field: the free cards of the card pool.
 IF NOT EXISTS (SELECT 1 FROM ReferSet WHERE fchrReferName = 'Ref_VipCode')
 INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
-VALUES ('Ref_VipCode', 'VipCodeCollate', '', '', 'fchrVipCode', 2, 0, 'fchrVipCode')
+VALUES ('Ref_VipCode', 'VipCodeCollate', 'ISNULL(fbitUse,0)=0', '', 'fchrVipCode', 2, 0, 'fchrVipCode')
 GO
 IF NOT EXISTS (SELECT 1 FROM ReferSets WHERE fchrReferName = 'Ref_VipCode')
 INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
