@@ -10,8 +10,9 @@ namespace UFIDA.Retail.VipDoWith.Tests
 {
     /// <summary>
     /// 会员发卡 as the menu opens it (menu 0302: FrmBase with the template 档案_会员发卡): its 发卡 opens
-    /// the member entry, and a new member with a free card, finished there, is saved in the store database
-    /// with the card given to the member, and sent to the head office (127.0.0.1:8080).
+    /// the member entry, and a new member with a free card of the pool, typed into the card field, finished
+    /// there, is saved in the store database with the card and its class, the card used and offered no more,
+    /// and sent to the head office (127.0.0.1:8080).
     /// </summary>
     public class MemberCardMenuTests : IDisposable
     {
@@ -48,7 +49,8 @@ namespace UFIDA.Retail.VipDoWith.Tests
             // As the main window creates a VOUCHER menu row: (main window, template).
             FrmBase screen = new FrmBase(host, "档案_会员发卡");
             screen.Show();
-            bool entered = false;
+            bool entered = false, finished = false;
+            string offeredAgain = null;
             Timer timer = new Timer();
             timer.Interval = 50;
             timer.Tick += delegate
@@ -65,18 +67,20 @@ namespace UFIDA.Retail.VipDoWith.Tests
                 {
                     frmDetail detail = form as frmDetail;
                     if (detail == null || !detail.Visible) continue;
-                    if (entered)
+                    if (finished)
                     {
-                        detail.Close();
+                        // The next member's entry: the card just issued is no longer found.
+                        finished = false;
+                        detail.BeginInvoke((MethodInvoker)delegate { offeredAgain = TypeCard(detail); detail.Close(); });
                         return;
                     }
+                    if (entered) return;
                     entered = true;
                     ((IValueControl)HandleEventHelper.FindControl("fnarConsumerName", detail)).ControlValue = "王五";
                     ((IValueControl)HandleEventHelper.FindControl("fnarmobilephone", detail)).ControlValue = mobile;
-                    ((IValueControl)HandleEventHelper.FindControl("fchrVipCode", detail)).ControlValue = card;
                     CommandButton command = (CommandButton)HandleEventHelper.FindControl("cmdVipCode", detail);
-                    // Pressed outside the timer's tick, which answers the message boxes of the finish.
-                    detail.BeginInvoke((MethodInvoker)delegate { ((Button)command.GetButton(DetailCommand.Finish)).PerformClick(); });
+                    // Typed and pressed outside the timer's tick, which answers the message boxes.
+                    detail.BeginInvoke((MethodInvoker)delegate { TypeCard(detail); ((Button)command.GetButton(DetailCommand.Finish)).PerformClick(); finished = true; });
                     return;
                 }
             };
@@ -86,11 +90,22 @@ namespace UFIDA.Retail.VipDoWith.Tests
             screen.Close();
 
             Assert.True(entered);
-            object member = StoreDatabase.Scalar("SELECT fchrVipConsumerID FROM VipConsumer WHERE fchrVipCards = @p0 AND fnarConsumerName = N'王五' AND fnarMobilePhone = @p1", card, mobile);
+            Assert.Equal("", offeredAgain);
+            object member = StoreDatabase.Scalar("SELECT fchrVipConsumerID FROM VipConsumer WHERE fchrVipCards = @p0 AND fnarConsumerName = N'王五' AND fnarMobilePhone = @p1 AND fchrVIPCardClassID = 'C1'", card, mobile);
             Assert.NotNull(member);
             Assert.Equal(member, StoreDatabase.Scalar("SELECT fchrVipConsumerID FROM VipCodeCollate WHERE fchrVipCode = @p0 AND fbitUse = 1", card));
             Assert.Equal("王五", BackOffice("SELECT fnarConsumerName FROM VIPConsumer WHERE fchrVIPConsumerID = @p0 AND fnarVIPCardCode = @p1", member, card));
             Assert.Equal("001", BackOffice("SELECT fchrAccountID FROM VIPConsumer WHERE fchrVIPConsumerID = @p0", member));
+        }
+
+        /// <summary>Types the card into the entry's card field and leaves it, which looks it up; returns the card found.</summary>
+        private string TypeCard(frmDetail detail)
+        {
+            RefControl field = (RefControl)HandleEventHelper.FindControl("fchrVipCode", detail);
+            field.TextBox.Select();
+            field.TextBox.Text = card;
+            ((Control)HandleEventHelper.FindControl("fnarConsumerName", detail)).Select();
+            return field.ControlValue;
         }
 
         /// <summary>A query on the head office's database.</summary>
