@@ -20,6 +20,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
         private const string ConnectionString = "Data Source=127.0.0.1,1433;Initial Catalog=RetailStore;User ID=sa;Password=RetailPos1;Connect Timeout=30";
 
         private readonly string member = Guid.NewGuid().ToString();
+        private readonly string card = "T7" + Guid.NewGuid().ToString("N").Substring(0, 10);
         private readonly Form host = new Form();
 
         public MemberListTests()
@@ -34,11 +35,13 @@ namespace UFIDA.Retail.ControlPanel.Tests
         {
             host.Dispose();
             Execute("DELETE FROM VipConsumer WHERE fchrVipConsumerID = @p0 OR fnarConsumerName LIKE N'会员列表新增%'");
+            Execute("DELETE FROM VipCodeCollate WHERE fchrVipCode = @p1");
         }
 
         /// <summary>
-        /// 新增 opens the member entry: a name and a mobile, finished, make a new member of the store, shown in
-        /// the list; 修改 on it opens the entry with its data, and the name changed there is saved.
+        /// 新增 opens the member entry: a name, a mobile and a free card of the pool typed into the card field,
+        /// finished, make a new member of the store with that card and its class, the card used, shown in the
+        /// list; 修改 on it opens the entry with its data, and the name changed there is saved.
         /// </summary>
         [Fact]
         public void AMemberIsAddedAndChangedFromTheList()
@@ -49,24 +52,26 @@ namespace UFIDA.Retail.ControlPanel.Tests
             SysPara.AddSysPara("EnableProxy", false);
             AppConfig.Instance.WebServerAddress = "127.0.0.1";
             AppConfig.Instance.WebServerPort = 8080;
+            Execute("INSERT INTO VipCodeCollate (fchrVipCode, fbitUse, fchrVIPCardClassID) VALUES (@p1, 0, 'C7')");
             frmList list = new frmList(host, "档案_VIP客户管理_R");
             list.Show();
-            Enter(list, "btnAdd", "会员列表新增甲", "13912345678");
+            Enter(list, "btnAdd", "会员列表新增甲", "13912345678", card);
             Assert.Equal("13912345678", Convert.ToString(Scalar("SELECT fnarMobilePhone FROM VipConsumer WHERE fnarConsumerName = N'会员列表新增甲'")));
+            Assert.Equal(card, Scalar("SELECT c.fchrVipCards FROM VipConsumer c INNER JOIN VipCodeCollate v ON v.fchrVipCode = c.fchrVipCards AND v.fchrVipConsumerID = c.fchrVipConsumerID AND v.fbitUse = 1 WHERE c.fnarConsumerName = N'会员列表新增甲' AND c.fchrVIPCardClassID = 'C7'"));
 
             ExUltraGrid grid = ((ExPageGrid)list.init.ListGrid).DataGrid;
             DataTable members = ((DataSet)grid.DataSource).Tables[ApplicationConstraints.DetailTableName];
             DataRow added = Array.Find(members.Select(), r => "会员列表新增甲".Equals(r["fnarConsumerName"]));
             Assert.NotNull(added);
             grid.CurrentRowIndex = members.Rows.IndexOf(added);
-            Enter(list, "btnEdit", "会员列表新增乙", null);
+            Enter(list, "btnEdit", "会员列表新增乙", null, null);
             list.Close();
             Assert.Equal("13912345678", Convert.ToString(Scalar("SELECT fnarMobilePhone FROM VipConsumer WHERE fnarConsumerName = N'会员列表新增乙'")));
             Assert.Null(Scalar("SELECT fchrVipConsumerID FROM VipConsumer WHERE fnarConsumerName = N'会员列表新增甲'"));
         }
 
-        /// <summary>Clicks the list's button and, in the member entry it opens, types the name (and the mobile) and finishes.</summary>
-        private static void Enter(frmList list, string button, string name, string mobile)
+        /// <summary>Clicks the list's button and, in the member entry it opens, types the name (and the mobile and card) and finishes.</summary>
+        private static void Enter(frmList list, string button, string name, string mobile, string card)
         {
             bool entered = false;
             Timer timer = new Timer();
@@ -77,7 +82,8 @@ namespace UFIDA.Retail.ControlPanel.Tests
                 {
                     if (form.GetType().Name == "MessageBoxForm")
                     {
-                        form.DialogResult = DialogResult.OK;
+                        // Yes also to 修改's question whether the card, the member's own, is given on.
+                        form.DialogResult = DialogResult.Yes;
                         return;
                     }
                 }
@@ -97,7 +103,18 @@ namespace UFIDA.Retail.ControlPanel.Tests
                         ((IValueControl)HandleEventHelper.FindControl("fnarmobilephone", detail)).ControlValue = mobile;
                     }
                     CommandButton command = (CommandButton)HandleEventHelper.FindControl("cmdVipConsumer", detail);
-                    detail.BeginInvoke((MethodInvoker)delegate { ((Button)command.GetButton(DetailCommand.Finish)).PerformClick(); });
+                    detail.BeginInvoke((MethodInvoker)delegate
+                    {
+                        if (card != null)
+                        {
+                            // Typed and left as a cashier does: the card field looks the card up in the pool.
+                            RefControl field = (RefControl)HandleEventHelper.FindControl("fchrVipCode", detail);
+                            field.TextBox.Select();
+                            field.TextBox.Text = card;
+                            ((Control)HandleEventHelper.FindControl("fnarConsumerName", detail)).Select();
+                        }
+                        ((Button)command.GetButton(DetailCommand.Finish)).PerformClick();
+                    });
                     return;
                 }
             };
@@ -157,6 +174,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
             using (SqlCommand command = new SqlCommand(sql, connection))
             {
                 command.Parameters.AddWithValue("@p0", member);
+                command.Parameters.AddWithValue("@p1", card);
                 connection.Open();
                 command.ExecuteNonQuery();
             }
