@@ -6,7 +6,7 @@ namespace UFIDA.Retail.Utility
 {
     /// <summary>
     /// DES 加解密（CBC，UTF-8 文本，Base64 密文）。门店与总部用同一密钥，
-    /// 双方的报文、会员电话等字段互相可读。空文本原样返回。
+    /// 双方的报文、会员电话等字段互相可读。空文本原样返回；解密时不是密文的文本（本门店明文保存的会员电话）也原样返回。
     /// </summary>
     public class DESCryptoServiceHelper
     {
@@ -70,8 +70,15 @@ namespace UFIDA.Retail.Utility
             using (DESCryptoServiceProvider des = new DESCryptoServiceProvider())
             using (ICryptoTransform decryptor = des.CreateDecryptor(desKey, desIV))
             {
-                byte[] data = Convert.FromBase64String(text);
-                return Encoding.UTF8.GetString(decryptor.TransformFinalBlock(data, 0, data.Length));
+                try
+                {
+                    byte[] data = Convert.FromBase64String(text);
+                    return Encoding.UTF8.GetString(decryptor.TransformFinalBlock(data, 0, data.Length));
+                }
+                catch (Exception ex) when (ex is FormatException || ex is CryptographicException)
+                {
+                    return text;
+                }
             }
         }
     }

@@ -29,7 +29,8 @@ namespace UFIDA.Retail.ControlPanel.Tests
             SysPara.AddSysPara("SysConn", ConnectionString);
             SysPara.AddSysPara("DataPath", Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../Data")));
             UserAssemblys.InitAssemblys();
-            Execute("INSERT INTO VipConsumer (fchrVipConsumerID, fnarConsumerName) VALUES (@p0, N'会员列表测试')");
+            // A member of this store, her mobile kept as typed (the list shows it as it stands).
+            Execute("INSERT INTO VipConsumer (fchrVipConsumerID, fnarConsumerName, fnarMobilePhone) VALUES (@p0, N'会员列表测试', '13800000000')");
         }
 
         public void Dispose()
@@ -62,6 +63,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
 
             ExUltraGrid grid = ((ExPageGrid)list.init.ListGrid).DataGrid;
             DataTable members = ((DataSet)grid.DataSource).Tables[ApplicationConstraints.DetailTableName];
+            Assert.Equal("13800000000", Array.Find(members.Select(), r => "会员列表测试".Equals(r["fnarConsumerName"]))["fnarmobilephone"]);
             DataRow added = Array.Find(members.Select(), r => "会员列表新增甲".Equals(r["fnarConsumerName"]));
             Assert.NotNull(added);
             grid.CurrentRowIndex = members.Rows.IndexOf(added);
