@@ -361,10 +361,11 @@ namespace UFIDA.Retail.Discount
 			set
 			{
 				var table = value;
-				// Existing rows are dropped before copying. Columns are matched by name, so each
-				// source column must exist in this table.
-				Rows.Clear();
+				// Existing rows are dropped after the copies are added, so the grid is never empty and
+				// keeps its current cell. Columns are matched by name, so each source column must
+				// exist in this table.
 				AcceptChanges();
+				DataRow[] oldRows = Select();
 				table.AcceptChanges();
 				for (int k = 0; k < table.Rows.Count; k++)
 				{
@@ -374,6 +375,10 @@ namespace UFIDA.Retail.Discount
 						row[table.Columns[i].ColumnName] = table.Rows[k][table.Columns[i].ColumnName];
 					}
 					Rows.Add(row);
+				}
+				foreach (DataRow oldRow in oldRows)
+				{
+					Rows.Remove(oldRow);
 				}
 				// Selects index Count, the last row of the table, after the load.
 				SelecteGuidRow(Count);

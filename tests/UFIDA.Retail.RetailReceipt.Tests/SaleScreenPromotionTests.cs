@@ -39,6 +39,45 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         }
 
         /// <summary>
+        /// A static bundle's code and Return, one bundle: its two items go into the sale at the bundle's price (12 for
+        /// items of 10 and 5), and the sale is paid and saved so.
+        /// </summary>
+        [Fact]
+        public void ABundleCodeSellsItsBundleAtItsPrice()
+        {
+            string first = AddItem("6939000000226", "T038R", "测试商品申", 10);
+            string second = AddItem("6939000000233", "T038S", "测试商品酉", 5);
+            AddStock(first, 5);
+            AddStock(second, 5);
+            string bundle = Guid.NewGuid().ToString();
+            Execute("INSERT INTO Promotion (fchrPromotionID, fnarPromotionCode, fnarPromotionName, flotPrice, fdtmStartDate, fdtmInvalidDate) VALUES (@p0, 'T038Z', N'测试组合', 12, @p1, @p2)",
+                bundle, DateTime.Today.AddDays(-1), DateTime.Today.AddDays(2));
+            Execute("INSERT INTO PromotionDetail (fchrPromotionDetailID, fchrPromotionID, fchrItemID, fintTeamNum, flotPrice, flotRealPrice) VALUES (@p0, @p1, @p2, 1, 8, 8), (@p3, @p1, @p4, 2, 4, 4)",
+                Guid.NewGuid().ToString(), bundle, first, Guid.NewGuid().ToString(), second);
+            try
+            {
+                OpenScreen();
+                using (Dialogs dialogs = new Dialogs())
+                {
+                    // The number of bundles: one, as the box opens.
+                    dialogs.On("frmInputBox", delegate(Form box) { ((Button)box.Controls.Find("btnOK", true)[0]).PerformClick(); });
+                    Scan("T038Z");
+                    Dialogs.Pump(300);
+                    Assert.Empty(dialogs.Messages);
+                }
+                Assert.Equal(2, screen.ItemData.Count);
+                Assert.Equal(12.0, Math.Round(screen.ItemData.FactSellMoneyTotal, 2));
+                Pay(Keys.F2, "12");
+                Assert.Equal(12.0, Convert.ToDouble(Query("SELECT SUM(flotMoney) FROM RetailVouchDetail WHERE fchrRetailVouchID = @p0", SaleOf(first)["fchrRetailVouchID"]).Rows[0][0]), 2);
+            }
+            finally
+            {
+                Execute("DELETE FROM PromotionDetail WHERE fchrPromotionID = @p0", bundle);
+                Execute("DELETE FROM Promotion WHERE fchrPromotionID = @p0", bundle);
+            }
+        }
+
+        /// <summary>
         /// A plan of today for an item that the sale does not hold, ticked in the promotion tab: the screen says that
         /// no promotion can run, and the plan list stays as it was, the plan not ticked.
         /// </summary>

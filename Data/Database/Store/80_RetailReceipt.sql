@@ -85,14 +85,26 @@ LEFT JOIN ItemType t ON t.fchrItemTypeID = i.fchrItemTypeID
 WHERE ISNULL(i.fbitNoUsed, 0) = 0
 GO
 -- A bundle's items as the sale screen puts them into the sale (组合促销, a typed bundle code): the item with every
--- column the items have by now, its type, its print type's template and printer, and its place in the bundle.
+-- column the items have by now, its price in the bundle (PromotionDetail.flotPrice, else its own) as its price,
+-- its type, its print type's template and printer, and its place in the bundle.
 IF COL_LENGTH('Item', 'floatSaleTax') IS NULL ALTER TABLE Item ADD floatSaleTax float NULL
 IF COL_LENGTH('Item', 'fbitFitWholeFavorable') IS NULL ALTER TABLE Item ADD fbitFitWholeFavorable bit NULL
+IF COL_LENGTH('PromotionDetail', 'flotPrice') IS NULL ALTER TABLE PromotionDetail ADD flotPrice float NULL
 GO
 IF OBJECT_ID('ViewItemForPromotion') IS NOT NULL DROP VIEW ViewItemForPromotion
 GO
 CREATE VIEW ViewItemForPromotion AS
-SELECT i.*, t.fchrItemType, t.fchrItemTypeName, pt.fchrTemplateName, pp.fchrPrinterName,
+SELECT i.fchrItemID, i.fchrItemCode, i.fchrItemName, i.fbitSerialNo, i.fbitIsGiftToken, i.fbitBatch, i.fbitValidDay,
+    i.fbitfree1, i.fbitfree2, i.fbitfree3, i.fbitfree4, i.fbitfree5, i.fbitfree6, i.fbitfree7, i.fbitfree8, i.fbitfree9, i.fbitfree10,
+    i.fchrPrintTypeID, i.fchrBarCode, i.fchrUnitName, ISNULL(d.flotPrice, i.flotQuotePrice) AS flotQuotePrice,
+    i.flotVipPrice1, i.flotVipPrice2, i.flotVipPrice3, i.flotVipPrice4, i.flotVipPrice5, i.flotVipPrice6, i.fbitVIP, i.fbitSpecial,
+    i.fbitDiscount, i.ftinItemModel, i.fbitNoUsed, i.fchrAddCode, i.fchrUnitID, i.fchrItemTypeID, i.fchrSpec, i.fchrLevel,
+    i.fchrProducingArea, i.fchrYear, i.fchrQuarter, i.fbitOTC, i.fintValidDays, i.fbitIsStoredCard, i.fbitElecGift, i.fbitIngredient,
+    i.fintBackRule, i.fchrGtCode, i.fchrItemCDef1, i.fchrItemCDef2, i.fchrItemCDef3, i.fchrItemCDef4, i.fchrItemCDef5, i.fchrItemCDef6,
+    i.fchrItemCDef7, i.fchrItemCDef8, i.fchrItemCDef9, i.fchrItemCDef10, i.fchrItemCDef11, i.fchrItemCDef12, i.fchrItemCDef13,
+    i.fchrItemCDef14, i.fchrItemCDef15, i.fchrItemCDef16, i.fbitInstantSale, i.fdtmGiftInvalidate, i.fchrSql, i.fintSerialNoLen,
+    i.fbitCanSale, i.fbitPriceCanBeModify, i.ftinCounterId, i.fbitUse, i.fintProcess, i.fintSaleType, i.floatSaleTax,
+    i.fbitFitWholeFavorable, t.fchrItemType, t.fchrItemTypeName, pt.fchrTemplateName, pp.fchrPrinterName,
     d.fchrPromotionID, d.fintTeamNum, d.fintQuantity, d.flotRealPrice, p.ftinPromotionType, p.fbitIsDynamic
 FROM PromotionDetail d
 INNER JOIN Promotion p ON p.fchrPromotionID = d.fchrPromotionID
@@ -187,6 +199,20 @@ INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchr
 SELECT 'ItemForSale', fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey FROM ReferSet WHERE fchrReferName = 'Ref_BarCodeForSale'
 INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
 SELECT 'ItemForSale', fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder FROM ReferSets WHERE fchrReferName = 'Ref_BarCodeForSale'
+GO
+-- The item box while a bundle is open (Ref_ItemForPromotion, on the condition fchrpromotionID='...'): the bundle's items
+-- with the sale's item fields, their price in the bundle, and the bundle, member item and shared price the sale line takes.
+DELETE FROM ReferSet WHERE fchrReferName = 'Ref_ItemForPromotion'
+DELETE FROM ReferSets WHERE fchrReferName = 'Ref_ItemForPromotion'
+INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
+SELECT 'Ref_ItemForPromotion', 'ViewItemForPromotion', fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey FROM ReferSet WHERE fchrReferName = 'Ref_BarCodeForSale'
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+SELECT 'Ref_ItemForPromotion', fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder FROM ReferSets WHERE fchrReferName = 'Ref_BarCodeForSale'
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+VALUES ('Ref_ItemForPromotion', 'fchrPromotionID', N'促销ID', 0, '=', '''', '''', 101),
+       ('Ref_ItemForPromotion', 'fintTeamNum', N'成员项', 0, '=', '', '', 102),
+       ('Ref_ItemForPromotion', 'ISNULL(flotRealPrice,0)', N'分摊价格', 0, '=', '', '', 103),
+       ('Ref_ItemForPromotion', 'ftinPromotionType', N'促销类型', 0, '=', '', '', 104)
 GO
 -- Sale types the cashier may give a sale (fintModel 1 sale, 2 other; fbitDefault the one a new sale takes).
 IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'SaleType')
