@@ -170,5 +170,41 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             Assert.Equal(112.5m, Convert.ToDecimal(Store.HeadOfficeScalar("SELECT flotAmount FROM StoredCard WHERE fchrStoredCardID = @p0", card)));
             Assert.Equal(87.5, Convert.ToDouble(Store.Scalar("SELECT SUM(ConsumeMoney) FROM SavingCardConsumeNote WHERE fchrGatheringVouchID = @p0", gathering["fchrGatheringVouchID"])));
         }
+
+        /// <summary>
+        /// 赊销收款 (FormOWEPay): the credit customer picked, then that customer's credit sale by its number;
+        /// cash collects what the sale owes.
+        /// </summary>
+        [Fact]
+        public void OweCollectionCollectsTheCustomersCreditSale()
+        {
+            string customer = Guid.NewGuid().ToString();
+            string customerCode = "K" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            Store.Execute("INSERT INTO OweCustomer (fchrOweCustID, fchrOCTID, fchrOweCust, fchrOweCustName, fbitControl) VALUES (@p0, @p0, @p1, N'赊销客户', 1)", customer, customerCode);
+            Store.Execute("UPDATE RetailVouch SET fbitIsOwe = 1, fchrOweCustID = @p1 WHERE fchrRetailVouchID = @p0", sale, customer);
+            try
+            {
+                using (Dialogs dialogs = new Dialogs())
+                {
+                    dialogs.On("FormMessage", delegate(Form form) { form.DialogResult = DialogResult.OK; });
+                    FormOWEPay pay = new FormOWEPay(null, "<Root 单据类型=\"零售单\" 收款类型=\"选单收款\"/>");
+                    pay.Show();
+                    Dialogs.Pump(300);
+                    Dialogs.Enter(pay.refOweCustomer.TextBox, customerCode);
+                    Dialogs.Pump(300);
+                    Dialogs.Enter(pay.refRetailVouch.TextBox, code);
+                    Dialogs.Pump(300);
+                    Assert.True(pay.labOwnMoneyValue.Text == "87.50", pay.labOwnMoneyValue.Text + " | " + string.Join(" | ", dialogs.Messages.ToArray()));
+                    PayBy(pay, "现金");
+                    Confirm(pay, dialogs);
+                    pay.btnClose.PerformClick();
+                }
+                Assert.Equal(87.5, Convert.ToDouble(Gathering()["flotGatheringMoney"]));
+            }
+            finally
+            {
+                Store.Execute("DELETE FROM OweCustomer WHERE fchrOweCustID = @p0", customer);
+            }
+        }
     }
 }

@@ -109,6 +109,9 @@ CREATE TABLE OweCustomer (
     fbitGathering bit NOT NULL DEFAULT 0
 )
 GO
+-- A credit customer no longer used (fbitNoUsed), as the member's credit customer and the picker leave it out.
+IF COL_LENGTH('OweCustomer', 'fbitNoUsed') IS NULL ALTER TABLE OweCustomer ADD fbitNoUsed bit NOT NULL DEFAULT 0
+GO
 -- Gift tokens by code; a token taken in payment is marked used (fintState 1).
 IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'GiftToken')
 CREATE TABLE GiftToken (
