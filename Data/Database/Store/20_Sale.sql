@@ -399,6 +399,10 @@ IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('ItemStocks') AND n
 GO
 IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('ItemStocks') AND name = 'fdtmProduceDate') ALTER TABLE ItemStocks ADD fdtmProduceDate datetime NULL
 GO
+-- The last day of a batch, which the payment's stock check reads from the stock and the sale lines.
+IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('ItemStocks') AND name = 'fdtmInvalidDate') ALTER TABLE ItemStocks ADD fdtmInvalidDate datetime NULL
+IF COL_LENGTH('RetailVouchDetail', 'fdtmInvalidDate') IS NULL ALTER TABLE RetailVouchDetail ADD fdtmInvalidDate datetime NULL
+GO
 IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('ItemStocks') AND name = 'flotQuantity') ALTER TABLE ItemStocks ADD flotQuantity float NULL
 GO
 IF NOT EXISTS (SELECT 1 FROM sysobjects WHERE name = 'SettleStyle')

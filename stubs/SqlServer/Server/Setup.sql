@@ -624,6 +624,15 @@ BEGIN
     EXECUTE format('SELECT %L::%s', v, t) INTO r;
     RETURN r;
 END $$;
+-- '' compared with a value: '' in the value's type (1900-01-01 for a date, 0 for a number).
+CREATE OR REPLACE FUNCTION tds.blank_of(sample anyelement) RETURNS anyelement LANGUAGE plpgsql IMMUTABLE AS $$
+DECLARE
+    t text := pg_typeof(sample)::text;
+BEGIN
+    IF t LIKE 'timestamp%' THEN RETURN '1900-01-01'; END IF;
+    IF t IN ('integer', 'bigint', 'smallint', 'double precision', 'real', 'numeric') THEN RETURN 0; END IF;
+    RETURN '';
+END $$;
 -- A string compared with a number, a date or a uniqueidentifier is converted to that type first.
 CREATE OR REPLACE FUNCTION tds.num_of(text) RETURNS numeric LANGUAGE sql IMMUTABLE STRICT AS $$
     SELECT CASE WHEN lower(btrim($1)) = 'true' THEN 1 WHEN lower(btrim($1)) = 'false' THEN 0 WHEN btrim($1) = '' THEN 0 ELSE btrim($1)::numeric END$$;

@@ -447,6 +447,16 @@ namespace SqlServerStandIn.Engine
             }
         }
 
+        /// <summary>
+        /// A side of a comparison; '' compared with a column or a function's value is '' in that value's type,
+        /// as SQL Server converts it (1900-01-01 for a date, 0 for a number).
+        /// </summary>
+        private string BlankAs(ScalarExpression e, ScalarExpression other)
+        {
+            return e is StringLiteral s && s.Value.Length == 0 && (other is ColumnReferenceExpression || other is FunctionCall)
+                ? "tds.blank_of(" + Expr(other) + ")" : Expr(e);
+        }
+
         private static bool IsStringLiteral(ScalarExpression e)
         {
             while (e is ParenthesisExpression p)
@@ -812,7 +822,7 @@ namespace SqlServerStandIn.Engine
             switch (b)
             {
                 case BooleanComparisonExpression c:
-                    return Compare(Expr(c.FirstExpression), c.ComparisonType, Expr(c.SecondExpression));
+                    return Compare(BlankAs(c.FirstExpression, c.SecondExpression), c.ComparisonType, BlankAs(c.SecondExpression, c.FirstExpression));
                 case BooleanBinaryExpression bb:
                     return Cond(bb.FirstExpression) + (bb.BinaryExpressionType == BooleanBinaryExpressionType.And ? " AND " : " OR ") + Cond(bb.SecondExpression);
                 case BooleanNotExpression n:

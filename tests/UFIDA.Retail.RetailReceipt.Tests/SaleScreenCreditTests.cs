@@ -1,0 +1,101 @@
+using System;
+using System.Data;
+using System.Windows.Forms;
+using UFIDA.Retail.Common;
+using UFIDA.Retail.Components;
+using UFIDA.Retail.GatheringReceipt;
+using UFIDA.Retail.GatheringReceipt.Tests;
+using Xunit;
+
+namespace UFIDA.Retail.RetailReceipt.Tests
+{
+    public sealed partial class SaleScreenTests
+    {
+        /// <summary>
+        /// 赊销 (Ctrl+M) on a member's sale takes the member's credit customer (C001 of the back system stand-in,
+        /// credit line 500); the save asks the back system, through the head office, for the credit left.
+        /// </summary>
+        [Fact]
+        public void ACreditSaleToTheMembersCreditCustomerIsSavedOnCredit()
+        {
+            string item = AddItem("6939000003701", "T037A", "赊销商品", 100);
+            AddStock(item, 10);
+            Assert.Empty(CreditSale("6939000003701"));
+            DataRow sale = SaleOf(item);
+            Assert.Equal(1, Convert.ToInt32(Query("SELECT fbitIsOwe FROM RetailVouch WHERE fchrRetailVouchID = @p0", sale["fchrRetailVouchID"]).Rows[0][0]));
+            Assert.Equal(0d, Convert.ToDouble(sale["flotGatheringMoney"]), 2);
+        }
+
+        [Fact]
+        public void ACreditSalePastTheCustomersCreditIsRefused()
+        {
+            string item = AddItem("6939000003718", "T037B", "赊销商品", 600);
+            AddStock(item, 10);
+            Assert.Contains("信用额度不足", CreditSale("6939000003718"));
+            Assert.Equal(0, Query("SELECT 1 FROM RetailVouchDetail WHERE fchrItemID = @p0", item).Rows.Count);
+        }
+
+        /// <summary>The member (her credit customer C001) found by her card, the item scanned, 赊销, then F2 and the payment
+        /// screen confirmed as it opens; returns the messages shown.</summary>
+        private string CreditSale(string barcode)
+        {
+            string member = Guid.NewGuid().ToString();
+            string card = "V" + Guid.NewGuid().ToString("N").Substring(0, 10);
+            bool storeKnown = HeadOfficeOfTheSettings();
+            bool organizationKnown = Convert.ToInt32(Run(BackOffice, "SELECT COUNT(*) FROM Organization WHERE fchrAccountID = @p0", SysPara.GetString("AccountId"))) > 0;
+            if (!organizationKnown)
+            {
+                Run(BackOffice, "INSERT INTO Organization (fchrOrgID, fchrAccountID, fchrOrgCode) VALUES (@p0, @p0, '001')", SysPara.GetString("AccountId"));
+            }
+            Execute("INSERT INTO VIPCardType (fchrVipCardTypeID, fdecvipdiscountrate) VALUES (@p0, 1)", member);
+            Execute("INSERT INTO VIPCardClass (fchrVIPCardClassID, fchrVIPCardClassName, fchrVIPCardTypeID, fchrAddPointRuleID) VALUES (@p0, N'金卡', @p0, @p0)", member);
+            Execute("INSERT INTO VipConsumer (fchrVipConsumerID, fnarConsumerName, fchrVIPCardClassID, fchrVipCards, fchrOCTID) VALUES (@p0, N'赊销会员', @p0, @p1, @p0)", member, card);
+            Execute("INSERT INTO VipCodeCollate (fchrVipCode, fchrVipConsumerID, fnarConsumerName, fchrVIPCardClassID, fbitUse) VALUES (@p1, @p0, N'赊销会员', @p0, 1)", member, card);
+            Execute("INSERT INTO OweCustomer (fchrOweCustID, fchrOCTID, fchrOweCust, fchrOweCustName, fbitControl) VALUES (@p0, @p0, 'C001', N'东方贸易公司', 1)", member);
+            SysPara.AddSysPara("IsOweSale", "1");
+            SysPara.AddSysPara("IsCreditManage", "1");
+            try
+            {
+                OpenScreen();
+                using (Dialogs dialogs = new Dialogs())
+                {
+                    Dialogs.InnerBox(screen.VipSearchTxt).Text = card;
+                    Dialogs.Key(screen, Keys.Return);
+                    Dialogs.Pump(300);
+                    Scan(barcode);
+                    PressKey(Keys.Control | Keys.M);
+                    Assert.Equal("C001", screen.ModelRetailVouch.oweCustomer.OCTCode);
+                    dialogs.On("FormPay", delegate(Form form)
+                    {
+                        Dialogs.Field<UButton>(form, "btnConfirm").PerformClick();
+                        if (form.Visible)
+                        {
+                            Dialogs.Field<UButton>(form, "btnCancel").PerformClick();
+                        }
+                    });
+                    PressKey(Keys.F2);
+                    Dialogs.Pump(300);
+                    return string.Join(" | ", dialogs.Messages.ToArray());
+                }
+            }
+            finally
+            {
+                SysPara.AddSysPara("IsOweSale", "0");
+                SysPara.AddSysPara("IsCreditManage", "0");
+                Execute("DELETE FROM OweCustomer WHERE fchrOweCustID = @p0", member);
+                Execute("DELETE FROM VipCodeCollate WHERE fchrVipConsumerID = @p0", member);
+                Execute("DELETE FROM VipConsumer WHERE fchrVipConsumerID = @p0", member);
+                Execute("DELETE FROM VIPCardClass WHERE fchrVIPCardClassID = @p0", member);
+                Execute("DELETE FROM VIPCardType WHERE fchrVipCardTypeID = @p0", member);
+                if (!organizationKnown)
+                {
+                    Run(BackOffice, "DELETE FROM Organization WHERE fchrAccountID = @p0", SysPara.GetString("AccountId"));
+                }
+                if (!storeKnown)
+                {
+                    Run(BackOffice, "DELETE FROM StoreDefine WHERE fchrStoreDefineID = @p0", SysPara.GetString("StoreId"));
+                }
+            }
+        }
+    }
+}
