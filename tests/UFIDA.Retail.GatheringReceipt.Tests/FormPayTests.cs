@@ -181,7 +181,10 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             string customer = Guid.NewGuid().ToString();
             string customerCode = "K" + Guid.NewGuid().ToString("N").Substring(0, 8);
             Store.Execute("INSERT INTO OweCustomer (fchrOweCustID, fchrOCTID, fchrOweCust, fchrOweCustName, fbitControl) VALUES (@p0, @p0, @p1, N'赊销客户', 1)", customer, customerCode);
+            // The credit sale as the sale screen saves it: its stock taken, on credit with nothing paid.
+            Store.Execute("INSERT INTO ItemStocks (fchrItemStocksID, fchrItemID, flotQuantity) VALUES (@p0, @p1, 5)", Guid.NewGuid().ToString(), item);
             Store.Execute("UPDATE RetailVouch SET fbitIsOwe = 1, fchrOweCustID = @p1 WHERE fchrRetailVouchID = @p0", sale, customer);
+            Store.Execute("UPDATE RetailVouchDetail SET ftinItemModel = 1 WHERE fchrRetailVouchID = @p0", sale);
             try
             {
                 using (Dialogs dialogs = new Dialogs())
