@@ -23,6 +23,9 @@ namespace UFIDA.Retail.HeadOffice.Tests
 
         public void Dispose()
         {
+            HeadOffice.Execute("DELETE FROM AdjacentStore WHERE fchrStoreID = @id", "@id", store);
+            HeadOffice.Execute("DELETE FROM Warehouse WHERE fchrWarehouseID = @id", "@id", store);
+            HeadOffice.Execute("DELETE FROM Item WHERE fchrItemID = @id", "@id", store);
             HeadOffice.Execute("DELETE FROM EinvoiceTokenInfo WHERE fchrAccountID = @id", "@id", account);
             HeadOffice.Execute("DELETE FROM StoreDefine WHERE fchrStoreDefineID = @id", "@id", store);
             HeadOffice.Execute("DELETE FROM EinvoiceOrg WHERE fchrEinvoiceOrgID = @id", "@id", store);
@@ -70,6 +73,24 @@ namespace UFIDA.Retail.HeadOffice.Tests
             string query = "<data><Filter>" + HeadOffice.Filter("fintType", 2) + HeadOffice.Filter("AccountID", account) + "</Filter></data>";
 
             Assert.Equal("账套009未开通电子发票", HeadOffice.Error(HeadOffice.Call("einvoice", query, true)));
+        }
+    
+        /// <summary>Handler StoreStocks: a store whose neighbour is a warehouse of the back system gets its stock from there.</summary>
+        [Fact]
+        public void AWarehouseNeighboursStockComesFromTheBackSystem()
+        {
+            HeadOffice.Execute("INSERT INTO StoreDefine (fchrStoreDefineID, fchrAccountID, fchrStoreCode, fchrStoreName, fchrStoreType, fbitOnline, fbitUsed) VALUES (@id, @account, 'S37', 'Store 37', '02', 0, 1)", "@id", store, "@account", account);
+            HeadOffice.Execute("INSERT INTO Warehouse (fchrWarehouseID, fchrAccountID, fchrWhCode, fchrWhName) VALUES (@id, @account, 'WH01', N'总仓')", "@id", store, "@account", account);
+            HeadOffice.Execute("INSERT INTO AdjacentStore (fchrStoreID, fchrAdjacentStoreID) VALUES (@id, @id)", "@id", store);
+            HeadOffice.Execute("INSERT INTO Item (fchrItemID, fchrAccountID, fchrItemCode, fchrItemName) VALUES (@id, @account, 'INV01', N'总仓商品')", "@id", store, "@account", account);
+            string query = "<data><Filter>" + HeadOffice.Filter("fchrStoreID", store) + HeadOffice.Filter("fchrAccountID", account)
+                + HeadOffice.Filter("fchrItemID", store) + HeadOffice.Filter("fintQuantityIsZero", 0) + "</Filter></data>";
+
+            System.Data.DataTable stocks = HeadOffice.Table(HeadOffice.Call("StoreStocks", query, false));
+
+            Assert.Equal(1, stocks.Rows.Count);
+            Assert.Equal("INV01", stocks.Rows[0]["fchrItemCode"]);
+            Assert.Equal(18m, Convert.ToDecimal(stocks.Rows[0]["flotQuantity"]));
         }
     }
 }

@@ -43,6 +43,8 @@ CREATE TABLE Customer (
 ALTER TABLE StoreDefine ADD fchrEinvoiceOrgID varchar(50) NULL, fchrCusomerID varchar(50) NULL;
 -- When the e-invoice handler last wrote a setting (eInvoicedef, the item field of the tax code).
 ALTER TABLE Setting ADD fdtmLastModifyTime datetime NULL;
+-- Whether an item is sold over the counter, as the back system's stock answer gives it.
+ALTER TABLE Item ADD fbitOTC bit NULL;
 GO
 INSERT INTO connparam (id, [name], [value]) VALUES ('8C6729EA-B9BF-42B6-AB28-35851B3648D4', 'ServerName', '127.0.0.1:8090')
 INSERT INTO connparam (id, [name], [value]) VALUES ('8C6729EA-B9BF-42B6-AB28-35851B3648D4', 'EinvoiceServerName', 'http://127.0.0.1:8090/einvoice/')
