@@ -19,6 +19,9 @@ namespace UFIDA.Retail.GatheringReceipt
         {
             this.isOwePayForm = true;
             this.palOweCustomer.Visible = true;
+            // Under Mono the customer box, made while its panel was hidden, is not drawn in the shown panel until put in again.
+            this.palOweCustomer.Controls.Remove(this.refOweCustomer);
+            this.palOweCustomer.Controls.Add(this.refOweCustomer);
             this.refOweCustomer.FillControl += new CustomEventHandler(this.refOweCustomer_FillControl);
             this.refOweCustomer.ContentClear += new CustomEventHandler(this.refOweCustomer_ContentClear);
         }
