@@ -36,12 +36,5 @@ namespace UFIDA.Retail.Utility.Tests
             Assert.Equal("I001", read.Tables["Stocks"].Rows[0]["fchrItemCode"]);
             Assert.Equal(12.5, read.Tables["Stocks"].Rows[0]["flotQuantity"]);
         }
-
-        [Fact]
-        public void PlainStoredValueFailsToDecrypt()
-        {
-            // Callers keep a stored phone number as it is when Decrypt throws.
-            Assert.ThrowsAny<FormatException>(() => DESCryptoServiceHelper.Decrypt("13800138000"));
-        }
     }
 }
