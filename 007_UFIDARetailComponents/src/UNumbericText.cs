@@ -654,14 +654,14 @@ namespace UFIDA.Retail.Components
                 this.TextBox.Text = "0";
             }
 
-            // On bad input the warning is shown, all text is selected and focus goes back to the
-            // box. Returning false lets txt_Validating cancel, so focus cannot leave.
+            // On bad input the warning is shown and all text is selected. Returning false lets
+            // txt_Validating cancel, so focus cannot leave; no Focus() here, which under Mono would
+            // validate the box again and bring the warning back without end.
             if (TextBox.Text != "" && !IsNumber(TextBox.Text))
             {
                 RetailMessageBox.ShowWarning(UFIDA_Retail_Components.RES_STR_INFO_0176);
                 this.TextBox.TextBox.SelectionStart = 0;
                 this.TextBox.TextBox.SelectionLength = TextBox.Text.Length;
-                this.TextBox.Focus();
                 return false;
             }
             double value = Convert.ToDouble(TextBox.Text);//控件中的值
@@ -676,7 +676,6 @@ namespace UFIDA.Retail.Components
                 RetailMessageBox.ShowWarning(strInfo);
                 this.TextBox.TextBox.SelectionStart = 0;
                 this.TextBox.TextBox.SelectionLength = TextBox.Text.Length;
-                this.TextBox.Focus();
                 return false;
             }
             // This check runs only after the upper bound passed, so only one warning is ever shown
@@ -687,7 +686,6 @@ namespace UFIDA.Retail.Components
                 RetailMessageBox.ShowWarning(strInfo);
                 this.TextBox.TextBox.SelectionStart = 0;
                 this.TextBox.TextBox.SelectionLength = TextBox.Text.Length;
-                this.TextBox.Focus();
                 return false;
             }
             // The text is rewritten through Tools.GetFormatText(Format). Format values from

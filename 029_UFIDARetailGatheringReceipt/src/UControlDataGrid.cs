@@ -261,13 +261,13 @@ namespace UFIDA.Retail.GatheringReceipt
                     switch (keyData)
                     {
                         case Keys.Up:
-                            System.Windows.Forms.SendKeys.Send("{0}{UP}");
+                            System.Windows.Forms.SendKeys.Send("0{UP}");
                             break;
                         case Keys.Left:
-                            System.Windows.Forms.SendKeys.Send("{0}{LEFT}");
+                            System.Windows.Forms.SendKeys.Send("0{LEFT}");
                             break;
                         default:
-                            System.Windows.Forms.SendKeys.Send("{0}{DOWN}");
+                            System.Windows.Forms.SendKeys.Send("0{DOWN}");
                             break;
                     }
                     return true;
@@ -288,7 +288,7 @@ namespace UFIDA.Retail.GatheringReceipt
                 if (this.Columns[this.CurrentCell.ColumnIndex].Name == "flotMoney"
                     && this.CurrentCell.EditedFormattedValue.ToString().Trim().Length == 0)
                 {
-                    System.Windows.Forms.SendKeys.Send("{0}{DOWN}");
+                    System.Windows.Forms.SendKeys.Send("0{DOWN}");
                     return true;
                 }
 

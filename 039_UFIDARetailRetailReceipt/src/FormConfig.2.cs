@@ -549,14 +549,16 @@ namespace UFIDA.Retail.RetailReceipt
         {
             System.Xml.XmlNode node = xmlDoc.SelectSingleNode("Root/ItemPicker");
 
-            if (node != null)
+            // Without the touch panel the picker settings are never loaded (no selection, -1), and
+            // the template keeps its direction.
+            if (node != null && cmbDock.SelectedIndex != -1)
             {
                 if (node.Attributes["Direction"] == null)
                 {
                     node.Attributes.Append(xmlDoc.CreateAttribute("Direction"));
                 }
-                // Index 0 is stored as "Buttom" and anything else, including no selection (-1), as
-                // "Right"; the reader of this attribute must expect this spelling.
+                // Index 0 is stored as "Buttom" and 1 as "Right"; the reader of this attribute must
+                // expect this spelling.
                 node.Attributes["Direction"].Value = (cmbDock.SelectedIndex == 0) ? "Buttom" : "Right";
             }
         }

@@ -64,6 +64,10 @@ namespace UFIDA.Retail.RetailReceipt
 			{
 				lblDesc.Text = UFIDA_Retail_RetailReceipt.RES_STR_INFO_0380;
 			}
+			else if (usingType == UsingType.ForReturnMustRefer || usingType == UsingType.ForReturnNormal || usingType == UsingType.ForReturnUnkown)
+			{
+				lblDesc.Text = UFIDA_Retail_RetailReceipt.RES_STR_INFO_0111;
+			}
 			strParentCondition = "  fbitEnabled=1 ";
 			refOperator.ParentCondition = strParentCondition;
 

@@ -47,9 +47,9 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
         }
 
         /// <summary>Opens the payment screen and picks the sale by its number, as the cashier does.</summary>
-        internal static FormPay OpenPayment(string code, string owed, Dialogs dialogs)
+        internal static FormPay OpenPayment(string code, string owed, Dialogs dialogs, string receipt = "零售单")
         {
-            FormPay pay = new FormPay(null, "<Root 单据类型=\"零售单\" 收款类型=\"选单收款\"/>");
+            FormPay pay = new FormPay(null, "<Root 单据类型=\"" + receipt + "\" 收款类型=\"选单收款\"/>");
             pay.Show();
             Dialogs.Pump(300);
             Dialogs.Enter(pay.refRetailVouch.TextBox, code);
@@ -133,6 +133,26 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             Assert.Equal(-12.5, Convert.ToDouble(lines.Rows[1]["flotMoney"]));
             Assert.Equal(CashSettleID, Convert.ToString(lines.Rows[1]["fchrSettleID"]));
             Assert.Equal(gathering["fchrGatheringVouchID"], Store.Scalar("SELECT fchrGatheringVouchID FROM RetailVouch WHERE fchrRetailVouchID = @p0", sale));
+        }
+
+        /// <summary>退款: a return saved unpaid, refunded in cash, leaves the list of returns to refund.</summary>
+        [Fact]
+        public void ARefundedReturnLeavesTheListOfReturnsToRefund()
+        {
+            Store.Execute("UPDATE RetailVouch SET fbitNegative = 1, ftinPayment = NULL, ftinState = NULL WHERE fchrRetailVouchID = @p0", sale);
+            Store.Execute("UPDATE RetailVouchDetail SET flotQuantity = -1, flotMoney = -87.5 WHERE fchrRetailVouchID = @p0", sale);
+            string listed = "SELECT COUNT(*) FROM RetailVouch WHERE fchrRetailVouchID = @p0 AND " + Store.Scalar("SELECT fchrWhere FROM ReferSet WHERE fchrReferName = 'ReferReturnVouchForPay'");
+            Assert.Equal(1, Convert.ToInt32(Store.Scalar(listed, sale)));
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("FormMessage", delegate(Form form) { form.DialogResult = DialogResult.OK; });
+                FormPay pay = OpenPayment(code, "-87.50", dialogs, "退货单");
+                PayBy(pay, "现金");
+                Confirm(pay, dialogs);
+                pay.btnClose.PerformClick();
+            }
+            Assert.StartsWith("TK", Convert.ToString(Gathering()["fchrCode"]));
+            Assert.Equal(0, Convert.ToInt32(Store.Scalar(listed, sale)));
         }
 
         [Fact]

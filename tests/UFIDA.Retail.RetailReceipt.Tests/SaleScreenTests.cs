@@ -301,6 +301,44 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(7.5, Convert.ToDouble(SaleOf(item)["flotGatheringMoney"]), 2);
         }
 
+        /// <summary>Return on an emptied amount of the payment grid moves on (a 0 is meant for it), with no error.</summary>
+        [Fact]
+        public void ReturnOnAnEmptyAmountInThePaymentScreenGoesOn()
+        {
+            string item = AddItem("6939000000189", "T029Z", "测试商品卯", 7.5);
+            AddStock(item, 10);
+            OpenScreen();
+            Scan("6939000000189");
+            Exception thrown = null;
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("FormPay", delegate(Form form)
+                {
+                    FormPay pay = (FormPay)form;
+                    pay.myGridView.CurrentCell = pay.myGridView["flotMoney", CashRow(pay)];
+                    pay.myGridView.BeginEdit(true);
+                    pay.myGridView.EditingControl.Text = "";
+                    pay.myGridView.EditingControl.Focus();
+                    Control focused = Focused(pay);
+                    Message key = Message.Create(focused.Handle, 0x0100, (IntPtr)Keys.Return, IntPtr.Zero);
+                    try
+                    {
+                        focused.PreProcessMessage(ref key);
+                    }
+                    catch (Exception e)
+                    {
+                        thrown = e;
+                    }
+                    Dialogs.Pump(200);
+                    Dialogs.Field<UButton>(pay, "btnCancel").PerformClick();
+                });
+                PressKey(Keys.F2);
+                Dialogs.Pump(300);
+                Assert.Empty(dialogs.Messages);
+            }
+            Assert.Null(thrown);
+        }
+
         private static Control Focused(Control control)
         {
             foreach (Control child in control.Controls)
@@ -380,11 +418,13 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             // ...who may not return: a supervisor, picked with his password, authorizes the return.
             SysPara.AddSysPara("fbitAllowReturn", 0);
             OpenScreen();
+            string asked = null;
             using (Dialogs dialogs = new Dialogs { Answer = DialogResult.Yes })
             {
                 dialogs.On("FormSelectReturnType", delegate(Form form) { Dialogs.Field<UButton>(form, "btnMustRefer").PerformClick(); });
                 dialogs.On("frmInputOperator", delegate(Form form)
                 {
+                    asked = Dialogs.Field<Label>(form, "lblDesc").Text;
                     string key = UFIDA.Retail.Common.Tools.CreateEncryptKey();
                     string xml = "<r><fintExpired>-1</fintExpired><fdtmLastUpdated></fdtmLastUpdated><fbitAllowOpenDrawer>1</fbitAllowOpenDrawer><fbitAllowReturn>1</fbitAllowReturn><fbitAllowNegative>1</fbitAllowNegative><fbitAllowChange>0</fbitAllowChange><fchrId>S1</fchrId><fchrName>主管</fchrName><fchrSalt>" + key + "</fchrSalt><fchrPassword>" + UFIDA.Retail.Common.Tools.Encrypt("9", key) + "</fchrPassword></r>";
                     form.GetType().GetMethod("refEmployee_FillControl", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(form, new object[] { null, new gerenalEventAgrs("", "", "", xml, null) });
@@ -397,6 +437,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 Dialogs.Pump(300);
                 Assert.Equal(new[] { "当前设置不允许退货，是否授权退货？" }, dialogs.Messages);
             }
+            Assert.Equal("请授权人输入操作员和口令进行退货授权", asked);
             Assert.Equal(-8.8, Convert.ToDouble(screen.ItemData.Rows[0]["flotMoney"]), 2);
 
             DateTime since = Printers.Now();
@@ -407,6 +448,8 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(1, Convert.ToInt32(back["fbitNegative"]));
             Assert.StartsWith("TK", Convert.ToString(back["fchrGathCode"]));
             Assert.Equal(8.8, Convert.ToDouble(back["flotGatheringMoney"]), 2);
+            // Refunded at once, it is not offered to 退款 again.
+            Assert.Equal(2, Convert.ToInt32(Query("SELECT ftinPayment FROM RetailVouch WHERE fchrRetailVouchID = @p0", back["fchrRetailVouchID"]).Rows[0][0]));
             Assert.Equal(11d, Stock(item));
             List<string> receipts = Printers.WaitForPrints(since, Convert.ToString(back["fchrCode"]), 1);
             Assert.Single(receipts);
@@ -554,7 +597,8 @@ namespace UFIDA.Retail.RetailReceipt.Tests
 
         /// <summary>
         /// The sale settings (零售单设置, a dialog of the menu): the item picker's share of the screen set to 80
-        /// and saved with OK into the sale template; the sale screen opened next gives the picker that width.
+        /// and saved with OK into the sale template, the rest kept; the sale screen opened next gives the picker
+        /// that width.
         /// </summary>
         [Fact]
         public void TheSaleSettingsSavedWithOKShapeTheSaleScreen()
@@ -570,6 +614,10 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 config.ShowDialog(mainWindow);
                 Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
             }
+            // The picker's side, which the dialog shows only for the touch panel, keeps the template's value.
+            System.Xml.XmlDocument saved = new System.Xml.XmlDocument();
+            saved.Load(Template);
+            Assert.Equal("Buttom", saved.SelectSingleNode("Root/ItemPicker/@Direction").Value);
             OpenScreen();
             Assert.Equal(700, Dialogs.Field<Panel>(screen, "GroupItemPick").Width);
         }

@@ -488,10 +488,15 @@ namespace UFIDA.Retail.Business.Data.Classes
                 }
                 gathering["fbitExport"] = false;
                 gatheringVouch.Rows.Add(gathering);
-                // 随收款保存的销售（非预订）即已完成（会员积分只算完成的单据）
+                // 随收款保存的销售（非预订）即已完成（会员积分只算完成的单据），不赊账的即已收款（ftinPayment 2，
+                // 不再列入收款、退款的单据参照）
                 if (Tools.GetIntColumnValue(main["fintPresellState"]) == 0)
                 {
                     main["ftinState"] = 1;
+                    if (!Tools.GetBoolColumnValue(main["fbitIsOwe"]))
+                    {
+                        main["ftinPayment"] = 2;
+                    }
                 }
                 if (sellBill != null)
                 {

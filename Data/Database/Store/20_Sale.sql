@@ -476,8 +476,9 @@ BEGIN
     END
 END
 GO
--- Ties a sale to its payment: the payment's ID and amount and the shipment date go onto the sale. A row in
--- the result is an error message.
+-- Ties a sale to its payment: the payment's ID and amount and the shipment date go onto the sale; a sale or
+-- return (not a presale) that a payment settles is done (ftinState 1) and, not on credit, paid (ftinPayment 2,
+-- out of the payment screen's lists). A row in the result is an error message.
 CREATE PROCEDURE procGatheringRVouchCheck
     @fchrRetailVouchID varchar(40),
     @fchrGatheringVouchID varchar(40),
@@ -490,7 +491,9 @@ BEGIN
         SELECT N'零售单不存在！' AS fchrMessage
     ELSE
         UPDATE RetailVouch SET fchrGatheringVouchID = ISNULL(@fchrGatheringVouchID, fchrGatheringVouchID),
-            flotGatheringMoney = @GatheringMoney, fdtmshipmentdate = @fdtmShipmentDate
+            flotGatheringMoney = @GatheringMoney, fdtmshipmentdate = @fdtmShipmentDate,
+            ftinPayment = CASE WHEN @fchrGatheringVouchID IS NOT NULL AND @fintPresellState = 0 AND ISNULL(fbitIsOwe, 0) = 0 THEN 2 ELSE ftinPayment END,
+            ftinState = CASE WHEN @fchrGatheringVouchID IS NOT NULL AND @fintPresellState = 0 THEN 1 ELSE ftinState END
         WHERE fchrRetailVouchID = @fchrRetailVouchID
 END
 GO
