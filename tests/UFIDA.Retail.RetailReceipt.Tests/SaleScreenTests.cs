@@ -301,6 +301,47 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(7.5, Convert.ToDouble(SaleOf(item)["flotGatheringMoney"]), 2);
         }
 
+        /// <summary>
+        /// The return dialog's quantity refused (a barcode typed after "-1") with Return: the refusal is told a
+        /// bounded number of times, not again after every OK, and the corrected quantity goes on.
+        /// </summary>
+        [Fact]
+        public void ARefusedReturnQuantityIsToldAndTheDialogGoesOn()
+        {
+            SysPara.AddSysPara("fbitReturnMustRefer", 0);
+            AddStock(AddItem("6939000000196", "T007N", "测试商品辰", 6.6), 10);
+            OpenScreen();
+            int told = 0;
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("frmReimbursement", delegate(Form form)
+                {
+                    TextBox box = Dialogs.InnerBox(Dialogs.Field<UNumbericText>(form, "txtQuantity"));
+                    using (Timer corrector = new Timer { Interval = 100 })
+                    {
+                        // Should the message come back without end, the cashier's correction ends it.
+                        corrector.Tick += delegate { if (dialogs.Messages.Count > 6) box.Text = "-1"; };
+                        corrector.Start();
+                        box.Focus();
+                        box.Text = "-16901234567890";
+                        Dialogs.Key(box, Keys.Return);
+                        Dialogs.Pump(1000);
+                    }
+                    told = dialogs.Messages.Count;
+                    box.Text = "-1";
+                    Dialogs.Key(box, Keys.Return);
+                    Dialogs.Pump(300);
+                    Dialogs.Field<UButton>(form, "btnOK").PerformClick();
+                });
+                dialogs.On("FormSelectReturnType", delegate(Form form) { Dialogs.Field<UButton>(form, "btnMustRefer").PerformClick(); });
+                PressKey(Keys.F5);
+                Scan("6939000000196");
+                Dialogs.Pump(300);
+            }
+            Assert.InRange(told, 1, 3);
+            Assert.Equal(-6.6, Convert.ToDouble(screen.ItemData.Rows[0]["flotMoney"]), 2);
+        }
+
         /// <summary>Return on an emptied amount of the payment grid moves on (a 0 is meant for it), with no error.</summary>
         [Fact]
         public void ReturnOnAnEmptyAmountInThePaymentScreenGoesOn()
