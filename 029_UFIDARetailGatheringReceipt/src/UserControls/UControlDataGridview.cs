@@ -165,17 +165,17 @@ namespace UFIDA.Retail.GatheringReceipt.UserControls
                             {
                                 case Keys.Up:
                                 {
-                                    SendKeys.Send("{0}{UP}");
+                                    SendKeys.Send("0{UP}");
                                     break;
                                 }
                                 case Keys.Left :
                                 {
-                                    SendKeys.Send("{0}{LEFT}");
+                                    SendKeys.Send("0{LEFT}");
                                     break;
                                 }
                                 default :
                                 {
-                                    SendKeys.Send("{0}{DOWN}");
+                                    SendKeys.Send("0{DOWN}");
                                     break;
                                 }
                             }
@@ -206,7 +206,7 @@ namespace UFIDA.Retail.GatheringReceipt.UserControls
                         //如果是回车，且是最后一行，则当作光标离开处理
                         if (this.Columns[this.CurrentCell.ColumnIndex].Name == "flaotMoney" && CurrentCell.EditedFormattedValue.ToString().Trim().Length == 0)
                         {
-                            SendKeys.Send("{0}{DOWN}");
+                            SendKeys.Send("0{DOWN}");
                             return true;
                         }
                         // Enter on the last row's money cell moves focus out of the grid with a
