@@ -629,8 +629,8 @@ namespace UFIDA.Retail.Business.Common
 
             dtd.AcceptChanges();
 
-            // Writes the data without its schema. The upload itself sends the stream below.
-            dsnew.WriteXml(@"C:\swc.xml", XmlWriteMode.IgnoreSchema);
+            // Writes the data without its schema (a copy in the temp folder, C:\ being no folder here). The upload itself sends the stream below.
+            dsnew.WriteXml(Path.Combine(Path.GetTempPath(), "swc.xml"), XmlWriteMode.IgnoreSchema);
             MemoryStream memoryStream = new MemoryStream();
             dsnew.WriteXml(memoryStream);
             Byte[] streamArray = memoryStream.ToArray();
