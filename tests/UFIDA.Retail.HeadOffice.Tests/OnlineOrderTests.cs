@@ -29,7 +29,7 @@ namespace UFIDA.Retail.HeadOffice.Tests
             HeadOffice.Execute("INSERT INTO Warehouse (fchrWarehouseID, fchrAccountID, fchrWhCode) VALUES (@id, @account, 'W" + order + "')", "@id", warehouse, "@account", account);
             HeadOffice.Execute("INSERT INTO Item (fchrItemID, fchrAccountID, fchrItemCode, fchrItemName) VALUES (@id, @account, 'I" + order + "', 'Water')", "@id", item, "@account", account);
             Run(Store, "INSERT INTO Item (fchrItemID, fchrItemCode, fchrItemName) VALUES (@p0, @p1, 'Water')", item, "I" + order);
-            Run(Erp, "INSERT INTO EbTrade (AutoID, cCode, tid, cReceiverMobile, cPickupCode, cWhCode) VALUES (@p0, @p1, @p2, '13900000009', @p3, @p4)", order, "DS" + order, "TB" + order, "P" + order, "W" + order);
+            Run(Erp, "INSERT INTO EbTrade (AutoID, cCode, tid, cReceiverMobile, cPickupCode, cPayMode, cWhCode) VALUES (@p0, @p1, @p2, '13900000009', @p3, '1', @p4)", order, "DS" + order, "TB" + order, "P" + order, "W" + order);
             Run(Erp, "INSERT INTO EbTradeLine (AutoID, TradeID, cInvCode, cInvName, iQuantity, iPrice, iMoney) VALUES (@p0, @p1, @p2, 'Water', 2, 3.5, 7)", order * 10, order, "I" + order);
             Run(Erp, "INSERT INTO EbRefund (cCode, TradeID, cSid) VALUES (@p0, @p1, @p2)", "TK" + order, order, "YD" + order);
             foreach (string[] p in new[] { new[] { "AccountId", account }, new[] { "ExchangeID", exchange }, new[] { "StoreId", store }, new[] { "WarehouseId", warehouse },

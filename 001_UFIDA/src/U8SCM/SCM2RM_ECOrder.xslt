@@ -41,6 +41,7 @@
           <flotQuantity><xsl:value-of select="@quantity"/></flotQuantity>
           <零售价><xsl:value-of select="@price"/></零售价>
           <flotQuotePrice><xsl:value-of select="@price"/></flotQuotePrice>
+          <flotPrice><xsl:value-of select="@price"/></flotPrice>
           <flotMoney><xsl:value-of select="@money"/></flotMoney>
           <fchrFree1><xsl:value-of select="@cfree1"/></fchrFree1>
           <fchrFree2><xsl:value-of select="@cfree2"/></fchrFree2>
