@@ -84,13 +84,16 @@ FROM Item i
 LEFT JOIN ItemType t ON t.fchrItemTypeID = i.fchrItemTypeID
 WHERE ISNULL(i.fbitNoUsed, 0) = 0
 GO
--- A held sale's lines as the sale screen shows them when it is resumed: with the item's name, unit and spec.
+-- A held sale's lines as the sale screen shows them when it is resumed: with the item's name, unit and spec;
+-- and with their sale's states, by which the payment's stock check leaves out what open sales and orders hold.
 IF OBJECT_ID('viewRetailVouchDetail') IS NOT NULL DROP VIEW viewRetailVouchDetail
 GO
 CREATE VIEW viewRetailVouchDetail AS
-SELECT d.*, i.fchrItemName, i.fchrUnitID, i.fchrUnitName, i.fchrSpec
+SELECT d.*, i.fchrItemName, i.fchrUnitID, i.fchrUnitName, i.fchrSpec,
+    v.fbitNegative, v.fintPresellState, v.ftinPayment, v.ftinState, v.ftinSource, v.fbitECOrder, v.fintECState, v.fchrShipmentStoreID
 FROM RetailVouchDetail d
 LEFT JOIN Item i ON i.fchrItemID = d.fchrItemID
+LEFT JOIN RetailVouch v ON v.fchrRetailVouchID = d.fchrRetailVouchID
 GO
 -- The sale screen's item reference: each field under the name the template's 录入区 reads it by.
 DELETE FROM ReferSet WHERE fchrReferName IN ('Ref_BarCodeForSale', 'ref_EmployeeEnabled')
