@@ -39,9 +39,9 @@ namespace U8ErpStandIn
             foreach (DataRow o in orders.Rows)
             {
                 if (refunds && (o["cRefundCode"] == DBNull.Value || o["cStatus"].ToString() != "Shipped")) continue;
-                sb.AppendFormat("<{0} autoid=\"{1}\" code=\"{2}\" status=\"{3}\" tid=\"{4}\" created=\"{5:yyyy-MM-dd HH:mm:ss}\" receiver_name=\"{6}\" receiver_mobile=\"{7}\" receiver_address=\"{8}\" receiver_zip=\"{9}\" buyer_nick=\"{10}\" pickupcode=\"{11}\" sid=\"{12}\" paymode=\"{13}\">",
-                    refunds ? "refund" : "order", o["AutoID"], Esc(o[refunds ? "cRefundCode" : "cCode"]), Esc(o[refunds ? "cRefundStatus" : "cStatus"]), Esc(o["tid"]), o["dCreated"],
-                    Esc(o["cReceiverName"]), Esc(o["cReceiverMobile"]), Esc(o["cReceiverAddress"]), Esc(o["cReceiverZip"]), Esc(o["cBuyerNick"]), Esc(o["cPickupCode"]), Esc(o["cSid"]), Esc(o["cPayMode"]));
+                sb.AppendFormat("<{0} autoid=\"{1}\" code=\"{2}\" status=\"{3}\" tid=\"{4}\" created=\"{5:yyyy-MM-dd HH:mm:ss}\" receiver_name=\"{6}\" receiver_mobile=\"{7}\" receiver_address=\"{8}\" receiver_zip=\"{9}\" buyer_nick=\"{10}\" pickupcode=\"{11}\" sid=\"{12}\" paymode=\"{13}\" refund=\"{14}\" refund_mobile=\"{15}\">",
+                    refunds ? "refund" : "order", o["AutoID"], Esc(o["cCode"]), Esc(o[refunds ? "cRefundStatus" : "cStatus"]), Esc(o["tid"]), o["dCreated"],
+                    Esc(o["cReceiverName"]), Esc(o["cReceiverMobile"]), Esc(o["cReceiverAddress"]), Esc(o["cReceiverZip"]), Esc(o["cBuyerNick"]), Esc(o["cPickupCode"]), Esc(o["cSid"]), Esc(o["cPayMode"]), refunds ? Esc(o["cRefundCode"]) : "", refunds ? Esc(o["cReceiverMobile"]) : "");
                 foreach (DataRow l in Erp.Query("SELECT * FROM EbTradeLine WHERE TradeID = @p0 ORDER BY AutoID", o["AutoID"]).Rows)
                 {
                     sb.AppendFormat("<entry autoid=\"{0}\" cinvcode=\"{1}\" cinvname=\"{2}\" quantity=\"{3}\" price=\"{4}\" money=\"{5}\"/>",

@@ -75,7 +75,7 @@ namespace UFIDA.Retail.HeadOffice.Tests
             Run(Erp, "UPDATE EbTrade SET cStatus = 'Shipped' WHERE AutoID = @p0", order);
 
             DataRow refund = Download(O2OOrderOperEnum.DownloadBack).Tables["RetailVouch"].Select("fchrECOrderID='" + order + "'").Single();
-            Assert.Equal("TK" + order, refund["fchrECOrderCode"]);
+            Assert.Equal("TK" + order, refund["fchrCoECOrderCode"]);
 
             string message = null;
             Assert.True(O2OOnlineHelper.UploadECOrders(Sale(refund, 1, "TH" + order, -7), ref message), message);
@@ -108,7 +108,7 @@ namespace UFIDA.Retail.HeadOffice.Tests
             head["fchrCode"] = code;
             head["fbitNegative"] = negative;
             head["fintOID"] = 0;
-            foreach (string column in new[] { "fchrECOrderID", "fchrECOrderCode", "fchrECTradeCode" }) head[column] = order[column];
+            foreach (string column in new[] { "fchrECOrderID", "fchrECOrderCode", "fchrECTradeCode", "fchrCoECOrderCode" }) head[column] = order[column];
             DataRow line = sale.Tables["RetailVouchDetail"].NewRow();
             line["fchrRetailVouchDetailID"] = Guid.NewGuid().ToString();
             line["fchrItemID"] = item;

@@ -14,7 +14,7 @@
             <header>
               <outid><xsl:value-of select="$head/fchrCode"/></outid>
               <autoid><xsl:value-of select="$head/fchrECOrderID"/></autoid>
-              <refundCode><xsl:value-of select="$head/fchrECOrderCode"/></refundCode>
+              <refundCode><xsl:value-of select="$head/fchrCoECOrderCode"/></refundCode>
               <money><xsl:value-of select="sum(//GatheringVouchDetail/flotMoney)"/></money>
               <memo><xsl:value-of select="//GatheringVouch[1]/fchrMemo"/></memo>
             </header>

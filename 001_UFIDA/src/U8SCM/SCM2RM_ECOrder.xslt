@@ -1,6 +1,6 @@
 <?xml version="1.0" encoding="utf-8"?>
 <!-- The back system's answer to an online-order query (eb_trade_o2o: the orders, eb_refund_o2o: the buyers'
-     refunds, each with its lines) as the store's data set of orders: RetailVouch (one row an order, its
+     refunds of taken orders, each with its lines: the refund's code in fchrCoECOrderCode) as the store's data set of orders: RetailVouch (one row an order, its
      state in sysstatus) and RetailVouchDetail (its lines, the item as the head office's item ID). -->
 <xsl:stylesheet version="1.0" xmlns:xsl="http://www.w3.org/1999/XSL/Transform" xmlns:ext="urn:selsaro_retail_2_u8scm" exclude-result-prefixes="ext">
   <xsl:output method="xml" encoding="utf-8"/>
@@ -12,6 +12,9 @@
           <sysstatus><xsl:value-of select="@status"/></sysstatus>
           <fchrECOrderID><xsl:value-of select="@autoid"/></fchrECOrderID>
           <fchrECOrderCode><xsl:value-of select="@code"/></fchrECOrderCode>
+          <fchrCoECOrderCode><xsl:value-of select="@refund"/></fchrCoECOrderCode>
+          <fchrCoExpressCode><xsl:value-of select="@sid"/></fchrCoExpressCode>
+          <fchrCoECOMobileNo><xsl:value-of select="@refund_mobile"/></fchrCoECOMobileNo>
           <fchrECTradeCode><xsl:value-of select="@tid"/></fchrECTradeCode>
           <fdtmECTrade><xsl:value-of select="@created"/></fdtmECTrade>
           <fchrCusPerson><xsl:value-of select="@receiver_name"/></fchrCusPerson>
