@@ -218,6 +218,12 @@ VALUES ('ReferRetailVouchForPay', 'fchrRetailVouchID', 'fchrRetailVouchID', 0, '
        ('ReferReturnVouchForPay', 'fchrOweCustID', 'fchrOweCustID', 0, '=', '''', '''', 6),
        ('ReferReturnVouchForPay', 'fchrVipConsumerID', 'fchrVipConsumerID', 0, '=', '''', '''', 7)
 GO
+-- Whether the bill is an online order's sale or return (fbitECOrder): its payment uploads it to the head office.
+IF NOT EXISTS (SELECT 1 FROM ReferSets WHERE fchrReferName = 'ReferRetailVouchForPay' AND fchrDescription = 'fbitECOrder')
+INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
+VALUES ('ReferRetailVouchForPay', 'ISNULL(fbitECOrder,0)', 'fbitECOrder', 0, '=', '', '', 10),
+       ('ReferReturnVouchForPay', 'ISNULL(fbitECOrder,0)', 'fbitECOrder', 0, '=', '', '', 8)
+GO
 IF NOT EXISTS (SELECT 1 FROM ReferSet WHERE fchrReferName = 'Ref_OweCustomer')
 INSERT INTO ReferSet (fchrReferName, fchrTableName, fchrWhere, fchrGroupBy, fchrOrderBy, fintFilterType, fbitPaging, fchrPrimaryKey)
 VALUES ('Ref_OweCustomer', 'OweCustomer', '', '', 'fchrOweCust', 2, 0, 'fchrOweCustID')
