@@ -125,6 +125,7 @@ namespace UFIDA.Retail.RetailReceipt
             dataGridViewCellStyle3.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleLeft;
             dataGridViewCellStyle3.BackColor = System.Drawing.Color.White;
             dataGridViewCellStyle3.Font = new System.Drawing.Font("宋体", 9F);
+            dataGridViewCellStyle3.ForeColor = System.Drawing.SystemColors.ControlText;
             dataGridViewCellStyle3.WrapMode = System.Windows.Forms.DataGridViewTriState.False;
             this.gridMain.DefaultCellStyle = dataGridViewCellStyle3;
             this.gridMain.EditMode = System.Windows.Forms.DataGridViewEditMode.EditProgrammatically;
@@ -262,6 +263,7 @@ namespace UFIDA.Retail.RetailReceipt
             dataGridViewCellStyle6.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleLeft;
             dataGridViewCellStyle6.BackColor = System.Drawing.Color.White;
             dataGridViewCellStyle6.Font = new System.Drawing.Font("宋体", 9F);
+            dataGridViewCellStyle6.ForeColor = System.Drawing.SystemColors.ControlText;
             dataGridViewCellStyle6.WrapMode = System.Windows.Forms.DataGridViewTriState.False;
             this.gridDetail.DefaultCellStyle = dataGridViewCellStyle6;
             this.gridDetail.EditMode = System.Windows.Forms.DataGridViewEditMode.EditProgrammatically;
