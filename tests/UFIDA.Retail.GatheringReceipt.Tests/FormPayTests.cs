@@ -193,7 +193,7 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
 
         /// <summary>
         /// 赊销收款 (FormOWEPay): the credit customer picked, then that customer's credit sale by its number;
-        /// cash collects what the sale owes.
+        /// cash collects what the sale owes, and the collected sale leaves the customer's list.
         /// </summary>
         [Fact]
         public void OweCollectionCollectsTheCustomersCreditSale()
@@ -205,6 +205,8 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             Store.Execute("INSERT INTO ItemStocks (fchrItemStocksID, fchrItemID, flotQuantity) VALUES (@p0, @p1, 5)", Guid.NewGuid().ToString(), item);
             Store.Execute("UPDATE RetailVouch SET fbitIsOwe = 1, fchrOweCustID = @p1 WHERE fchrRetailVouchID = @p0", sale, customer);
             Store.Execute("UPDATE RetailVouchDetail SET ftinItemModel = 1 WHERE fchrRetailVouchID = @p0", sale);
+            string listed = "SELECT COUNT(*) FROM RetailVouch WHERE fchrRetailVouchID = @p0 AND fchrOweCustID = @p1 AND " + Store.Scalar("SELECT fchrWhere FROM ReferSet WHERE fchrReferName = 'ReferRetailVouchForPay'");
+            Assert.Equal(1, Convert.ToInt32(Store.Scalar(listed, sale, customer)));
             try
             {
                 using (Dialogs dialogs = new Dialogs())
@@ -223,6 +225,8 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
                     pay.btnClose.PerformClick();
                 }
                 Assert.Equal(87.5, Convert.ToDouble(Gathering()["flotGatheringMoney"]));
+                // Collected in full, the sale is no longer offered to collect again.
+                Assert.Equal(0, Convert.ToInt32(Store.Scalar(listed, sale, customer)));
             }
             finally
             {

@@ -481,8 +481,10 @@ BEGIN
 END
 GO
 -- Ties a sale to its payment: the payment's ID and amount and the shipment date go onto the sale; a sale or
--- return (not a presale) that a payment settles is done (ftinState 1) and, not on credit, paid (ftinPayment 2,
--- out of the payment screen's lists). A row in the result is an error message.
+-- return (not a presale) that a payment settles is done (ftinState 1) and paid (ftinPayment 2, out of the
+-- payment screen's lists) when not on credit, or on credit when the payment covers the sale's lines (what
+-- 赊销收款 asks for; as the sale screen marks a credit sale paid in full): 赊销收款 then no longer lists it.
+-- A row in the result is an error message.
 CREATE PROCEDURE procGatheringRVouchCheck
     @fchrRetailVouchID varchar(40),
     @fchrGatheringVouchID varchar(40),
@@ -496,9 +498,28 @@ BEGIN
     ELSE
         UPDATE RetailVouch SET fchrGatheringVouchID = ISNULL(@fchrGatheringVouchID, fchrGatheringVouchID),
             flotGatheringMoney = @GatheringMoney, fdtmshipmentdate = @fdtmShipmentDate,
-            ftinPayment = CASE WHEN @fchrGatheringVouchID IS NOT NULL AND @fintPresellState = 0 AND ISNULL(fbitIsOwe, 0) = 0 THEN 2 ELSE ftinPayment END,
+            ftinPayment = CASE WHEN @fchrGatheringVouchID IS NOT NULL AND @fintPresellState = 0
+                AND (ISNULL(fbitIsOwe, 0) = 0 OR ROUND(@GatheringMoney, 2) >= ROUND((SELECT SUM(d.flotMoney) FROM RetailVouchDetail d
+                WHERE d.fchrRetailVouchID = @fchrRetailVouchID), 2)) THEN 2 ELSE ftinPayment END,
             ftinState = CASE WHEN @fchrGatheringVouchID IS NOT NULL AND @fintPresellState = 0 THEN 1 ELSE ftinState END
         WHERE fchrRetailVouchID = @fchrRetailVouchID
+END
+GO
+-- A presale delivered wholly on credit (the sale screen's credit save of a presale state 3 or more, nothing
+-- collected): the payment's ID, if any, goes onto it and the amount onto what it holds; it stays unpaid, so that
+-- 赊销收款 finds it. A row in the result is an error message.
+CREATE PROCEDURE procGatheringRGVouchCheck
+    @fchrRetailVouchID varchar(40),
+    @fchrGatheringVouchID varchar(40),
+    @GatheringMoney float,
+    @fintPresellState int
+AS
+BEGIN
+    UPDATE RetailVouch SET fchrGatheringVouchID = ISNULL(@fchrGatheringVouchID, fchrGatheringVouchID),
+        flotGatheringMoney = ISNULL(flotGatheringMoney, 0) + @GatheringMoney
+    WHERE fchrRetailVouchID = @fchrRetailVouchID
+    IF @@ROWCOUNT = 0
+        SELECT N'零售单不存在！' AS fchrMessage
 END
 GO
 -- A paid presale (fintPresellState 2) delivered: the balance taken onto it, the stock moved, state 4; or
