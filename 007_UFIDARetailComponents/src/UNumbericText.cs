@@ -721,11 +721,16 @@ namespace UFIDA.Retail.Components
         /// <param name="e"></param>
         private void txt_KeyDown(object sender, KeyEventArgs e)
         {
-            // Enter raises TextLeave, then queues Tab (Shift+Enter queues Shift+Tab) to move
-            // focus. SendKeys.Send only queues keystrokes, so SetTextFormat still runs while this
-            // box has focus.
+            // Enter checks and formats the value first: a refused value is told once and keeps
+            // focus, with no TextLeave and no Tab. Otherwise it raises TextLeave, then queues Tab
+            // (Shift+Enter queues Shift+Tab) to move focus.
             if (e.KeyCode == Keys.Return)
             {
+                e.Handled = true;
+                if (!this.SetTextFormat())
+                {
+                    return;
+                }
                 if (TextLeave != null)
                 {
                     TextLeave(this, new gerenalEventAgrs(this.Name, this.GetType().ToString(), "TextLeave", e));
@@ -733,8 +738,6 @@ namespace UFIDA.Retail.Components
                 // When the queued Tab moves focus, Validating and Validated run as well. Handlers
                 // can therefore get TextLeave twice for one Enter press.
                 SendKeys.Send((e.Shift ? "+" : "") + "{Tab}");
-                e.Handled = true;
-                this.SetTextFormat();
                 return;
             }
             // Keys other than Enter are passed on as this control's own KeyDown.

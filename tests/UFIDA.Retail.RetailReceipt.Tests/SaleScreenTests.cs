@@ -312,8 +312,8 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         }
 
         /// <summary>
-        /// The return dialog's quantity refused (a barcode typed after "-1") with Return: the refusal is told a
-        /// bounded number of times, not again after every OK, and the corrected quantity goes on.
+        /// The return dialog's quantity refused (a barcode typed after "-1") with Return: the refusal is told
+        /// once, not again for the amount or after every OK, and the corrected quantity goes on.
         /// </summary>
         [Fact]
         public void ARefusedReturnQuantityIsToldAndTheDialogGoesOn()
@@ -348,7 +348,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 Scan("6939000000196");
                 Dialogs.Pump(300);
             }
-            Assert.InRange(told, 1, 3);
+            Assert.Equal(1, told);
             Assert.Equal(-6.6, Convert.ToDouble(screen.ItemData.Rows[0]["flotMoney"]), 2);
         }
 
