@@ -17,7 +17,7 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Text;
-using System.Text.RegularExpressions;
+using Newtonsoft.Json.Linq;
 using System.Threading;
 using System.Web;
 using System.Xml;
@@ -30,13 +30,13 @@ namespace U8ErpStandIn
 
         public static int Main(string[] args)
         {
-            string settings = File.ReadAllText(args.Length > 0 ? args[0] : Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "stubs", "U8Erp", "settings.json"));
-            Erp.ConnectionString = Setting(settings, "ConnectionString");
+            JObject settings = JObject.Parse(File.ReadAllText(args.Length > 0 ? args[0] : Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "stubs", "U8Erp", "settings.json")));
+            Erp.ConnectionString = (string)settings["ConnectionString"];
             handlers = typeof(ErpHandler).Assembly.GetTypes()
                 .Where(t => t.IsSubclassOf(typeof(ErpHandler)) && !t.IsAbstract)
                 .Select(t => (ErpHandler)Activator.CreateInstance(t)).ToList();
             HttpListener listener = new HttpListener();
-            listener.Prefixes.Add(string.Format("http://{0}:{1}/", Setting(settings, "Address"), Setting(settings, "Port")));
+            listener.Prefixes.Add(string.Format("http://{0}:{1}/", settings["Address"], settings["Port"]));
             listener.Start();
             Console.WriteLine("ERP stand-in listening on " + listener.Prefixes.First());
             while (true)
@@ -44,12 +44,6 @@ namespace U8ErpStandIn
                 HttpListenerContext context = listener.GetContext();
                 ThreadPool.QueueUserWorkItem(_ => Serve(context));
             }
-        }
-
-        private static string Setting(string json, string name)
-        {
-            Match value = Regex.Match(json, "\"" + name + "\"\\s*:\\s*(?:\"([^\"]*)\"|([^,}\\s]*))");
-            return value.Groups[1].Success ? value.Groups[1].Value : value.Groups[2].Value;
         }
 
         private static void Serve(HttpListenerContext context)

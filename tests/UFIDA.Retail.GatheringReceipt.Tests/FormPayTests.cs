@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using System.Windows.Forms;
+using UFIDA.Retail.Common;
 using UFIDA.Retail.Components;
 using Xunit;
 
@@ -231,6 +232,43 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             finally
             {
                 Store.Execute("DELETE FROM OweCustomer WHERE fchrOweCustID = @p0", customer);
+            }
+        }
+
+        /// <summary>
+        /// 收款 of a picked-up online order's saved sale: its payment uploads the order through the head office
+        /// (O2OU8) to the back system's stand-in (stubs/U8Erp), where the order is taken with the sale.
+        /// </summary>
+        [Fact]
+        public void TheOnlineOrdersSalePaidInCashTakesTheOrderAtTheBackSystem()
+        {
+            int order = new Random().Next(100000, 999999);
+            string exchange = Guid.NewGuid().ToString(), warehouse = Guid.NewGuid().ToString();
+            Store.HeadOffice("INSERT INTO DataConsumer (id, regkey, fchrStoreDefineID) VALUES (@p0, 'k', @p1)", exchange, Store.StoreId);
+            Store.HeadOffice("INSERT INTO Warehouse (fchrWarehouseID, fchrAccountID, fchrWhCode) VALUES (@p0, @p1, @p2)", warehouse, Store.AccountId, "W" + order);
+            Store.Execute("UPDATE RetailVouch SET fintOID = 0, fbitECOrder = 1, fchrECOrderID = @p1, fchrECOrderCode = @p2 WHERE fchrRetailVouchID = @p0", sale, order.ToString(), "DS" + order);
+            Store.Execute("UPDATE RetailVouchDetail SET fchrECOrderDetailID = @p1 WHERE fchrRetailVouchID = @p0", sale, (order * 10).ToString());
+            Store.OnBackSystem("INSERT INTO EbTrade (AutoID, cCode, tid, cPayMode, cWhCode) VALUES (@p0, @p1, @p2, '1', @p3)", order, "DS" + order, "TB" + order, "W" + order);
+            SysPara.AddSysPara("ExchangeID", exchange);
+            SysPara.AddSysPara("WarehouseId", warehouse);
+            SysPara.AddSysPara("BackSystem", "U8SCM");
+            try
+            {
+                using (Dialogs dialogs = new Dialogs())
+                {
+                    dialogs.On("FormMessage", delegate(Form form) { form.DialogResult = DialogResult.OK; });
+                    FormPay pay = OpenPayment(code, "87.50", dialogs);
+                    PayBy(pay, "现金");
+                    Confirm(pay, dialogs);
+                    pay.btnClose.PerformClick();
+                }
+                Assert.Equal("Shipped|" + code, Store.BackSystemScalar("SELECT cStatus + '|' + cOutID FROM EbTrade WHERE AutoID = @p0", order));
+            }
+            finally
+            {
+                Store.HeadOffice("DELETE FROM DataConsumer WHERE id = @p0", exchange);
+                Store.HeadOffice("DELETE FROM Warehouse WHERE fchrWarehouseID = @p0", warehouse);
+                Store.OnBackSystem("DELETE FROM EbTrade WHERE AutoID = @p0", order);
             }
         }
     }

@@ -16,6 +16,8 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
     {
         public const string ConnectionString = "Data Source=127.0.0.1,1433;Initial Catalog=RetailStore;User ID=sa;Password=RetailPos1;Connect Timeout=30";
         public const string BackOffice = "Data Source=127.0.0.1,1433;Initial Catalog=RetailBackOffice;User ID=sa;Password=RetailPos1;Connect Timeout=30";
+        /// <summary>The back system's stand-in (stubs/U8Erp), its own database.</summary>
+        public const string BackSystem = "Data Source=127.0.0.1,1433;Initial Catalog=U8Erp;User ID=sa;Password=RetailPos1;Connect Timeout=30";
 
         public static readonly string Root = Path.GetFullPath(Path.Combine(Application.StartupPath, ".."));
 
@@ -82,6 +84,17 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
         public static object HeadOfficeScalar(string sql, params object[] values)
         {
             return ScalarOn(BackOffice, sql, values);
+        }
+
+        /// <summary>A statement on the back system's database.</summary>
+        public static void OnBackSystem(string sql, params object[] values)
+        {
+            Run(BackSystem, sql, values);
+        }
+
+        public static object BackSystemScalar(string sql, params object[] values)
+        {
+            return ScalarOn(BackSystem, sql, values);
         }
 
         public static DataTable Table(string sql, params object[] values)

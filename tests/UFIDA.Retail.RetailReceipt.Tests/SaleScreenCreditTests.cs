@@ -59,9 +59,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 OpenScreen();
                 using (Dialogs dialogs = new Dialogs())
                 {
-                    Dialogs.InnerBox(screen.VipSearchTxt).Text = card;
-                    Dialogs.Key(screen, Keys.Return);
-                    Dialogs.Pump(300);
+                    FindMember(card);
                     Scan(barcode);
                     PressKey(Keys.Control | Keys.M);
                     Assert.Equal("C001", screen.ModelRetailVouch.oweCustomer.OCTCode);

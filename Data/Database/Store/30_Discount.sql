@@ -2,7 +2,8 @@
 -- (PromotionPloy) with their time windows, plans (PromotionUnitGroup), promotion methods
 -- (PromotionPloyDetail: mode 1 price, 2 ratio, 3 money, 4 gift, 5 gift token; condition 1 amount M,
 -- 4 quantity N, 5 both, 3/12/7/13/15 with a further step) and their thresholds (PromotionConditionDStep),
--- promotion prices, item bundles (Promotion, PromotionDetail, ViewItemForPromotion), the gifts and gift
+-- promotion prices, item bundles (Promotion, PromotionDetail; their view, once the items have all their columns, is in
+-- 80_RetailReceipt.sql), the gifts and gift
 -- tokens a sale gives (RetailGiftTokenLargess), member card types and classes and store price
 -- adjustments for member prices. A table that an earlier script of this folder creates is left as it is.
 CREATE TABLE PromotionPloy (
@@ -159,12 +160,6 @@ GO
 IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('Item') AND name = 'ftinItemModel') ALTER TABLE Item ADD ftinItemModel tinyint NULL
 GO
 IF NOT EXISTS (SELECT 1 FROM syscolumns WHERE id = OBJECT_ID('Item') AND name = 'fbitNoUsed') ALTER TABLE Item ADD fbitNoUsed bit NOT NULL DEFAULT 0
-GO
-CREATE VIEW ViewItemForPromotion AS
-SELECT i.*, d.fchrPromotionID, d.fintTeamNum, d.fintQuantity, d.flotRealPrice, p.ftinPromotionType, p.fbitIsDynamic
-FROM PromotionDetail d
-INNER JOIN Promotion p ON p.fchrPromotionID = d.fchrPromotionID
-INNER JOIN Item i ON i.fchrItemID = d.fchrItemID
 GO
 CREATE TABLE RetailGiftTokenLargess (
     fchrRetailGiftTokenLargessID varchar(40) NOT NULL PRIMARY KEY,

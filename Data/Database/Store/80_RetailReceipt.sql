@@ -91,8 +91,6 @@ IF COL_LENGTH('Item', 'floatSaleTax') IS NULL ALTER TABLE Item ADD floatSaleTax 
 IF COL_LENGTH('Item', 'fbitFitWholeFavorable') IS NULL ALTER TABLE Item ADD fbitFitWholeFavorable bit NULL
 IF COL_LENGTH('PromotionDetail', 'flotPrice') IS NULL ALTER TABLE PromotionDetail ADD flotPrice float NULL
 GO
-IF OBJECT_ID('ViewItemForPromotion') IS NOT NULL DROP VIEW ViewItemForPromotion
-GO
 CREATE VIEW ViewItemForPromotion AS
 SELECT i.fchrItemID, i.fchrItemCode, i.fchrItemName, i.fbitSerialNo, i.fbitIsGiftToken, i.fbitBatch, i.fbitValidDay,
     i.fbitfree1, i.fbitfree2, i.fbitfree3, i.fbitfree4, i.fbitfree5, i.fbitfree6, i.fbitfree7, i.fbitfree8, i.fbitfree9, i.fbitfree10,
