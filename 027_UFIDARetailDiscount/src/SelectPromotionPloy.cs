@@ -218,7 +218,8 @@ namespace UFIDA.Retail.Discount
         }
 
         /// <summary>
-        /// 收银员直接执行促销：可选方案中勾选的和必须执行的；都没有而只有一个方案时取该方案
+        /// 收银员直接执行促销：可选方案中勾选的和必须执行的；勾选的都不能执行时提示没有可执行的促销活动；
+        /// 都没有勾选而只有一个方案时取该方案
         /// </summary>
         public void IniForm()
         {
@@ -231,7 +232,11 @@ namespace UFIDA.Retail.Discount
                     selected.Add(row);
                 }
             }
-            if (selected.Count == 0 && dt.Rows.Count == 1)
+            if (selected.Count == 0 && checkedIDs.Count > 0)
+            {
+                UFIDA.Retail.Discount.ItemData.MessageBox("促销活动", "ZXHD0009");
+            }
+            else if (selected.Count == 0 && dt.Rows.Count == 1)
             {
                 selected.Add(dt.Rows[0]);
             }

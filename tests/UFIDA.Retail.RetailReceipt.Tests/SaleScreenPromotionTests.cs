@@ -79,12 +79,13 @@ namespace UFIDA.Retail.RetailReceipt.Tests
 
         /// <summary>
         /// A plan of today for an item that the sale does not hold, ticked in the promotion tab: the screen says that
-        /// no promotion can run, and the plan list stays as it was, the plan not ticked.
+        /// no promotion can run, and the plan list stays as it was, the plan not ticked; the sale's other plan, which
+        /// can run, is not ticked and not applied. Ticked itself, that plan applies.
         /// </summary>
         [Fact]
         public void TickingAPlanThatCannotRunLeavesThePlanList()
         {
-            AddItem("6939000000202", "T038P", "测试商品午", 5);
+            string item = AddItem("6939000000202", "T038P", "测试商品午", 5);
             string other = AddItem("6939000000219", "T038Q", "测试商品未", 20);
             string ploy = Guid.NewGuid().ToString();
             string plan = Guid.NewGuid().ToString();
@@ -95,36 +96,55 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Execute("INSERT INTO PromotionPloyDetail (fchrPPDetailID, fchrPromotionPloyID, fchrPromotionUnitGroupID, fchrPromotionUnitName, ftinPromotionUnitMode, ftinPromotionUnitCondition, fchrItemRangeSQL, fintAssignMode, ftinOrder) VALUES (@p0, @p1, @p2, N'打折', 2, 1, @p3, 1, 1)",
                 detail, ploy, plan, "fchrItemID IN ('" + other + "')");
             Execute("INSERT INTO PromotionConditionDStep (fchrPPDStepID, fchrPPDetailID, flotMinMoney, flotDiscountRate) VALUES (@p0, @p1, 100, 80)", Guid.NewGuid().ToString(), detail);
+            string runnable = Guid.NewGuid().ToString();
+            string runnableDetail = Guid.NewGuid().ToString();
+            Execute("INSERT INTO PromotionUnitGroup (fchrPromotionUnitGroupID, fchrPromotionPloyID, fchrPromotionUnitGroupName, ftinOrder) VALUES (@p0, @p1, N'测试方案乙', 1)", runnable, ploy);
+            Execute("INSERT INTO PromotionPloyDetail (fchrPPDetailID, fchrPromotionPloyID, fchrPromotionUnitGroupID, fchrPromotionUnitName, ftinPromotionUnitMode, ftinPromotionUnitCondition, fchrItemRangeSQL, fintAssignMode, ftinOrder) VALUES (@p0, @p1, @p2, N'打折', 2, 1, @p3, 1, 1)",
+                runnableDetail, ploy, runnable, "fchrItemID IN ('" + item + "')");
+            Execute("INSERT INTO PromotionConditionDStep (fchrPPDStepID, fchrPPDetailID, flotMinMoney, flotDiscountRate) VALUES (@p0, @p1, 0, 80)", Guid.NewGuid().ToString(), runnableDetail);
             try
             {
                 OpenScreen();
                 Scan("6939000000202");
                 DataGridView plans = Dialogs.Field<DataGridView>(UFrmPromotionPicker.objSelectPromotionPloy, "dgSelect");
-                int row = -1;
+                int row = -1, runnableRow = -1;
                 for (int i = 0; i < plans.Rows.Count; i++)
                 {
                     row = Convert.ToString(plans[2, i].Value) == "测试方案" ? i : row;
+                    runnableRow = Convert.ToString(plans[2, i].Value) == "测试方案乙" ? i : runnableRow;
                 }
-                List<string> messages;
-                using (Dialogs dialogs = new Dialogs())
-                {
-                    // The click on the plan's box: the grid makes its cell the current one, then raises its content click.
-                    plans.CurrentCell = plans[0, row];
-                    typeof(DataGridView).GetMethod("OnCellContentClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(plans, new object[] { new DataGridViewCellEventArgs(0, row) });
-                    Dialogs.Pump(300);
-                    messages = dialogs.Messages;
-                }
-                Assert.Equal(new[] { "当前单据没有可执行的促销活动！" }, messages.ToArray());
+                Assert.Equal(new[] { "当前单据没有可执行的促销活动！" }, Tick(plans, row).ToArray());
                 Assert.Equal(4, plans.Columns.Count);
                 Assert.Equal("测试方案", Convert.ToString(plans[2, row].Value));
                 Assert.False(Convert.ToBoolean(plans[0, row].Value));
+                Assert.False(Convert.ToBoolean(plans[0, runnableRow].Value));
+                Assert.Equal(5.0, Math.Round(screen.ItemData.FactSellMoneyTotal, 2));
+
+                Assert.Empty(Tick(plans, runnableRow));
+                Assert.True(Convert.ToBoolean(plans[0, runnableRow].Value));
+                Assert.Equal(4.0, Math.Round(screen.ItemData.FactSellMoneyTotal, 2));
             }
             finally
             {
+                Execute("DELETE FROM PromotionConditionDStep WHERE fchrPPDetailID = @p0", runnableDetail);
+                Execute("DELETE FROM PromotionPloyDetail WHERE fchrPPDetailID = @p0", runnableDetail);
+                Execute("DELETE FROM PromotionUnitGroup WHERE fchrPromotionUnitGroupID = @p0", runnable);
                 Execute("DELETE FROM PromotionConditionDStep WHERE fchrPPDetailID = @p0", detail);
                 Execute("DELETE FROM PromotionPloyDetail WHERE fchrPPDetailID = @p0", detail);
                 Execute("DELETE FROM PromotionUnitGroup WHERE fchrPromotionUnitGroupID = @p0", plan);
                 Execute("DELETE FROM PromotionPloy WHERE fchrPromotionPloyID = @p0", ploy);
+            }
+        }
+
+        /// <summary>The click on a plan's box: the grid makes its cell the current one, then raises its content click; the messages shown.</summary>
+        private static List<string> Tick(DataGridView plans, int row)
+        {
+            using (Dialogs dialogs = new Dialogs())
+            {
+                plans.CurrentCell = plans[0, row];
+                typeof(DataGridView).GetMethod("OnCellContentClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(plans, new object[] { new DataGridViewCellEventArgs(0, row) });
+                Dialogs.Pump(300);
+                return dialogs.Messages;
             }
         }
     }
