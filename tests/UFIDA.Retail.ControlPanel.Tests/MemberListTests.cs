@@ -43,7 +43,8 @@ namespace UFIDA.Retail.ControlPanel.Tests
         /// <summary>
         /// 新增 opens the member entry: a name, a mobile and a free card of the pool typed into the card field,
         /// finished, make a new member of the store with that card and its class, the card used, shown in the
-        /// list; 修改 on it opens the entry with its data, and the name changed there is saved.
+        /// list; 修改 on it opens the entry with its data and card, and the name changed there is saved, the
+        /// member's join date kept.
         /// </summary>
         [Fact]
         public void AMemberIsAddedAndChangedFromTheList()
@@ -67,16 +68,22 @@ namespace UFIDA.Retail.ControlPanel.Tests
             DataRow added = Array.Find(members.Select(), r => "会员列表新增甲".Equals(r["fnarConsumerName"]));
             Assert.NotNull(added);
             grid.CurrentRowIndex = members.Rows.IndexOf(added);
-            Enter(list, "btnEdit", "会员列表新增乙", null, null);
+            Execute("UPDATE VipConsumer SET fdtmDate = '2026-11-01', fdtmApplyTime = '2026-11-01' WHERE fnarConsumerName = N'会员列表新增甲'");
+            Assert.Equal(card, Enter(list, "btnEdit", "会员列表新增乙", null, null));
             list.Close();
+            Assert.Equal(new DateTime(2026, 11, 1), Scalar("SELECT fdtmDate FROM VipConsumer WHERE fnarConsumerName = N'会员列表新增乙' AND fdtmApplyTime = '2026-11-01'"));
             Assert.Equal("13912345678", Convert.ToString(Scalar("SELECT fnarMobilePhone FROM VipConsumer WHERE fnarConsumerName = N'会员列表新增乙'")));
             Assert.Null(Scalar("SELECT fchrVipConsumerID FROM VipConsumer WHERE fnarConsumerName = N'会员列表新增甲'"));
         }
 
-        /// <summary>Clicks the list's button and, in the member entry it opens, types the name (and the mobile and card) and finishes.</summary>
-        private static void Enter(frmList list, string button, string name, string mobile, string card)
+        /// <summary>
+        /// Clicks the list's button and, in the member entry it opens, types the name (and the mobile and card) and
+        /// finishes; returns the card the entry showed when it opened.
+        /// </summary>
+        private static string Enter(frmList list, string button, string name, string mobile, string card)
         {
             bool entered = false;
+            string shown = null;
             Timer timer = new Timer();
             timer.Interval = 50;
             timer.Tick += delegate
@@ -100,6 +107,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
                         return;
                     }
                     entered = true;
+                    shown = ((RefControl)HandleEventHelper.FindControl("fchrVipCode", detail)).TextBox.Text;
                     ((IValueControl)HandleEventHelper.FindControl("fnarConsumerName", detail)).ControlValue = name;
                     if (mobile != null)
                     {
@@ -125,6 +133,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
             ((Button)HandleEventHelper.FindControl(button, list)).PerformClick();
             timer.Stop();
             Assert.True(entered);
+            return shown;
         }
 
         /// <summary>The member entry that 新增 opens closes with its 退出, which hands the list back.</summary>

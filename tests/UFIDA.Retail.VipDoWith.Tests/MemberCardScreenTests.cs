@@ -56,11 +56,18 @@ namespace UFIDA.Retail.VipDoWith.Tests
         }
 
         /// <summary>
-        /// Enters the card and presses finish, answering a question box with answer; returns its text.
+        /// Enters a name and the card and presses finish, answering a question box with answer; returns its text.
         /// </summary>
         private string Finish(DialogResult answer)
         {
             ((RefControl)HandleEventHelper.FindControl("fchrVipCode", detail)).ControlValue = card;
+            return Press(DetailCommand.Finish, answer);
+        }
+
+        /// <summary>Presses the entry's button, answering a message box with answer; returns its text.</summary>
+        private string Press(DetailCommand button, DialogResult answer)
+        {
+            ((IValueControl)HandleEventHelper.FindControl("fnarConsumerName", detail)).ControlValue = "张三";
             CommandButton command = (CommandButton)HandleEventHelper.FindControl("cmdVipCode", detail);
             string asked = null;
             Timer timer = new Timer();
@@ -76,7 +83,7 @@ namespace UFIDA.Retail.VipDoWith.Tests
                 }
             };
             timer.Start();
-            ((Button)command.GetButton(DetailCommand.Finish)).PerformClick();
+            ((Button)command.GetButton(button)).PerformClick();
             timer.Stop();
             return asked;
         }
@@ -94,6 +101,19 @@ namespace UFIDA.Retail.VipDoWith.Tests
             Assert.False(CardInUse());
             Assert.NotNull(Finish(DialogResult.Yes));
             Assert.True(CardInUse());
+        }
+
+        /// <summary>
+        /// A member with no card is refused with the required-field message, as the head office needs the card's
+        /// class; 退出 closes the entry.
+        /// </summary>
+        [Fact]
+        public void AMemberWithoutACardIsRefusedAndTheEntryClosesWithItsExit()
+        {
+            Assert.Equal("会员卡号不能为空！", Press(DetailCommand.Finish, DialogResult.OK));
+            Assert.Null(StoreDatabase.Scalar("SELECT fchrVipConsumerID FROM VipConsumer WHERE fnarConsumerName = N'张三'"));
+            Press(DetailCommand.Exit, DialogResult.OK);
+            Assert.False(detail.Visible);
         }
     }
 }

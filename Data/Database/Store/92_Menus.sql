@@ -35,5 +35,6 @@ VALUES (N'档案_VIP客户管理_R', 'fchrVipConsumerID', 'fchrVipConsumerID', 0
        (N'档案_VIP客户管理_R', 'fnarSex', 'fnarSex', 0, '=', '''', '''', 4),
        (N'档案_VIP客户管理_R', 'fnarMobilePhone', 'fnarmobilephone', 0, '=', '''', '''', 5),
        (N'档案_VIP客户管理_R', 'fdtmBirthday', 'fdtmBirthday', 0, '=', '''', '''', 6),
-       (N'档案_VIP客户管理_R', 'fdtmDate', 'fdtmDate', 0, '=', '''', '''', 7)
+       (N'档案_VIP客户管理_R', 'fdtmDate', 'fdtmDate', 0, '=', '''', '''', 7),
+       (N'档案_VIP客户管理_R', 'fchrVipCards', 'fchrVipCards', 0, '=', '''', '''', 8)
 GO
