@@ -200,6 +200,27 @@ namespace UFIDA.Retail.InputData.Tests
             File.Delete(file);
         }
 
+        /// <summary>
+        /// A new in voucher with a memo is cleared once saved (its key control, the template's PrimaryControl, is
+        /// empty), so 保存 again saves no second voucher and adds no stock twice.
+        /// </summary>
+        [Fact]
+        public void AnInVoucherWithAMemoSavedTwiceIsSavedOnce()
+        {
+            using (Screen screen = new Screen("单据_其他入库单"))
+            {
+                screen.Find<ExTextBox>("fchrMemo").ControlValue = memo;
+                AddLine(screen, new object[] { "fchrItemID", item, "fchrItemCode", itemCode, "fchrItemName", "盘点测试商品", "flotQuantity", 3m, "flotQuotePrice", 2m });
+                screen.Click("btnSave");
+                screen.Click("btnSave");
+
+                Assert.Equal(1, Store.Query("SELECT 1 FROM InOutVouch WHERE fchrMemo = @p0", memo).Rows.Count);
+                Assert.Equal(13.0, Stock());
+                Assert.Equal(0, screen.Detail.Rows.Count);
+                Assert.Equal("单据没有明细，不能保存！", screen.Messages[screen.Messages.Count - 1]);
+            }
+        }
+
         [Fact]
         public void AStockOutVoucherWithoutATypeOrAQuantityIsRefusedAndNothingIsSaved()
         {
