@@ -48,7 +48,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
         [Fact]
         public void AMemberIsAddedAndChangedFromTheList()
         {
-            SysPara.AddSysPara("StoreId", "S0000000-0000-0000-0000-000000000001");
+            SysPara.AddSysPara("StoreId", "50000000-0000-0000-0000-000000000001");
             SysPara.AddSysPara("WebServerAddress", "127.0.0.1");
             SysPara.AddSysPara("WebServerPort", "8080");
             SysPara.AddSysPara("EnableProxy", false);

@@ -15,7 +15,7 @@ namespace UFIDA.Retail.HeadOffice.Tests
         public OnlinePayTests()
         {
             System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(typeof(HeadOffice).TypeHandle);
-            SysPara.AddSysPara("StoreId", "S0000000-0000-0000-0000-000000000001");
+            SysPara.AddSysPara("StoreId", "50000000-0000-0000-0000-000000000001");
             SysPara.AddSysPara("AccountId", "A0000000-0000-0000-0000-000000000001");
         }
 

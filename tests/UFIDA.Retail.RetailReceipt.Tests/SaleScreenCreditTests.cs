@@ -35,9 +35,19 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(0, Query("SELECT 1 FROM RetailVouchDetail WHERE fchrItemID = @p0", item).Rows.Count);
         }
 
-        /// <summary>The member (her credit customer C001) found by her card, the item scanned, 赊销, then F2 and the payment
-        /// screen confirmed as it opens; returns the messages shown.</summary>
-        private string CreditSale(string barcode)
+        /// <summary>With no member, 赊销 (Ctrl+M) picks the credit customer in its list; its credit is checked all the same.</summary>
+        [Fact]
+        public void ACreditSaleToAPickedCustomerPastItsCreditIsRefused()
+        {
+            string item = AddItem("6939000003725", "T037C", "赊销商品", 600);
+            AddStock(item, 10);
+            Assert.Contains("信用额度不足", CreditSale("6939000003725", true));
+            Assert.Equal(0, Query("SELECT 1 FROM RetailVouchDetail WHERE fchrItemID = @p0", item).Rows.Count);
+        }
+
+        /// <summary>The member (her credit customer C001) found by her card, or with none the customer picked with 赊销,
+        /// the item scanned, 赊销, then F2 and the payment screen confirmed as it opens; returns the messages shown.</summary>
+        private string CreditSale(string barcode, bool picked = false)
         {
             string member = Guid.NewGuid().ToString();
             string card = "V" + Guid.NewGuid().ToString("N").Substring(0, 10);
@@ -51,7 +61,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Execute("INSERT INTO VIPCardClass (fchrVIPCardClassID, fchrVIPCardClassName, fchrVIPCardTypeID, fchrAddPointRuleID) VALUES (@p0, N'金卡', @p0, @p0)", member);
             Execute("INSERT INTO VipConsumer (fchrVipConsumerID, fnarConsumerName, fchrVIPCardClassID, fchrVipCards, fchrOCTID) VALUES (@p0, N'赊销会员', @p0, @p1, @p0)", member, card);
             Execute("INSERT INTO VipCodeCollate (fchrVipCode, fchrVipConsumerID, fnarConsumerName, fchrVIPCardClassID, fbitUse) VALUES (@p1, @p0, N'赊销会员', @p0, 1)", member, card);
-            Execute("INSERT INTO OweCustomer (fchrOweCustID, fchrOCTID, fchrOweCust, fchrOweCustName, fbitControl) VALUES (@p0, @p0, 'C001', N'东方贸易公司', 1)", member);
+            Execute("INSERT INTO OweCustomer (fchrOweCustID, fchrOCTID, fchrOweCust, fchrOweCustName, fbitControl) VALUES (@p0, @p1, 'C001', N'东方贸易公司', 1)", member, picked ? card : member);
             SysPara.AddSysPara("IsOweSale", "1");
             SysPara.AddSysPara("IsCreditManage", "1");
             try
@@ -59,7 +69,17 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 OpenScreen();
                 using (Dialogs dialogs = new Dialogs())
                 {
-                    FindMember(card);
+                    if (!picked)
+                    {
+                        FindMember(card);
+                    }
+                    dialogs.On("frmSelect", delegate(Form form)
+                    {
+                        TextBox filter = Dialogs.Field<TextBox>(form, "txtFilter");
+                        filter.Text = "C001";
+                        Dialogs.Key(filter, Keys.Enter);
+                        Dialogs.Field<Button>(form, "btnOK").PerformClick();
+                    });
                     Scan(barcode);
                     PressKey(Keys.Control | Keys.M);
                     Assert.Equal("C001", screen.ModelRetailVouch.oweCustomer.OCTCode);

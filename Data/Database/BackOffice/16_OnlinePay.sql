@@ -57,10 +57,10 @@ CREATE TABLE aa_terminalinfo_ofshouqianba (
 GO
 INSERT INTO AlipaySet (fchrId, fchrAccountID, fchrAppID, fchrPID, fchrAlipayOpenKey, fchrCustmEcryKey, fchrCustmOpenKey, fintSignType, seller_id)
 VALUES ('P0000000-0000-0000-0000-000000000001', 'A0000000-0000-0000-0000-000000000001', '2000000000000001', '2088000000000001', 'gateway-public-key', 'merchant-private-key', 'merchant-public-key', 1, '2088000000000001')
-INSERT INTO AlipayApply (fchrId, fchrStoreDefineID) VALUES ('P0000000-0000-0000-0000-000000000001', 'S0000000-0000-0000-0000-000000000001')
+INSERT INTO AlipayApply (fchrId, fchrStoreDefineID) VALUES ('P0000000-0000-0000-0000-000000000001', '50000000-0000-0000-0000-000000000001')
 INSERT INTO WechatSet (fchrId, fchrAccountID, fchrWechatCode, fchrKey, fchrEcryKey, fchrBusinesCode, fchrCertificate, fintClass, sub_appid, sub_mch_id, fchrCertificateKey)
 VALUES ('P0000000-0000-0000-0000-000000000002', 'A0000000-0000-0000-0000-000000000001', 'wx0000000000000001', '0123456789abcdef0123456789abcdef',
     'IqQ7d6LO/aCR0/getASpDDV2b5mHs5BJz5F3NimRFH+TmrOUzXRdkQ==', '1000000001', '', 1, '', '', '')
-INSERT INTO WechatSetApply (fchrId, fchrStoreDefineID) VALUES ('P0000000-0000-0000-0000-000000000002', 'S0000000-0000-0000-0000-000000000001')
-INSERT INTO aa_shouqianbasetting_master (fchrid, iStoreID, cActivationCode) VALUES ('P0000000-0000-0000-0000-000000000003', 'S0000000-0000-0000-0000-000000000001', '00000001')
+INSERT INTO WechatSetApply (fchrId, fchrStoreDefineID) VALUES ('P0000000-0000-0000-0000-000000000002', '50000000-0000-0000-0000-000000000001')
+INSERT INTO aa_shouqianbasetting_master (fchrid, iStoreID, cActivationCode) VALUES ('P0000000-0000-0000-0000-000000000003', '50000000-0000-0000-0000-000000000001', '00000001')
 GO

@@ -314,7 +314,7 @@ INSERT INTO Department (fchrDepartmentID, fchrDepartment, fchrDepartmentName) VA
 INSERT INTO Warehouse (fchrWarehouseID, fchrWhCode, fchrWhName) VALUES ('W0000000-0000-0000-0000-000000000001', '01', N'门店仓库')
 INSERT INTO StoreDefine (fchrStoreDefineID, fchrAccountID, fchrAccountCode, fchrAccountName, fchrStoreCode, fchrStoreName, fchrStoreType,
     fchrDepartmentID, fchrWarehouseID, flotDiscountRate, flotDiscountRateHighLimit, flotDiscount, fchrUseDiscount, fintIntervalTime, fchrIpAddress)
-VALUES ('S0000000-0000-0000-0000-000000000001', 'A0000000-0000-0000-0000-000000000001', '001', N'零售账套', '0001', N'门店', N'直营店',
+VALUES ('50000000-0000-0000-0000-000000000001', 'A0000000-0000-0000-0000-000000000001', '001', N'零售账套', '0001', N'门店', N'直营店',
     'D0000000-0000-0000-0000-000000000001', 'W0000000-0000-0000-0000-000000000001', 0, 100, 0, 'true', 0, '127.0.0.1')
 GO
 INSERT INTO Squad (fchrSquadID, fchrSquadCode, fchrSquadName, fdtmBeginTime, fdtmEndTime) VALUES ('Q0000000-0000-0000-0000-000000000001', '01', N'早班', '00:00', '11:59')

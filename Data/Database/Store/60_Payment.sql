@@ -232,7 +232,9 @@ IF NOT EXISTS (SELECT 1 FROM ReferSets WHERE fchrReferName = 'Ref_OweCustomer')
 INSERT INTO ReferSets (fchrReferName, fchrFieldName, fchrDescription, fbitFilter, fchrOperator, fchrLMark, fchrRMark, fintOrder)
 VALUES ('Ref_OweCustomer', 'fchrOweCustID', 'fchrOweCustID', 0, '=', '''', '''', 1),
        ('Ref_OweCustomer', 'fchrOweCust', 'fchrOweCust', 1, 'LIKE', '''', '''', 2),
-       ('Ref_OweCustomer', 'fchrOweCustName', 'fchrOweCustName', 1, 'LIKE', '''', '''', 3)
+       ('Ref_OweCustomer', 'fchrOweCustName', 'fchrOweCustName', 1, 'LIKE', '''', '''', 3),
+       ('Ref_OweCustomer', 'fbitControl', N'是否控制信用额度', 0, '=', '', '', 4),
+       ('Ref_OweCustomer', 'fchrOCTID', N'赊销客户行ID', 0, '=', '''', '''', 5)
 GO
 -- Whether gift-token items of a payment are known here: with an item, how many items of that ID there
 -- are; without one, how many gift-token lines of the payment name an item that does not exist.
