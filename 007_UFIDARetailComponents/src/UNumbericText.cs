@@ -304,6 +304,8 @@ namespace UFIDA.Retail.Components
                     lblCaption.Width = Convert.ToInt32(g.MeasureString(ControlResizer.U_ReferString, lblCaption.Font).Width);
                 }
                 Size capSize = g.MeasureString(Caption, lblCaption.Font).ToSize();
+                // A caption lower than its text's line draws nothing under Mono: it is that high.
+                lblCaption.Height = capSize.Height;
                 // A zero-width caption hides the label, and the box then takes the whole width
                 // from x 0.
                 if (lblCaption.Width == 0)

@@ -213,14 +213,14 @@ namespace UFIDA.Retail.RetailReceipt {
 			// 
 			ucRetailInfo.BackColor = System.Drawing.Color.Transparent;
 			ucRetailInfo.Cursor = System.Windows.Forms.Cursors.Default;
-			ucRetailInfo.DarkColor = System.Drawing.Color.White;
+			ucRetailInfo.DarkColor = System.Drawing.Color.FromArgb(((int) (((byte) (87)))), ((int) (((byte) (86)))), ((int) (((byte) (86)))));
 			ucRetailInfo.DiscountMoney = 0.0D;
 			ucRetailInfo.Dock = System.Windows.Forms.DockStyle.Fill;
 			ucRetailInfo.Font = new System.Drawing.Font("宋体", 9F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, ((byte) (134)));
 			ucRetailInfo.ForeColor = System.Drawing.Color.FromArgb(((int) (((byte) (254)))), ((int) (((byte) (151)))), ((int) (((byte) (17)))));
 			ucRetailInfo.FormateForMoney = "#0.00";
 			ucRetailInfo.FormateForQuantity = "#0.00";
-			ucRetailInfo.LightColor = System.Drawing.Color.White;
+			ucRetailInfo.LightColor = System.Drawing.Color.Black;
 			ucRetailInfo.Location = new System.Drawing.Point(0, 0);
 			ucRetailInfo.Margin = new System.Windows.Forms.Padding(0);
 			ucRetailInfo.Money = 0.0D;

@@ -99,6 +99,8 @@ namespace UFIDA.Retail.RetailReceipt
                 Graphics g = this.CreateGraphics();
                 Size size = g.MeasureString(this.labText.Text, this.labText.Font).ToSize();
                 this.labValue.Width = this.Width - size.Width - 1;
+                // A value label lower than its text's line draws nothing under Mono.
+                this.Height = System.Math.Max(this.Height, size.Height);
                 this.labValue.Height = this.Height;
                 this.labValue.Left = this.labText.Right + 2;
                 this.labValue.Top = this.labText.Top;

@@ -100,6 +100,21 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         }
 
         /// <summary>
+        /// The totals box lies on the white of its panel: the names of its four rows and the 合计 and 优惠 amounts are
+        /// drawn in other colours, so the cashier reads all four rows.
+        /// </summary>
+        [Fact]
+        public void TheTotalsBoxShowsItsFourRowsOnItsPanel()
+        {
+            OpenScreen();
+            UControlShowTextNew totals = (UControlShowTextNew)screen.Controls.Find("ucRetailInfo", true)[0];
+            foreach (string label in new[] { "labQuantityName", "labMoneyName", "label1", "labTotalMoney", "label2", "labDiscountMoney" })
+            {
+                Assert.NotEqual(totals.Parent.BackColor.ToArgb(), totals.Controls.Find(label, true)[0].ForeColor.ToArgb());
+            }
+        }
+
+        /// <summary>
         /// A weighed item with 1.25 kg on the stand-in scale: the screen, on a page of the main window's tab
         /// control, connects to the scale when its page is shown; the line takes the weight and its amount
         /// (1.25 x 8.00), and the sale is saved so.
