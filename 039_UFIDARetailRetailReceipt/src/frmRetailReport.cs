@@ -167,7 +167,6 @@ namespace UFIDA.Retail.RetailReceipt
             this.numMax.Name = "numMax";
             this.numMax.Size = new System.Drawing.Size(60, 21);
             this.numMax.TabIndex = 12;
-            this.numMax.TextAlign = System.Windows.Forms.HorizontalAlignment.Right;
             this.numMax.ThousandsSeparator = true;
             this.numMax.Value = new decimal(new int[] {
             50,

@@ -65,10 +65,12 @@ namespace UFIDA.Retail.PosPrint.Tests
                 string receipt = prints[0];
                 foreach (string expected in new[] { "示例便利店", "销售小票", "张三", "2024-05-0610:20:30",
                     "可口可乐", "6901939621257", "23.507.00", "薯片", "18.808.80", "数量合计：3", "金额合计：15.80",
-                    "现金15.80", "实收：20.00", "找零：4.20" })
+                    "现金20.00", "实收：15.80", "找零：4.20" })
                 {
                     Assert.Contains(expected, receipt);
                 }
+                // The change shows once, as 找零, not again as a negative cash line.
+                Assert.DoesNotContain("-4.20", receipt);
             }
         }
 

@@ -32,7 +32,8 @@ namespace UFIDA.Retail.PosPrint.Tests
         }
 
         /// <summary>
-        /// 可口可乐 2 × 3.50 and 薯片 1 × 8.80 (15.80), paid in cash: 20.00 tendered, 4.20 change.
+        /// 可口可乐 2 × 3.50 and 薯片 1 × 8.80 (15.80), paid in cash: 20.00 tendered, 4.20 change, saved as the
+        /// payment screen saves it (GatheringDataHelper): the change is a second, negative cash line.
         /// </summary>
         public StoreSale()
         {
@@ -44,9 +45,11 @@ namespace UFIDA.Retail.PosPrint.Tests
             Execute(ConnectionString, "INSERT INTO RetailVouchDetail (fchrRetailVouchDetailID, fchrRetailVouchID, fchrItemID, flotQuantity, flotPrice, flotMoney) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
                 Guid.NewGuid().ToString(), Id, itemIds[1], 1.0, 8.8, 8.8);
             Execute(ConnectionString, "INSERT INTO SettleStyle (fchrSettleID, fchrSettleCode, fchrSettleName) VALUES (@p0, @p1, @p2)", settleId, "01", "现金");
-            Execute(ConnectionString, "INSERT INTO GatheringVouch (fchrGatheringVouchID, fchrRetailVouchID, flotGatheringMoney, flotChangeMoney) VALUES (@p0, @p1, @p2, @p3)", gatheringId, Id, 20.0, 4.2);
+            Execute(ConnectionString, "INSERT INTO GatheringVouch (fchrGatheringVouchID, fchrRetailVouchID, flotGatheringMoney, flotChangeMoney) VALUES (@p0, @p1, @p2, @p3)", gatheringId, Id, 15.8, 4.2);
             Execute(ConnectionString, "INSERT INTO GatheringVouchDetail (fchrGatheringVouchDetailID, fchrGatheringVouchID, fchrSettleID, flotMoney, ftinOrder) VALUES (@p0, @p1, @p2, @p3, @p4)",
-                Guid.NewGuid().ToString(), gatheringId, settleId, 15.8, 1);
+                Guid.NewGuid().ToString(), gatheringId, settleId, 20.0, 1);
+            Execute(ConnectionString, "INSERT INTO GatheringVouchDetail (fchrGatheringVouchDetailID, fchrGatheringVouchID, fchrSettleID, flotMoney) VALUES (@p0, @p1, @p2, @p3)",
+                Guid.NewGuid().ToString(), gatheringId, settleId, -4.2);
         }
 
         public void Dispose()

@@ -713,6 +713,41 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(9.0, Convert.ToDouble(report.Rows[0]["flotMoney"]), 2);
         }
 
+        /// <summary>
+        /// The day-end close dialog shows its stored batch size between its labels ("按 40 条记录汇总"), and the
+        /// number is drawn on the screen, left of the spinner's buttons.
+        /// </summary>
+        [Fact]
+        public void TheDayEndCloseShowsItsStoredBatchSize()
+        {
+            closeSettings = Query("SELECT fchrID, fchrValue FROM BaseParameterData");
+            reportsBefore = Query("SELECT fchrRetailReportID FROM RetailReport").Rows.Cast<DataRow>().Select(r => Convert.ToString(r[0])).ToList();
+            Execute("UPDATE BaseParameterData SET fchrValue = '40' WHERE fchrID = 'BBC52D43-71EE-493F-BA8D-3D0E8DDB3603'");
+            string shown = null;
+            int dark = 0;
+            using (Form close = OpenFromMenu("0103"))
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("frmRetailReport", delegate(Form form)
+                {
+                    NumericUpDown count = Dialogs.Field<NumericUpDown>(form, "numMax");
+                    shown = Dialogs.Field<Label>(form, "label1").Text + count.Text + Dialogs.Field<Label>(form, "label2").Text;
+                    count.Refresh();
+                    System.Drawing.Rectangle box = count.RectangleToScreen(new System.Drawing.Rectangle(0, 0, count.Width - 20, count.Height));
+                    using (System.Drawing.Bitmap shot = new System.Drawing.Bitmap(box.Width, box.Height))
+                    using (System.Drawing.Graphics graphics = System.Drawing.Graphics.FromImage(shot))
+                    {
+                        graphics.CopyFromScreen(box.Location, System.Drawing.Point.Empty, box.Size);
+                        dark = Enumerable.Range(0, box.Width * box.Height).Count(i => shot.GetPixel(i % box.Width, i / box.Width).GetBrightness() < 0.4f);
+                    }
+                    form.Close();
+                });
+                close.ShowDialog(mainWindow);
+            }
+            Assert.Equal("按40条记录汇总", shown);
+            Assert.True(dark > 0);
+        }
+
         private void OpenScreen()
         {
             screen = (FormRetail)OpenFromMenu("0101");
