@@ -1605,6 +1605,7 @@ namespace UFIDA.Retail.ControlPanel
             //textBox的text变化了，水印显示和text的长度的一次性无显示问题
             foreach (RowBaseUserControl row in GetWatermarkRows())
             {
+                row.SetFont(LanguageTypeExtend.GetFont(language));
                 if (string.IsNullOrEmpty(row.GetText()))
                 {
                     row.SetText("1");

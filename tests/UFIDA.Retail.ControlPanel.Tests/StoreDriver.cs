@@ -212,6 +212,9 @@ namespace UFIDA.Retail.ControlPanel.Tests
             if (loginStep == 0)
             {
                 Note("login button " + ((Control)Field(loginPage, "LoginButton")).Text.Trim());
+                // An empty row shows its hint, drawn in the font the row was given for it.
+                TextBox hinted = TextBoxOf(Field(loginPage, "RowOperator"));
+                Note("operator hint " + Field(hinted, "watermarkContent") + (Field(hinted, "watermarkFont") == null ? " without a font" : ""));
             }
             string[] attempt = tries[loginStep++];
             // The operator is picked (its row is not typed into); Tab goes on to the password row,

@@ -367,6 +367,32 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(-6.6, Convert.ToDouble(screen.ItemData.Rows[0]["flotMoney"]), 2);
         }
 
+        /// <summary>
+        /// The return dialog's 取消 drops what was typed in it: the scanned item stays the one piece
+        /// returned at its price that the scan put in, as the quantity prompt of a sale leaves its line.
+        /// </summary>
+        [Fact]
+        public void TheReturnDialogsCancelLeavesTheScannedLineAsItWas()
+        {
+            SysPara.AddSysPara("fbitReturnMustRefer", 0);
+            AddStock(AddItem("6939000000240", "T007Q", "测试商品午", 4.4), 10);
+            OpenScreen();
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("frmReimbursement", delegate(Form form)
+                {
+                    Dialogs.InnerBox(Dialogs.Field<UNumbericText>(form, "txtQuantity")).Text = "-3";
+                    Dialogs.Field<UButton>(form, "btnCancel").PerformClick();
+                });
+                dialogs.On("FormSelectReturnType", delegate(Form form) { Dialogs.Field<UButton>(form, "btnMustRefer").PerformClick(); });
+                PressKey(Keys.F5);
+                Scan("6939000000240");
+                Dialogs.Pump(300);
+            }
+            Assert.Equal(-1d, Convert.ToDouble(screen.ItemData.Rows[0]["flotQuantity"]), 2);
+            Assert.Equal(-4.4, Convert.ToDouble(screen.ItemData.Rows[0]["flotMoney"]), 2);
+        }
+
         /// <summary>Return on an emptied amount of the payment grid moves on (a 0 is meant for it), with no error.</summary>
         [Fact]
         public void ReturnOnAnEmptyAmountInThePaymentScreenGoesOn()
