@@ -294,7 +294,8 @@ namespace UFIDA.Retail.Components
                 bool flag = false;
                 if (formName == "frmList")
                 {
-                    objCurRow = detailTable1.Rows[GetRowCount(detailTable1) - 1];
+                    // An empty list has no last row: the entered values start from a blank row.
+                    objCurRow = GetRowCount(detailTable1) > 0 ? detailTable1.Rows[GetRowCount(detailTable1) - 1] : detailTable1.NewRow();
                 }
                 else
                 {

@@ -76,6 +76,19 @@ namespace UFIDA.Retail.ControlPanel.Tests
             Assert.Null(Scalar("SELECT fchrVipConsumerID FROM VipConsumer WHERE fnarConsumerName = N'会员列表新增甲'"));
         }
 
+        /// <summary>A new store's first member: 新增 in the empty list adds her, and the list shows her.</summary>
+        [Fact]
+        public void TheFirstMemberIsAddedToAnEmptyList()
+        {
+            Execute("DELETE FROM VipConsumer");
+            frmList list = new frmList(host, "档案_VIP客户管理_R");
+            list.Show();
+            Enter(list, "btnAdd", "会员列表新增丙", null, null);
+            DataTable members = ((DataSet)((ExPageGrid)list.init.ListGrid).DataGrid.DataSource).Tables[ApplicationConstraints.DetailTableName];
+            list.Close();
+            Assert.Equal("会员列表新增丙", Assert.Single(members.Select())["fnarConsumerName"]);
+        }
+
         /// <summary>
         /// Clicks the list's button and, in the member entry it opens, types the name (and the mobile and card) and
         /// finishes; returns the card the entry showed when it opened.
