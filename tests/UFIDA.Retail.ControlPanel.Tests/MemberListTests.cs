@@ -177,6 +177,37 @@ namespace UFIDA.Retail.ControlPanel.Tests
             Assert.Equal(1, exits);
         }
 
+        /// <summary>修改's 下一条 and 上一条 move the member entry to the list's next and previous member.</summary>
+        [Fact]
+        public void TheMemberEntryMovesToTheNextAndPreviousMember()
+        {
+            Execute("INSERT INTO VipConsumer (fchrVipConsumerID, fnarConsumerName) VALUES (NEWID(), N'会员列表新增丁')");
+            frmList list = new frmList(host, "档案_VIP客户管理_R");
+            list.Show();
+            ExUltraGrid grid = ((ExPageGrid)list.init.ListGrid).DataGrid;
+            grid.CurrentRowIndex = 0;
+            DataTable members = ((DataSet)grid.DataSource).Tables[ApplicationConstraints.DetailTableName];
+            string[] shown = new string[3];
+            int step = 0;
+            Timer timer = new Timer();
+            timer.Interval = 50;
+            timer.Tick += delegate
+            {
+                frmDetail detail = Application.OpenForms.OfType<frmDetail>().FirstOrDefault(f => f.Visible);
+                if (detail == null) return;
+                if (step > 2) { detail.DialogResult = DialogResult.Cancel; return; }
+                shown[step] = Convert.ToString(((IValueControl)HandleEventHelper.FindControl("fnarConsumerName", detail)).ControlValue);
+                CommandButton command = (CommandButton)HandleEventHelper.FindControl("cmdVipConsumer", detail);
+                DetailCommand next = ++step == 1 ? DetailCommand.Next : step == 2 ? DetailCommand.Previous : DetailCommand.Exit;
+                detail.BeginInvoke((MethodInvoker)delegate { ((Button)command.GetButton(next)).PerformClick(); });
+            };
+            timer.Start();
+            ((Button)HandleEventHelper.FindControl("btnEdit", list)).PerformClick();
+            timer.Stop();
+            list.Close();
+            Assert.Equal(new[] { members.Rows[0]["fnarConsumerName"], members.Rows[1]["fnarConsumerName"], members.Rows[0]["fnarConsumerName"] }, shown);
+        }
+
         private static object Scalar(string sql)
         {
             using (SqlConnection connection = new SqlConnection(ConnectionString))
