@@ -1592,6 +1592,8 @@ namespace UFIDA.Retail.ControlPanel
 
             CopyRight.Text = ProductInformation.Copyright;
             CopyRight.Font = new Font("微软雅黑", 9);
+            // A label lower than its text's line draws nothing under Mono: it is that high.
+            CopyRight.Height = TextRenderer.MeasureText(CopyRight.Text, CopyRight.Font).Height;
 
             //变换行水印
             string watermarkContextSquad = UFIDA_Retail_ControlPanel.RES_STR_CONTROL_frmLogin_refSquad_ToolTips;

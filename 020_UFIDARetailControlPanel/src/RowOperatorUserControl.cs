@@ -61,6 +61,8 @@ namespace UFIDA.Retail.ControlPanel {
       // Each call adds another handler. Loading the row twice would toggle the box twice per click
       // and leave it unchanged.
       RowCheck.MouseClick += new MouseEventHandler(RowCheck_MouseClick);
+      // The tick box's art is a blank placeholder of 1 pixel: its text ticks it as well.
+      RowRememberMeTextBox.MouseClick += new MouseEventHandler(RowCheck_MouseClick);
     }
 
     private void RowCheck_MouseClick(object sender, MouseEventArgs e) {
@@ -89,6 +91,13 @@ namespace UFIDA.Retail.ControlPanel {
 
     public void LoadLanguage() {
       RowRememberMeTextBox.Text = UFIDA_Retail_ControlPanel.RES_STR_CONTROL_frmLogin_chkRememberMe_Text;
+      // Where the font scales the designer layout (under Mono), the row's size set back leaves the
+      // anchored text 0 px wide. The text takes its measured size and ends where the designer ends
+      // it (39 px from the row's right); the tick box and the name field stand left of it.
+      RowRememberMeTextBox.Size = TextRenderer.MeasureText(RowRememberMeTextBox.Text, RowRememberMeTextBox.Font);
+      RowRememberMeTextBox.Location = new Point(Width - 39 - RowRememberMeTextBox.Width, (Height - RowRememberMeTextBox.Height) / 2);
+      RowCheck.Location = new Point(RowRememberMeTextBox.Left - 24, (Height - RowCheck.Height) / 2);
+      SetRowNameWidth(RowCheck.Location.X - 12 - RowName.Location.X);
     }
 
     public bool Modified {

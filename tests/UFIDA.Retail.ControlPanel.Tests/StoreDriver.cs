@@ -17,7 +17,8 @@ namespace UFIDA.Retail.ControlPanel.Tests
     /// with an unknown name and no password, then with SYSTEM and the empty password, which asks
     /// for a new one, then with the new one; the main window's menu is read, a screen opened from
     /// it (each of the given screens in turn, "Esc" pressing the open screen's exit key; a screen that
-    /// comes up as a window of its own is noted and closed), and the window closed.
+    /// comes up as a window of its own is noted and closed), and the window closed. Asked to, it clicks
+    /// the login's remember text (记住操作员和密码) before the first try.
     /// </summary>
     public class StoreDriver : MarshalByRefObject
     {
@@ -26,6 +27,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
         private readonly StringBuilder log = new StringBuilder();
         private readonly List<string> menu = new List<string>();
         private string[] screens;
+        private bool remember;
         private int loginStep;
         private bool mainWindowDone;
         private volatile bool stopped;
@@ -46,7 +48,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
             get { lock (log) { return menu.ToArray(); } }
         }
 
-        public static StoreDriver Run(string[] screenTitles, TimeSpan timeout)
+        public static StoreDriver Run(string[] screenTitles, TimeSpan timeout, bool remember = false)
         {
             string bin = AppDomain.CurrentDomain.BaseDirectory;
             AppDomainSetup setup = new AppDomainSetup();
@@ -54,7 +56,7 @@ namespace UFIDA.Retail.ControlPanel.Tests
             setup.ConfigurationFile = Path.Combine(bin, "UFIDA.Retail.ControlPanel.exe.config");
             AppDomain domain = AppDomain.CreateDomain("store program", null, setup);
             StoreDriver driver = (StoreDriver)domain.CreateInstanceFromAndUnwrap(typeof(StoreDriver).Assembly.Location, typeof(StoreDriver).FullName);
-            driver.Start(screenTitles);
+            driver.Start(screenTitles, remember);
 
             Thread program = new Thread(() =>
             {
@@ -79,9 +81,10 @@ namespace UFIDA.Retail.ControlPanel.Tests
             return driver;
         }
 
-        public void Start(string[] screenTitles)
+        public void Start(string[] screenTitles, bool rememberOperator)
         {
             screens = screenTitles;
+            remember = rememberOperator;
             Thread watcher = new Thread(Watch);
             watcher.IsBackground = true;
             watcher.Start();
@@ -215,6 +218,13 @@ namespace UFIDA.Retail.ControlPanel.Tests
                 // An empty row shows its hint, drawn in the font the row was given for it.
                 TextBox hinted = TextBoxOf(Field(loginPage, "RowOperator"));
                 Note("operator hint " + Field(hinted, "watermarkContent") + (Field(hinted, "watermarkFont") == null ? " without a font" : ""));
+                if (remember)
+                {
+                    // The operator as the start left it; a click on the remember text ticks or unticks its box.
+                    TextBox box = (TextBox)Field(Field(loginPage, "RowOperator"), "RowRememberMeTextBox");
+                    Note("operator row " + hinted.Text + ", remember " + (box.Width > 0 ? box.Text : "0 px wide"));
+                    Call(box, "OnMouseClick", new MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0));
+                }
             }
             string[] attempt = tries[loginStep++];
             // The operator is picked (its row is not typed into); Tab goes on to the password row,
