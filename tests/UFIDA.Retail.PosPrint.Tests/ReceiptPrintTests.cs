@@ -1,8 +1,10 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Text;
+using System.Windows.Forms;
 using UFIDA.Retail.Common;
 using UFIDA.Retail.PosPrint.Common;
 using UFIDA.Retail.PosPrint.DataSource;
@@ -22,6 +24,9 @@ namespace UFIDA.Retail.PosPrint.Tests
         {
             SysPara.AddSysPara("UICultureName", "zh-CN");
             SysPara.AddSysPara("PosPrintDesignVersion", "2");
+            SysPara.AddSysPara("DataPath", Path.Combine(Application.StartupPath, "../Data"));
+            SysPara.AddSysPara("SysConn", StoreSale.ConnectionString);
+            SysPara.AddSysPara("MoneyDecimalDigits", 2);
         }
 
         /// <summary>The parameters PrintReceipt.SaleBillPrintV2 and PrintV2 hand over.</summary>
@@ -45,24 +50,30 @@ namespace UFIDA.Retail.PosPrint.Tests
             return parameters;
         }
 
+        /// <summary>Prints a template on the PDF printer as PrintReceipt.PrintV2 hands it over; the PDF's text.</summary>
+        private static string Print(string templateName, string primaryKey, string marker)
+        {
+            DateTime since = Printers.Now();
+            PosPrintArgs args = new PosPrintArgs();
+            args.ConnectionString = StoreSale.ConnectionString;
+            args.PrinterName = Printers.Pdf;
+            args.MultiPrinterNames = "";
+            args.TemplateName = templateName;
+            args.Parameters = SaleParameters(primaryKey);
+
+            global::UFIDA.Retail.RetailPrint.PosPrint.PrintReceipt(args);
+
+            List<string> prints = Printers.WaitForPrints(since, marker, 1);
+            Assert.Single(prints);
+            return prints[0];
+        }
+
         [Fact]
         public void SavedSaleReceiptPrintsOnThePosPrinter()
         {
             using (StoreSale sale = new StoreSale())
             {
-                DateTime since = Printers.Now();
-                PosPrintArgs args = new PosPrintArgs();
-                args.ConnectionString = StoreSale.ConnectionString;
-                args.PrinterName = Printers.Pdf;
-                args.MultiPrinterNames = "";
-                args.TemplateName = "LSDPrintReceipt";
-                args.Parameters = SaleParameters(sale.Id);
-
-                global::UFIDA.Retail.RetailPrint.PosPrint.PrintReceipt(args);
-
-                List<string> prints = Printers.WaitForPrints(since, sale.Code, 1);
-                Assert.Single(prints);
-                string receipt = prints[0];
+                string receipt = Print("LSDPrintReceipt", sale.Id, sale.Code);
                 foreach (string expected in new[] { "示例便利店", "销售小票", "张三", "2024-05-0610:20:30",
                     "可口可乐", "6901939621257", "23.507.00", "薯片", "18.808.80", "数量合计：3", "金额合计：15.80",
                     "现金20.00", "实收：15.80", "找零：4.20" })
@@ -71,6 +82,46 @@ namespace UFIDA.Retail.PosPrint.Tests
                 }
                 // The change shows once, as 找零, not again as a negative cash line.
                 Assert.DoesNotContain("-4.20", receipt);
+            }
+        }
+
+        /// <summary>
+        /// The payment slip of a sale paid in 收款 (LSDPrintPayment, the 'Payment' data source, keyed by the
+        /// payment): the cash taken and the change once.
+        /// </summary>
+        [Fact]
+        public void PaymentSlipShowsTheCashTakenAndTheChangeOnce()
+        {
+            using (StoreSale sale = new StoreSale())
+            {
+                string slip = Print("LSDPrintPayment", sale.GatheringId, sale.Code);
+                foreach (string expected in new[] { "收款小票", "现金20.00", "实收：15.80", "找零：4.20" })
+                {
+                    Assert.Contains(expected, slip);
+                }
+                Assert.DoesNotContain("-4.20", slip);
+            }
+        }
+
+        /// <summary>
+        /// With 小票打印方式 打印控件 (PosPrintDesignVersion 1) the return receipt is LSDBackPrintReceipt.xml read by
+        /// its file name: its SqlSetting tables fill the control's layout (the fixture's voucher stands for the
+        /// return).
+        /// </summary>
+        [Fact]
+        public void PrinterControlReturnReceiptIsLaidOutFromItsSqlSetting()
+        {
+            using (StoreSale sale = new StoreSale())
+            {
+                string error = "";
+                string layout = UFIDA.Retail.Components.PrintReceipt.GetPrintLSReceiptXML(sale.Id, "LSDBackPrintReceipt", ref error);
+
+                Assert.Equal("", error);
+                foreach (string expected in new[] { "退货小票", sale.Code, "可口可乐", "现金", "20.00", "4.20" })
+                {
+                    Assert.Contains(expected, layout);
+                }
+                Assert.DoesNotContain("-4.20", layout);
             }
         }
 

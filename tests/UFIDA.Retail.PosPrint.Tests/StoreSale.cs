@@ -17,7 +17,7 @@ namespace UFIDA.Retail.PosPrint.Tests
 
         public readonly string Id = Guid.NewGuid().ToString();
         public readonly string Code = "LS" + DateTime.Now.ToString("HHmmss") + new Random().Next(1000, 9999);
-        private readonly string gatheringId = Guid.NewGuid().ToString();
+        public readonly string GatheringId = Guid.NewGuid().ToString();
         private readonly string[] itemIds = { Guid.NewGuid().ToString(), Guid.NewGuid().ToString() };
         private readonly string settleId = Guid.NewGuid().ToString();
 
@@ -45,17 +45,17 @@ namespace UFIDA.Retail.PosPrint.Tests
             Execute(ConnectionString, "INSERT INTO RetailVouchDetail (fchrRetailVouchDetailID, fchrRetailVouchID, fchrItemID, flotQuantity, flotPrice, flotMoney) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
                 Guid.NewGuid().ToString(), Id, itemIds[1], 1.0, 8.8, 8.8);
             Execute(ConnectionString, "INSERT INTO SettleStyle (fchrSettleID, fchrSettleCode, fchrSettleName) VALUES (@p0, @p1, @p2)", settleId, "01", "现金");
-            Execute(ConnectionString, "INSERT INTO GatheringVouch (fchrGatheringVouchID, fchrRetailVouchID, flotGatheringMoney, flotChangeMoney) VALUES (@p0, @p1, @p2, @p3)", gatheringId, Id, 15.8, 4.2);
+            Execute(ConnectionString, "INSERT INTO GatheringVouch (fchrGatheringVouchID, fchrRetailVouchID, flotGatheringMoney, flotChangeMoney) VALUES (@p0, @p1, @p2, @p3)", GatheringId, Id, 15.8, 4.2);
             Execute(ConnectionString, "INSERT INTO GatheringVouchDetail (fchrGatheringVouchDetailID, fchrGatheringVouchID, fchrSettleID, flotMoney, ftinOrder) VALUES (@p0, @p1, @p2, @p3, @p4)",
-                Guid.NewGuid().ToString(), gatheringId, settleId, 20.0, 1);
+                Guid.NewGuid().ToString(), GatheringId, settleId, 20.0, 1);
             Execute(ConnectionString, "INSERT INTO GatheringVouchDetail (fchrGatheringVouchDetailID, fchrGatheringVouchID, fchrSettleID, flotMoney) VALUES (@p0, @p1, @p2, @p3)",
-                Guid.NewGuid().ToString(), gatheringId, settleId, -4.2);
+                Guid.NewGuid().ToString(), GatheringId, settleId, -4.2);
         }
 
         public void Dispose()
         {
-            Execute(ConnectionString, "DELETE FROM GatheringVouchDetail WHERE fchrGatheringVouchID = @p0", gatheringId);
-            Execute(ConnectionString, "DELETE FROM GatheringVouch WHERE fchrGatheringVouchID = @p0", gatheringId);
+            Execute(ConnectionString, "DELETE FROM GatheringVouchDetail WHERE fchrGatheringVouchID = @p0", GatheringId);
+            Execute(ConnectionString, "DELETE FROM GatheringVouch WHERE fchrGatheringVouchID = @p0", GatheringId);
             Execute(ConnectionString, "DELETE FROM SettleStyle WHERE fchrSettleID = @p0", settleId);
             Execute(ConnectionString, "DELETE FROM RetailVouchDetail WHERE fchrRetailVouchID = @p0", Id);
             Execute(ConnectionString, "DELETE FROM RetailVouch WHERE fchrRetailVouchID = @p0", Id);

@@ -181,7 +181,8 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             List<string> slips = Printers.WaitForPrints(since, Convert.ToString(back["fchrGathCode"]), 1);
             Assert.Single(slips);
             Assert.Contains("退款小票", slips[0]);
-            Assert.Contains("8.80", slips[0]);
+            // The refund's cash line shows: only a sale's change line is left out of the slip.
+            Assert.Contains("现金-8.80", slips[0]);
         }
 
         /// <summary>
