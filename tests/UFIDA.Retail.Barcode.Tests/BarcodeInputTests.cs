@@ -23,11 +23,12 @@ namespace UFIDA.Retail.Barcode.Tests
         public BarcodeInputTests()
         {
             StoreDatabase.Prepare();
+            // The window first: a constructor that throws leaves no rows behind (Dispose is not called then).
+            document = new frmMain(null, "单据_其他出库单");
             StoreDatabase.Execute("INSERT INTO Item (fchrItemID, fchrItemCode, fchrItemName, fchrBarCode, flotQuotePrice, ftinItemModel) VALUES (@p0, 'T9SCAN', N'矿泉水', '6920000000017', 2, 1)", item);
             // A store's own code for the item (a rule of type 1): only the barcode rules know it.
             StoreDatabase.Execute("INSERT INTO barCodeRule (fchrRuleID, fchrRuleCode, fintType, fintLen, fbitUsed) VALUES (@p0, 'T9SCAN', 1, 13, 1)", rule);
             StoreDatabase.Execute("INSERT INTO BarCodeRuleCollateDetail (fchrCollateDetailID, fchrRuleID, fchrBarCodeNO, fchrItemID) VALUES (@p0, @p1, '2100000000013', @p2)", Guid.NewGuid().ToString(), rule, item);
-            document = new frmMain(null, "单据_其他出库单");
             document.Show();
         }
 
