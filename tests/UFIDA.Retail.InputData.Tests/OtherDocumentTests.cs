@@ -120,6 +120,8 @@ namespace UFIDA.Retail.InputData.Tests
                 screen.Detail.Rows.Add(brand, "B01", "竞品甲", 1234.5m);
 
                 screen.Click("btnSave");
+                // The saved survey leaves the screen, so 保存 again saves no second one.
+                screen.Click("btnSave");
 
                 DataTable saved = Store.Query("SELECT r.fchrRivalBrandResultCode, r.fbitTempSave, d.flotMoney, d.ftinOrder FROM RivalBrandResult r INNER JOIN RivalBrandResultDetail d ON d.fchrRivalBrandResultID = r.fchrRivalBrandResultID WHERE d.fchrRivalBrandID = @p0", brand);
                 Assert.Equal(1, saved.Rows.Count);
@@ -127,7 +129,7 @@ namespace UFIDA.Retail.InputData.Tests
                 Assert.False(Convert.ToBoolean(saved.Rows[0]["fbitTempSave"]));
                 Assert.Equal(1234.5, Convert.ToDouble(saved.Rows[0]["flotMoney"]));
                 Assert.Equal(1, Convert.ToInt32(saved.Rows[0]["ftinOrder"]));
-                Assert.Contains("保存成功！", screen.Messages);
+                Assert.Equal(new[] { "保存成功！", "没有要保存的竞品调查数据！" }, screen.Messages.ToArray());
                 Assert.Equal(0, screen.Detail.Rows.Count);
             }
         }
