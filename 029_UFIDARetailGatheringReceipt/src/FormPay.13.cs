@@ -75,7 +75,7 @@ namespace UFIDA.Retail.GatheringReceipt
             // 600 high.
             if (m_sPayType == "直接收款" && !_isSavingCardMath)
             {
-                this.Size = new Size(this.Width, System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height);//从屏幕顶部到底部
+                this.Bounds = new Rectangle(this.Left, System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Top, this.Width, System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height);//从屏幕顶部到底部
                 //根据结算方式选择按钮数量设置结算panel大小
                 if (SettleLayoutPanel.Controls.Count > 10)
                 {

@@ -484,7 +484,7 @@ namespace UFIDA.Retail.RetailReceipt
 		{
 			get
 			{
-				return "";
+				return this.Text;
 			}
 		}
 		/// <summary>

@@ -800,11 +800,22 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         private string Pay(Keys key, string cash)
         {
             string change = null;
+            string outside = "";
             using (Dialogs dialogs = new Dialogs())
             {
                 dialogs.On("FormPay", delegate(Form form)
                 {
                     FormPay pay = (FormPay)form;
+                    // The screen stands in the screen's working area, with its 取消 and 结算 inside it.
+                    foreach (string name in new string[] { "btnCancel", "btnConfirm" })
+                    {
+                        Control button = Dialogs.Field<Control>(pay, name);
+                        System.Drawing.Rectangle bounds = button.RectangleToScreen(button.ClientRectangle);
+                        if (!Screen.PrimaryScreen.WorkingArea.Contains(bounds) || !pay.Bounds.Contains(bounds))
+                        {
+                            outside += name + " " + bounds + " in " + pay.Bounds + " ";
+                        }
+                    }
                     // No cash given: the amount the screen opens with is confirmed as it stands.
                     if (cash != null)
                     {
@@ -825,6 +836,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 Dialogs.Pump(300);
                 Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
             }
+            Assert.True(outside == "", outside + "outside " + Screen.PrimaryScreen.WorkingArea);
             return change;
         }
 
