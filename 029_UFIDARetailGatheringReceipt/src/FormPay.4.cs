@@ -205,6 +205,13 @@ namespace UFIDA.Retail.GatheringReceipt
             {
                 myGridView.ClearAll();
                 TotalOweMoney = Convert.ToDouble(oSumSaleMoney);
+                // A credit sale asks for what it still owes: its lines less what was collected on it before.
+                if (IsOweSale)
+                {
+                    TotalOweMoney -= Tools.GetDblColumnValue(SqlAccess.ExecuteScalar(SysPara.ConnectionString, CommandType.Text,
+                        "SELECT flotGatheringMoney FROM RetailVouch WITH(NOLOCK) WHERE fchrRetailVouchID=@fchrRetailVouchID",
+                        new UFParameter("@fchrRetailVouchID", DbType.AnsiString, m_sRetailVouchID)));
+                }
                 // The presale state is parsed as an integer from the reference number text.
                 PresellBillState = Tools.GetIntColumnValue(this.refRetailVouch.RefNo);
                 PresellBillPay presell = new PresellBillPay();

@@ -194,17 +194,20 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
 
         /// <summary>
         /// 赊销收款 (FormOWEPay): the credit customer picked, then that customer's credit sale by its number;
-        /// cash collects what the sale owes, and the collected sale leaves the customer's list.
+        /// cash collects what the sale still owes (a sale partly collected before asks for the rest), and the
+        /// collected sale leaves the customer's list.
         /// </summary>
-        [Fact]
-        public void OweCollectionCollectsTheCustomersCreditSale()
+        [Theory]
+        [InlineData(0, "87.50")]
+        [InlineData(37.5, "50.00")]
+        public void OweCollectionCollectsTheCustomersCreditSale(double collected, string owed)
         {
             string customer = Guid.NewGuid().ToString();
             string customerCode = "K" + Guid.NewGuid().ToString("N").Substring(0, 8);
             Store.Execute("INSERT INTO OweCustomer (fchrOweCustID, fchrOCTID, fchrOweCust, fchrOweCustName, fbitControl) VALUES (@p0, @p0, @p1, N'赊销客户', 1)", customer, customerCode);
-            // The credit sale as the sale screen saves it: its stock taken, on credit with nothing paid.
+            // The credit sale as the sale screen saves it, its stock taken, on credit; with what was collected on it before.
             Store.Execute("INSERT INTO ItemStocks (fchrItemStocksID, fchrItemID, flotQuantity) VALUES (@p0, @p1, 5)", Guid.NewGuid().ToString(), item);
-            Store.Execute("UPDATE RetailVouch SET fbitIsOwe = 1, fchrOweCustID = @p1 WHERE fchrRetailVouchID = @p0", sale, customer);
+            Store.Execute("UPDATE RetailVouch SET fbitIsOwe = 1, fchrOweCustID = @p1, flotGatheringMoney = @p2 WHERE fchrRetailVouchID = @p0", sale, customer, collected);
             Store.Execute("UPDATE RetailVouchDetail SET ftinItemModel = 1 WHERE fchrRetailVouchID = @p0", sale);
             string listed = "SELECT COUNT(*) FROM RetailVouch WHERE fchrRetailVouchID = @p0 AND fchrOweCustID = @p1 AND " + Store.Scalar("SELECT fchrWhere FROM ReferSet WHERE fchrReferName = 'ReferRetailVouchForPay'");
             Assert.Equal(1, Convert.ToInt32(Store.Scalar(listed, sale, customer)));
@@ -220,12 +223,13 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
                     Dialogs.Pump(300);
                     Dialogs.Enter(pay.refRetailVouch.TextBox, code);
                     Dialogs.Pump(300);
-                    Assert.True(pay.labOwnMoneyValue.Text == "87.50", pay.labOwnMoneyValue.Text + " | " + string.Join(" | ", dialogs.Messages.ToArray()));
+                    Assert.True(pay.labOwnMoneyValue.Text == owed, pay.labOwnMoneyValue.Text + " | " + string.Join(" | ", dialogs.Messages.ToArray()));
                     PayBy(pay, "现金");
                     Confirm(pay, dialogs);
                     pay.btnClose.PerformClick();
                 }
-                Assert.Equal(87.5, Convert.ToDouble(Gathering()["flotGatheringMoney"]));
+                Assert.Equal(87.5 - collected, Convert.ToDouble(Gathering()["flotGatheringMoney"]));
+                Assert.Equal(87.5, Convert.ToDouble(Store.Scalar("SELECT flotGatheringMoney FROM RetailVouch WHERE fchrRetailVouchID = @p0", sale)));
                 // Collected in full, the sale is no longer offered to collect again.
                 Assert.Equal(0, Convert.ToInt32(Store.Scalar(listed, sale, customer)));
             }

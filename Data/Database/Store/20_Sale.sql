@@ -480,10 +480,10 @@ BEGIN
     END
 END
 GO
--- Ties a sale to its payment: the payment's ID and amount and the shipment date go onto the sale; a sale or
--- return (not a presale) that a payment settles is done (ftinState 1) and paid (ftinPayment 2, out of the
--- payment screen's lists) when not on credit, or on credit when the payment covers the sale's lines (what
--- 赊销收款 asks for; as the sale screen marks a credit sale paid in full): 赊销收款 then no longer lists it.
+-- Ties a sale to its payment: the payment's ID and the shipment date go onto the sale and its amount onto what
+-- the sale holds; a sale or return (not a presale) that a payment settles is done (ftinState 1) and paid
+-- (ftinPayment 2, out of the payment screen's lists) when not on credit, or on credit when what it holds then
+-- covers the sale's lines (as the sale screen marks a credit sale paid in full): 赊销收款 then no longer lists it.
 -- A row in the result is an error message.
 CREATE PROCEDURE procGatheringRVouchCheck
     @fchrRetailVouchID varchar(40),
@@ -497,9 +497,9 @@ BEGIN
         SELECT N'零售单不存在！' AS fchrMessage
     ELSE
         UPDATE RetailVouch SET fchrGatheringVouchID = ISNULL(@fchrGatheringVouchID, fchrGatheringVouchID),
-            flotGatheringMoney = @GatheringMoney, fdtmshipmentdate = @fdtmShipmentDate,
+            flotGatheringMoney = ISNULL(flotGatheringMoney, 0) + @GatheringMoney, fdtmshipmentdate = @fdtmShipmentDate,
             ftinPayment = CASE WHEN @fchrGatheringVouchID IS NOT NULL AND @fintPresellState = 0
-                AND (ISNULL(fbitIsOwe, 0) = 0 OR ROUND(@GatheringMoney, 2) >= ROUND((SELECT SUM(d.flotMoney) FROM RetailVouchDetail d
+                AND (ISNULL(fbitIsOwe, 0) = 0 OR ROUND(ISNULL(flotGatheringMoney, 0) + @GatheringMoney, 2) >= ROUND((SELECT SUM(d.flotMoney) FROM RetailVouchDetail d
                 WHERE d.fchrRetailVouchID = @fchrRetailVouchID), 2)) THEN 2 ELSE ftinPayment END,
             ftinState = CASE WHEN @fchrGatheringVouchID IS NOT NULL AND @fintPresellState = 0 THEN 1 ELSE ftinState END
         WHERE fchrRetailVouchID = @fchrRetailVouchID
