@@ -104,24 +104,36 @@ namespace UFIDA.Retail.PosPrint.Tests
         }
 
         /// <summary>
-        /// With 小票打印方式 打印控件 (PosPrintDesignVersion 1) the return receipt is LSDBackPrintReceipt.xml read by
-        /// its file name: its SqlSetting tables fill the control's layout (the fixture's voucher stands for the
-        /// return).
+        /// With 小票打印方式 打印控件 (PosPrintDesignVersion 1) the return receipt, the receipts without payment
+        /// (收款方式 不开收款单) and the 收款/退款 slips are Data/XML/Template/<name>.xml read by the file name: their
+        /// SqlSetting tables fill the control's layout (the fixture's sale stands for the return, its payment for
+        /// the refund), the change once.
         /// </summary>
         [Fact]
-        public void PrinterControlReturnReceiptIsLaidOutFromItsSqlSetting()
+        public void PrinterControlReceiptsAreLaidOutFromTheirSqlSetting()
         {
             using (StoreSale sale = new StoreSale())
             {
-                string error = "";
-                string layout = UFIDA.Retail.Components.PrintReceipt.GetPrintLSReceiptXML(sale.Id, "LSDBackPrintReceipt", ref error);
-
-                Assert.Equal("", error);
-                foreach (string expected in new[] { "退货小票", sale.Code, "可口可乐", "现金", "20.00", "4.20" })
+                var receipts = new[]
                 {
-                    Assert.Contains(expected, layout);
+                    new { Name = "LSDBackPrintReceipt", Key = sale.Id, Expected = new[] { "退货小票", "可口可乐", "现金", "20.00", "4.20" } },
+                    new { Name = "LSDPrintReceiptWithoutPayment", Key = sale.Id, Expected = new[] { "销售小票", "可口可乐", "15.80" } },
+                    new { Name = "LSDBackPrintReceiptWithoutPayment", Key = sale.Id, Expected = new[] { "退货小票", "薯片", "15.80" } },
+                    new { Name = "LSDPrintPayment", Key = sale.GatheringId, Expected = new[] { "收款小票", "现金", "20.00", "15.80", "4.20" } },
+                    new { Name = "LSDBackPrintPayment", Key = sale.GatheringId, Expected = new[] { "退款小票", "现金", "20.00" } },
+                };
+                foreach (var receipt in receipts)
+                {
+                    string error = "";
+                    string layout = UFIDA.Retail.Components.PrintReceipt.GetPrintLSReceiptXML(receipt.Key, receipt.Name, ref error);
+
+                    Assert.Equal("", error);
+                    foreach (string expected in receipt.Expected.Concat(new[] { sale.Code }))
+                    {
+                        Assert.Contains(expected, layout);
+                    }
+                    Assert.DoesNotContain("-4.20", layout);
                 }
-                Assert.DoesNotContain("-4.20", layout);
             }
         }
 
