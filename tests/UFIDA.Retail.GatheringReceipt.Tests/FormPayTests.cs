@@ -207,7 +207,7 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             Store.Execute("INSERT INTO OweCustomer (fchrOweCustID, fchrOCTID, fchrOweCust, fchrOweCustName, fbitControl) VALUES (@p0, @p0, @p1, N'赊销客户', 1)", customer, customerCode);
             // The credit sale as the sale screen saves it, its stock taken, on credit; with what was collected on it before.
             Store.Execute("INSERT INTO ItemStocks (fchrItemStocksID, fchrItemID, flotQuantity) VALUES (@p0, @p1, 5)", Guid.NewGuid().ToString(), item);
-            Store.Execute("UPDATE RetailVouch SET fbitIsOwe = 1, fchrOweCustID = @p1, flotGatheringMoney = @p2 WHERE fchrRetailVouchID = @p0", sale, customer, collected);
+            Store.Execute("UPDATE RetailVouch SET fbitIsOwe = 1, fchrOweCustID = @p1, flotGatheringMoney = @p2, fchrGatheringVouchID = CASE WHEN @p2 > 0 THEN 'T-EARLIER' END WHERE fchrRetailVouchID = @p0", sale, customer, collected);
             Store.Execute("UPDATE RetailVouchDetail SET ftinItemModel = 1 WHERE fchrRetailVouchID = @p0", sale);
             string listed = "SELECT COUNT(*) FROM RetailVouch WHERE fchrRetailVouchID = @p0 AND fchrOweCustID = @p1 AND " + Store.Scalar("SELECT fchrWhere FROM ReferSet WHERE fchrReferName = 'ReferRetailVouchForPay'");
             Assert.Equal(1, Convert.ToInt32(Store.Scalar(listed, sale, customer)));

@@ -481,9 +481,10 @@ BEGIN
 END
 GO
 -- Ties a sale to its payment: the payment's ID and the shipment date go onto the sale and its amount onto what
--- the sale holds; a sale or return (not a presale) that a payment settles is done (ftinState 1) and paid
--- (ftinPayment 2, out of the payment screen's lists) when not on credit, or on credit when what it holds then
--- covers the sale's lines (as the sale screen marks a credit sale paid in full): 赊销收款 then no longer lists it.
+-- an earlier payment left on it (a sale saved unpaid holds none, whatever amount it was saved with); a sale or
+-- return (not a presale) that a payment settles is done (ftinState 1) and paid (ftinPayment 2, out of the payment
+-- screen's lists) when not on credit, or on credit when what it holds then covers the sale's lines (as the sale
+-- screen marks a credit sale paid in full): 赊销收款 then no longer lists it.
 -- A row in the result is an error message.
 CREATE PROCEDURE procGatheringRVouchCheck
     @fchrRetailVouchID varchar(40),
@@ -497,9 +498,9 @@ BEGIN
         SELECT N'零售单不存在！' AS fchrMessage
     ELSE
         UPDATE RetailVouch SET fchrGatheringVouchID = ISNULL(@fchrGatheringVouchID, fchrGatheringVouchID),
-            flotGatheringMoney = ISNULL(flotGatheringMoney, 0) + @GatheringMoney, fdtmshipmentdate = @fdtmShipmentDate,
+            flotGatheringMoney = CASE WHEN fchrGatheringVouchID IS NULL THEN 0 ELSE ISNULL(flotGatheringMoney, 0) END + @GatheringMoney, fdtmshipmentdate = @fdtmShipmentDate,
             ftinPayment = CASE WHEN @fchrGatheringVouchID IS NOT NULL AND @fintPresellState = 0
-                AND (ISNULL(fbitIsOwe, 0) = 0 OR ROUND(ISNULL(flotGatheringMoney, 0) + @GatheringMoney, 2) >= ROUND((SELECT SUM(d.flotMoney) FROM RetailVouchDetail d
+                AND (ISNULL(fbitIsOwe, 0) = 0 OR ROUND(CASE WHEN fchrGatheringVouchID IS NULL THEN 0 ELSE ISNULL(flotGatheringMoney, 0) END + @GatheringMoney, 2) >= ROUND((SELECT SUM(d.flotMoney) FROM RetailVouchDetail d
                 WHERE d.fchrRetailVouchID = @fchrRetailVouchID), 2)) THEN 2 ELSE ftinPayment END,
             ftinState = CASE WHEN @fchrGatheringVouchID IS NOT NULL AND @fintPresellState = 0 THEN 1 ELSE ftinState END
         WHERE fchrRetailVouchID = @fchrRetailVouchID
