@@ -419,12 +419,13 @@ namespace UFIDA.Retail.Components
                         if (this.AllowTabKey)
                         {
                             isKeyDown = true;
-                            System.Windows.Forms.SendKeys.Flush();
-                            if (this.FindForm() != null)
+                            // The Tab goes to the text box as a typed Tab would (Shift held makes it Shift+Tab): SendKeys
+                            // types into the active window, which Mono finds only through a window manager or the X input focus.
+                            this.BeginInvoke(new MethodInvoker(delegate
                             {
-                                FindForm().Activate();
-                            }
-                            System.Windows.Forms.SendKeys.Send((e.Shift ? "+" : "") + "{Tab}");
+                                Message tab = Message.Create(this.txt.Handle, 0x0100, (IntPtr)Keys.Tab, IntPtr.Zero); // WM_KEYDOWN
+                                this.txt.PreProcessMessage(ref tab);
+                            }));
                             isKeyDown = false;
                         }
                         else

@@ -238,6 +238,7 @@ namespace UFIDA.Retail.GatheringReceipt
                 {
                     if (myGridView["colSettleID", i].Value.ToString().Equals(strSelectSettleID))
                     {
+                        myGridView.CurrentCell = myGridView["flotMoney", i];
                         myGridView["flotMoney", i].Selected = true;
                         // For presale states 5 and 6 the row is only selected. The amount is left
                         // for the cashier to enter.
@@ -256,6 +257,7 @@ namespace UFIDA.Retail.GatheringReceipt
                 // amount. This assumes the grid has at least one row.
                 if (!isFind)
                 {
+                    myGridView.CurrentCell = myGridView["flotMoney", 0];
                     myGridView["flotMoney", 0].Selected = true;
                     if (PresellBillState != 5 && PresellBillState != 6)
                     {

@@ -935,6 +935,11 @@ namespace UFIDA.Retail.GatheringReceipt
                     }
                     break;
                 case Keys.Enter:
+                    // The bill number and the memo take their own Return (the bill's lookup, the memo's move on).
+                    if (refRetailVouch.ContainsFocus || txtMemo.ContainsFocus)
+                    {
+                        return base.ProcessCmdKey(ref msg, keyData);
+                    }
                     if (myGridView.CurrentCell != null &&
                         myGridView.CurrentCell.IsInEditMode)
                     {

@@ -59,6 +59,17 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             return pay;
         }
 
+        /// <summary>Return as the message loop hands a typed key: the key handling of the control and its form first, then its KeyDown.</summary>
+        private static void Return(Control control)
+        {
+            Message key = Message.Create(control.Handle, 0x0100, (IntPtr)Keys.Return, IntPtr.Zero); // WM_KEYDOWN
+            if (!control.PreProcessMessage(ref key))
+            {
+                Dialogs.Key(control, Keys.Return);
+            }
+            Dialogs.Pump(500);
+        }
+
         /// <summary>Clicks the settle style's button (it takes what is still owed).</summary>
         internal static void PayBy(FormPay pay, string settleName)
         {
@@ -110,16 +121,23 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
                     changeShown = Dialogs.Field<Label>(form, "labEffectMoneyValue").Text;
                     form.DialogResult = DialogResult.OK;
                 });
-                FormPay pay = OpenPayment(code, "87.50", dialogs);
+                // The cashier types the sale's number and Return: the sale is found and its amount waits on cash.
+                FormPay pay = new FormPay(null, "<Root 单据类型=\"零售单\" 收款类型=\"选单收款\"/>");
+                pay.Show();
+                Dialogs.Pump(300);
+                TextBox bill = Dialogs.InnerBox(pay.refRetailVouch.TextBox);
+                bill.Focus();
+                bill.Text = code;
+                Return(bill);
+                Assert.Equal("87.50", pay.labOwnMoneyValue.Text);
+                Assert.Equal(Row(pay, CashSettleID), pay.myGridView.CurrentCell.RowIndex);
 
-                // The cashier takes 100 in cash.
-                pay.myGridView.CurrentCell = pay.myGridView["flotMoney", Row(pay, CashSettleID)];
-                pay.myGridView.BeginEdit(true);
+                // The cashier takes 100 in cash: typed over the amount, Return commits it, and Return on 结算 settles.
                 pay.myGridView.EditingControl.Text = "100";
-                pay.myGridView.EndEdit();
+                Return(pay.myGridView.EditingControl);
                 Assert.Equal("12.50", pay.labEffectMoneyValue.Text);
-
-                Confirm(pay, dialogs);
+                Return(Dialogs.Field<UButton>(pay, "btnConfirm"));
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
                 pay.btnClose.PerformClick();
                 Assert.Equal("12.50", changeShown);
             }
