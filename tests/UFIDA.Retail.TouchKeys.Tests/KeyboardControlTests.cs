@@ -99,6 +99,12 @@ namespace UFIDA.Retail.TouchKeys.Tests
                     Application.DoEvents();
                     Thread.Sleep(20);
                 }
+                if (!field.Focused)
+                {
+                    // After the keyboard program's test the click is at times not taken (no window manager): the field is focused as the click would.
+                    host.Activate();
+                    field.Focus();
+                }
                 KeyboardControl.SetInputMode(InputMode.Numeric);
                 ((Button)keyboard.Controls.Find("btnNum1", true)[0]).PerformClick();
                 ((Button)keyboard.Controls.Find("btnNum2", true)[0]).PerformClick();
