@@ -935,8 +935,8 @@ namespace UFIDA.Retail.GatheringReceipt
                     }
                     break;
                 case Keys.Enter:
-                    // The bill number and the memo take their own Return (the bill's lookup, the memo's move on).
-                    if (refRetailVouch.ContainsFocus || txtMemo.ContainsFocus)
+                    // The credit customer, the bill number and the memo take their own Return (their lookup, the memo's move on).
+                    if (refOweCustomer.ContainsFocus || refRetailVouch.ContainsFocus || txtMemo.ContainsFocus)
                     {
                         return base.ProcessCmdKey(ref msg, keyData);
                     }

@@ -237,7 +237,12 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
                     FormOWEPay pay = new FormOWEPay(null, "<Root 单据类型=\"零售单\" 收款类型=\"选单收款\"/>");
                     pay.Show();
                     Dialogs.Pump(300);
-                    Dialogs.Enter(pay.refOweCustomer.TextBox, customerCode);
+                    // The cashier types the customer's code and Return: the customer is taken, her credit sales offered.
+                    TextBox customerBox = Dialogs.InnerBox(pay.refOweCustomer.TextBox);
+                    customerBox.Focus();
+                    customerBox.Text = customerCode;
+                    Return(customerBox);
+                    Assert.Equal(customer, pay.oweCustomer == null ? null : pay.oweCustomer.OweCustID);
                     Dialogs.Pump(300);
                     Dialogs.Enter(pay.refRetailVouch.TextBox, code);
                     Dialogs.Pump(300);
