@@ -394,6 +394,8 @@ namespace UFIDA.Retail.Management
                 cbo.Size = new Size(318, 20);
                 cbo.Name = row["fchrCode"].ToString();
                 cbo.DropDownStyle = ComboBoxStyle.DropDownList;
+                // Rows as high as the box, so Mono draws the Chinese texts of the list.
+                cbo.ItemHeight = 20;
                 cbo.Margin = new Padding(3);
                 panel.Controls.Add(cbo);
             }
