@@ -1078,9 +1078,10 @@ namespace UFIDA.Retail.VipDoWith
                 {
                     return true;
                 }
-                string sql = string.Format("SELECT VipConsumer.fnarconsumername FROM VipCodeCollate INNER JOIN VipConsumer ON VipCodeCollate.fchrvipconsumerid = VipConsumer.fchrvipconsumerid where VipCodeCollate.fchrVipCode='{0}'", EscapeSqlValue(vipCode));
+                string sql = string.Format("SELECT VipConsumer.fnarconsumername, VipConsumer.fchrvipconsumerid FROM VipCodeCollate INNER JOIN VipConsumer ON VipCodeCollate.fchrvipconsumerid = VipConsumer.fchrvipconsumerid where VipCodeCollate.fchrVipCode='{0}'", EscapeSqlValue(vipCode));
                 DataTable dtCode = SqlAccess.ExecuteDataTable(SysPara.ConnectionString, sql);
-                if (dtCode != null && dtCode.Rows.Count > 0)
+                string vipConsumerID = (HandleEventHelper.FindControl("fchrvipconsumerid", thisForm.DetailForm) as IValueControl).ControlValue;
+                if (dtCode != null && dtCode.Rows.Count > 0 && dtCode.Rows[0]["fchrvipconsumerid"].ToString() != vipConsumerID)
                 {
                     string info = string.Format(UFIDA_Retail_VipDoWith.RES_STR_INFO_0013, dtCode.Rows[0]["fnarconsumername"].ToString());
                     if (DialogResult.Yes == RetailMessageBox.ShowQuestion(info))

@@ -76,14 +76,15 @@ namespace UFIDA.Retail.ControlPanel.Tests
             Assert.Null(Scalar("SELECT fchrVipConsumerID FROM VipConsumer WHERE fnarConsumerName = N'会员列表新增甲'"));
         }
 
-        /// <summary>A new store's first member: 新增 in the empty list adds her, and the list shows her.</summary>
+        /// <summary>A new store's first member: 新增 in the empty list adds her with her card, and the list shows her.</summary>
         [Fact]
         public void TheFirstMemberIsAddedToAnEmptyList()
         {
             Execute("DELETE FROM VipConsumer");
+            Execute("INSERT INTO VipCodeCollate (fchrVipCode, fbitUse) VALUES (@p1, 0)");
             frmList list = new frmList(host, "档案_VIP客户管理_R");
             list.Show();
-            Enter(list, "btnAdd", "会员列表新增丙", null, null);
+            Enter(list, "btnAdd", "会员列表新增丙", null, card);
             DataTable members = ((DataSet)((ExPageGrid)list.init.ListGrid).DataGrid.DataSource).Tables[ApplicationConstraints.DetailTableName];
             list.Close();
             Assert.Equal("会员列表新增丙", Assert.Single(members.Select())["fnarConsumerName"]);
@@ -105,7 +106,6 @@ namespace UFIDA.Retail.ControlPanel.Tests
                 {
                     if (form.GetType().Name == "MessageBoxForm")
                     {
-                        // Yes also to 修改's question whether the card, the member's own, is given on.
                         form.DialogResult = DialogResult.Yes;
                         return;
                     }
