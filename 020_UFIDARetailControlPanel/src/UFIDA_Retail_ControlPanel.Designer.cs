@@ -593,7 +593,7 @@ namespace UFIDA.Retail.ControlPanel {
 		}
 		
 		/// <summary>
-		///   查找类似 欢迎使用 后台维护工具 的本地化字符串。
+		///   查找类似 警告：本产品受版权法及国际公约保护，若未经合法授权而擅自复制本软件的全部或部分，将承担严厉的法律责任。 的本地化字符串。
 		/// </summary>
 		internal static string RES_STR_CONTROL_FrmWelcome_label1_Text {
 			get {
@@ -716,7 +716,7 @@ namespace UFIDA.Retail.ControlPanel {
 		}
 		
 		/// <summary>
-		///   查找类似 刷新功能菜单(&amp;R) 的本地化字符串。
+		///   查找类似 打全部补丁(&amp;P) 的本地化字符串。
 		/// </summary>
 		internal static string RES_STR_CONTROL_MainWindow_menuItemReHotfix_Text {
 			get {
@@ -752,7 +752,7 @@ namespace UFIDA.Retail.ControlPanel {
 		}
 		
 		/// <summary>
-		///   查找类似 主窗口布局设置(&amp;E) 的本地化字符串。
+		///   查找类似 重置布局(&amp;R) 的本地化字符串。
 		/// </summary>
 		internal static string RES_STR_CONTROL_MainWindow_resetLayoutToolStripMenuItem_Text {
 			get {
