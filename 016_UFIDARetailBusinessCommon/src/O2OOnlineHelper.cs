@@ -145,11 +145,12 @@ namespace UFIDA.Retail.Business.Common
             // also expect a RetailVouchDetail table to be present.
             if (dSet != null && dSet.Tables.Count>0 && dSet.Tables[0].Columns.Contains("sysstatus"))
             {
-                // Only orders with status Effective are kept. Every other header row is dropped by
-                // rebuilding the table from a clone.
+                // Only orders with status Effective are kept, with their lines. Every other order and
+                // its lines are dropped by rebuilding both tables from clones.
                 DataRow[] retailVouchRows = dSet.Tables[0].Select("sysstatus='Effective'");
                 DataRow[] retailVouchDetailRows;
                 DataTable dtnew = dSet.Tables[0].Clone();
+                DataTable dtnewDetail = dSet.Tables["RetailVouchDetail"].Clone();
                 string fchrECOrderID = string.Empty;
                 string fchrECOrderCode = string.Empty;
                 string flotMoney = string.Empty;
@@ -167,15 +168,18 @@ namespace UFIDA.Retail.Business.Common
                         {
                             retailVouchRows[i]["flotGatheringMoney"] = Tools.GetDblColumnValue(retailVouchRows[i]["flotGatheringMoney"]) +
                                 Tools.GetDblColumnValue(retailVouchDetailRows[j]["flotMoney"]);
+                            dtnewDetail.Rows.Add(retailVouchDetailRows[j].ItemArray);
                         }
                         dtnew.Rows.Add(retailVouchRows[i].ItemArray);
                     }
                 }
                 // This removes the table by the name RetailVouch while the code above read
                 // Tables[0]. It relies on the first table being RetailVouch. The clone keeps that
-                // name, so the filtered table takes its place.
+                // name, so the filtered table takes its place; the lines' clone likewise.
                 dSet.Tables.Remove("RetailVouch");
                 dSet.Tables.Add(dtnew);
+                dSet.Tables.Remove("RetailVouchDetail");
+                dSet.Tables.Add(dtnewDetail);
                 DataTable dt = dSet.Tables["RetailVouchDetail"];
                 DataRow dr;
                 // Free items run from 1 to 10. Each flag column defaults to "False" and is set to
@@ -198,6 +202,11 @@ namespace UFIDA.Retail.Business.Common
                             dr["启用自由项" + n] = "True";
                         }
                     }
+                }
+                // With no open order left there is no line to look its items up for (an empty IN list).
+                if (dt.Rows.Count == 0)
+                {
+                    return dSet;
                 }
                 string strfilter = string.Empty;
                 for (int i = 0; i < dt.Rows.Count; i++)

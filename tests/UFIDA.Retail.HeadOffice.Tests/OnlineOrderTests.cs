@@ -64,7 +64,9 @@ namespace UFIDA.Retail.HeadOffice.Tests
 
             DataRow taken = Query(Erp, "SELECT cStatus, cOutID, iPaid FROM EbTrade WHERE AutoID = @p0", order).Rows[0];
             Assert.Equal(new object[] { "Shipped", "LS" + order, 7m }, new[] { taken["cStatus"], taken["cOutID"], taken["iPaid"] });
-            Assert.Empty(Download(O2OOrderOperEnum.Download).Tables["RetailVouch"].Select("fchrECOrderID='" + order + "'"));
+            DataSet left = Download(O2OOrderOperEnum.Download);
+            Assert.Empty(left.Tables["RetailVouch"].Select("fchrECOrderID='" + order + "'"));
+            Assert.Empty(left.Tables["RetailVouchDetail"].Select("fchrECOrderID='" + order + "'"));
             Assert.False(O2OOnlineHelper.UploadECOrders(Sale(head, 0, "LS" + order, 7), ref message));
         }
 
