@@ -715,6 +715,47 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         }
 
         /// <summary>
+        /// The sale settings' 对齐方式 of a grid column: its right-aligned entry picked for 商品编码 and saved with OK
+        /// is written to the template as Right and shown again when the dialog is opened anew; 数量, looked at on the way,
+        /// stays Right.
+        /// </summary>
+        [Fact]
+        public void AColumnsAlignmentPickedInTheSaleSettingsIsKept()
+        {
+            string shown = null;
+            ConfigDialog(delegate(Form form)
+            {
+                TreeView columns = Dialogs.Field<TreeView>(form, "trColumn");
+                columns.SelectedNode = columns.Nodes.Cast<TreeNode>().First(n => ((System.Xml.XmlElement)n.Tag).GetAttribute("MappingName") == "flotQuantity");
+                columns.SelectedNode = columns.Nodes[0];
+                Dialogs.Field<ComboBox>(form, "cbAlign").SelectedIndex = 2;
+                Dialogs.Field<Button>(form, "btOK").PerformClick();
+            });
+            System.Xml.XmlDocument saved = new System.Xml.XmlDocument();
+            saved.Load(Template);
+            Assert.Equal("Right", saved.SelectSingleNode("Root/开单实体区/SingleItem/Member[@MappingName='fchrItemCode']/@Align").Value);
+            Assert.Equal("Right", saved.SelectSingleNode("Root/开单实体区/SingleItem/Member[@MappingName='flotQuantity']/@Align").Value);
+            ConfigDialog(delegate(Form form)
+            {
+                ComboBox align = Dialogs.Field<ComboBox>(form, "cbAlign");
+                shown = align.Text == (string)align.Items[2] ? "right" : align.Text;
+                form.Close();
+            });
+            Assert.Equal("right", shown);
+        }
+
+        private void ConfigDialog(Action<Form> handler)
+        {
+            using (Form config = OpenFromMenu("0102"))
+            using (Dialogs dialogs = new Dialogs())
+            {
+                dialogs.On("FormConfig", handler);
+                config.ShowDialog(mainWindow);
+                Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
+            }
+        }
+
+        /// <summary>
         /// The day-end close (零售日报, a dialog of the menu), keeping held and unpaid sales: a paid sale is
         /// summed into a report (the sale keeps its ID) whose line for the item holds the sale's quantity and money.
         /// </summary>
