@@ -23,7 +23,7 @@ namespace UFIDA.Retail.Utility {
         /// This is read on every call, so a changed LogFilePath applies without a restart. With no
         /// setting it falls back to c:\log.txt.
         /// </summary>
-        private static string LogFilePath { 
+        public static string LogFilePath { 
             get { 
                 string logFilePath = ConfigurationSettings.AppSettings["LogFilePath"];
                 if (logFilePath == null) { 

@@ -1,5 +1,5 @@
 using System;
-using System.Data;
+using System.IO;
 using System.Drawing;
 using System.Windows.Forms;
 using UFIDA.Retail.Common;
@@ -9,7 +9,7 @@ using UFIDA.Retail.Utility;
 namespace UFIDA.Retail.Management
 {
     /// <summary>
-    /// 系统日志：程序记入 AppLog 的事件，最新的在前；右键菜单刷新。
+    /// 系统日志：Logger 写入的日志文件（LogFilePath）的各条，最新的在前；右键菜单刷新。
     /// </summary>
     public class frmLogging : Form, IDataWindow
     {
@@ -73,14 +73,22 @@ namespace UFIDA.Retail.Management
             this.listLog.Items.Clear();
             try
             {
-                DataTable log = SqlAccess.ExecuteDataTable(SysPara.ConnectionString,
-                    "SELECT TOP 1000 fdtmTime, fchrType, fchrMessage FROM AppLog ORDER BY fdtmTime DESC");
-                foreach (DataRow row in log.Rows)
+                // Logger writes each entry as a "[time]" line and then its message: read from the end, newest first.
+                string[] lines = File.ReadAllLines(Logger.LogFilePath);
+                string message = "";
+                DateTime time;
+                for (int i = lines.Length - 1; i >= 0 && this.listLog.Items.Count < 1000; i--)
                 {
-                    ListViewItem item = new ListViewItem(Tools.GetStringColumnValue(row["fdtmTime"]));
-                    item.SubItems.Add(Tools.GetStringColumnValue(row["fchrType"]));
-                    item.SubItems.Add(Tools.GetStringColumnValue(row["fchrMessage"]));
-                    this.listLog.Items.Add(item);
+                    string head = lines[i].TrimStart('[').TrimEnd(']');
+                    if (lines[i].StartsWith("[") && DateTime.TryParse(head, out time))
+                    {
+                        this.listLog.Items.Add(new ListViewItem(new string[] { head, "", message.Trim() }));
+                        message = "";
+                    }
+                    else
+                    {
+                        message = lines[i] + " " + message;
+                    }
                 }
             }
             catch (Exception ex)

@@ -1,36 +1,27 @@
 using System;
 using System.Windows.Forms;
-using UFIDA.Retail.Common.Log;
+using UFIDA.Retail.Utility;
 using Xunit;
 
 namespace UFIDA.Retail.Management.Tests
 {
-    /// <summary>系统日志 (frmLogging): an event the program records with AppLog is listed, newest first.</summary>
-    public class LoggingTests : IDisposable
+    /// <summary>系统日志 (frmLogging): the entries the program's Logger writes are listed, newest first, and 刷新 reads them again.</summary>
+    public class LoggingTests
     {
-        private readonly string message = "日志测试 " + Guid.NewGuid();
-
-        public LoggingTests()
-        {
-            Store.Use("RetailStore");
-        }
-
-        public void Dispose()
-        {
-            Store.Execute("DELETE FROM AppLog WHERE fchrMessage = @p0", message);
-        }
-
         [Fact]
-        public void RecordedEventIsListed()
+        public void LoggedEntriesAreListedNewestFirst()
         {
-            AppLog.WriteEntry(message, AppLogEntryType.Error);
-            frmLogging log = new frmLogging();
-            log.Show();
-            ListView list = Dialogs.Field<ListView>(log, "listLog");
-            Assert.True(list.Items.Count > 0);
-            Assert.Equal(message, list.Items[0].SubItems[2].Text);
-            Assert.Equal("错误", list.Items[0].SubItems[1].Text);
-            log.Close();
+            string message = "日志测试 " + Guid.NewGuid();
+            Logger.WriteLine(message + " 1");
+            using (new Dialogs())
+            using (frmLogging log = new frmLogging())
+            {
+                Logger.WriteLine(message + " 2");
+                Dialogs.Field<ToolStripMenuItem>(log, "cm_Menu_Refresh").PerformClick();
+                ListView list = Dialogs.Field<ListView>(log, "listLog");
+                Assert.Equal(message + " 2", list.Items[0].SubItems[2].Text);
+                Assert.Equal(message + " 1", list.Items[1].SubItems[2].Text);
+            }
         }
     }
 }
