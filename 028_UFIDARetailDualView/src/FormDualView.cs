@@ -26,6 +26,7 @@ namespace UFIDA.Retail.DualView
             this.ApplyUIText();
             this.ucRetail.BindData(null);
             this.ucMain.BindData(null);
+            this.ucMain.Config.Font = this.ucMain.Font;
             this.ucHead.Config.BackColor = this.ucHead.BackColor;
             this.ucHead.Config.Font = this.ucHead.Font;
             this.ucHead.Config.ForeColor = this.ucHead.ForeColor;

@@ -63,11 +63,7 @@ namespace UFIDA.Retail.DualView.Tests
         [Fact]
         public void SavedLayoutIsTheNextScreensLayout()
         {
-            string dir = Path.Combine(new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.FullName, "Data", "XML", "Config", "Custom");
-            string file = Path.Combine(dir, "ucText.cfg");
-            string made = Directory.Exists(dir) ? null : Directory.Exists(Path.GetDirectoryName(dir)) ? dir : Path.GetDirectoryName(dir);
-            byte[] kept = File.Exists(file) ? File.ReadAllBytes(file) : null;
-            try
+            Saving("ucText", () =>
             {
                 using (FormDualView design = new FormDualView())
                 {
@@ -75,7 +71,6 @@ namespace UFIDA.Retail.DualView.Tests
                     design.ucText.Config.PlayerVisible = PlayerVisible.RetailShown;
                     design.ucText.SaveConfigToFile();
                 }
-                Assert.True(File.Exists(file));
 
                 using (FormDualView form = new FormDualView())
                 {
@@ -88,6 +83,45 @@ namespace UFIDA.Retail.DualView.Tests
                     form.RefreshForm();
                     Assert.True(form.ucText.Visible);
                 }
+            });
+        }
+
+        // 确定 in the settings window saves every area; the next screen keeps the font each area showed
+        // (the sale grid's area, whose totals row is laid out for it).
+        [Fact]
+        public void SavedSettingsKeepTheAreasFont()
+        {
+            Saving("ucMain", () =>
+            {
+                System.Drawing.Font shown;
+                using (FormDualView design = new FormDualView())
+                {
+                    design.Show();
+                    shown = design.ucMain.Font;
+                    design.ucMain.SaveConfigToFile();
+                }
+
+                using (FormDualView form = new FormDualView())
+                {
+                    form.DesignModel = false;
+                    form.Show();
+                    Assert.Equal(shown.Size, form.ucMain.Font.Size);
+                    Assert.Equal(shown.Style, form.ucMain.Font.Style);
+                }
+            });
+        }
+
+        // Runs a test that saves an area's settings file, then puts the folder back as it was.
+        private static void Saving(string area, Action test)
+        {
+            string dir = Path.Combine(new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.FullName, "Data", "XML", "Config", "Custom");
+            string file = Path.Combine(dir, area + ".cfg");
+            string made = Directory.Exists(dir) ? null : Directory.Exists(Path.GetDirectoryName(dir)) ? dir : Path.GetDirectoryName(dir);
+            byte[] kept = File.Exists(file) ? File.ReadAllBytes(file) : null;
+            try
+            {
+                test();
+                Assert.True(File.Exists(file));
             }
             finally
             {
