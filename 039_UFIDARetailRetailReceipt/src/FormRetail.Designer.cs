@@ -367,7 +367,7 @@ namespace UFIDA.Retail.RetailReceipt {
 			s.WrapMode = System.Windows.Forms.DataGridViewTriState.True;
 			myGridView.RowsDefaultCellStyle = s;
 			myGridView.RowTemplate.Height = 23;
-			myGridView.ScrollBars = System.Windows.Forms.ScrollBars.None;
+			myGridView.ScrollBars = System.Windows.Forms.ScrollBars.Horizontal;
 			myGridView.SelectionMode = System.Windows.Forms.DataGridViewSelectionMode.FullRowSelect;
 			myGridView.Size = new System.Drawing.Size(161, 294);
 			myGridView.TabIndex = 3;

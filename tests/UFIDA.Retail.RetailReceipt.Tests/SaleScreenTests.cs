@@ -115,6 +115,23 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         }
 
         /// <summary>
+        /// The sale's lines are wider than the grid, whose own arrow buttons scroll nothing under Mono: the grid shows
+        /// a horizontal scroll bar, with which the cashier brings each line's 单价 and 金额 into view.
+        /// </summary>
+        [Fact]
+        public void TheLinesGridScrollsToEachLinesPriceAndAmount()
+        {
+            AddItem("6939000004601", "T046A", "测试商品甲", 12.5);
+            AddItem("6939000004618", "T046B", "测试商品乙", 3.2);
+            OpenScreen();
+            Scan("6939000004601");
+            Scan("6939000004618");
+            UControlDataGrid grid = screen.myGridView;
+            Assert.True(grid.Columns.Cast<DataGridViewColumn>().Where(column => column.Visible).Sum(column => column.Width) > grid.ClientSize.Width);
+            Assert.Contains(grid.Controls.OfType<HScrollBar>(), bar => bar.Visible);
+        }
+
+        /// <summary>
         /// A weighed item with 1.25 kg on the stand-in scale: the screen, on a page of the main window's tab
         /// control, connects to the scale when its page is shown; the line takes the weight and its amount
         /// (1.25 x 8.00), and the sale is saved so.
