@@ -184,17 +184,17 @@ namespace UFIDA.Retail.RetailReceipt
                     }
 
                     //续欠单据控制
-                    if (headInfoPanel.Controls[i].Name == "OweLab")
+                    if (headInfoPanel.Controls[i].Name == "OweSearch")
                     {
                         // With no credit customer, or a credit customer with a blank name, the
                         // label shows the same text as the "no" case.
                         if (ModelRetailVouch.oweCustomer != null && !string.IsNullOrEmpty(ModelRetailVouch.oweCustomer.OCTName))
                         {
-                            (headInfoPanel.Controls[i] as UControlLabelInfo).Value = ModelRetailVouch.oweCustomer.OCTName;
+                            (headInfoPanel.Controls[i] as ULabelControl).Value = ModelRetailVouch.oweCustomer.OCTName;
                         }
                         else
                         {
-                            (headInfoPanel.Controls[i] as UControlLabelInfo).Value = UFIDA_Retail_RetailReceipt.RES_STR_INFO_0325;
+                            (headInfoPanel.Controls[i] as ULabelControl).Value = UFIDA_Retail_RetailReceipt.RES_STR_INFO_0325;
                         }
                     }
 

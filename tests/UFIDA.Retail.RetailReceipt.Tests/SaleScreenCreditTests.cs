@@ -45,6 +45,44 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(0, Query("SELECT 1 FROM RetailVouchDetail WHERE fchrItemID = @p0", item).Rows.Count);
         }
 
+        /// <summary>With 允许赊销 on, the credit customer picked with 赊销 (Ctrl+M) is shown in the sale's 挂账客户 row, its
+        /// caption and name standing inside the row, where the cashier reads them.</summary>
+        [Fact]
+        public void TheCreditCustomerPickedIsShownInItsRow()
+        {
+            string customer = Guid.NewGuid().ToString();
+            AddItem("6939000004625", "T046C", "赊销商品", 10);
+            Execute("INSERT INTO OweCustomer (fchrOweCustID, fchrOCTID, fchrOweCust, fchrOweCustName) VALUES (@p0, @p0, 'C046', N'南方百货公司')", customer);
+            SysPara.AddSysPara("IsOweSale", "1");
+            try
+            {
+                OpenScreen();
+                Scan("6939000004625");
+                using (Dialogs dialogs = new Dialogs())
+                {
+                    dialogs.On("frmSelect", delegate(Form form)
+                    {
+                        TextBox filter = Dialogs.Field<TextBox>(form, "txtFilter");
+                        filter.Text = "C046";
+                        Dialogs.Key(filter, Keys.Enter);
+                        Dialogs.Field<Button>(form, "btnOK").PerformClick();
+                    });
+                    PressKey(Keys.Control | Keys.M);
+                }
+                Assert.Equal("南方百货公司", screen.OweSearch.Value);
+                foreach (string name in new[] { "labText", "labValue" })
+                {
+                    Control label = screen.OweSearch.Controls.Find(name, false)[0];
+                    Assert.InRange(label.Top, 0, screen.OweSearch.Height - label.Height);
+                }
+            }
+            finally
+            {
+                SysPara.AddSysPara("IsOweSale", "0");
+                Execute("DELETE FROM OweCustomer WHERE fchrOweCustID = @p0", customer);
+            }
+        }
+
         /// <summary>The member (her credit customer C001) found by her card, or with none the customer picked with 赊销,
         /// the item scanned, 赊销, then F2 and the payment screen confirmed as it opens; returns the messages shown.</summary>
         private string CreditSale(string barcode, bool picked = false)
