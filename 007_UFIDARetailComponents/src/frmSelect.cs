@@ -278,13 +278,13 @@ namespace UFIDA.Retail.Components
             this.panelBottom.Height = 40;
             this.btnOK.Anchor = AnchorStyles.Top | AnchorStyles.Right;
             this.btnOK.Name = "btnOK";
-            this.btnOK.Location = new Point(this.ClientSize.Width - 170, 8);
+            this.btnOK.Location = new Point(this.panelBottom.Width - 170, 8);
             this.btnOK.Size = new Size(75, 26);
             this.btnOK.Text = "确定";
             this.btnOK.Click += new EventHandler(btnOK_Click);
             this.btnCancel.Anchor = AnchorStyles.Top | AnchorStyles.Right;
             this.btnCancel.Name = "btnCancel";
-            this.btnCancel.Location = new Point(this.ClientSize.Width - 88, 8);
+            this.btnCancel.Location = new Point(this.panelBottom.Width - 88, 8);
             this.btnCancel.Size = new Size(75, 26);
             this.btnCancel.Text = "取消";
             this.btnCancel.Click += delegate { this.DialogResult = DialogResult.Cancel; this.Close(); };

@@ -76,12 +76,13 @@ namespace UFIDA.Retail.Components.Tests
         }
 
         [Fact]
-        public void NoMatchOffersAnEmptyPickerToSearchAgain()
+        public void NoMatchOffersAnEmptyPickerToSearchAgainOrCancel()
         {
             using (frmSelect picker = new frmSelect())
             using (Timer closer = new Timer())
             {
                 int offered = -1;
+                bool inside = false;
                 closer.Interval = 50;
                 closer.Tick += delegate
                 {
@@ -91,7 +92,10 @@ namespace UFIDA.Retail.Components.Tests
                     }
                     closer.Stop();
                     offered = picker.DataGrid.Rows.Count;
-                    ((Button)picker.Controls.Find("btnCancel", true)[0]).PerformClick();
+                    Button cancel = (Button)picker.Controls.Find("btnCancel", true)[0];
+                    // 确定 and 取消 stand inside the window, where a click reaches them.
+                    inside = cancel.Parent.ClientRectangle.Contains(cancel.Bounds) && cancel.Parent.ClientRectangle.Contains(((Button)picker.Controls.Find("btnOK", true)[0]).Bounds);
+                    cancel.PerformClick();
                 };
                 closer.Start();
                 picker.TemplateID = "商品";
@@ -99,6 +103,7 @@ namespace UFIDA.Retail.Components.Tests
                 picker.Init();
 
                 Assert.Equal(0, offered);
+                Assert.True(inside);
                 Assert.Equal(DialogResult.Cancel, picker.DialogResult);
                 Assert.Equal("", picker.RefID);
             }
