@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
 using System.Diagnostics;
+using System.Drawing;
 using System.Globalization;
 using System.Linq;
 using System.IO;
@@ -595,12 +596,13 @@ namespace UFIDA.Retail.RetailReceipt.Tests
 
         /// <summary>
         /// The return key's 选单退货: the list of the sale's returnable lines is queried by the sale's number
-        /// and the line of the item code given is ticked and taken onto the screen (none: the list is left).
+        /// and the line of the item code given is ticked by a click on its 选择 box and taken onto the screen (none: the list is left).
         /// Returns the item codes the list offered.
         /// </summary>
         private List<string> ReturnAgainst(string saleCode, string itemCode)
         {
             List<string> offered = new List<string>();
+            bool ticked = false;
             using (Dialogs dialogs = new Dialogs())
             {
                 dialogs.On("FormSelectReturnType", delegate(Form form) { Dialogs.Field<UButton>(form, "btnNormal").PerformClick(); });
@@ -619,9 +621,16 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                         offered.Add(Convert.ToString(line["fchrItemCode"]));
                         if (Convert.ToString(line["fchrItemCode"]) == itemCode)
                         {
-                            // The cashier clicks the line: it is ticked.
-                            grid.CurrentRowIndex = lines.Rows.IndexOf(line);
-                            typeof(Control).GetMethod("OnClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(grid, new object[] { EventArgs.Empty });
+                            // The cashier clicks the line's 选择 box: it shows its tick.
+                            DataGridView view = (DataGridView)grid.Controls[0];
+                            DataGridViewCell box = view.Rows[lines.Rows.IndexOf(line)].Cells[ApplicationConstraints.SelectColumnName];
+                            Rectangle place = view.GetCellDisplayRectangle(box.ColumnIndex, box.RowIndex, false);
+                            IntPtr at = (IntPtr)(((place.Y + place.Height / 2) << 16) | (place.X + place.Width / 2));
+                            MethodInfo wndProc = typeof(Control).GetMethod("WndProc", BindingFlags.Instance | BindingFlags.NonPublic);
+                            wndProc.Invoke(view, new object[] { Message.Create(view.Handle, 0x201 /* WM_LBUTTONDOWN */, (IntPtr)1, at) });
+                            wndProc.Invoke(view, new object[] { Message.Create(view.Handle, 0x202 /* WM_LBUTTONUP */, IntPtr.Zero, at) });
+                            Application.DoEvents();
+                            ticked = Convert.ToBoolean(box.EditedFormattedValue);
                         }
                     }
                     if (itemCode == null)
@@ -635,6 +644,7 @@ namespace UFIDA.Retail.RetailReceipt.Tests
                 Dialogs.Pump(300);
                 Assert.True(dialogs.Messages.Count == 0, string.Join(" | ", dialogs.Messages.ToArray()));
             }
+            Assert.Equal(itemCode != null, ticked);
             return offered;
         }
 

@@ -32,6 +32,7 @@ namespace Infragistics.Win.UltraWinGrid
         private IBindingList _boundList;
         private int _activeRowIndex = -1;
         private int _dirtyRowIndex = -1;
+        private EventArgs _pendingClick;
 
         public event InitializeLayoutEventHandler InitializeLayout;
         public event ClickCellEventHandler ClickCell;
@@ -367,10 +368,21 @@ namespace Infragistics.Win.UltraWinGrid
                 _footer.Invalidate();
             };
             _view.ColumnDisplayIndexChanged += delegate { _footer.Invalidate(); };
-            _view.Click += delegate (object s, EventArgs e) { OnClick(e); };
+            // Click reaches the callers at the mouse up, once the cell has taken the click: Mono's DataGridView raises
+            // Click before a check box cell ticks, which then turned a caller's own toggle of that value back.
+            _view.Click += delegate (object s, EventArgs e) { _pendingClick = e; };
             _view.DoubleClick += delegate (object s, EventArgs e) { OnDoubleClick(e); };
             _view.MouseDown += delegate (object s, MouseEventArgs e) { OnMouseDown(e); };
-            _view.MouseUp += delegate (object s, MouseEventArgs e) { OnMouseUp(e); };
+            _view.MouseUp += delegate (object s, MouseEventArgs e)
+            {
+                EventArgs click = _pendingClick;
+                _pendingClick = null;
+                if (click != null)
+                {
+                    OnClick(click);
+                }
+                OnMouseUp(e);
+            };
             _view.KeyDown += delegate (object s, KeyEventArgs e) { OnKeyDown(e); };
             _view.KeyUp += delegate (object s, KeyEventArgs e) { OnKeyUp(e); };
             _view.KeyPress += delegate (object s, KeyPressEventArgs e) { OnKeyPress(e); };
