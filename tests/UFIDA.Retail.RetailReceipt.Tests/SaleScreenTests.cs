@@ -116,11 +116,11 @@ namespace UFIDA.Retail.RetailReceipt.Tests
         }
 
         /// <summary>
-        /// The sale's lines are wider than the grid, whose own arrow buttons scroll nothing under Mono: the grid shows
-        /// a horizontal scroll bar, with which the cashier brings each line's 单价 and 金额 into view.
+        /// The shipped template's columns show each line's 单价 and 金额 whole on the 1280x1024 screen; the grid's own arrow
+        /// buttons scroll nothing under Mono, so the grid shows a horizontal scroll bar to the columns past its edge.
         /// </summary>
         [Fact]
-        public void TheLinesGridScrollsToEachLinesPriceAndAmount()
+        public void TheLinesGridShowsEachLinesPriceAndAmount()
         {
             AddItem("6939000004601", "T046A", "测试商品甲", 12.5);
             AddItem("6939000004618", "T046B", "测试商品乙", 3.2);
@@ -128,7 +128,10 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Scan("6939000004601");
             Scan("6939000004618");
             UControlDataGrid grid = screen.myGridView;
-            Assert.True(grid.Columns.Cast<DataGridViewColumn>().Where(column => column.Visible).Sum(column => column.Width) > grid.ClientSize.Width);
+            foreach (string column in new string[] { "flotPrice", "flotMoney" })
+            {
+                Assert.InRange(grid.GetColumnDisplayRectangle(grid.Columns[column].Index, false).Right, 0, grid.ClientSize.Width);
+            }
             Assert.Contains(grid.Controls.OfType<HScrollBar>(), bar => bar.Visible);
         }
 
