@@ -59,5 +59,32 @@ namespace UFIDA.Retail.RetailReceipt.Tests
             Assert.Equal(50d, Convert.ToDouble(delivered["flotGatheringMoney"]));
             Assert.Equal(9d, Stock(item));
         }
+
+        /// <summary>
+        /// The presale, delivery and cancel keys on a bill that already has lines say so and leave the bill a plain
+        /// sale with its lines.
+        /// </summary>
+        [Fact]
+        public void ThePresaleKeysOnABillWithLinesSaySoAndKeepTheSale()
+        {
+            AddItem("6939000000134", "T039Q", "测试预售品乙", 50);
+            SysPara.AddSysPara("IsPreSale", "1");
+            SysPara.AddSysPara("fbitRetailPre", true);
+            SysPara.AddSysPara("fbitRetailDeliver", true);
+            SysPara.AddSysPara("fbitRetailReturn", true);
+            OpenScreen();
+            Scan("6939000000134");
+            using (Dialogs dialogs = new Dialogs())
+            {
+                foreach (Keys key in new[] { Keys.O, Keys.U, Keys.T })
+                {
+                    PressKey(Keys.Control | key);
+                    Dialogs.Pump(300);
+                }
+                Assert.Equal(new[] { "单据中已有商品，不能预订！", "单据中已有商品，不能发货！", "单据中已有商品，不能退订！" }, dialogs.Messages);
+            }
+            Assert.Equal(0, screen.ItemData.PresellState);
+            Assert.Equal(1, screen.ItemData.Count);
+        }
     }
 }
