@@ -39,6 +39,7 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             Store.Execute("DELETE FROM GatheringVouch WHERE fchrRetailVouchID = @p0", sale);
             Store.Execute("DELETE FROM RetailVouchDetail WHERE fchrRetailVouchID = @p0", sale);
             Store.Execute("DELETE FROM RetailVouch WHERE fchrRetailVouchID = @p0", sale);
+            Store.Execute("DELETE FROM RetailVouchStocks WHERE fchrRetailVouchID = @p0", sale);
             Store.Execute("DELETE FROM ItemStocks WHERE fchrItemID = @p0", item);
             Store.Execute("DELETE FROM Item WHERE fchrItemID = @p0", item);
             Store.HeadOffice("DELETE FROM StoredCardRecord WHERE fchrStoredCardID = @p0", card);
@@ -212,8 +213,8 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
 
         /// <summary>
         /// 赊销收款 (FormOWEPay): the credit customer picked, then that customer's credit sale by its number;
-        /// cash collects what the sale still owes (a sale partly collected before asks for the rest), and the
-        /// collected sale leaves the customer's list.
+        /// cash collects what the sale still owes (a sale partly collected before asks for the rest), the
+        /// collected sale leaves the customer's list, and the stock its save took is not taken again.
         /// </summary>
         [Theory]
         [InlineData(0, "87.50")]
@@ -223,8 +224,9 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
             string customer = Guid.NewGuid().ToString();
             string customerCode = "K" + Guid.NewGuid().ToString("N").Substring(0, 8);
             Store.Execute("INSERT INTO OweCustomer (fchrOweCustID, fchrOCTID, fchrOweCust, fchrOweCustName, fbitControl) VALUES (@p0, @p0, @p1, N'赊销客户', 1)", customer, customerCode);
-            // The credit sale as the sale screen saves it, its stock taken, on credit; with what was collected on it before.
-            Store.Execute("INSERT INTO ItemStocks (fchrItemStocksID, fchrItemID, flotQuantity) VALUES (@p0, @p1, 5)", Guid.NewGuid().ToString(), item);
+            // The credit sale as the sale screen saves it, its stock taken (6 to 5), on credit; with what was collected on it before.
+            Store.Execute("INSERT INTO ItemStocks (fchrItemStocksID, fchrItemID, flotQuantity) VALUES (@p0, @p1, 6)", Guid.NewGuid().ToString(), item);
+            Store.Execute("EXEC sp_ModifyItemStocks @ReceiptID = @p0, @ReceiptType = 'RetailVouch'", sale);
             Store.Execute("UPDATE RetailVouch SET fbitIsOwe = 1, fchrOweCustID = @p1, flotGatheringMoney = @p2, fchrGatheringVouchID = CASE WHEN @p2 > 0 THEN 'T-EARLIER' END WHERE fchrRetailVouchID = @p0", sale, customer, collected);
             Store.Execute("UPDATE RetailVouchDetail SET ftinItemModel = 1 WHERE fchrRetailVouchID = @p0", sale);
             string listed = "SELECT COUNT(*) FROM RetailVouch WHERE fchrRetailVouchID = @p0 AND fchrOweCustID = @p1 AND " + Store.Scalar("SELECT fchrWhere FROM ReferSet WHERE fchrReferName = 'ReferRetailVouchForPay'");
@@ -255,6 +257,7 @@ namespace UFIDA.Retail.GatheringReceipt.Tests
                 Assert.Equal(87.5, Convert.ToDouble(Store.Scalar("SELECT flotGatheringMoney FROM RetailVouch WHERE fchrRetailVouchID = @p0", sale)));
                 // Collected in full, the sale is no longer offered to collect again.
                 Assert.Equal(0, Convert.ToInt32(Store.Scalar(listed, sale, customer)));
+                Assert.Equal(5.0, Convert.ToDouble(Store.Scalar("SELECT SUM(flotQuantity) FROM ItemStocks WHERE fchrItemID = @p0", item)));
             }
             finally
             {

@@ -444,15 +444,22 @@ CREATE TABLE AppLog (
     fdtmTime datetime NULL
 )
 GO
+-- The sales whose lines sp_ModifyItemStocks has taken out of stock.
+CREATE TABLE RetailVouchStocks (
+    fchrRetailVouchID varchar(40) NOT NULL PRIMARY KEY
+)
+GO
 -- Takes a saved sale's lines out of stock (returns, with negative quantities, put them back): one stock
--- row per item, free items, batch and location.
+-- row per item, free items, batch and location. A sale's lines leave the stock once: the save of a sale
+-- and each payment of it (收款, 赊销收款 in parts) call this.
 CREATE PROCEDURE sp_ModifyItemStocks
     @ReceiptID varchar(40),
     @ReceiptType varchar(40)
 AS
 BEGIN
-    IF @ReceiptType = 'RetailVouch'
+    IF @ReceiptType = 'RetailVouch' AND NOT EXISTS (SELECT 1 FROM RetailVouchStocks WHERE fchrRetailVouchID = @ReceiptID)
     BEGIN
+        INSERT INTO RetailVouchStocks (fchrRetailVouchID) VALUES (@ReceiptID)
         INSERT INTO ItemStocks (fchrItemStocksID, fchrItemID, fchrFree1, fchrFree2, fchrFree3, fchrFree4, fchrFree5,
             fchrFree6, fchrFree7, fchrFree8, fchrFree9, fchrFree10, fchrBatchCode, fchrPosID, flotQuantity)
         SELECT NEWID(), d.fchrItemID, d.fchrFree1, d.fchrFree2, d.fchrFree3, d.fchrFree4, d.fchrFree5,
