@@ -84,6 +84,12 @@ namespace UFIDA.Retail.Business.Data.Classes
                         return false;
                     }
                 }
+                // 电商订单随销售收款（开收款单）时由其收款上传，如收款处（GatheringDataHelper）：后台系统取走该订单
+                if (!isRepair && session.sellBill != null && session.sellBill.IsECOrder && session.bulkDataSet.Tables["GatheringVouch"].Rows.Count > 0
+                    && !O2OOnlineHelper.UploadECOrders(session.bulkDataSet, ref message))
+                {
+                    return false;
+                }
                 return true;
             }
             catch (Exception ex)
